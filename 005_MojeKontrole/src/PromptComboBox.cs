@@ -40,10 +40,11 @@ namespace MojeKontrole
             // subscribers see this control as the sender rather than the helper.
             _promptTextHelper.ValueTextChanged += new EventHandler(_helper_ValueTextChanged);
             _autoSelectHelper = new AutoSelectHelper(this);
-            // The validation helper's InvalidInput and ValidInput events are never subscribed
-            // here, so the two forwarding handlers further down are not reached from this
-            // constructor.
+            // The validation helper's InvalidInput and ValidInput events are re-raised from this
+            // control by the two forwarding handlers further down.
             _validationHelper = new ValidationHelper(this);
+            _validationHelper.InvalidInput += new EventHandler(_validationHelper_InvalidInput);
+            _validationHelper.ValidInput += new EventHandler(_validationHelper_ValidInput);
         }
 
         #region Appearence
@@ -350,13 +351,13 @@ namespace MojeKontrole
         }
 
         /// <summary>
-        /// The interface exposes the Bounds setter as a method, so this takes the rectangle that
+        /// The interface exposes only the Bounds setter, which takes the rectangle that
         /// would otherwise be assigned to Bounds.
         /// </summary>
-        void IControl.set_Bounds(Rectangle value)
+        Rectangle IControl.Bounds { set
         {
             base.Bounds = value;
-        }
+        } }
 
         bool IControl.CanFocus
         {

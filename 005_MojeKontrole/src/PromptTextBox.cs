@@ -384,12 +384,12 @@ namespace MojeKontrole
         /// <summary>
         /// Explicit interface implementacija IControl.
         /// </summary>
-        void Internal.IControl.set_Bounds(System.Drawing.Rectangle value)
+        System.Drawing.Rectangle Internal.IControl.Bounds { set
         {
-            // The interface exposes only the Bounds setter, so it is written as a method with the
-            // accessor's name; setting it moves and resizes the control in one step.
+            // The interface exposes only the Bounds setter, so only the set accessor is written
+            // here; setting it moves and resizes the control in one step.
             base.Bounds = value;
-        }
+        } }
 
         /// <summary>
         /// Explicit interface implementacija IControl.
