@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements INotifyPropertyChanged
 
     ''' <summary>

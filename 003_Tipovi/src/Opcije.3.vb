@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Drawing
 Imports Microsoft.VisualBasic
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements INotifyPropertyChanged
 
 

@@ -1,6 +1,6 @@
 Option Explicit On
 Option Strict On
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region "Postavljanje"

@@ -5,7 +5,7 @@ Imports System.Xml.Serialization
 Imports System.Xml
 Imports System.IO
 
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region " Properties "

@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.Xml
 Imports System.ComponentModel
 
-Partial Public Class Opcije : Implements System.ComponentModel.INotifyPropertyChanged
+Partial Public Class OpcijeOperater : Implements System.ComponentModel.INotifyPropertyChanged
 
 
     Public Function SpremiPredlozakFaktura(ByVal file_name As String) As Byte

@@ -8,7 +8,7 @@ Imports System.Drawing.Printing
 Imports System.Drawing
 Imports System.Reflection
 
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements INotifyPropertyChanged
 
 

@@ -9,7 +9,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Imports System.Drawing.Printing
 Imports System.Collections.ObjectModel
 
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region "Fontovi do DB, potreba na izbor za korisnika !"

@@ -1,7 +1,7 @@
 Imports System.Xml
 Imports System.ComponentModel
 
-Partial Public Class Opcije
+Partial Public Class OpcijeOperater
     Implements INotifyPropertyChanged
 
     ''' <summary>
