@@ -297,6 +297,9 @@ Public Class ExcelKonverter
                 If originalni_font.FontFamily.HasValue Then
                     .FontName = originalni_font.FontFamily.Value
                 End If
+                If originalni_font.Bold.HasValue Then
+                    .IsBold = originalni_font.Bold.Value
+                End If
                 If originalni_font.Underline.HasValue Then
                     ' Any underline value maps to a single underline.
                     .Underline = NPOI.SS.UserModel.FontUnderlineType.Single

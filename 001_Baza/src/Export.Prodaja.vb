@@ -30,48 +30,48 @@ Partial Public Class Graf
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             style.numberFormat = "#,##0.00"
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             style.numberFormat = "#,##0.00"
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             style.numberFormat = "#,##0.00"
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
             style.wrapText = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             style.numberFormat = "#,##0.00"
             style.wrapText = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.Black)
 
             Dim xlRow As ExcelExportLib.ExcelRow
 
@@ -237,48 +237,48 @@ Partial Public Class Graf
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             style.numberFormat = "#,##0.00"
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             style.numberFormat = "#,##0.00"
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             style.numberFormat = "#,##0.00"
             style.vertical = ExcelExportLib.eVerticalAlignment.Center
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.DarkGray)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
             style.wrapText = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             style.numberFormat = "#,##0.00"
             style.wrapText = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.thin, Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, Color.Black)
 
             Dim xlRow As ExcelExportLib.ExcelRow
 

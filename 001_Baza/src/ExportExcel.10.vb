@@ -27,15 +27,15 @@ Partial Public Class ExportExcel
       HeaderKolonaGornja.vertical = ExcelExportLib.eVerticalAlignment.center
       HeaderKolonaGornja.numberFormat = String.Empty
       HeaderKolonaGornja.Font.Bold = True
-      HeaderKolonaGornja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
+      HeaderKolonaGornja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
 
 
       Dim HeaderKolonaDoljnja = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
       HeaderKolonaDoljnja.vertical = ExcelExportLib.eVerticalAlignment.center
       HeaderKolonaDoljnja.numberFormat = String.Empty
       HeaderKolonaDoljnja.Font.Bold = True
-      HeaderKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
-      HeaderKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
+      HeaderKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      HeaderKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
 
       Dim stil_broj_2 = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
       stil_broj_2.numberFormat = "#,##0.00"
@@ -51,8 +51,8 @@ Partial Public Class ExportExcel
       stil_Broj2BoldKolonaDoljnja.numberFormat = "#,##0.00"
       stil_Broj2BoldKolonaDoljnja.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Broj2BoldKolonaDoljnja.Font.Bold = True
-      stil_Broj2BoldKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
-      stil_Broj2BoldKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnja.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
 
       Dim stil_datum_bold = ExcelExportLib.ExcelCellStyle.AddCellStyle("DatumBold")
       stil_datum_bold.numberFormat = "dd.MM.yyyy"
@@ -311,15 +311,15 @@ Partial Public Class ExportExcel
       HeaderKolonaGornja.vertical = ExcelExportLib.eVerticalAlignment.center
       HeaderKolonaGornja.numberFormat = String.Empty
       HeaderKolonaGornja.Font.Bold = True
-      HeaderKolonaGornja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
+      HeaderKolonaGornja.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.medium, System.Drawing.Color.Black)
 
       Dim racunBroj2 = ExcelExportLib.ExcelCellStyle.AddCellStyle("RacunBroj2")
       racunBroj2.numberFormat = "#,##0.00"
       racunBroj2.horizontal = ExcelExportLib.eHorizontalAlignment.right
-      racunBroj2.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      racunBroj2.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
       Dim racunStil2 = ExcelExportLib.ExcelCellStyle.AddCellStyle("RacunStil2")
-      racunStil2.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      racunStil2.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
       Dim uplataBroj2 = ExcelExportLib.ExcelCellStyle.AddCellStyle("UplataBroj2")
       uplataBroj2.numberFormat = "#,##0.00"
@@ -333,50 +333,50 @@ Partial Public Class ExportExcel
       stil_Broj2BoldKolonaDoljnjaCentar.numberFormat = "#,##0.00"
       stil_Broj2BoldKolonaDoljnjaCentar.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Broj2BoldKolonaDoljnjaCentar.Font.Bold = True
-      stil_Broj2BoldKolonaDoljnjaCentar.AddBorder(ExcelExportLib.eBorderPosition.top, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnjaCentar.AddBorder(ExcelExportLib.eBorderPosition.top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
 
       Dim stil_Stil2BoldKolonaDoljnjaCentar = ExcelExportLib.ExcelCellStyle.AddCellStyle("Stil2BoldKolonaDoljnjaCentar")
       stil_Stil2BoldKolonaDoljnjaCentar.vertical = ExcelExportLib.eVerticalAlignment.center
       stil_Stil2BoldKolonaDoljnjaCentar.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Stil2BoldKolonaDoljnjaCentar.Font.Bold = True
-      stil_Stil2BoldKolonaDoljnjaCentar.AddBorder(ExcelExportLib.eBorderPosition.right, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Stil2BoldKolonaDoljnjaCentar.AddBorder(ExcelExportLib.eBorderPosition.right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
       Dim stil_Broj2BoldKolonaDoljnjaTop = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2BoldKolonaDoljnjaTop")
       stil_Broj2BoldKolonaDoljnjaTop.vertical = ExcelExportLib.eVerticalAlignment.center
       stil_Broj2BoldKolonaDoljnjaTop.numberFormat = "#,##0.00"
       stil_Broj2BoldKolonaDoljnjaTop.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Broj2BoldKolonaDoljnjaTop.Font.Bold = True
-      stil_Broj2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.top, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
-      stil_Broj2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
 
       Dim stil_Stil2BoldKolonaDoljnjaTop = ExcelExportLib.ExcelCellStyle.AddCellStyle("Stil2BoldKolonaDoljnjaTop")
       stil_Stil2BoldKolonaDoljnjaTop.vertical = ExcelExportLib.eVerticalAlignment.center
       stil_Stil2BoldKolonaDoljnjaTop.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Stil2BoldKolonaDoljnjaTop.Font.Bold = True
-      stil_Stil2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.right, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
-      stil_Stil2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Stil2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Stil2BoldKolonaDoljnjaTop.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
       Dim stil_Broj2BoldKolonaDoljnjaDole = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2BoldKolonaDoljnjaDole")
       stil_Broj2BoldKolonaDoljnjaDole.vertical = ExcelExportLib.eVerticalAlignment.center
       stil_Broj2BoldKolonaDoljnjaDole.numberFormat = "#,##0.00"
       stil_Broj2BoldKolonaDoljnjaDole.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Broj2BoldKolonaDoljnjaDole.Font.Bold = True
-      stil_Broj2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.top, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
-      stil_Broj2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Broj2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
       Dim stil_Stil2BoldKolonaDoljnjaDole = ExcelExportLib.ExcelCellStyle.AddCellStyle("Stil2BoldKolonaDoljnjaDole")
       stil_Stil2BoldKolonaDoljnjaDole.vertical = ExcelExportLib.eVerticalAlignment.center
       stil_Stil2BoldKolonaDoljnjaDole.horizontal = ExcelExportLib.eHorizontalAlignment.right
       stil_Stil2BoldKolonaDoljnjaDole.Font.Bold = True
-      stil_Stil2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.right, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
-      stil_Stil2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Stil2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_Stil2BoldKolonaDoljnjaDole.AddBorder(ExcelExportLib.eBorderPosition.bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
 
       Dim stil_datum = ExcelExportLib.ExcelCellStyle.AddCellStyle("Datum")
       stil_datum.numberFormat = "dd.MM.yyyy"
-      stil_datum.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.thin, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
+      stil_datum.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
       For j = 0 To kPrintanje.Tablica.Rows.Count - 1
         dr = kPrintanje.Tablica.Rows(j)

@@ -101,9 +101,9 @@ Partial Public Class ExportExcel
             sNaslovHeader.vertical = eVerticalAlignment.Center
             sNaslovHeader.Font.Bold = True
             sNaslovHeader.wrapText = True
-            sNaslovHeader.AddBorder(eBorderPosition.Left, eBorderStyle.Thin, eBorderWeight.Thin, System.Drawing.Color.DimGray)
-            sNaslovHeader.AddBorder(eBorderPosition.Top, eBorderStyle.Thin, eBorderWeight.Thin, System.Drawing.Color.DimGray)
-            sNaslovHeader.AddBorder(eBorderPosition.Right, eBorderStyle.Thin, eBorderWeight.Thin, System.Drawing.Color.DimGray)
+            sNaslovHeader.AddBorder(eBorderPosition.Left, eBorderStyle.Continuous, eBorderWeight.Thin, System.Drawing.Color.DimGray)
+            sNaslovHeader.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Thin, System.Drawing.Color.DimGray)
+            sNaslovHeader.AddBorder(eBorderPosition.Right, eBorderStyle.Continuous, eBorderWeight.Thin, System.Drawing.Color.DimGray)
 
             Dim sTekstBold As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Tekst_Bold")
             sTekstBold.Font.Bold = True
@@ -132,10 +132,10 @@ Partial Public Class ExportExcel
             sBrojBoldDole.Font.Bold = True
             sBrojBoldDole.numberFormat = "#,###,##0.00"
             sBrojBoldDole.horizontal = eHorizontalAlignment.Right
-            sBrojBoldDole.AddBorder(eBorderPosition.Right, eBorderStyle.Thin, eBorderWeight.Thin, System.Drawing.Color.DimGray)
+            sBrojBoldDole.AddBorder(eBorderPosition.Right, eBorderStyle.Continuous, eBorderWeight.Thin, System.Drawing.Color.DimGray)
 
             Dim sTekstBoldDole As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Tekst_Bold_Dole")
-            sTekstBoldDole.AddBorder(eBorderPosition.Right, eBorderStyle.Thin, eBorderWeight.Thin, System.Drawing.Color.DimGray)
+            sTekstBoldDole.AddBorder(eBorderPosition.Right, eBorderStyle.Continuous, eBorderWeight.Thin, System.Drawing.Color.DimGray)
 
             ' Returned through ByRef, so the caller gets the document even when no file is saved.
             exDokument = New ExcelExportLib.ExcelDocument
@@ -230,7 +230,7 @@ Partial Public Class ExportExcel
                 For a = 0 To rows.Length - 1
                     red = sheet.AddRow()
                     red.AddCell((a + 1).ToString).cellStyle = "Tekst"
-                    red.AddCell(eDateType.Specified, CDate(rows(a).Item("Datum"))).cellStyle = "Datum"
+                    red.AddCell(eDateType.Date, CDate(rows(a).Item("Datum"))).cellStyle = "Datum"
                     ' Continues the year-wide numbering, while the first cell restarts at 1 for
                     ' this export.
                     red.AddCell(redbrojPocetni.ToString).cellStyle = "Tekst"

@@ -71,9 +71,9 @@ Partial Public Class ExportExcel
             headingtHeader.Font.Bold = True
             headingtHeader.wrapText = True
 
-            headingtHeader.AddBorder(eBorderPosition.Right, eBorderStyle.Solid, eBorderWeight.Thin, Drawing.Color.DimGray)
-            headingtHeader.AddBorder(eBorderPosition.Top, eBorderStyle.Solid, eBorderWeight.Thin, Drawing.Color.DimGray)
-            headingtHeader.AddBorder(eBorderPosition.Bottom, eBorderStyle.Solid, eBorderWeight.Thin, Drawing.Color.DimGray)
+            headingtHeader.AddBorder(eBorderPosition.Right, eBorderStyle.Continuous, eBorderWeight.Thin, Drawing.Color.DimGray)
+            headingtHeader.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Thin, Drawing.Color.DimGray)
+            headingtHeader.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Thin, Drawing.Color.DimGray)
 
             Dim textBold = ExcelCellStyle.AddCellStyle("Tekst_Bold")
             textBold.Font.Bold = True
@@ -101,7 +101,7 @@ Partial Public Class ExportExcel
             numberBoldBottom.numberFormat = "#,###,##0.00"
             numberBoldBottom.horizontal = eHorizontalAlignment.Right
 
-            numberBoldBottom.AddBorder(eBorderPosition.Bottom, eBorderStyle.Solid, eBorderWeight.Thin, Drawing.Color.DimGray)
+            numberBoldBottom.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Thin, Drawing.Color.DimGray)
 
             ' Assigned through ByRef, so the caller gets the document even when nothing is saved.
             exDokument = New ExcelDocument

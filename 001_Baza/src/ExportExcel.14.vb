@@ -180,13 +180,13 @@ Partial Public Class ExportExcel
             row.AddCell("LEGENDA").cellStyle = "Naslov"
 
             Dim stylenaslovHeader = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov_Header")
-            stylenaslovHeader.horizontal = ExcelExportLib.eHorizontalAlignment.horCenter
-            stylenaslovHeader.vertical = ExcelExportLib.eVerticalAlignment.vertCenetr
+            stylenaslovHeader.horizontal = ExcelExportLib.eHorizontalAlignment.Center
+            stylenaslovHeader.vertical = ExcelExportLib.eVerticalAlignment.Center
             stylenaslovHeader.Font.Bold = True
             stylenaslovHeader.wrapText = True
-            stylenaslovHeader.AddBorder(ExcelExportLib.eBorderPosition.borderTop, ExcelExportLib.eBorderStyle.styleContinuous, ExcelExportLib.eBorderWeight.weightThin, Color.DimGray)
-            stylenaslovHeader.AddBorder(ExcelExportLib.eBorderPosition.borderLeft, ExcelExportLib.eBorderStyle.styleContinuous, ExcelExportLib.eBorderWeight.weightThin, Color.DimGray)
-            stylenaslovHeader.AddBorder(ExcelExportLib.eBorderPosition.borderBottom, ExcelExportLib.eBorderStyle.styleContinuous, ExcelExportLib.eBorderWeight.weightThin, Color.DimGray)
+            stylenaslovHeader.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DimGray)
+            stylenaslovHeader.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DimGray)
+            stylenaslovHeader.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DimGray)
 
             row = table.AddRow() ' osiguranje praznog reda...
             row = table.AddRow() ' osiguranje praznog reda...
@@ -216,15 +216,15 @@ Partial Public Class ExportExcel
             Dim styleNumber_bold = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj_Bold")
             styleNumber_bold.Font.Bold = True
             styleNumber_bold.numberFormat = "#,###,##0.00"
-            styleNumber_bold.horizontal = ExcelExportLib.eHorizontalAlignment.horRight
+            styleNumber_bold.horizontal = ExcelExportLib.eHorizontalAlignment.Right
 
             Dim styleNumber = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj")
             styleNumber.numberFormat = "#,###,##0.00"
-            styleNumber.horizontal = ExcelExportLib.eHorizontalAlignment.horRight
+            styleNumber.horizontal = ExcelExportLib.eHorizontalAlignment.Right
 
             Dim styleDatum = ExcelExportLib.ExcelCellStyle.AddCellStyle("Datum")
             styleDatum.numberFormat = "dd.MM.yyyy"
-            styleDatum.horizontal = ExcelExportLib.eHorizontalAlignment.horCenter
+            styleDatum.horizontal = ExcelExportLib.eHorizontalAlignment.Center
             styleDatum.wrapText = True
 
             Dim styleTekst = ExcelExportLib.ExcelCellStyle.AddCellStyle("Tekst")
@@ -233,8 +233,8 @@ Partial Public Class ExportExcel
             Dim styleNumber_bold_Dole = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj_Bold_Dole")
             styleNumber_bold_Dole.Font.Bold = True
             styleNumber_bold_Dole.numberFormat = "#,###,##0.00"
-            styleNumber_bold_Dole.horizontal = ExcelExportLib.eHorizontalAlignment.horRight
-            styleNumber_bold_Dole.AddBorder(ExcelExportLib.eBorderPosition.borderBottom, ExcelExportLib.eBorderStyle.styleContinuous, ExcelExportLib.eBorderWeight.weightThin, Color.DimGray)
+            styleNumber_bold_Dole.horizontal = ExcelExportLib.eHorizontalAlignment.Right
+            styleNumber_bold_Dole.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DimGray)
 
 
             'ispis računa od tog datuma do tog datuma
@@ -265,7 +265,7 @@ Partial Public Class ExportExcel
                     row.AddCell(drSPR(i)("rbr").ToString).cellStyle = "Tekst"
                     row.AddCell(drSPR(i)("Broj").ToString).cellStyle = "Tekst"
                     ' Datum must not be null: CDate throws and aborts the whole export.
-                    row.AddCell(ExcelExportLib.eDateType.dtDate, CDate(drSPR(i)("Datum"))).cellStyle = "Datum"
+                    row.AddCell(ExcelExportLib.eDateType.Date, CDate(drSPR(i)("Datum"))).cellStyle = "Datum"
                     row.AddCell(drSPR(i)("Partner").ToString).cellStyle = "Tekst"
                     If bOpcijeTvrtka.PartnerIspisMBOIB = 0 Then
                         row.AddCell(drSPR(i)("Maticni").ToString).cellStyle = "Tekst"

@@ -49,20 +49,20 @@ Partial Public Class ExportExcel
             stil.vertical = ExcelExportLib.eVerticalAlignment.Center
             stil.numberFormat = String.Empty
             stil.Font.Bold = True
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Light, Color.Black)
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Default, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             stil = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             stil.vertical = ExcelExportLib.eVerticalAlignment.Center
             stil.numberFormat = String.Empty
             stil.Font.Bold = True
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Light, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             stil = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDebela")
             stil.vertical = ExcelExportLib.eVerticalAlignment.Center
             stil.numberFormat = String.Empty
             stil.Font.Bold = True
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Thick, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, Color.Black)
 
             stil = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             stil.numberFormat = "#,##0.00"
@@ -123,7 +123,7 @@ Partial Public Class ExportExcel
                 exRow.SkipCell(1)
                 ' A null statement date makes CDate throw, and the whole export stops, not just
                 ' this statement.
-                exRow.AddCell(eDateType.Custom_E_manje_ddmmyyyy, CDate(rw("DatumIzvadka"))).cellStyle = "DatumBold"
+                exRow.AddCell(eDateType.Date, CDate(rw("DatumIzvadka"))).cellStyle = "DatumBold"
                 exRow.AddCell("Početno stanje računa :").cellStyle = "MojHeader"
                 exRow.AddCell(CDec(rw("PocetnoStanje"))).cellStyle = "Broj2Bold"
 
@@ -160,7 +160,7 @@ Partial Public Class ExportExcel
                     exRow = exTable.AddRow
                     exRow.AddCell(rwA("rbr").ToString())
                     ' DatumValute must be non-null on every transaction row for the same reason.
-                    exRow.AddCell(eDateType.Custom_E_manje_ddmmyyyy, CDate(rwA("DatumValute"))).cellStyle = "Datum"
+                    exRow.AddCell(eDateType.Date, CDate(rwA("DatumValute"))).cellStyle = "Datum"
                     exRow.AddCell(rwA("Opis").ToString())
                     exRow.AddCell(rwA("PartnerGenerirano").ToString())
                     exRow.AddCell(rwA("BrojZaduzenje").ToString())
@@ -281,20 +281,20 @@ Partial Public Class ExportExcel
             stil.vertical = ExcelExportLib.eVerticalAlignment.Center
             stil.numberFormat = String.Empty
             stil.Font.Bold = True
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Light, Color.Black)
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Default, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             stil = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             stil.vertical = ExcelExportLib.eVerticalAlignment.Center
             stil.numberFormat = String.Empty
             stil.Font.Bold = True
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Light, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             stil = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDebela")
             stil.vertical = ExcelExportLib.eVerticalAlignment.Center
             stil.numberFormat = String.Empty
             stil.Font.Bold = True
-            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continous, ExcelExportLib.eBorderWeight.Thick, Color.Black)
+            stil.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, Color.Black)
 
             stil = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             stil.numberFormat = "#,##0.00"
@@ -358,7 +358,7 @@ Partial Public Class ExportExcel
                 cell.cellStyle = "MojHeader"
                 cell._cellMergeAcros = 1
                 exRow.SkipCell(1)
-                exRow.AddCell(eDateType.Custom_E_manje_ddmmyyyy, CDate(rw("DatumIzvadka"))).cellStyle = "DatumBold"
+                exRow.AddCell(eDateType.Date, CDate(rw("DatumIzvadka"))).cellStyle = "DatumBold"
                 exRow.AddCell("Početno stanje računa :").cellStyle = "MojHeader"
                 exRow.AddCell(CDec(rw("PocetnoStanje"))).cellStyle = "Broj2Bold"
 
@@ -391,7 +391,7 @@ Partial Public Class ExportExcel
 
                     exRow = exTable.AddRow
                     exRow.AddCell(rwA("rbr").ToString())
-                    exRow.AddCell(eDateType.Custom_E_manje_ddmmyyyy, CDate(rwA("DatumValute"))).cellStyle = "Datum"
+                    exRow.AddCell(eDateType.Date, CDate(rwA("DatumValute"))).cellStyle = "Datum"
                     exRow.AddCell(rwA("Opis").ToString())
                     exRow.AddCell(rwA("PartnerGenerirano").ToString())
                     exRow.AddCell(rwA("BrojZaduzenje").ToString())

@@ -58,7 +58,7 @@ Partial Public Class ExportExcel
             kstyle.numberFormat = String.Empty
             kstyle.Font.Bold = True
             kstyle.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Medium, Color.Black)
-            kstyle.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Hairline, Color.Black)
+            kstyle.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Hair, Color.Black)
 
             kstyle = ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             kstyle.vertical = eVerticalAlignment.Center
@@ -86,7 +86,7 @@ Partial Public Class ExportExcel
             kstyle = ExcelCellStyle.AddCellStyle("Style_HyperLink")
             kstyle.excelStyleName = "Hyperlink"
             kstyle.Font.Color = Color.Gray
-            kstyle.Font.VerticalAlign = eFontVerticalAlign.Underline
+            kstyle.Font.VerticalAlign = eFontVerticalAlign.Superscript
             kstyle.wrapText = False
 
 
@@ -114,10 +114,10 @@ Partial Public Class ExportExcel
                 If _SviZapisi = False Then
 
                     xrow.AddCell("ZA RAZDOBLJE OD").cellStyle = "MojHeader"
-                    xrow.AddCell(eDateType.ShortDateAsYYYMMDD, _DatumOd).cellStyle = "DatumBold"
+                    xrow.AddCell(eDateType.Date, _DatumOd).cellStyle = "DatumBold"
 
                     xrow.AddCell("DO").cellStyle = "MojHeader"
-                    xrow.AddCell(eDateType.ShortDateAsYYYMMDD, _datumDo).cellStyle = "DatumBold"
+                    xrow.AddCell(eDateType.Date, _datumDo).cellStyle = "DatumBold"
 
                     xrow = xtable.AddRow()
                 End If
@@ -202,7 +202,7 @@ Partial Public Class ExportExcel
 
                     ' CDate, CInt and CDec throw on a DBNull field. The Catch then shows the
                     ' message and the function returns False without saving.
-                    xrow.AddCell(eDateType.ShortDateAsYYYMMDD, CDate(tr_detalj("Datum"))).cellStyle = "Datum"
+                    xrow.AddCell(eDateType.Date, CDate(tr_detalj("Datum"))).cellStyle = "Datum"
                     xrow.AddCell(tr_detalj("Naziv").ToString)
                     Select Case CInt(tr_detalj("Vrsta"))
                         ' Receipt kinds add to both totals. Example: carried in 10 pcs and 20.00,
@@ -442,10 +442,10 @@ Partial Public Class ExportExcel
                 If _SviZapisi = False Then
 
                     xrow.AddCell("ZA RAZDOBLJE OD").cellStyle = "MojHeader"
-                    xrow.AddCell(eDateType.ShortDateAsYYYMMDD, _DatumOd).cellStyle = "DatumBold"
+                    xrow.AddCell(eDateType.Date, _DatumOd).cellStyle = "DatumBold"
 
                     xrow.AddCell("DO").cellStyle = "MojHeader"
-                    xrow.AddCell(eDateType.ShortDateAsYYYMMDD, _datumDo).cellStyle = "DatumBold"
+                    xrow.AddCell(eDateType.Date, _datumDo).cellStyle = "DatumBold"
 
                     xrow = current_table.AddRow()
                 End If
@@ -527,7 +527,7 @@ Partial Public Class ExportExcel
 
                     xrow = current_table.AddRow
 
-                    xrow.AddCell(eDateType.ShortDateAsYYYMMDD, CDate(tr_detalj("Datum"))).cellStyle = "Datum"
+                    xrow.AddCell(eDateType.Date, CDate(tr_detalj("Datum"))).cellStyle = "Datum"
                     xrow.AddCell(tr_detalj("Naziv").ToString)
                     Select Case CInt(tr_detalj("Vrsta"))
                         ' Receipt kinds raise quantity and value. Cell order must match the lower

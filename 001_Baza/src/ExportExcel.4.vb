@@ -17,11 +17,11 @@ Partial Public Class ExportExcel
             Dim style2_1 As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaGore")
             style2_1.numberFormat = String.Empty
             style2_1.Font.Bold = True
-            style2_1.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
-            style2_1.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
+            style2_1.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
+            style2_1.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
             Dim style2_2 As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             style2_2.numberFormat = String.Empty
-            style2_2.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
+            style2_2.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
             Dim style3 As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             style3.numberFormat = "#,##0.00"
             style3.horizontal = ExcelExportLib.eHorizontalAlignment.Right

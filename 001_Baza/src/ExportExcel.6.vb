@@ -25,12 +25,12 @@ Partial Public Class ExportExcel
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaGore")
             style.numberFormat = String.Empty
             style.Font.Bold = True
-            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             style.numberFormat = String.Empty
-            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
+            style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Drawing.Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             style.numberFormat = "#,##0.00"

@@ -21,7 +21,7 @@ Partial Public Class ExportExcel
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Dodatni")
             style.numberFormat = String.Empty
             style.wrapText = True
-            style.vertical = 3 'eVerticalAlignment.VerticalAlignCenter
+            style.vertical = 3 'eVerticalAlignment.Center
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
             style.numberFormat = String.Empty
@@ -35,21 +35,21 @@ Partial Public Class ExportExcel
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaGore")
             style.numberFormat = String.Empty
             style.Font.Bold = True
-            style.AddBorder(eBorderPosition.BorderPosTop,
-                            eBorderStyle.BorderStyleSolid,
-                            eBorderWeight.BorderWeightMedium,
+            style.AddBorder(eBorderPosition.Top,
+                            eBorderStyle.Continuous,
+                            eBorderWeight.Medium,
                             Color.Black)
 
-            style.AddBorder(eBorderPosition.BorderPosBottom,
-                            eBorderStyle.BorderStyleSolid,
-                            eBorderWeight.BorderWeightMedium,
+            style.AddBorder(eBorderPosition.Bottom,
+                            eBorderStyle.Continuous,
+                            eBorderWeight.Medium,
                             Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             style.numberFormat = String.Empty
-            style.AddBorder(eBorderPosition.BorderPosBottom,
-                            eBorderStyle.BorderStyleSolid,
-                            eBorderWeight.BorderWeightMedium,
+            style.AddBorder(eBorderPosition.Bottom,
+                            eBorderStyle.Continuous,
+                            eBorderWeight.Medium,
                             Color.Black)
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")

@@ -16,7 +16,7 @@ Partial Public Class ExportExcel
             Dim excel = New ExcelExportLib.ExcelDocument
 
 
-            Dim excelCellStyle = ExcelCellStyle.AddCellStyle("Naslov")
+            Dim excelCellStyle As ExcelCellStyle = ExcelCellStyle.AddCellStyle("Naslov")
             excelCellStyle.numberFormat = String.Empty
             excelCellStyle.Font.Bold = True
             excelCellStyle.wrapText = False
@@ -28,12 +28,12 @@ Partial Public Class ExportExcel
             Dim styleHeaderKolonaGore = ExcelCellStyle.AddCellStyle("HeaderKolonaGore")
             styleHeaderKolonaGore.numberFormat = String.Empty
             styleHeaderKolonaGore.Font.Bold = True
-            styleHeaderKolonaGore.AddBorder(eBorderPosition.Top, eBorderStyle.Solid, eBorderWeight.Thin, Color.Black)
-            styleHeaderKolonaGore.AddBorder(eBorderPosition.Bottom, eBorderStyle.Solid, eBorderWeight.Thin, Color.Black)
+            styleHeaderKolonaGore.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Thin, Color.Black)
+            styleHeaderKolonaGore.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Thin, Color.Black)
 
             Dim styleHeaderKolonaDoljnja = ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             styleHeaderKolonaDoljnja.numberFormat = String.Empty
-            styleHeaderKolonaDoljnja.AddBorder(eBorderPosition.Bottom, eBorderStyle.Solid, eBorderWeight.Thin, Color.Black)
+            styleHeaderKolonaDoljnja.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Thin, Color.Black)
 
             Dim styleBroj2 = ExcelCellStyle.AddCellStyle("Broj2")
             styleBroj2.numberFormat = "#,##0.00"
@@ -111,7 +111,7 @@ Partial Public Class ExportExcel
                     kRow.AddCell("Datum :")
                     ' CDate throws if Datum is DBNull, and that fails the whole export through the
                     ' Catch.
-                    kRow.AddCell(eDateType.HrFormatedDate, CDate(dRow.Item("Datum"))).cellStyle = "DatumBold"
+                    kRow.AddCell(eDateType.Date, CDate(dRow.Item("Datum"))).cellStyle = "DatumBold"
 
                     kRow = tablica.AddRow()
                     kRow.AddCell("Dobavljačev broj :")
@@ -303,7 +303,7 @@ Partial Public Class ExportExcel
             styleHeaderKolonaGornja.vertical = eVerticalAlignment.Center
             styleHeaderKolonaGornja.numberFormat = String.Empty
             styleHeaderKolonaGornja.Font.Bold = True
-            styleHeaderKolonaGornja.AddBorder(eBorderPosition.Top, eBorderStyle.Solid, eBorderWeight.Thin, Color.Black)
+            styleHeaderKolonaGornja.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Thin, Color.Black)
 
 
             ' Cells use the style names given here, and the first export registers some of the
@@ -312,8 +312,8 @@ Partial Public Class ExportExcel
             styleHeaderKolonaDoljnja.vertical = eVerticalAlignment.Center
             styleHeaderKolonaDoljnja.numberFormat = String.Empty
             styleHeaderKolonaDoljnja.Font.Bold = True
-            styleHeaderKolonaDoljnja.AddBorder(eBorderPosition.Top, eBorderStyle.Solid, eBorderWeight.Hair, Color.Black)
-            styleHeaderKolonaDoljnja.AddBorder(eBorderPosition.Bottom, eBorderStyle.Solid, eBorderWeight.Thin, Color.Black)
+            styleHeaderKolonaDoljnja.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Hair, Color.Black)
+            styleHeaderKolonaDoljnja.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Thin, Color.Black)
 
             Dim styleBroj2 = ExcelCellStyle.AddCellStyle("Broj2")
             styleBroj2.numberFormat = "#,##0.00"
@@ -330,8 +330,8 @@ Partial Public Class ExportExcel
             styleBroj2BoldKolonaDoljnja.numberFormat = "#,##0.00"
             styleBroj2BoldKolonaDoljnja.horizontal = eHorizontalAlignment.Right
             styleBroj2BoldKolonaDoljnja.Font.Bold = True
-            styleBroj2BoldKolonaDoljnja.AddBorder(eBorderPosition.Top, eBorderStyle.Solid, eBorderWeight.Hair, Color.Black)
-            styleBroj2BoldKolonaDoljnja.AddBorder(eBorderPosition.Bottom, eBorderStyle.Solid, eBorderWeight.Thin, Color.Black)
+            styleBroj2BoldKolonaDoljnja.AddBorder(eBorderPosition.Top, eBorderStyle.Continuous, eBorderWeight.Hair, Color.Black)
+            styleBroj2BoldKolonaDoljnja.AddBorder(eBorderPosition.Bottom, eBorderStyle.Continuous, eBorderWeight.Thin, Color.Black)
 
 
             ' Cells refer to these date styles by the names "DatumBold" and "Datum", not by the
@@ -359,9 +359,9 @@ Partial Public Class ExportExcel
                 If _SviZapisi = False Then
                     kRow = tablica.AddRow()
                     kRow.AddCell("ZA RAZDOBLJE OD").cellStyle = "MojHeader"
-                    kRow.AddCell(eDateType.HrFormatedDate_LongDate, _DatumOd).cellStyle = "DatumBold"
+                    kRow.AddCell(eDateType.Date, _DatumOd).cellStyle = "DatumBold"
                     kRow.AddCell("DO").cellStyle = "MojHeader"
-                    kRow.AddCell(eDateType.HrFormatedDate_LongDate, _datumDo).cellStyle = "DatumBold"
+                    kRow.AddCell(eDateType.Date, _datumDo).cellStyle = "DatumBold"
 
                     kRow = tablica.AddRow()
 
@@ -489,7 +489,7 @@ Partial Public Class ExportExcel
 
                     ' Datum, Iznos, Porez and Ukupno must not be DBNull here. CDate and CDec throw
                     ' on it, and the export then returns False.
-                    kRow.AddCell(eDateType.HrFormatedDate_LongDate, CDate(rowStavka.Item("Datum"))).cellStyle = "Datum"
+                    kRow.AddCell(eDateType.Date, CDate(rowStavka.Item("Datum"))).cellStyle = "Datum"
                     kRow.AddCell(rowStavka.Item("Naziv").ToString)
 
                     ' Vrsta 0 fills the credit columns 2 to 4 and adds to the Ulaz totals. Any

@@ -41,7 +41,7 @@ Partial Public Class ExportExcel
             exStyle.numberFormat = String.Empty
             exStyle.Font.Bold = True
             exStyle.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
-            exStyle.AddBorder(ExcelExportLib.eBorderPosition.Right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hairline, Color.Black)
+            exStyle.AddBorder(ExcelExportLib.eBorderPosition.Right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, Color.Black)
 
             exStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             exStyle.vertical = ExcelExportLib.eVerticalAlignment.Center
@@ -279,7 +279,7 @@ Partial Public Class ExportExcel
             exStyle.numberFormat = String.Empty
             exStyle.Font.Bold = True
             exStyle.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
-            exStyle.AddBorder(ExcelExportLib.eBorderPosition.Right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hairline, Color.Black)
+            exStyle.AddBorder(ExcelExportLib.eBorderPosition.Right, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, Color.Black)
 
             exStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnja")
             exStyle.vertical = ExcelExportLib.eVerticalAlignment.Center

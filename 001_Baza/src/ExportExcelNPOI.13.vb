@@ -207,9 +207,9 @@ Partial Public Class ExportExcelNPOI
             ' PonudaUkupnoBold switches the totals font between bold and regular.
             ' cellStyleCurrencyBold, set below, is always bold.
             If bPredlozakPonuda.PonudaUkupnoBold Then
-                cellStyleCurrencyBoldDbl.SetFont(KreirajFont(_work, New Drawing.Font(bPredlozakPonuda.PonudaFontM.FontFamily, bPredlozakPonuda.PonudaFontM.Size, FontStyle.Bold), bPredlozakPonuda.PonudaBojaContent))
+                cellStyleCurrencyBoldDbl.SetFont(KreirajFont(_work, New System.Drawing.Font(bPredlozakPonuda.PonudaFontM.FontFamily, bPredlozakPonuda.PonudaFontM.Size, FontStyle.Bold), bPredlozakPonuda.PonudaBojaContent))
             Else
-                cellStyleCurrencyBoldDbl.SetFont(KreirajFont(_work, New Drawing.Font(bPredlozakPonuda.PonudaFontM.FontFamily, bPredlozakPonuda.PonudaFontM.Size, FontStyle.Regular), bPredlozakPonuda.PonudaBojaContent))
+                cellStyleCurrencyBoldDbl.SetFont(KreirajFont(_work, New System.Drawing.Font(bPredlozakPonuda.PonudaFontM.FontFamily, bPredlozakPonuda.PonudaFontM.Size, FontStyle.Regular), bPredlozakPonuda.PonudaBojaContent))
             End If
 
             cellStyleCurrencyBoldDbl.Alignment = HorizontalAlignment.Right 'desno'
@@ -222,7 +222,7 @@ Partial Public Class ExportExcelNPOI
             cellStyleCurrencyBoldDbl6.Alignment = HorizontalAlignment.Right 'desno'
             cellStyleCurrencyBoldDbl6.DataFormat = df.GetFormat(accountingFormat)
 
-            cellStyleCurrencyBold.SetFont(KreirajFont(_work, New Drawing.Font(bPredlozakPonuda.PonudaFontM.FontFamily, bPredlozakPonuda.PonudaFontM.Size, FontStyle.Bold), bPredlozakPonuda.PonudaBojaContent))
+            cellStyleCurrencyBold.SetFont(KreirajFont(_work, New System.Drawing.Font(bPredlozakPonuda.PonudaFontM.FontFamily, bPredlozakPonuda.PonudaFontM.Size, FontStyle.Bold), bPredlozakPonuda.PonudaBojaContent))
 
             Dim cellStyleCurrencyBoldDbl6Thin As ICellStyle = _work.CreateCellStyle
             cellStyleCurrencyBoldDbl6Thin.CloneStyleFrom(cellStyleCurrencyBoldDbl6)

@@ -47,7 +47,7 @@ Partial Public Class ExportExcelNPOI
             listOfMergedRegions4.Clear()
             ' Format "00#" pads to at least three digits, so number 7 gives "007/" followed by the
             ' four-digit year. Larger numbers are not cut.
-            pr = Format(red("Broj"), "00#") + "/" + Format(red("Datum"), "yyyy")
+            pr = Strings.Format(red("Broj"), "00#") + "/" + Strings.Format(red("Datum"), "yyyy")
 
             Dim SheetTitle As String = $"POVRATNICA DOBAVLJAČU br.{pr}"
             Dim nn As String = pr.Replace("/", "_").Replace("\", "_") + " (id" + red("ID").ToString + ")"

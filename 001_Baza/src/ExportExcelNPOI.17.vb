@@ -85,7 +85,7 @@ Partial Public Class ExportExcelNPOI
 
             Dim cellStyleTableBolf = m_xlsBook.CreateCellStyle()
             Dim cellStyleTableBolfOnlyBorderhead = m_xlsBook.CreateCellStyle()
-            cellStyleTableBolfOnlyBorderhead.SetFont(KreirajFont(m_xlsBook, New Drawing.Font(bPredlozakFaktura.FakturaFontM.FontFamily, bPredlozakFaktura.FakturaFontM.Size, FontStyle.Bold), bPredlozakFaktura.FakturaBojaContent))
+            cellStyleTableBolfOnlyBorderhead.SetFont(KreirajFont(m_xlsBook, New System.Drawing.Font(bPredlozakFaktura.FakturaFontM.FontFamily, bPredlozakFaktura.FakturaFontM.Size, FontStyle.Bold), bPredlozakFaktura.FakturaBojaContent))
             cellStyleTableBolfOnlyBorderhead.Alignment = HorizontalAlignment.Right
             'prvo bez postotka
             Dim cellStyleTableBolfOnlyBorderheadText = m_xlsBook.CreateCellStyle()
@@ -96,7 +96,7 @@ Partial Public Class ExportExcelNPOI
             cellStyleTableBolfOnlyBorderheadNumber.Alignment = HorizontalAlignment.Right
             cellStyleTableBolfOnlyBorderheadNumber.DataFormat = m_dataFormat.GetFormat(m_DataFormat_CellStyleTableBordered)
             'onda zadnjeg
-            cellStyleTableBolf.SetFont(KreirajFont(m_xlsBook, New Drawing.Font(bPredlozakFaktura.FakturaFontM.FontFamily, bPredlozakFaktura.FakturaFontM.Size, FontStyle.Bold), bPredlozakFaktura.FakturaBojaContent))
+            cellStyleTableBolf.SetFont(KreirajFont(m_xlsBook, New System.Drawing.Font(bPredlozakFaktura.FakturaFontM.FontFamily, bPredlozakFaktura.FakturaFontM.Size, FontStyle.Bold), bPredlozakFaktura.FakturaBojaContent))
             Dim cellStyleTableBolflast = m_xlsBook.CreateCellStyle()
             ' Cloned from the bold number style, so the totals get bold type, right alignment and
             ' two decimals.
@@ -460,7 +460,7 @@ Partial Public Class ExportExcelNPOI
     ''' Only the name, bold, underline and point size are copied to the workbook font. With no
     ''' workbook the result is Nothing.
     ''' </summary>
-    Private Function KreirajFont(ByVal m_Workbook As HSSFWorkbook, originalni_font As Drawing.Font, originalna_boja As Drawing.Color) As IFont
+    Private Function KreirajFont(ByVal m_Workbook As HSSFWorkbook, originalni_font As System.Drawing.Font, originalna_boja As System.Drawing.Color) As IFont
 
         Dim hssff_Font As IFont = Nothing
         If Not m_Workbook Is Nothing Then

@@ -350,17 +350,17 @@ Partial Public Class ExportExcelNPOI
                 Else
                     Select Case bOpcijeTvrtka.NumeriranjeRacuna
                         'vodeci nula/godina
-                        Case Enums.enumNumeriranjeRacuna.Normalno
+                        Case NumColNum.Broj_Godina
                             ' "00#" pads to at least three digits: 7 becomes "007" and 1234
                             ' stays "1234". This is followed by "/" and the four-digit year.
                             FiskalniBroj = Format(rowRacuni("Broj"), "00#") & "/" & Format(rowRacuni("Datum"), "yyyy")
                         'godina-mjesec-broj
-                        Case Enums.enumNumeriranjeRacuna.GodinaMjesecBroj
+                        Case NumColNum.Godina_Mjesec_Broj
                             ' No separator between month and number. Number 7 in March gives
                             ' the four-digit year followed by "-03007".
                             FiskalniBroj = Format(rowRacuni("Datum"), "yyyy") & "-" & Format(rowRacuni("Datum"), "MM") & Format(rowRacuni("Broj"), "00#")
                         'Custom
-                        Case Enums.enumNumeriranjeRacuna.CustomString
+                        Case NumColNum.CustomString
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim strBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
                                 ' Tokens are enclosed in angle brackets, so replacing "<G>"

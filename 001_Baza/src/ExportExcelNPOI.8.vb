@@ -73,11 +73,11 @@ Partial Public Class ExportExcelNPOI
                             ' "00#" pads to at least three digits: Broj 7 gives "007", and 1234
                             ' stays "1234". The year comes from the invoice date, not the current
                             ' date.
-                            xBrojFakture = Format(rw("Broj"), "00#") & "/" & Format(rw("Datum"), "yyyy")
+                            xBrojFakture = Strings.Format(rw("Broj"), "00#") & "/" & Strings.Format(rw("Datum"), "yyyy")
                         Case 1              ' GodinaMjesecBroj
                             ' There is no separator between month and number. Broj 7 gives the
                             ' year, "-", the two-digit month and then "007".
-                            xBrojFakture = Format(rw("Datum"), "yyyy") & "-" & Format(rw("Datum"), "MM") & Format(rw("Broj"), "00#")
+                            xBrojFakture = Strings.Format(rw("Datum"), "yyyy") & "-" & Strings.Format(rw("Datum"), "MM") & Strings.Format(rw("Broj"), "00#")
                         Case 2              ' po zadanom formatu
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim xBrojIzFormata As String = bOpcijeTvrtka.NumeriranjeCustomString
@@ -86,20 +86,20 @@ Partial Public Class ExportExcelNPOI
                                 ' whatever Option Compare Text says. The closing ">" keeps "<G>"
                                 ' from matching inside "<GG>", so the order of these replacements
                                 ' does not matter.
-                                xBrojIzFormata = xBrojIzFormata.Replace("<G>", Format(rw("Datum"), "y"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<GG>", Format(rw("Datum"), "yy"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<GGG>", Format(rw("Datum"), "yyy"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<GGGG>", Format(rw("Datum"), "yyyy"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<G>", Strings.Format(rw("Datum"), "y"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<GG>", Strings.Format(rw("Datum"), "yy"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<GGG>", Strings.Format(rw("Datum"), "yyy"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<GGGG>", Strings.Format(rw("Datum"), "yyyy"))
 
-                                xBrojIzFormata = xBrojIzFormata.Replace("<M>", Format(rw("Datum"), "M"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<MM>", Format(rw("Datum"), "MM"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<MMM>", Format(rw("Datum"), "MMM"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<MMMM>", Format(rw("Datum"), "MMMM"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<M>", Strings.Format(rw("Datum"), "M"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<MM>", Strings.Format(rw("Datum"), "MM"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<MMM>", Strings.Format(rw("Datum"), "MMM"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<MMMM>", Strings.Format(rw("Datum"), "MMMM"))
 
-                                xBrojIzFormata = xBrojIzFormata.Replace("<D>", Format(rw("Datum"), "d"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<DD>", Format(rw("Datum"), "dd"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<DDD>", Format(rw("Datum"), "ddd"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<DDDD>", Format(rw("Datum"), "dddd"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<D>", Strings.Format(rw("Datum"), "d"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<DD>", Strings.Format(rw("Datum"), "dd"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<DDD>", Strings.Format(rw("Datum"), "ddd"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<DDDD>", Strings.Format(rw("Datum"), "dddd"))
 
                                 ' Plain <B> inserts the number with no padding. Padded forms are
                                 ' handled by the loop below.
@@ -123,7 +123,7 @@ Partial Public Class ExportExcelNPOI
                                     Next
                                     strBroj = strBroj & "#"
 
-                                    xBrojIzFormata = xBrojIzFormata.Replace(TekstHTML, Format(rw("Broj"), strBroj))
+                                    xBrojIzFormata = xBrojIzFormata.Replace(TekstHTML, Strings.Format(rw("Broj"), strBroj))
                                 Next
 
                                 ' A missing BrojDodatno removes the <DODATNO> token instead of
@@ -137,7 +137,7 @@ Partial Public Class ExportExcelNPOI
                                 xBrojFakture = xBrojIzFormata
                             Else
                                 ' An empty custom pattern falls back to the scheme 0 layout.
-                                xBrojFakture = Format(rw("Broj"), "00#") & "/" & Format(rw("Datum"), "yyyy")
+                                xBrojFakture = Strings.Format(rw("Broj"), "00#") & "/" & Strings.Format(rw("Datum"), "yyyy")
                             End If
 
                     End Select

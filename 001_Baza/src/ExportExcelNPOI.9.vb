@@ -79,12 +79,12 @@ Partial Public Class ExportExcelNPOI
                         Case 0
                             ' Broj is padded to at least three digits and followed by the
                             ' four-digit invoice year, so Broj 7 gives "007/" plus the year.
-                            sBroj = Format(row.Item("Broj"), "00#") & "/" & Format(row.Item("Datum"), "yyyy")
+                            sBroj = Strings.Format(row.Item("Broj"), "00#") & "/" & Strings.Format(row.Item("Datum"), "yyyy")
 
                         Case 1
                             ' The year, a dash, then the two-digit month immediately followed by
                             ' the padded number, with no separator between month and number.
-                            sBroj = Format(row.Item("Datum"), "yyyy") & "-" & Format(row.Item("Datum"), "MM") & Format(row.Item("Broj"), "00#")
+                            sBroj = Strings.Format(row.Item("Datum"), "yyyy") & "-" & Strings.Format(row.Item("Datum"), "MM") & Strings.Format(row.Item("Broj"), "00#")
 
                         Case 2
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
@@ -93,18 +93,18 @@ Partial Public Class ExportExcelNPOI
                                 ' Each placeholder includes its closing ">", so "<G>" cannot match
                                 ' inside "<GG>", and the order of these replacements does not
                                 ' change the result.
-                                Pom = Pom.Replace("<G>", Format(row.Item("Datum"), "y"))
-                                Pom = Pom.Replace("<GG>", Format(row.Item("Datum"), "yy"))
-                                Pom = Pom.Replace("<GGG>", Format(row.Item("Datum"), "yyy"))
-                                Pom = Pom.Replace("<GGGG>", Format(row.Item("Datum"), "yyyy"))
-                                Pom = Pom.Replace("<M>", Format(row.Item("Datum"), "M"))
-                                Pom = Pom.Replace("<MM>", Format(row.Item("Datum"), "MM"))
-                                Pom = Pom.Replace("<MMM>", Format(row.Item("Datum"), "MMM"))
-                                Pom = Pom.Replace("<MMMM>", Format(row.Item("Datum"), "MMMM"))
-                                Pom = Pom.Replace("<D>", Format(row.Item("Datum"), "d"))
-                                Pom = Pom.Replace("<DD>", Format(row.Item("Datum"), "dd"))
-                                Pom = Pom.Replace("<DDD>", Format(row.Item("Datum"), "ddd"))
-                                Pom = Pom.Replace("<DDDD>", Format(row.Item("Datum"), "dddd"))
+                                Pom = Pom.Replace("<G>", Strings.Format(row.Item("Datum"), "y"))
+                                Pom = Pom.Replace("<GG>", Strings.Format(row.Item("Datum"), "yy"))
+                                Pom = Pom.Replace("<GGG>", Strings.Format(row.Item("Datum"), "yyy"))
+                                Pom = Pom.Replace("<GGGG>", Strings.Format(row.Item("Datum"), "yyyy"))
+                                Pom = Pom.Replace("<M>", Strings.Format(row.Item("Datum"), "M"))
+                                Pom = Pom.Replace("<MM>", Strings.Format(row.Item("Datum"), "MM"))
+                                Pom = Pom.Replace("<MMM>", Strings.Format(row.Item("Datum"), "MMM"))
+                                Pom = Pom.Replace("<MMMM>", Strings.Format(row.Item("Datum"), "MMMM"))
+                                Pom = Pom.Replace("<D>", Strings.Format(row.Item("Datum"), "d"))
+                                Pom = Pom.Replace("<DD>", Strings.Format(row.Item("Datum"), "dd"))
+                                Pom = Pom.Replace("<DDD>", Strings.Format(row.Item("Datum"), "ddd"))
+                                Pom = Pom.Replace("<DDDD>", Strings.Format(row.Item("Datum"), "dddd"))
                                 Pom = Pom.Replace("<B>", row("Broj").ToString)
 
                                 ' Replaces zero-padded number tokens of three or more B's. The
@@ -129,7 +129,7 @@ Partial Public Class ExportExcelNPOI
 
                                     replacement = replacement & "#"
 
-                                    Pom = Pom.Replace(search, Format(row.Item("Broj"), replacement))
+                                    Pom = Pom.Replace(search, Strings.Format(row.Item("Broj"), replacement))
                                 Next
 
                                 ' A DBNull BrojDodatno removes the "<DODATNO>" placeholder instead
@@ -143,7 +143,7 @@ Partial Public Class ExportExcelNPOI
 
                                 sBroj = Pom
                             Else
-                                sBroj = Format(row.Item("Broj"), "00#") & "/" & Format(row.Item("Datum"), "yyyy")
+                                sBroj = Strings.Format(row.Item("Broj"), "00#") & "/" & Strings.Format(row.Item("Datum"), "yyyy")
                             End If
                     End Select
                 End If
@@ -236,9 +236,9 @@ Partial Public Class ExportExcelNPOI
             Dim csUkupno As ICellStyle = hwb.CreateCellStyle
             Dim csUkupnoDesno As ICellStyle = hwb.CreateCellStyle
             If bPredlozakAvans.FakturaUkupnoBold Then
-                csUkupnoDesno.SetFont(KreirajFont(hwb, New Font(bPredlozakAvans.FakturaFontM.FontFamily, bPredlozakAvans.FakturaFontM.Size, FontStyle.Bold), bPredlozakAvans.FakturaBojaContent))
+                csUkupnoDesno.SetFont(KreirajFont(hwb, New System.Drawing.Font(bPredlozakAvans.FakturaFontM.FontFamily, bPredlozakAvans.FakturaFontM.Size, FontStyle.Bold), bPredlozakAvans.FakturaBojaContent))
             Else
-                csUkupnoDesno.SetFont(KreirajFont(hwb, New Font(bPredlozakAvans.FakturaFontM.FontFamily, bPredlozakAvans.FakturaFontM.Size, FontStyle.Regular), bPredlozakAvans.FakturaBojaContent))
+                csUkupnoDesno.SetFont(KreirajFont(hwb, New System.Drawing.Font(bPredlozakAvans.FakturaFontM.FontFamily, bPredlozakAvans.FakturaFontM.Size, FontStyle.Regular), bPredlozakAvans.FakturaBojaContent))
             End If
 
             csUkupnoDesno.Alignment = HorizontalAlignment.Right
@@ -251,7 +251,7 @@ Partial Public Class ExportExcelNPOI
             csUkupnoDecimala.Alignment = HorizontalAlignment.Right
             csUkupnoDecimala.DataFormat = df.GetFormat(FormatCijena)
 
-            csUkupno.SetFont(KreirajFont(hwb, New Font(bPredlozakAvans.FakturaFontM.FontFamily, bPredlozakAvans.FakturaFontM.Size, FontStyle.Bold), bPredlozakAvans.FakturaBojaContent))
+            csUkupno.SetFont(KreirajFont(hwb, New System.Drawing.Font(bPredlozakAvans.FakturaFontM.FontFamily, bPredlozakAvans.FakturaFontM.Size, FontStyle.Bold), bPredlozakAvans.FakturaBojaContent))
 
 
 
@@ -261,7 +261,7 @@ Partial Public Class ExportExcelNPOI
 
             'Ovo je za ispis u novom redu ZKI-a
             Dim csZKI As ICellStyle = hwb.CreateCellStyle
-            csZKI.SetFont(KreirajFont(hwb, New Font(bPredlozakAvans.FakturaFontM.FontFamily, 8, bPredlozakAvans.FakturaFontM.Style), bPredlozakAvans.FakturaBojaContent))
+            csZKI.SetFont(KreirajFont(hwb, New System.Drawing.Font(bPredlozakAvans.FakturaFontM.FontFamily, 8, bPredlozakAvans.FakturaFontM.Style), bPredlozakAvans.FakturaBojaContent))
             csZKI.WrapText = False
 
             Dim csDonjaGranica As ICellStyle = hwb.CreateCellStyle

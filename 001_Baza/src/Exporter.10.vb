@@ -167,7 +167,7 @@ Partial Public Class Exporter : Implements IDisposable
     row.Cells(ipk).AddParagraph(bTrenutniJezik.Cijena)
 
     ' Only the header row exists at this point, so this draws the line under the header.
-    table.SetEdge(0, 0, table.Columns.Count, table.Rows.Count, Edge.Bottom, BorderStyle.Single, 1.0)
+    table.SetEdge(0, 0, table.Columns.Count, table.Rows.Count, Edge.Bottom, MigraDoc.DocumentObjectModel.BorderStyle.Single, 1.0)
 
     Dim grupa As String
     Dim mjera As String
@@ -222,7 +222,7 @@ Partial Public Class Exporter : Implements IDisposable
     Next
 
     ' This runs after all rows are added, so the box encloses the whole table.
-    table.SetEdge(0, 0, table.Columns.Count, table.Rows.Count, Edge.Box, BorderStyle.Single, 1.0)
+    table.SetEdge(0, 0, table.Columns.Count, table.Rows.Count, Edge.Box, MigraDoc.DocumentObjectModel.BorderStyle.Single, 1.0)
 
     Try
 
@@ -248,7 +248,7 @@ Partial Public Class Exporter : Implements IDisposable
       End If
 
       ' The file opens in its associated program, and a failure there also returns False.
-      Process.Start(_filename)
+      OtvoriDatoteku(_filename)
       Return True
 
     Catch ex As Exception

@@ -820,7 +820,7 @@ Partial Public Class Exporter
             End If
 
             ' Opens the saved file with the program Windows associates with its extension.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             ExportURA = True
         Catch ex As System.Exception
             MsgBox(ex.Message)

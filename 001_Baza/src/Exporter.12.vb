@@ -777,7 +777,7 @@ Partial Public Class Exporter
             End If
             ' Opens the file with the program associated with its extension. If that fails, False
             ' is returned even though the file has already been written.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

@@ -800,7 +800,7 @@ Partial Public Class Exporter
 
             ' Opens the file with its associated program. If that fails, the function returns
             ' False even though the file was written.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
 
             ExportIRA = True
 

@@ -590,7 +590,7 @@ Partial Public Class Exporter : Implements IDisposable
 
       If _pokreni = True Then
         ' Opens the saved file with the program Windows associates with its extension.
-        System.Diagnostics.Process.Start(_filename)
+        OtvoriDatoteku(_filename)
       End If
 
       Return True

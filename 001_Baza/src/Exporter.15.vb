@@ -408,7 +408,7 @@ Partial Public Class Exporter
 
             ' Opens the file with the application associated with its extension. If that fails,
             ' the method returns False even though the file was saved.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

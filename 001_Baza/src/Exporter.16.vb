@@ -524,7 +524,7 @@ Partial Public Class Exporter
 
             ' Opening uses the program associated with the file type. If that fails, False is
             ' returned even though the file was already written.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
 
             Return True
 

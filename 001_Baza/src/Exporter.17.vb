@@ -522,7 +522,7 @@ Partial Public Class Exporter
             End If
             ' Opens the file in its associated program. A failure here also returns False, even
             ' though the file has been written.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As System.Exception
             MsgBox(ex.Message)

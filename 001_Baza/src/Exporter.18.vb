@@ -550,7 +550,7 @@ Partial Public Class Exporter
 
             ' Opens the file with the program associated with its extension. If that fails, the
             ' function returns False even though the file was already written.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

@@ -260,7 +260,7 @@ Partial Public Class Exporter
 
             ' Opens the file with the shell's default application. If this fails, the result is
             ' still False even though the file was written.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
 
         Catch ex As Exception

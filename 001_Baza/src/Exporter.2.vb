@@ -466,7 +466,7 @@ Partial Public Class Exporter
             If pokreni Then
                 ' Opening uses the program associated with the file type. A failure here also
                 ' returns False even though the file was already written.
-                Process.Start(_filename)
+                OtvoriDatoteku(_filename)
             End If
             Return True
         Catch ex As Exception

@@ -474,7 +474,7 @@ Partial Public Class Exporter
             End If
             ' Opens the file with its associated application. If that fails, the file stays saved
             ' but the method still returns False.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
 
         Catch ex As Exception

@@ -24,7 +24,7 @@ Partial Public Class Exporter
     ''' Builds one account card per row of kPrintanje.Tablica and saves them as PDF when file_format
     ''' is 0, or as RTF for any other value. Returns True only after the file is written and opened.
     ''' </summary>
-    Public Function ExportKarticePartnera(ByVal _filename As String, file_format As Integer, ByVal _DatumOd As DateTime, ByVal _datumDo As DateTime, ByVal _SviZapisi As Boolean, ByVal _SveNaJednu As Boolean, ByVal _FilterPlacanje As Integer, ByVal _PostavkePrintera As Drawing.Printing.PrinterSettings, ByVal kPrintanje As Ispis.Printanje) As Boolean
+    Public Function ExportKarticePartnera(ByVal _filename As String, file_format As Integer, ByVal _DatumOd As DateTime, ByVal _datumDo As DateTime, ByVal _SviZapisi As Boolean, ByVal _SveNaJednu As Boolean, ByVal _FilterPlacanje As Integer, ByVal _PostavkePrintera As System.Drawing.Printing.PrinterSettings, ByVal kPrintanje As Printanje) As Boolean
         Dim doc As New Document()
         doc.Info.Author = "inFarkturiranje"
         doc.Info.Comment = "inFarkturiranje 1.0" & ControlChars.NewLine & "http://www.product.example"
@@ -36,9 +36,9 @@ Partial Public Class Exporter
         End If
 
         Select Case _PostavkePrintera.DefaultPageSettings.PaperSize.Kind
-            Case Drawing.Printing.PaperKind.A4, Printing.PaperKind.A4Small, Printing.PaperKind.A4Extra, Printing.PaperKind.A4Transverse, Printing.PaperKind.A4Plus, Printing.PaperKind.A4Rotated
+            Case System.Drawing.Printing.PaperKind.A4, Printing.PaperKind.A4Small, Printing.PaperKind.A4Extra, Printing.PaperKind.A4Transverse, Printing.PaperKind.A4Plus, Printing.PaperKind.A4Rotated
                 doc.DefaultPageSetup.PageFormat = PageFormat.A4
-            Case Drawing.Printing.PaperKind.A2
+            Case System.Drawing.Printing.PaperKind.A2
                 doc.DefaultPageSetup.PageFormat = PageFormat.A2
             Case Printing.PaperKind.A3, Printing.PaperKind.A3Extra, Printing.PaperKind.A3Transverse, Printing.PaperKind.A3ExtraTransverse, Printing.PaperKind.A3Rotated
                 doc.DefaultPageSetup.PageFormat = PageFormat.A3
@@ -209,7 +209,7 @@ Partial Public Class Exporter
             ' The payment heading is shown only for positive filter values. Only Podmireni gets
             ' the settled title, and any other positive value gets the unsettled one.
             If _FilterPlacanje > 0 Then
-                If _FilterPlacanje = FilterPlacanje.Podmireni Then
+                If _FilterPlacanje = FilterPlacanjeMogucnosti.Placeno Then
                     p = k.AddParagraph("PODMIRENI RAČUNI")
                 Else
                     p = k.AddParagraph("NEPODMIRENI RAČUNI")
@@ -220,7 +220,7 @@ Partial Public Class Exporter
                 p.Format.KeepWithNext = True
             End If
 
-            Dim table As Table = k.AddTable
+            Dim table As MigraDoc.DocumentObjectModel.Tables.Table = k.AddTable
             table.Style = "Table"
 
             'dohvatimo sve vrijednosti
@@ -375,11 +375,11 @@ Partial Public Class Exporter
             ' other filter value leaves the expression empty, and Select then returns every row of
             ' TablicaArtikli.
             Select Case _FilterPlacanje
-                Case FilterPlacanje.Sva
+                Case FilterPlacanjeMogucnosti.PlacenoObaTipa
                     filter = "IDPartner = " & dr("ID").ToString
-                Case FilterPlacanje.Podmireni
+                Case FilterPlacanjeMogucnosti.Placeno
                     filter = "IDPartner = " & dr("ID").ToString & " AND Placeno > 0"
-                Case FilterPlacanje.Nepodmireni
+                Case FilterPlacanjeMogucnosti.Neplaceno
                     filter = "IDPartner = " & dr("ID").ToString & " AND Placeno = 0"
             End Select
 
@@ -521,7 +521,7 @@ Partial Public Class Exporter
             End If
             ' Opens the file in its associated application. A failure here also returns False,
             ' even though the file was already saved.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

@@ -34,7 +34,7 @@ Partial Public Class Exporter
         FontVNaziv.Italic = bPredlozakOtpremnica.OtpremnicaFontVNaziv.Italic
         FontVNaziv.Color = New Color(bPredlozakOtpremnica.OtpremnicaBojaHeader.A, bPredlozakOtpremnica.OtpremnicaBojaHeader.R, bPredlozakOtpremnica.OtpremnicaBojaHeader.G, bPredlozakOtpremnica.OtpremnicaBojaHeader.B)
 
-        Dim Tabela As Table = sekcija.Headers.Primary.AddTable
+        Dim Tabela As MigraDoc.DocumentObjectModel.Tables.Table = sekcija.Headers.Primary.AddTable
         Tabela.TopPadding = 0
         Dim SirinaPola As Double
         ' The columns start as equal thirds. The widths are recomputed once text and logo are
@@ -233,7 +233,7 @@ Partial Public Class Exporter
 
         End If
 
-        red(ispis_lijevo).VerticalAlignment = VerticalAlignment.Center
+        red(ispis_lijevo).VerticalAlignment = MigraDoc.DocumentObjectModel.Tables.VerticalAlignment.Center
         ' The text column is 10% wider than the widest measured line plus padding, e.g. 60 mm
         ' becomes 66 mm.
         Tabela.Columns(ispis_lijevo).Width = Unit.FromMillimeter(std_sirinaheadera + (std_sirinaheadera * 0.1))
@@ -304,7 +304,7 @@ Partial Public Class Exporter
             ' e.g. 180 - (66 + 40) = 74 mm.
             Tabela.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (Tabela.Columns(ispis_desno).Width.Millimeter + Tabela.Columns(ispis_lijevo).Width.Millimeter))
         Else
-            red(ispis_desno).VerticalAlignment = VerticalAlignment.Center
+            red(ispis_desno).VerticalAlignment = MigraDoc.DocumentObjectModel.Tables.VerticalAlignment.Center
 
             If bPredlozakOtpremnica.OtpremnicaAutoLogoSize Then
                 ' OtpremnicaLogoVisina is in centimetres, so ×10 gives millimetres, plus 0.2 mm,
@@ -334,7 +334,7 @@ Partial Public Class Exporter
 
         If bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspod Then
             ' The edge spans all three columns of the single row. The width is taken in points.
-            Tabela.SetEdge(0, 0, 3, 1, Edge.Bottom, BorderStyle.Single, Unit.FromPoint(bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodWidth), New Color(bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.A, bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.R, bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.G, bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.B))
+            Tabela.SetEdge(0, 0, 3, 1, Edge.Bottom, MigraDoc.DocumentObjectModel.BorderStyle.Single, Unit.FromPoint(bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodWidth), New Color(bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.A, bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.R, bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.G, bPredlozakOtpremnica.OtpremnicaHeaderLinijaIspodBoja.B))
 
         End If
         ' Adding the header distance gives the space the header takes from the top of the page.

@@ -1345,7 +1345,7 @@ Partial Public Class Exporter
 
             ' If no program can open the file, the error is caught and False is returned even
             ' though the file was already saved.
-            If (pokreni) Then System.Diagnostics.Process.Start(_filename)
+            If (pokreni) Then OtvoriDatoteku(_filename)
 
             Return True
 

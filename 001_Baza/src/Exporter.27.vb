@@ -2026,7 +2026,7 @@ Partial Public Class Exporter
 
             If pokreni = True Then
                 ' Process.Start on a file path opens it in the program registered for its type.
-                Process.Start(_filename)
+                OtvoriDatoteku(_filename)
             End If
 
             Return True

@@ -652,7 +652,7 @@ Partial Public Class Exporter : Implements IDisposable
             Dim pdfIMG As MigraDoc.DocumentObjectModel.Shapes.Image = Nothing
             If _IspisPDF417 AndAlso bPredlozakAvans.PDFBarcode Then
                 Dim pdfBitmap As System.Drawing.Image = DajPDF417(aRow("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, aRow("Ukupno"), aRow("Model").ToString, aRow("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, NazivRacuna, aRow("Posta").ToString & IIf(aRow("Mjesto").ToString.Length > 0, " " & aRow("Mjesto").ToString, "").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), aRow("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", aRow("Datum")), bPredlozakAvans.PDFBarcodeNEHR)
-                pdfBitmap.Save(IO.Path.GetTempPath & opTempFile, System.Drawing.Imaging.ImageFormat.Bmp)
+                pdfBitmap.Save(System.IO.Path.GetTempPath & opTempFile, System.Drawing.Imaging.ImageFormat.Bmp)
             End If
 
             ' PDFBarcodePozicija picks the spot: below 2 is above the title, 2 and 3 are under the
@@ -661,7 +661,7 @@ Partial Public Class Exporter : Implements IDisposable
             ' tested here are set, so every placement checks those same flags before adding the
             ' image.
             If _IspisPDF417 AndAlso bPredlozakAvans.PDFBarcode AndAlso bPredlozakAvans.PDFBarcodePozicija < 2 Then
-                pdfIMG = aSection.AddImage(IO.Path.GetTempPath & opTempFile)
+                pdfIMG = aSection.AddImage(System.IO.Path.GetTempPath & opTempFile)
                 If bPredlozakAvans.PDFBarcodeMarginTop > 0 Then
                     pdfIMG.WrapFormat.DistanceTop = Unit.FromMillimeter(bPredlozakAvans.PDFBarcodeMarginTop)
                 End If
@@ -712,7 +712,7 @@ Partial Public Class Exporter : Implements IDisposable
             End If
 
             If _IspisPDF417 AndAlso bPredlozakAvans.PDFBarcode AndAlso bPredlozakAvans.PDFBarcodePozicija > 1 AndAlso bPredlozakAvans.PDFBarcodePozicija < 4 Then
-                pdfIMG = aSection.AddImage(IO.Path.GetTempPath & opTempFile)
+                pdfIMG = aSection.AddImage(System.IO.Path.GetTempPath & opTempFile)
                 If bPredlozakAvans.PDFBarcodeMarginTop > 0 Then pdfIMG.WrapFormat.DistanceTop = Unit.FromMillimeter(bPredlozakAvans.PDFBarcodeMarginTop)
                 If bPredlozakAvans.PDFBarcodeMarginBottom > 0 Then pdfIMG.WrapFormat.DistanceBottom = Unit.FromMillimeter(bPredlozakAvans.PDFBarcodeMarginBottom)
                 pdfIMG.RelativeHorizontal = MigraDoc.DocumentObjectModel.Shapes.RelativeHorizontal.Margin
@@ -1144,9 +1144,9 @@ Partial Public Class Exporter : Implements IDisposable
             If qriFisk.Length > 0 Then
                 Dim qrCode As New QRBarkodGenerator(qriFisk, True)
                 Dim bmp As System.Drawing.Image = qrCode.Encode(120)
-                bmp.Save(IO.Path.GetTempPath & filename, System.Drawing.Imaging.ImageFormat.Bmp)
-                If IO.File.Exists(IO.Path.GetTempPath & filename) Then
-                    Dim aImage2 As MigraDoc.DocumentObjectModel.Shapes.Image = aSection.AddImage(IO.Path.GetTempPath & filename)
+                bmp.Save(System.IO.Path.GetTempPath & filename, System.Drawing.Imaging.ImageFormat.Bmp)
+                If System.IO.File.Exists(System.IO.Path.GetTempPath & filename) Then
+                    Dim aImage2 As MigraDoc.DocumentObjectModel.Shapes.Image = aSection.AddImage(System.IO.Path.GetTempPath & filename)
                     aImage2.WrapFormat.DistanceTop = Unit.FromMillimeter(2)
                     aImage2.WrapFormat.DistanceTop = Unit.FromMillimeter(2)
                     aImage2.RelativeHorizontal = MigraDoc.DocumentObjectModel.Shapes.RelativeHorizontal.Margin
@@ -1253,7 +1253,7 @@ Partial Public Class Exporter : Implements IDisposable
                 aParagraph = aSection.AddParagraph
             End If
             If _IspisPDF417 AndAlso bPredlozakAvans.PDFBarcode AndAlso bPredlozakAvans.PDFBarcodePozicija > 3 Then
-                pdfIMG = aSection.AddImage(IO.Path.GetTempPath & opTempFile)
+                pdfIMG = aSection.AddImage(System.IO.Path.GetTempPath & opTempFile)
                 If bPredlozakAvans.PDFBarcodeMarginTop > 0 Then pdfIMG.WrapFormat.DistanceTop = Unit.FromMillimeter(bPredlozakAvans.PDFBarcodeMarginTop)
                 If bPredlozakAvans.PDFBarcodeMarginBottom > 0 Then pdfIMG.WrapFormat.DistanceBottom = Unit.FromMillimeter(bPredlozakAvans.PDFBarcodeMarginBottom)
                 pdfIMG.RelativeHorizontal = MigraDoc.DocumentObjectModel.Shapes.RelativeHorizontal.Margin
@@ -1269,7 +1269,7 @@ Partial Public Class Exporter : Implements IDisposable
             aSection.AddParagraph()
 
             'pecat
-            If bPredlozakAvans.FakturaPECAT And IO.File.Exists(bOpcijeLokalno.DajLogoPath(bPredlozakAvans.PecatPathString)) Then
+            If bPredlozakAvans.FakturaPECAT And System.IO.File.Exists(bOpcijeLokalno.DajLogoPath(bPredlozakAvans.PecatPathString)) Then
                 Dim bmp As MigraDoc.DocumentObjectModel.Shapes.Image = aSection.AddImage(bOpcijeLokalno.DajLogoPath(bPredlozakAvans.PecatPathString))
                 Dim lWidth1 As Double, Width1 As Double, Height1 As Double
                 If bPredlozakAvans.FakturaAutoPecatSize Then
@@ -1365,8 +1365,8 @@ Partial Public Class Exporter : Implements IDisposable
         Try
             ' An existing file is deleted first. A file locked by another program makes Delete
             ' throw, which ends in the message box and False.
-            If IO.File.Exists(_filename) Then
-                IO.File.Delete(_filename)
+            If System.IO.File.Exists(_filename) Then
+                System.IO.File.Delete(_filename)
             End If
 
             If file_format = 0 Then
@@ -1382,7 +1382,7 @@ Partial Public Class Exporter : Implements IDisposable
             End If
 
             ' Opens the output in its associated program only when pokreni is True, the default.
-            If pokreni Then Process.Start(_filename)
+            If pokreni Then OtvoriDatoteku(_filename)
             ret = True
         Catch oex As Exception
             ' Only saving and rendering are inside Try. Errors while building the document

@@ -510,7 +510,7 @@ Partial Public Class Exporter
             End If
 
             'Start the view 
-            If pokreni Then System.Diagnostics.Process.Start(_filename)
+            If pokreni Then OtvoriDatoteku(_filename)
 
             Return True
         Catch ex As Exception

@@ -1058,7 +1058,7 @@ Partial Public Class Exporter
 
                 ' Opens the file with its associated program. If this fails, False is returned
                 ' even though the file was already written.
-                System.Diagnostics.Process.Start(_filename)
+                OtvoriDatoteku(_filename)
 
             End If
 

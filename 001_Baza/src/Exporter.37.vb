@@ -1248,7 +1248,7 @@ Partial Public Class Exporter
             End If
             If pokreni Then
                 ' Opens the file with the application Windows associates with its type.
-                Process.Start(_filename)
+                OtvoriDatoteku(_filename)
             End If
             Return True
         Catch ex As Exception

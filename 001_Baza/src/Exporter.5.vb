@@ -476,7 +476,7 @@ Partial Public Class Exporter
 
             ' Opens the file with its associated program. If none is associated, this throws and
             ' the function returns False even though the file was already written.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
 
             Return True
         Catch ex As Exception

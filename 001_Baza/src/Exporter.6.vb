@@ -386,7 +386,7 @@ Partial Public Class Exporter
             End If
             ' This opens the saved file with its associated program. A failure here also lands in
             ' the Catch block, even though the file has already been written.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message, , )

@@ -260,7 +260,7 @@ Partial Public Class Exporter
 
             ' This opens the saved file with its associated program; a failure here also returns
             ' False, although the file is already written.
-            System.Diagnostics.Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
 
         Catch ex As Exception

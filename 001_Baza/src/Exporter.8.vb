@@ -388,7 +388,7 @@ Partial Public Class Exporter
             End If
 
             ' Opens the file with the application Windows associates with its extension.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

@@ -345,7 +345,7 @@ Partial Public Class Exporter : Implements IDisposable
             End If
             ' Opens the file with the program registered for its extension. A failure here also
             ' returns False, although the file was already saved.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

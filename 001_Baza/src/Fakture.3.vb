@@ -28,7 +28,7 @@ Partial Public Class Fakture
 
                 Dim Cmd As New SQLite.SQLiteCommand(Komanda, Conn)
 
-                If _Sustav = Sustav.Maloprodaja Then
+                If _Sustav = Enumi.iSustav.Maloprodaja Then
                     ' The rewrite matches the table name only where a space sits on both sides, so
                     ' the query text must keep " Fakture " and " VrstaRacun = 0 " spaced exactly
                     ' like this.
@@ -58,7 +58,7 @@ Partial Public Class Fakture
                         Broj = SQLReader("FiskalniBroj").ToString
 
                     ElseIf bOpcijeTvrtka.FakturaIspisFiskal Then
-                        If _Sustav = Sustav.Veleprodaja Then
+                        If _Sustav = Enumi.iSustav.Veleprodaja Then
                             ' Broj is built as number/business unit/device, for example 15/PJ1/2,
                             ' from the wholesale settings.
                             Broj = SQLReader("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovneVeleprodaja & "/" & bOpcijeTvrtka.FakturaBrojUredjajaVeleprodaja
@@ -103,7 +103,7 @@ Partial Public Class Fakture
                     Cmd = New SQLite.SQLiteCommand("UPDATE Fakture Set IDOperater = @IDOperater WHERE ID = @ID", Conn)
                     Cmd.Parameters.AddWithValue("@IDOperater", row("IDOperater"))
                     Cmd.Parameters.AddWithValue("@ID", row("ID"))
-                    If _Sustav = Sustav.Maloprodaja Then
+                    If _Sustav = Enumi.iSustav.Maloprodaja Then
                         ' Only " Fakture " is swapped here, so the table name needs its
                         ' surrounding spaces in the UPDATE text.
                         Cmd.CommandText = Cmd.CommandText.Replace(" Fakture ", " FaktureMalo ")

@@ -87,20 +87,20 @@ Partial Public Class Fakture
 
                             Select Case bOpcijeTvrtka.NumeriranjeRacuna
 
-                                Case E_NumeriranjeRacuna.OznakaGodine
+                                Case NumColNum.Broj_Godina
 
                                     ' "00#" pads to at least three digits, so Broj 7 gives
                                     ' "007/" plus the year, while 1234 stays 1234.
                                     r(i) = Format(reader.Item("Broj"), "00#") & "/" & Format(reader.Item("Datum"), "yyyy")
 
-                                Case E_NumeriranjeRacuna.GodinaMjesec
+                                Case NumColNum.Godina_Mjesec_Broj
 
                                     ' The year, a dash, the two-digit month and then the
                                     ' padded number, with no separator between the month and
                                     ' the number.
                                     r(i) = Format(reader.Item("Datum"), "yyyy") & "-" & Format(reader.Item("Datum"), "MM") & Format(reader.Item("Broj"), "00#")
 
-                                Case E_NumeriranjeRacuna.CustomString
+                                Case NumColNum.CustomString
 
 
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then

@@ -69,15 +69,15 @@ Implements IDisposable
                         If dr1.Length = 1 Then
                             dr1(0).Item("BrojInt") = Entry.Value
                             Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                                Case NumeriranjeFokus.Godiste
+                                Case NumColNum.Broj_Godina
                                     ' "00#" pads to at least three digits, so 7 becomes "007/"
                                     ' plus the year, while 1234 stays 1234.
                                     dr1(0).Item("Broj") = Format(dr1(0).Item("BrojInt"), "00#") & "/" & Format(dr1(0).Item("Datum"), "yyyy")
-                                Case NumeriranjeFokus.GodMjes
+                                Case NumColNum.Godina_Mjesec_Broj
                                     ' Number 12 in month 03 gives the year, "-03" and "012", with
                                     ' no separator before the number.
                                     dr1(0).Item("Broj") = Format(dr1(0).Item("Datum"), "yyyy") & "-" & Format(dr1(0).Item("Datum"), "MM") & Format(dr1(0).Item("BrojInt"), "00#")
-                                Case NumeriranjeFokus.CustomString
+                                Case NumColNum.CustomString
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         sTemp = bOpcijeTvrtka.NumeriranjeCustomString
                                         sTemp = sTemp.Replace("<G>", Format(dr1(0).Item("Datum"), "y"))

@@ -51,7 +51,6 @@ Partial Public Class Fakture
 
     Private staroNumeriranje As Byte
 
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Private Function InicijalizirajTablice() As Byte
 

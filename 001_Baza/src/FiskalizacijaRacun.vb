@@ -284,6 +284,7 @@ Public Class FiskalizacijaRacun
 
             End If
 
+            If kFiskalizacija.CisUrl.Length > 0 Then cis.CisUrl = kFiskalizacija.CisUrl
             cis.TimeOut = 10000
             Dim o As Xml.XmlDocument = cis.PosaljiRacun(MojRacunType, kFiskalizacija.FiskalCertifikat.GetCertificateInstance())
 

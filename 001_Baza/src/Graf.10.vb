@@ -148,7 +148,7 @@ Partial Public Class Graf
 
         _tm.Font = NaslovFakture.Clone
         If imgGraf IsNot Nothing Then
-            Dim pt As String = Environment.GetFolderPath(Environment.SpecialFolder.InternetCache)
+            Dim pt As String = DajInternetCache()
             If (Directory.Exists(pt & "\inFarkturiranje") = False) Then Directory.CreateDirectory(pt & "\inFarkturiranje")
 
             ' A single fixed temp path is reused and overwritten on each call. MigraDoc reads the
@@ -344,7 +344,7 @@ Partial Public Class Graf
         End If
 
         ' The file opens in whatever application the shell associates with its extension.
-        Process.Start(_filename)
+        OtvoriDatoteku(_filename)
 
     End Function
 

@@ -166,12 +166,12 @@ Partial Public Class Graf
                 ' that each export overwrites. That file must still exist when the document is
                 ' rendered below.
                 If Not imgGraf Is Nothing Then
-                    If Not IO.Directory.Exists(System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje") Then
-                        IO.Directory.CreateDirectory(System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje")
+                    If Not IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
+                        IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
                     End If
-                    imgGraf.Save(System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+                    imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
 
-                    Dim _slika As MigraDoc.DocumentObjectModel.Shapes.Image = .AddImage(System.Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png")
+                    Dim _slika As MigraDoc.DocumentObjectModel.Shapes.Image = .AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
                     _slika.LockAspectRatio = True
 
                     ' With the aspect ratio locked, only the width is set, to match the table, and
@@ -347,7 +347,7 @@ Partial Public Class Graf
                 Call New RtfDocumentRenderer().Render(_MigraDocument, _filename, Nothing)
             End If
             ' This opens the file with whatever program Windows associates with its extension.
-            Process.Start(_filename)
+            OtvoriDatoteku(_filename)
 
         End With
 

@@ -193,7 +193,7 @@ Partial Public Class Graf
 
         'addImgZ
         If imgGraf IsNot Nothing Then
-            Dim _direktorij As String = Environment.GetFolderPath(Environment.SpecialFolder.InternetCache)
+            Dim _direktorij As String = DajInternetCache()
             If Not System.IO.Directory.Exists(_direktorij & "\inFarkturiranje") Then
                 System.IO.Directory.CreateDirectory(_direktorij & "\inFarkturiranje")
             End If
@@ -372,7 +372,7 @@ Partial Public Class Graf
         End If
 
         ' Opens the file with whatever application the system associates with its extension.
-        System.Diagnostics.Process.Start(_filename)
+        OtvoriDatoteku(_filename)
     End Function
 
 End Class

@@ -175,13 +175,13 @@ Partial Public Class Graf
 
         '//dodati graf na vrh documenta
         If imgGraf IsNot Nothing Then
-            If Not Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje") Then
-                Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje")
+            If Not Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
+                Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
             End If
-            imgGraf.Save(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
             ' MigraDoc keeps only this path, so tmp.png must stay on disk until rendering below.
             ' Every export overwrites the same file.
-            Dim img As Image = sct.AddImage(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png")
+            Dim img As Image = sct.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
 
             ' The chart spans the usable width, and its height follows from its aspect ratio.
             img.LockAspectRatio = True
@@ -363,7 +363,7 @@ Partial Public Class Graf
 
 
         ' Opens the file with whatever application is registered for its extension.
-        Process.Start(_filename)
+        OtvoriDatoteku(_filename)
     End Function
 #End Region
 

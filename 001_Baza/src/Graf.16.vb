@@ -145,11 +145,11 @@ Partial Public Class Graf
 		sekcija.PageSetup.TopMargin = Unit.FromMillimeter(visinaHeadera)
 		mjerenje.Font = fontNaslov.Clone()
 		If imgGraf IsNot Nothing Then
-			If Not Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje") Then
-				Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje")
+			If Not Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
+				Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
 			End If
-			imgGraf.Save(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
-			Dim slika As MigraDoc.DocumentObjectModel.Shapes.Image = sekcija.AddImage(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png")
+			imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+			Dim slika As MigraDoc.DocumentObjectModel.Shapes.Image = sekcija.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
 			slika.LockAspectRatio = True
 			' With the aspect ratio locked, the height follows the width.
 			slika.Width = Unit.FromMillimeter(sirinaSadrzaja)
@@ -285,7 +285,7 @@ Partial Public Class Graf
 			Call New RtfDocumentRenderer().Render(dokument, _filename, Nothing)
 		End If
 		' Opens the file in the application associated with its extension.
-		Process.Start(_filename)
+		OtvoriDatoteku(_filename)
 		Return rezultat
 	End Function
 

@@ -201,17 +201,17 @@ Partial Public Class Graf
         measure.Font = fontNaslov.Clone
 
         If imgGraf IsNot Nothing Then
-            If Not Directory.Exists(Global.System.Environment.GetFolderPath(Global.System.Environment.SpecialFolder.InternetCache) & "\inFarkturiranje") Then
-                Directory.CreateDirectory(Global.System.Environment.GetFolderPath(Global.System.Environment.SpecialFolder.InternetCache) & "\inFarkturiranje")
+            If Not Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
+                Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
             End If
 
             ' Every export overwrites the same tmp.png. The image is added by path, so this file
             ' must stay in place until rendering.
-            imgGraf.Save(Environment.GetFolderPath(Global.System.Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
 
             Dim imgFile As Shapes.Image
 
-            imgFile = sectionMaster.AddImage(Environment.GetFolderPath(Global.System.Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png")
+            imgFile = sectionMaster.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
 
             imgFile.LockAspectRatio = True
             ' With the aspect ratio locked, the chart height follows from filling the usable
@@ -517,7 +517,7 @@ Partial Public Class Graf
         End If
 
         ' The file opens in whatever application the system associates with its extension.
-        Process.Start(_filename)
+        OtvoriDatoteku(_filename)
     End Function
 #End Region
 

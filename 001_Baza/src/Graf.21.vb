@@ -68,24 +68,24 @@ Function ExportNabavaArtikliIznos(ByVal file_name As String) As Boolean
 			cellStyle.Font.Bold = True
 			' The MAX, MIN and AVG rows use hairline dark grey borders to set them apart from the
 			' black total row.
-			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
-			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
 			''####################################################
 			cellStyle = ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
 			cellStyle.numberFormat = "#,##0.00"
 			cellStyle.vertical = eVerticalAlignment.Center
 			cellStyle.Font.Bold = True
-			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
-			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
             '####################################################
             cellStyle = ExcelCellStyle.AddCellStyle("Naziv")
             cellStyle.wrapText = True
-            cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hairline, _lcBorder)
+            cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hair, _lcBorder)
             '####################################################
             cellStyle = ExcelCellStyle.AddCellStyle("Broj2")
             cellStyle.numberFormat = "#,##0.00"
             cellStyle.wrapText = True
-            cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hairline, _lcBorder)
+            cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hair, _lcBorder)
             '####################################################
 
             Dim row As ExcelRow
@@ -240,24 +240,24 @@ Function ExportNabavaArtikliIznos(ByVal file_name As String) As Boolean
 			cellStyle = ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
 			cellStyle.vertical = eVerticalAlignment.Center
 			cellStyle.Font.Bold = True
-			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
-			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
 			''####################################################
 			cellStyle = ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
 			cellStyle.numberFormat = "#,##0.00"
 			cellStyle.vertical = eVerticalAlignment.Center
 			cellStyle.Font.Bold = True
-			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
-			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hairline, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Left, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
+			cellStyle.AddBorder(eBorderPosition.Right, _lsBorder, eBorderWeight.Hair, Color.DarkGray)
 			'####################################################
 			cellStyle = ExcelCellStyle.AddCellStyle("Naziv")
 			cellStyle.wrapText = True
-			cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hairline, _lcBorder)
+			cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hair, _lcBorder)
 			'####################################################
 			cellStyle = ExcelCellStyle.AddCellStyle("Broj2")
 			cellStyle.numberFormat = "#,##0.00"
 			cellStyle.wrapText = True
-			cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hairline, _lcBorder)
+			cellStyle.AddBorder(_llBorder, _lsBorder, eBorderWeight.Hair, _lcBorder)
 			'####################################################
 
 			Dim row As ExcelRow

@@ -31,65 +31,65 @@ Partial Public Class Graf
 
             ' Stil za Naslove
             Dim cellStyleNaslov As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
-            cellStyleNaslov.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleNaslov.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleNaslov.Font.Bold = True
 
             ' Stil za Zaglavlje
             Dim cellStyleHeader As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
-            cellStyleHeader.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeader.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeader.Font.Bold = True
-            cellStyleHeader.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeader.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             ' Stil za Zaglavlje Brojka
             Dim cellStyleHeaderBroj As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             cellStyleHeaderBroj.numberFormat = "#,##0.00"
-            cellStyleHeaderBroj.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderBroj.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderBroj.Font.Bold = True
-            cellStyleHeaderBroj.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeaderBroj.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
 
             ' Stil za header SUM-a donji text
             Dim cellStyleHeaderKolonaDoljnjaText As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
-            cellStyleHeaderKolonaDoljnjaText.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaText.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaText.Font.Bold = True
 
             ' The top and bottom borders frame the UKUPNO row, so the total stands apart from the
             ' data above it.
-            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
-            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             ' Stil za header SUM-a donji broj
             Dim cellStyleHeaderKolonaDoljnjaBroj As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             cellStyleHeaderKolonaDoljnjaBroj.numberFormat = "#,##0.00"
-            cellStyleHeaderKolonaDoljnjaBroj.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaBroj.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaBroj.Font.Bold = True
 
-            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
-            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             'Stil za header AVG-a donji text
             Dim cellStyleHeaderKolonaDoljnjaTextAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
-            cellStyleHeaderKolonaDoljnjaTextAvg.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaTextAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaTextAvg.Font.Bold = True
 
             ' A thin dark gray border, unlike the medium black one on the total, sets the MAX, MIN
             ' and AVG rows apart from UKUPNO.
-            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
-            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
 
             ' Stil za header AVG-a donji broj
             Dim cellStyleHeaderKolonaDoljnjaBrojAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             cellStyleHeaderKolonaDoljnjaBrojAvg.numberFormat = "#,##0.00"
-            cellStyleHeaderKolonaDoljnjaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaBrojAvg.Font.Bold = True
 
-            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
-            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
 
             'Stil za ispis naziva
             Dim cellStyleNaziv As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
             cellStyleNaziv.wrapText = True
-            cellStyleNaziv.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.Black)
+            cellStyleNaziv.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             'Stil za ispis količine
             Dim cellStyleBroj2 As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
@@ -97,7 +97,7 @@ Partial Public Class Graf
             ' separators following Excel's locale.
             cellStyleBroj2.numberFormat = "#,##0.00"
             cellStyleBroj2.wrapText = True
-            cellStyleBroj2.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.Black)
+            cellStyleBroj2.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             ' Kraj :: Definiranje stilova ============================================================================================================
 
@@ -271,67 +271,67 @@ Partial Public Class Graf
 
             ' Stil za Naslove
             Dim cellStyleNaslov As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
-            cellStyleNaslov.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleNaslov.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleNaslov.Font.Bold = True
 
             ' Stil za Zaglavlje
             Dim cellStyleHeader As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
-            cellStyleHeader.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeader.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeader.Font.Bold = True
-            cellStyleHeader.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeader.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             ' Stil za Zaglavlje Brojka
             Dim cellStyleHeaderBroj As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             cellStyleHeaderBroj.numberFormat = "#,##0.00"
-            cellStyleHeaderBroj.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderBroj.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderBroj.Font.Bold = True
-            cellStyleHeaderBroj.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeaderBroj.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
 
             ' Stil za header SUM-a donji text
             Dim cellStyleHeaderKolonaDoljnjaText As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
-            cellStyleHeaderKolonaDoljnjaText.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaText.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaText.Font.Bold = True
 
-            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
-            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaText.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             ' Stil za header SUM-a donji broj
             Dim cellStyleHeaderKolonaDoljnjaBroj As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             cellStyleHeaderKolonaDoljnjaBroj.numberFormat = "#,##0.00"
-            cellStyleHeaderKolonaDoljnjaBroj.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaBroj.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaBroj.Font.Bold = True
 
-            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
-            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwMedium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
+            cellStyleHeaderKolonaDoljnjaBroj.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             'Stil za header AVG-a donji text
             Dim cellStyleHeaderKolonaDoljnjaTextAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
-            cellStyleHeaderKolonaDoljnjaTextAvg.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaTextAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaTextAvg.Font.Bold = True
 
-            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
-            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaTextAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
 
             ' Stil za header AVG-a donji broj
             Dim cellStyleHeaderKolonaDoljnjaBrojAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             cellStyleHeaderKolonaDoljnjaBrojAvg.numberFormat = "#,##0.00"
-            cellStyleHeaderKolonaDoljnjaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.vaCenter
+            cellStyleHeaderKolonaDoljnjaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             cellStyleHeaderKolonaDoljnjaBrojAvg.Font.Bold = True
 
-            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
-            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.bpBottom, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
+            cellStyleHeaderKolonaDoljnjaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
 
             'Stil za ispis naziva
             Dim cellStyleNaziv As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
             cellStyleNaziv.wrapText = True
-            cellStyleNaziv.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.Black)
+            cellStyleNaziv.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             'Stil za ispis količine
             Dim cellStyleBroj2 As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             cellStyleBroj2.numberFormat = "#,##0.00"
             cellStyleBroj2.wrapText = True
-            cellStyleBroj2.AddBorder(ExcelExportLib.eBorderPosition.bpTop, ExcelExportLib.eBorderStyle.bsSolid, ExcelExportLib.eBorderWeight.bwThin, Color.Black)
+            cellStyleBroj2.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             ' Kraj :: Definiranje stilova ============================================================================================================
 

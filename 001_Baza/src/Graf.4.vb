@@ -28,62 +28,62 @@ Partial Public Class Graf
             ' Style names are looked up by string when cells are assigned, so renaming one
             ' here means renaming every cellStyle that uses it.
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
 
             'stil headera
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_2, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             'stil headera broj
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             cell_style.numberFormat = "#,##0.00"
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_2, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             'stil headera kolone (sa strane na dnu tablice)
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_2, Color.Black)
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_LEFT, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_2, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             'stil headera kolone broj (sa strane na dnu tablice)
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             cell_style.numberFormat = "#,##0.00"
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_2, Color.Black)
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_LEFT, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_2, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Medium, Color.Black)
 
             'stil headera kolone (sa strane na dnu tablice) prosjek
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_1, Color.DarkGray)
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_LEFT, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_1, Color.DarkGray)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
 
             'stil headera kolone broj (sa strane na dnu tablice) prosjek
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             cell_style.numberFormat = "#,##0.00"
-            cell_style.vertical = ExcelExportLib.eVerticalAlignment.VA_CENTER
+            cell_style.vertical = ExcelExportLib.eVerticalAlignment.Center
             cell_style.Font.Bold = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_1, Color.DarkGray)
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_LEFT, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_1, Color.DarkGray)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.DarkGray)
 
             'stil teksta artiklag
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
             cell_style.wrapText = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_1, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             'stil teksta artiklag
             cell_style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
             cell_style.numberFormat = "#,##0.00"
             cell_style.wrapText = True
-            cell_style.AddBorder(ExcelExportLib.eBorderPosition.BP_TOP, ExcelExportLib.eBorderStyle.BS_NORMAL, ExcelExportLib.eBorderWeight.BW_1, Color.Black)
+            cell_style.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, Color.Black)
 
             'Header info
             Dim row As ExcelExportLib.ExcelRow = table.AddRow

@@ -234,7 +234,7 @@ Partial Public Class Graf
                 Dim row_prodaje_real As ExcelExportLib.ExcelRow = table.AddRow()
 
                 With row_prodaje_real
-                    .AddCell(ExcelExportLib.eDateType.SetAsDate, CDate(row_prodaje("datum"))).cellStyle = "Datum"
+                    .AddCell(ExcelExportLib.eDateType.Date, CDate(row_prodaje("datum"))).cellStyle = "Datum"
                     ' Negation turns the stored purchase into the shown amount, e.g. -250.00
                     ' becomes 250.00. The purchase footer values are negated inside Compute in the
                     ' same way, so they match this column.
@@ -448,7 +448,7 @@ Partial Public Class Graf
                 Dim row_prodaje_real As ExcelExportLib.ExcelRow = table.AddRow()
 
                 With row_prodaje_real
-                    .AddCell(ExcelExportLib.eDateType.SetAsDate, CDate(row_prodaje("datum"))).cellStyle = "Datum"
+                    .AddCell(ExcelExportLib.eDateType.Date, CDate(row_prodaje("datum"))).cellStyle = "Datum"
                     .AddCell(CDec(row_prodaje("prodaja"))).cellStyle = "Broj2"
                 End With
 

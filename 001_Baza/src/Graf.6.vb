@@ -33,43 +33,43 @@ Partial Public Class Graf
             ' Cells refer to these styles only by their name string. The names passed to
             ' AddCellStyle must stay identical to the cellStyle values assigned below.
             Dim normalStyle As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
-            normalStyle.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            normalStyle.vertical = ExcelExportLib.eVerticalAlignment.Center
             normalStyle.Font.Bold = True
 
             Dim normalBold As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
-            normalBold.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            normalBold.vertical = ExcelExportLib.eVerticalAlignment.Center
             normalBold.Font.Bold = True
             normalBold.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim normalBoldE As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             normalBoldE.numberFormat = "#,##0.00"
-            normalBoldE.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            normalBoldE.vertical = ExcelExportLib.eVerticalAlignment.Center
             normalBoldE.Font.Bold = True
             normalBoldE.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim colHeaderTekst As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
-            colHeaderTekst.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderTekst.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderTekst.Font.Bold = True
             colHeaderTekst.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
             colHeaderTekst.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim colHeaderKolonaBroj As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             colHeaderKolonaBroj.numberFormat = "#,##0.00"
-            colHeaderKolonaBroj.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderKolonaBroj.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderKolonaBroj.Font.Bold = True
             colHeaderKolonaBroj.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
             colHeaderKolonaBroj.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
 
             Dim colHeaderTekstAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
-            colHeaderTekstAvg.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderTekstAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderTekstAvg.Font.Bold = True
             colHeaderTekstAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
             colHeaderTekstAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
 
             Dim colHeaderKolonaBrojAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             colHeaderKolonaBrojAvg.numberFormat = "#,##0.00"
-            colHeaderKolonaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderKolonaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderKolonaBrojAvg.Font.Bold = True
             colHeaderKolonaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
             colHeaderKolonaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
@@ -234,42 +234,42 @@ Partial Public Class Graf
             End With
 
             Dim normalStyle As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
-            normalStyle.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            normalStyle.vertical = ExcelExportLib.eVerticalAlignment.Center
             normalStyle.Font.Bold = True
 
             Dim normalBold As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("Header")
-            normalBold.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            normalBold.vertical = ExcelExportLib.eVerticalAlignment.Center
             normalBold.Font.Bold = True
             normalBold.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim normalBoldE As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderBroj")
             normalBoldE.numberFormat = "#,##0.00"
-            normalBoldE.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            normalBoldE.vertical = ExcelExportLib.eVerticalAlignment.Center
             normalBoldE.Font.Bold = True
             normalBoldE.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim colHeaderTekst As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaText")
-            colHeaderTekst.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderTekst.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderTekst.Font.Bold = True
             colHeaderTekst.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
             colHeaderTekst.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim colHeaderKolonaBroj As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBroj")
             colHeaderKolonaBroj.numberFormat = "#,##0.00"
-            colHeaderKolonaBroj.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderKolonaBroj.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderKolonaBroj.Font.Bold = True
             colHeaderKolonaBroj.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
             colHeaderKolonaBroj.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thick, System.Drawing.Color.Black)
 
             Dim colHeaderTekstAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaTextAvg")
-            colHeaderTekstAvg.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderTekstAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderTekstAvg.Font.Bold = True
             colHeaderTekstAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
             colHeaderTekstAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
 
             Dim colHeaderKolonaBrojAvg As ExcelExportLib.ExcelCellStyle = ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
             colHeaderKolonaBrojAvg.numberFormat = "#,##0.00"
-            colHeaderKolonaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.Centered
+            colHeaderKolonaBrojAvg.vertical = ExcelExportLib.eVerticalAlignment.Center
             colHeaderKolonaBrojAvg.Font.Bold = True
             colHeaderKolonaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)
             colHeaderKolonaBrojAvg.AddBorder(ExcelExportLib.eBorderPosition.Top, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Thin, System.Drawing.Color.DarkGray)

@@ -174,12 +174,12 @@ Partial Public Class Graf
             ' is overwritten on every export. The folder is created first because Save fails on a
             ' missing directory.
             If imgGraf Is Nothing = False Then
-                If System.IO.Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje") = False Then
-                    System.IO.Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje")
+                If System.IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") = False Then
+                    System.IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
                 End If
-                imgGraf.Save(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png", Imaging.ImageFormat.Png)
+                imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", Imaging.ImageFormat.Png)
                 Dim imageLOGO As MigraDoc.DocumentObjectModel.Shapes.Image
-                imageLOGO = oSection.AddImage(Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\inFarkturiranje\tmp.png")
+                imageLOGO = oSection.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
                 imageLOGO.LockAspectRatio = True
                 ' The chart spans the full table width, and LockAspectRatio scales its height to
                 ' match.
@@ -367,7 +367,7 @@ Partial Public Class Graf
         End If
 
         ' Opens the written file in the application associated with its extension.
-        Process.Start(_filename)
+        OtvoriDatoteku(_filename)
 
     End Function
 

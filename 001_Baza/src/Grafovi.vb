@@ -59,27 +59,27 @@ Partial Public Class Graf
                 .vertical = ExcelExportLib.eVerticalAlignment.Center
                 .Font.Bold = True
 
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
-                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
             End With
             With ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
                 .numberFormat = "#,##0.00"
                 .vertical = ExcelExportLib.eVerticalAlignment.Center
                 .Font.Bold = True
 
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
-                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
             End With
 
             With ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
                 .wrapText = True
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
             End With
 
             With ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
                 .numberFormat = "#,##0.00"
                 .wrapText = True
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
             End With
 
             ' The empty rows only add spacing around the title block.
@@ -248,27 +248,27 @@ Partial Public Class Graf
                 .vertical = ExcelExportLib.eVerticalAlignment.Center
                 .Font.Bold = True
 
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
-                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
             End With
             With ExcelExportLib.ExcelCellStyle.AddCellStyle("HeaderKolonaDoljnjaBrojAvg")
                 .numberFormat = "#,##0.00"
                 .vertical = ExcelExportLib.eVerticalAlignment.Center
                 .Font.Bold = True
 
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
-                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
+                .AddBorder(ExcelExportLib.eBorderPosition.Bottom, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.DarkGray)
             End With
 
             With ExcelExportLib.ExcelCellStyle.AddCellStyle("Naziv")
                 .wrapText = True
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
             End With
 
             With ExcelExportLib.ExcelCellStyle.AddCellStyle("Broj2")
                 .numberFormat = "#,##0.00"
                 .wrapText = True
-                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Thin, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
+                .AddBorder(ExcelExportLib.eBorderPosition.Left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.Hair, System.Drawing.Color.Black)
             End With
 
             table.AddRow()

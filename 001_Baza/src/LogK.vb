@@ -493,7 +493,8 @@ Public Class LogK
     Private Function ProvijeriBazu() As Boolean
         Dim vratiVrijednost As Boolean
 
-        Using conn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionStringLog)
+        ' The log database is made here when it is missing, so it may not fail on a missing file.
+        Using conn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionStringLog.Replace("FailIfMissing=True", "FailIfMissing=False"))
             Dim msg As String = String.Empty
             Try
                 conn.Open()
@@ -844,7 +845,7 @@ Public Class LogK
             Select Case idRadnja
                 Case 3, 4, 5 'artikli
                     RaiseEvent Azuriranje("Popunjavam artikle")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 5 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablaArtikli)
@@ -859,7 +860,7 @@ Public Class LogK
 
                 Case 6, 7, 8 'usluge
                     RaiseEvent Azuriranje("Popunjavam usluge")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 8 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablaUsluge)
@@ -869,7 +870,7 @@ Public Class LogK
 
                 Case 9, 10, 11 'partneri
                     RaiseEvent Azuriranje("Popunjavam partnere")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 11 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablaPartneri)
@@ -879,17 +880,17 @@ Public Class LogK
 
                 Case 12, 13, 14 'operateri
                     RaiseEvent Azuriranje("Popunjavam operatere")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
-                    If idRadnja = 23 Then
-                        kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaNacinPlacanja)
+                    If idRadnja = 14 Then
+                        kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaDostavljaci)
                     Else
                         kGlavna.MrezaPopuniOperatere(idRefID)
                     End If
 
                 Case 18, 19, 20 'grupe
                     RaiseEvent Azuriranje("Popunjavam grupe")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 20 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablaGrupe)
@@ -899,7 +900,7 @@ Public Class LogK
 
                 Case 21, 22, 23 'vrsta placanja
                     RaiseEvent Azuriranje("Popunjavam načine plaćanja")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 23 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaNacinPlacanja)
@@ -909,7 +910,7 @@ Public Class LogK
 
                 Case 24, 25, 26 'grupirani artikli
                     RaiseEvent Azuriranje("Popunjavam grupirane artikle")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 26 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaNormativi)
@@ -919,7 +920,7 @@ Public Class LogK
 
                 Case 27, 28, 29 'normativi
                     RaiseEvent Azuriranje("Popunjavam normative")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 29 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaNormativiPravi)
@@ -929,7 +930,7 @@ Public Class LogK
 
                 Case 30, 31, 32 'porezi
                     RaiseEvent Azuriranje("Popunjavam poreze")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 32 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablaPorezi)
@@ -939,27 +940,27 @@ Public Class LogK
 
                 Case 33, 37, 41 'predlożak narudzbenice
                     RaiseEvent Azuriranje("Popunjavam predložak narudžbenice")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     kGlavna.UcitajPredlozak(0, idRefID)
 
                 Case 34, 38, 42 'predlozak ponude
                     RaiseEvent Azuriranje("Popunjavam predložak ponude")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     kGlavna.UcitajPredlozak(1, idRefID)
 
                 Case 35, 39, 43 'predlozak otpremnice
                     RaiseEvent Azuriranje("Popunjavam predložak otpremnice")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     kGlavna.UcitajPredlozak(2, idRefID)
 
                 Case 36, 40, 44 'predlozak fakture
                     RaiseEvent Azuriranje("Popunjavam predložak računa")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     kGlavna.UcitajPredlozak(3, idRefID)
 
                 Case 45, 46, 47, 77, 78 'otpremnica
                     RaiseEvent Azuriranje("Popunjavam otpremnice kupcima")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     ' Codes 78, 80, 82 and so on are renumberings, which are not tied to a single
                     ' document, so -1 is passed instead of a RefID.
@@ -989,7 +990,7 @@ Public Class LogK
 
                 Case 48, 49, 50, 79, 80 'ulazna otpremnica
                     RaiseEvent Azuriranje("Popunjavam dostavnice dobavljača")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     If idRadnja < 80 Then
                         If idRadnja = 50 Then
                             kDostavniceDobavljaca.MrezaBrisiDostavnicu(idRefID)
@@ -1008,7 +1009,7 @@ Public Class LogK
 
                 Case 51, 52, 53, 81, 82 'faktura
                     RaiseEvent Azuriranje("Popunjavam izlazne račune")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     If idRadnja < 82 Then
                         If idRadnja = 53 Then
                             kFakture.MrezaBrisiFakturu(idRefID)
@@ -1034,7 +1035,7 @@ Public Class LogK
 
                 Case 54, 55, 56 'inventure
                     RaiseEvent Azuriranje("Popunjavam inventure")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 56 Then
                         kInventure.MrezaBrisiInventuru(idRefID)
@@ -1057,7 +1058,7 @@ Public Class LogK
 
                 Case 60, 61, 62 'avansni racuni
                     RaiseEvent Azuriranje("Popunjavam račune za primljene predujmove")
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 62 Then
                         kAvansRacun.MrezaBrisiAvans(idRefID)
@@ -1147,7 +1148,7 @@ Public Class LogK
                 Case 99, 100 'valuta
                     RaiseEvent Azuriranje("Popunjavam tečajnu listu")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 100 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaValute)
@@ -1158,7 +1159,7 @@ Public Class LogK
                 Case 101, 102, 103 'Servis Primka
                     RaiseEvent Azuriranje("Popunjavam servisne primke")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 103 Then
                         bServisPrimke.MrezaBrisiServisPrimka(idRefID)
@@ -1169,7 +1170,7 @@ Public Class LogK
                 Case 104, 105, 106 'servisni radni nalog
                     RaiseEvent Azuriranje("Popunjavam servisne radne naloge")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 106 Then
                         bServisRadniNalog.MrezaBrisiServisNalog(idRefID)
@@ -1190,7 +1191,7 @@ Public Class LogK
 
                     RaiseEvent Azuriranje("Popunjavam mjerne jedinice")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 112 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablaMjere)
@@ -1202,7 +1203,7 @@ Public Class LogK
 
                     RaiseEvent Azuriranje("Popunjavam skladišta")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 115 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaSkladista)
@@ -1214,7 +1215,7 @@ Public Class LogK
 
                     RaiseEvent Azuriranje("Popunjavam vozila")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 118 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaVozila)
@@ -1226,7 +1227,7 @@ Public Class LogK
 
                     RaiseEvent Azuriranje("Popunjavam grupe partnera")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 121 Then
                         kGlavna.MrezaObrisiRedak(idRefID, kGlavna.TablicaGrupePartnera)
@@ -1241,7 +1242,7 @@ Public Class LogK
 
                     RaiseEvent Azuriranje("Popunjavam radni nalog proizvodnje")
 
-                    idRefID = CInt(changeRowsArtikal(0)("RefID"))
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 124 Then
                         bRadniNalog.MrezaBrisiRadniNalog(idRefID)
@@ -1256,7 +1257,7 @@ Public Class LogK
         If countIDRadnji > 0 Then
             RefID = Module1.DajIndexiSqlIn(IDRadnji)
             If RefID.Length > 0 Then
-                kGlavna.MrezaPopuniArtikle(CInt(RefID), "")
+                kGlavna.MrezaPopuniArtikle(-1, RefID)
             End If
         Else
             ' Each block adds one SELECT of item IDs for the documents collected above, joined
@@ -1320,7 +1321,7 @@ Public Class LogK
 
             If RefID.Length > 0 Then
                 RefID = "( " & RefID & ") "
-                kGlavna.MrezaPopuniArtikle(CInt(RefID), "")
+                kGlavna.MrezaPopuniArtikle(-1, RefID)
             End If
 
         End If

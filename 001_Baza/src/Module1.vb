@@ -56,7 +56,7 @@ Module Module1
         Dim ispisMaloprodaja As Boolean = _Predlozak.FakturaMaloprodajniNacin
         ' The retail layout is used unless the document is wholesale and the template turns retail
         ' off for wholesale.
-        If ispisMaloprodaja And sustav = TipProizvoda.Veleprodaja Then
+        If ispisMaloprodaja And sustav = Enumi.iSustav.Veleprodaja Then
             'ispis veleprodaja nikad
             ispisMaloprodaja = Not _Predlozak.FakturaMaloprodajniNacinIskljuciVeleprodaja
         End If
@@ -259,15 +259,15 @@ Module Module1
         Dim vratifakturu As String = String.Empty
         If DokumentVrsta = TipFakture.R Then
             Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                Case NumeracijaFaktura.GodinaBroj
+                Case NumColNum.Broj_Godina
                     ' "00#" pads to at least three digits and never truncates: 7 in 2023 gives
                     ' "007/2023", and 1234 gives "1234/2023".
                     vratifakturu = Format(DokumentBroj, "00#") & "/" & Format(DokumentDatum, "yyyy")
-                Case NumeracijaFaktura.GodinaMjesecBroj
+                Case NumColNum.Godina_Mjesec_Broj
                     ' No separator goes between month and number, so number 7 in May 2023 gives
                     ' "2023-05007".
                     vratifakturu = Format(DokumentDatum, "yyyy") & "-" & Format(DokumentDatum, "MM") & Format(DokumentBroj, "00#")
-                Case NumeracijaFaktura.Po_Meniju
+                Case NumColNum.CustomString
                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                         Dim numeriranjeInfo As String = bOpcijeTvrtka.NumeriranjeCustomString
                         ' Each token includes its closing ">", so "<G>" cannot match inside "<GG>"

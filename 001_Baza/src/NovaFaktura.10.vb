@@ -12,24 +12,6 @@ Partial Public Class NovaFaktura
 #End Region
 
     'Public PUBLIC FUNCTIONS
-    Public Property ERacunDodatno As New ERacunEkstenzijaModel
-
-    Public Property Datum As Date
-        Get
-            Return _Datum
-        End Get
-        Set(value As Date)
-            _Datum = value
-        End Set
-    End Property
-    Public Property Broj As Integer
-    Public Property Iznos As Decimal
-    Public Property Ukupno As Decimal
-    Public Property Rabat As Decimal
-    Public Property RabatPosto As Decimal
-    Public Property Popust As Decimal
-    Public Property PopustPosto As Decimal
-
 
     '    END PUBLIC FUNCTION
     'PRIVATE FUNCITON

@@ -171,7 +171,7 @@ Partial Public Class NovaFaktura
                     End If
 
                     'SERIAL
-                    If _Sustav = Sustav.Maloprodaja Then
+                    If _Sustav = Enumi.iSustav.Maloprodaja Then
                         ' Replace swaps the table name, and any other "Fakture" text in the query
                         ' would change with it.
                         sqlText = sqlText.Replace("Fakture", "FaktureMalo")
@@ -189,7 +189,7 @@ Partial Public Class NovaFaktura
 
                     ' These conditions must stay in step with the ones that append @Datum above,
                     ' so the placeholder and its value always go together.
-                    If _Sustav = Sustav.Maloprodaja Then
+                    If _Sustav = Enumi.iSustav.Maloprodaja Then
                         'SERIAL
                         If bOpcijeTvrtka.FiskalizacijaPocetakNumeracijaOdJedan AndAlso bOpcijeTvrtka.FiskalizacijaNumeracijaMaloprodaja = True Then
                             cm.Parameters.AddWithValue("@Datum", bOpcijeTvrtka.FiskalizacijaPocetakNumeracijaDatum)
@@ -276,7 +276,7 @@ Partial Public Class NovaFaktura
 
             MjeraID = CInt(Redovi(0)!IDMjera)
 
-            If _Sustav = Sustav.Veleprodaja Then
+            If _Sustav = Enumi.iSustav.Veleprodaja Then
                 Cijena = CDec(Redovi(0)!Cijena)
             Else
                 Cijena = CDec(Redovi(0)!MaloprodajnaCijena)
@@ -306,7 +306,7 @@ Partial Public Class NovaFaktura
 
             MjeraID = CInt(Redovi(0)!IDMjera)
 
-            If _Sustav = Sustav.Veleprodaja Then
+            If _Sustav = Enumi.iSustav.Veleprodaja Then
                 Cijena = CDec(Redovi(0)!Cijena)
             Else
                 Cijena = CDec(Redovi(0)!MaloprodajnaCijena)
@@ -391,7 +391,7 @@ Partial Public Class NovaFaktura
 
             MjeraID = CInt(Redovi(0)!IDMjera)
 
-            If _Sustav = Sustav.Veleprodaja Then
+            If _Sustav = Enumi.iSustav.Veleprodaja Then
                 Cijena = CDec(Redovi(0)!Cijena)
             Else
                 Cijena = CDec(Redovi(0)!MaloprodajnaCijena)

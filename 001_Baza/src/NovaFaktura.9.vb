@@ -12,7 +12,7 @@ Partial Public Class NovaFaktura
         Dim mFiskalizacija As Boolean
 
         If kFiskalizacija IsNot Nothing Then
-            If _Sustav = SustavReferno.Veleprodaja Then
+            If _Sustav = Enumi.iSustav.Veleprodaja Then
                 mFiskalizacija = kFiskalizacija.FiskalizacijaVeleprodaja
             Else
                 mFiskalizacija = kFiskalizacija.FiskalizacijaMaloprodaja
@@ -40,7 +40,7 @@ Partial Public Class NovaFaktura
                     Dim mSql As String = "SELECT MAX(Broj) +1 FROM Fakture WHERE strftime('%Y',Datum) = '" & _Datum.Year.ToString & "'"
 
 
-                    If _Sustav = SustavReferno.Maloprodaja Then
+                    If _Sustav = Enumi.iSustav.Maloprodaja Then
                         mSql = mSql.Replace("Fakture", "FaktureMalo")
 
                         ' The date clause is added only when numbering restarts from one for this
@@ -58,7 +58,7 @@ Partial Public Class NovaFaktura
 
                     Dim sqlCmd As New SQLiteCommand(mSql, sqlCon)
 
-                    If _Sustav = SustavReferno.Maloprodaja Then
+                    If _Sustav = Enumi.iSustav.Maloprodaja Then
                         If bOpcijeTvrtka.FiskalizacijaPocetakNumeracijaOdJedan AndAlso bOpcijeTvrtka.FiskalizacijaNumeracijaMaloprodaja Then
                             sqlCmd.Parameters.AddWithValue("@Datum", bOpcijeTvrtka.FiskalizacijaPocetakNumeracijaDatum)
                         End If

@@ -142,7 +142,6 @@ Partial Public Class NovaFaktura
     Private IndexiRadniNalogProizvodnja As Integer() = Nothing
     Private _MojID As String = String.Empty
 
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
 
 #End Region

@@ -1157,7 +1157,7 @@ Public Class NovaFakturaDostavnica
         If bret AndAlso (dRow IsNot Nothing) Then
             If bLog IsNot Nothing Then
                 Dim sRet As String = bLog.SerijalizirajXML(dRow)
-                bLog.Upis(Log.Tip.Faktura_Unos, dRow.Item("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(CInt(dRow.Item("Partner"))), sRet, CInt(dRow.Item("ID")), _Sustav)
+                bLog.Upis(LogK.ZapisTipoviLog.Faktura_Unos, dRow.Item("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(CInt(dRow.Item("Partner"))), sRet, CInt(dRow.Item("ID")), _Sustav)
             End If
         End If
 
@@ -1405,13 +1405,14 @@ Public Class NovaFakturaDostavnica
         ' A local reservation is made only when neither fiscalization nor a business unit is
         ' active.
         If kGlavna.Fiskalizacija = False AndAlso (kFiskalizacija Is Nothing OrElse kFiskalizacija.JePoslovnaJedinicaPostavljena = False) Then
-            While kGlavna.IntegeriFakture.Contains({m_Broj, _Datum.Year, _Sustav})
+            While kGlavna.IntegeriFakture.Contains(m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString)
                 m_Broj += 1
                 While BrojPostoji()
                     m_Broj += 1
                 End While
             End While
-            kGlavna.IntegeriFakture.Add({m_Broj, _Datum.Year, _Sustav})
+            _MojID = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
+            kGlavna.IntegeriFakture.Add(_MojID)
         End If
 
 

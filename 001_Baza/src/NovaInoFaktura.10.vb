@@ -3,7 +3,6 @@ Imports System.ComponentModel
 Partial Public Class NovaInoFaktura
     Implements IDisposable
     Implements INotifyPropertyChanged
-    Public Property ERacunDodatno As New ERacunEkstenzijaModel
 
     Private Function PostelajIDValuteZaArtikle() As Byte
         Try
@@ -240,23 +239,6 @@ Partial Public Class NovaInoFaktura
 #Region "Properties"
 #End Region
 #Region "Additional properties"
-    Private _SustavVrijednost As Integer
-    ''' <summary>
-    ''' This value is stored apart from _Sustav. Setting it does not change the system part of
-    ''' _MojID.
-    ''' </summary>
-    Public Property Sustav As Integer
-        Get
-            Return _SustavVrijednost
-        End Get
-        Set(value As Integer)
-            _SustavVrijednost = value
-        End Set
-    End Property
-    ''' <summary>
-    ''' This is stored apart from m_Broj.
-    ''' </summary>
-    Public Property Broj As Integer
 #End Region
 
 #Region "Methods"
@@ -264,31 +246,5 @@ Partial Public Class NovaInoFaktura
     Private Sub NotifyPropertyChanged(info As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(info))
     End Sub
-    Public Property Iznos As Decimal
-    ''' <summary>
-    ''' Rabat u iznosu (kn)
-    ''' </summary>
-    ''' <returns></returns>
-    Public Property Rabat As Decimal
-    ''' <summary>
-    ''' Rabat u Postotcima (%)
-    ''' </summary>
-    ''' <returns></returns>
-    Public Property RabatPosto As Decimal
-    ''' <summary>
-    ''' Popust u iznosu (kn)
-    ''' </summary>
-    ''' <returns></returns>
-    Public Property Popust As Decimal
-    ''' <summary>
-    ''' Popust u Postotcima (%)
-    ''' </summary>
-    ''' <returns></returns>
-    Public Property PopustPosto As Decimal
-    ''' <summary>
-    ''' Uključuje iznos poreza i popusta
-    ''' </summary>
-    ''' <returns></returns>
-    Public Property Ukupno As Decimal
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 End Class

@@ -761,7 +761,4 @@ Partial Public Class NovaInoFaktura
             End Try
         End Using
     End Function
-    Public Property PozivNaBroj As String
-
-    Public Property MojID As String
 End Class

@@ -451,9 +451,9 @@ Public Class NovaInventura
             Using sqlcon As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
                 Try
                     sqlcon.Open()
-                    Dim cmd As New Data.SQLite.SQLiteCommand("SELECT IDArtikal, Datum, Kolicina, Broji FROM ArtikalDnevnikNovi WHERE Broji > 0 AND Datum > @Datum", sqlcon)
+                    Dim cmd As New System.Data.SQLite.SQLiteCommand("SELECT IDArtikal, Datum, Kolicina, Broji FROM ArtikalDnevnikNovi WHERE Broji > 0 AND Datum > @Datum", sqlcon)
                     cmd.Parameters.AddWithValue("@Datum", _Datum)
-                    Dim sqlrd As Data.SQLite.SQLiteDataReader = cmd.ExecuteReader
+                    Dim sqlrd As System.Data.SQLite.SQLiteDataReader = cmd.ExecuteReader
                     While sqlrd.Read
                         tabDummy.Rows.Add(sqlrd(0), sqlrd(1), sqlrd(2), sqlrd(3))
                     End While

@@ -5,13 +5,6 @@ Imports Baza.Tipovi
 
 Partial Public Class NovaPonuda : Implements IDisposable, INotifyPropertyChanged
 
-    Public Property Odgoda As Integer
-    Public Property Partner As Integer
-
-    Public Property Rabat As Decimal
-    Public Property RabatPosto As Decimal
-    Public Property PopustPosto As Decimal
-
     ''' <summary>
     ''' Searches goods, then services, then recipes, then finished products, then goods by extra
     ''' text. The first source with a hit wins and returns its ID, and 0 means nothing matched. With

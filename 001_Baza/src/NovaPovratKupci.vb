@@ -410,14 +410,14 @@ Public Class NovaPovratKupci
                         Row.Item(1) = .Item(1)
                         Row.Item(2) = .Item(2)
                         Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                            Case NumeriranjeRacuna.Godišnje
+                            Case NumColNum.Broj_Godina
                                 ' Column 3 (Naziv) holds the displayed document number. Example:
                                 ' number 7 is padded to 007, followed by / and the four-digit
                                 ' year.
                                 Row.Item(3) = Format(.Item("Broj"), "00#") & "/" & Format(.Item("Datum"), "yyyy")
-                            Case NumeriranjeRacuna.Mjesečno
+                            Case NumColNum.Godina_Mjesec_Broj
                                 Row.Item(3) = Format(.Item("Datum"), "yyyy") & "-" & Format(.Item("Datum"), "MM") & Format(.Item("Broj"), "00#")
-                            Case NumeriranjeRacuna.CustomString
+                            Case NumColNum.CustomString
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim t As String = bOpcijeTvrtka.NumeriranjeCustomString
                                     t = t.Replace("<G>", Format(.Item("Datum"), "y"))

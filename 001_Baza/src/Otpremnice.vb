@@ -1297,7 +1297,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
             Try
                 Dim redak_old As DataRow = Tablica.Select("ID = " & m_IDFakture.ToString)(0)
                 Dim serijalizirani_redak As String = bLog.SerijalizirajXML(redak_old)
-                bLog.Upis(Enumi.Modul.Storniraj_dostavnicu, redak_old("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(redak_old("Partner")), serijalizirani_redak, redak_old("ID"), _Sustav)
+                bLog.Upis(LogK.ZapisTipoviLog.Storniraj_dostavnicu, redak_old("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(redak_old("Partner")), serijalizirani_redak, redak_old("ID"), _Sustav)
             Catch ex As Exception
 
             End Try
@@ -1415,7 +1415,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
         End Using
         If Renumeriraj = True AndAlso bLog IsNot Nothing Then
             Try
-                bLog.Upis(Enumi.Modul.Storniraj_dostavnicu, " godina " & m_DatumOd.Year.ToString, String.Empty, -1, _Sustav)
+                bLog.Upis(LogK.ZapisTipoviLog.RenumeracijaOtpremnica, " godina " & m_DatumOd.Year.ToString, String.Empty, -1, _Sustav)
             Catch ex As Exception
             End Try
         End If
@@ -1573,7 +1573,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
 
         If BrisiDostavnicu = True AndAlso Red_old IsNot Nothing AndAlso bLog IsNot Nothing Then
             Dim serijalizirani_redak As String = bLog.SerijalizirajXML(Red_old)
-            bLog.Upis(Enumi.Modul.Obriši_dostavnicu, Red_old("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(Red_old("Partner")), serijalizirani_redak, Red_old("ID"), _Sustav)
+            bLog.Upis(LogK.ZapisTipoviLog.Obriši_dostavnicu, Red_old("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(Red_old("Partner")), serijalizirani_redak, Red_old("ID"), _Sustav)
         End If
     End Function
 

@@ -181,17 +181,17 @@ Public Class PartnerDnevnik
                     ' invoice numbering setting.
                     If CInt(m_Row("VrstaDokumenta")) < 3 Then
                         Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                            Case NumeriranjeFakture.piGodinaKodus
+                            Case NumColNum.Broj_Godina
                                 ' "00#" pads to at least three digits. Number 7 gives "007/"
                                 ' followed by the four-digit year, and 1234 stays "1234".
                                 sTekst = sTekst & Format(dr("Broj"), "00#") & "/" & Format(dr("Datum"), "yyyy")
 
-                            Case NumeriranjeFakture.piGodinaMjesecRedniBroj
+                            Case NumColNum.Godina_Mjesec_Broj
                                 ' Year, dash, two-digit month, then the padded number. Number 5 in
                                 ' March gives the year followed by "-03005".
                                 sTekst = sTekst & Format(dr("Datum"), "yyyy") & "-" & Format(dr("Datum"), "MM") & Format(dr("Broj"), "00#")
 
-                            Case NumeriranjeFakture.piCustom
+                            Case NumColNum.CustomString
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim sNumerija As String
                                     sNumerija = bOpcijeTvrtka.NumeriranjeCustomString

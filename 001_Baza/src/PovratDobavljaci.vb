@@ -405,7 +405,7 @@ Public Class PovratDobavljaci
         End Using
         If returnValue AndAlso bLog IsNot Nothing Then
             Try
-                bLog.Upis(EnumTipoviAkcija.RenumeriranjePovration, " godina " & m_DatumOd.Year.ToString, String.Empty, -1, -1)
+                bLog.Upis(LogK.ZapisTipoviLog.RenumeriranjePovration, " godina " & m_DatumOd.Year.ToString, String.Empty, -1, -1)
             Catch ex As Exception
 
             End Try
@@ -537,7 +537,7 @@ Public Class PovratDobavljaci
             Try
                 Dim red As DataRow = Tablica.Select("ID = " & m_IDFakture.ToString)(0)
                 Dim _serijalizirano As String = bLog.SerijalizirajXML(red)
-                bLog.Upis(EnumTipoviAkcija.StornoPovratnica, red("Broj").ToString & " - " &
+                bLog.Upis(LogK.ZapisTipoviLog.StornoPovratnica, red("Broj").ToString & " - " &
                           kGlavna.DajPartnerNaziv(CInt(red("Partner"))), _serijalizirano, CType(red("ID"), Integer), -1)
             Catch ex As Exception
 
@@ -651,7 +651,7 @@ Public Class PovratDobavljaci
                 ' Select(...)(0) throws and the log entry is silently skipped.
                 Dim red As DataRow = Tablica.Select("ID = " & m_IDFakture.ToString)(0)
                 Dim _serijalizirano As String = bLog.SerijalizirajXML(red)
-                bLog.Upis(EnumTipoviAkcija.BrisanjePovratnice, red("Broj").ToString & " - " &
+                bLog.Upis(LogK.ZapisTipoviLog.BrisanjePovratnice, red("Broj").ToString & " - " &
                           kGlavna.DajPartnerNaziv(CInt(red("Partner"))), _serijalizirano, CType(red("ID"), Integer), -1)
             Catch ex As Exception
 

@@ -552,7 +552,7 @@ Public Class PovratKupci
 		' Logging failures are swallowed, so they never change the result.
 		If Ok AndAlso bLog IsNot Nothing Then
 			Try
-				bLog.Upis(IDRadnje.PromjenaRenumeriraJ, " godina " & m_DatumOd.Year.ToString, String.Empty, -1, -1)
+				bLog.Upis(LogK.ZapisTipoviLog.PromjenaRenumeriraJ, " godina " & m_DatumOd.Year.ToString, String.Empty, -1, -1)
 			Catch ex As Exception
 
 			End Try
@@ -677,7 +677,7 @@ Public Class PovratKupci
 
 				Dim xml = bLog.SerijalizirajXML(r)
 
-				bLog.Upis(IDRadnje.StorniranjePovratnicuKupca, r.Item("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(r.Item("Partner")), xml, r.Item("ID"), -1)
+				bLog.Upis(LogK.ZapisTipoviLog.StorniranjePovratnicuKupca, r.Item("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(r.Item("Partner")), xml, r.Item("ID"), -1)
 			Catch ex As Exception
 
 			End Try
@@ -792,7 +792,7 @@ Public Class PovratKupci
 
 				Dim xml = bLog.SerijalizirajXML(r)
 
-				bLog.Upis(IDRadnje.BrisanjePovratnicuKupca, r.Item("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(r.Item("Partner")), xml, r.Item("ID"), -1)
+				bLog.Upis(LogK.ZapisTipoviLog.BrisanjePovratnicuKupca, r.Item("Broj").ToString & " - " & kGlavna.DajPartnerNaziv(r.Item("Partner")), xml, r.Item("ID"), -1)
 			Catch ex As Exception
 
 			End Try

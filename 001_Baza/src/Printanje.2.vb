@@ -78,7 +78,7 @@ Partial Public Class Printanje
 					' Every table name in the SQL above must match these literals exactly, and the
 					' fiscal and e-invoice rows are then matched with the retail document-kind
 					' values.
-					If _Sustav = SustavTvrtki.Maloprodaja Then
+					If _Sustav = Enumi.iSustav.Maloprodaja Then
 						sql = sql.Replace("Fakture", "FaktureMalo")
 						sql = sql.Replace("FakturaArtikli", "FakturaArtikliMalo")
 						sql = sql.Replace("FakturaDostavnice", "FakturaMaloDostavnice")
@@ -372,7 +372,7 @@ Partial Public Class Printanje
 						' Text. This is why " Fakturadostavnice" keeps the lowercase d used in the
 						' delivery-note SQL; a spelling that differs from the SQL leaves the
 						' wholesale table in place.
-						If _Sustav = SustavTvrtki.Maloprodaja Then
+						If _Sustav = Enumi.iSustav.Maloprodaja Then
 							If row("Prolazna").ToString = "0" Then
 								sql = sql.Replace(" Dostavnice", " DostavniceMalo")
 								sql = sql.Replace("FakturaArtikli", "FakturaArtikliMalo")
@@ -605,7 +605,7 @@ Partial Public Class Printanje
 
 						End With
 
-						If _Sustav = SustavTvrtki.Maloprodaja Then
+						If _Sustav = Enumi.iSustav.Maloprodaja Then
 							' com still carries this invoice's @ID.
 							PopuniArtikliDodatno(com, ArtikalDodatnoParent.FakturaMalo, mIndexi(ii), mTablicaArtikli, reader)
 						Else
@@ -748,7 +748,7 @@ Partial Public Class Printanje
 
 								sql = "SELECT IDFaktura, IDPorez, Naziv, Osnovica, Iznos FROM FakturePorezi LEFT OUTER JOIN Porezi ON IDPorez = Porezi.ID WHERE IDFaktura =@ID"
 
-								If _Sustav = SustavTvrtki.Maloprodaja Then
+								If _Sustav = Enumi.iSustav.Maloprodaja Then
 									sql = sql.Replace("FakturePorezi", "FaktureMaloPorezi")
 								End If
 								com.CommandText = sql

@@ -173,7 +173,7 @@ Public Class ServisOtpremnice
                 For z = x.Length - 1 To 0 Step -1
                     Dim zapis As String = bLog.SerijalizirajXML(x(z))
 
-                    bLog.Upis(AkcijaLoga.izmjena_otpremnice, x(z).Item("Broj").ToString & " - " & x(z).Item("PartnerString").ToString, zapis, CInt(x(z).Item("ID")), -1)
+                    bLog.Upis(LogK.ZapisTipoviLog.BrisanjeServisneOtpremnice, x(z).Item("Broj").ToString & " - " & x(z).Item("PartnerString").ToString, zapis, CInt(x(z).Item("ID")), -1)
                     _TablicaOtpremnice.Rows.Remove(x(z))
                 Next
             Catch ex As Exception

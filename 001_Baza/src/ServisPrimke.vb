@@ -238,7 +238,7 @@ Public Class ServisPrimke
                 Dim red() As DataRow = _TablicaPrimke.Select("ID IN " & sql_in)
                 For i = red.Length - 1 To 0 Step -1
                     Dim xmlString = bLog.SerijalizirajXML(red(i))
-                    bLog.Upis(GlavniLog.MODUL.ServisPrimke, red(i).Item("Broj").ToString & " - " & red(i).Item("PartnerString").ToString, xmlString, CInt(red(i).Item("ID")), -1)
+                    bLog.Upis(LogK.ZapisTipoviLog.BrisanjeServisnePrimke, red(i).Item("Broj").ToString & " - " & red(i).Item("PartnerString").ToString, xmlString, CInt(red(i).Item("ID")), -1)
                     TablicaPrimke.Rows.Remove(red(i))
                 Next
 

@@ -692,7 +692,6 @@ Partial Public Class SinkronizacijaBaze
     Private disposedValue As Boolean ' To detect redundant calls
 
 
-    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Public Event OpcijaPromijenjena As OpcijaPromijenjenaEventHandler
     Public Event ProgresNapred As ProgresNapredEventHandler
     Public Event ProgresOpis As ProgresOpisEventHandler

@@ -110,7 +110,7 @@ Public Class TrenutniOperater
         KlasaOperater.SveFalse()
         If _OperaterOvlast <> 0 Then
             If OvlastiDont Then
-                Dim Dekoder As Encoder = New Encoder("ENCODER_KEY_PLACEHOLDER")
+                Dim Dekoder As Encoder = New Encoder("ENCRYPTION_KEY_PLACEHOLDER")
                 Dim ovl As String = Dekoder.EnigmaDecrypt(loz)
 
                 Dim docOvlasti As New Xml.XmlDocument
@@ -152,7 +152,7 @@ Public Class TrenutniOperater
 
         Using Konekcija As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
-                Dim Dekoder As Encoder = New Encoder("ENCODER_KEY_PLACEHOLDER")
+                Dim Dekoder As Encoder = New Encoder("ENCRYPTION_KEY_PLACEHOLDER")
                 Dim loz As String = Dekoder.EnigmaEncrypt(NovaLozinka)
                 Konekcija.Open()
                 Dim Komanda As New SQLite.SQLiteCommand("SELECT lozinka FROM Operateri WHERE ID = @ID", Konekcija)

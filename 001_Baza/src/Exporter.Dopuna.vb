@@ -1,0 +1,523 @@
+Option Strict Off
+Option Explicit On
+
+Imports MigraDoc.DocumentObjectModel
+Imports MigraDoc.DocumentObjectModel.Shapes
+Imports MigraDoc.DocumentObjectModel.Tables
+Imports PdfSharp.Drawing
+
+' Exporter's pieces that its other files call and that stood nowhere: Dispose, the report header
+' (OstaloHeader), the offer's header and footer (twins of FakturaHeader and FakturaFooter, reading
+' bPredlozakPonuda) and the footer texts built from each template's Footer* settings.
+Partial Public Class Exporter
+    Implements IDisposable
+
+    Protected Overridable Sub Dispose(disposing As Boolean)
+        If Not disposedValue Then
+            disposedValue = True
+        End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dispose(True)
+        GC.SuppressFinalize(Me)
+    End Sub
+
+    ''' <summary>
+    ''' Header of the books, cards and lists: the company's name (with the date at the right tab of
+    ''' the "Header" style), address, town and OIB, in the font the caller set on mjerac. Returns
+    ''' its height plus the page's header distance, in millimetres.
+    ''' </summary>
+    Private Function OstaloHeader(sekcija As Section, mjerac As TextMeasurement, sirinamargine As Double) As Double
+        Dim tekst As New System.Text.StringBuilder(bOpcijeTvrtka.NazivTvrtke & vbTab & Format(Date.Today, "dd.MM.yyyy"))
+        Dim grad As String = (bOpcijeTvrtka.Posta & " " & bOpcijeTvrtka.Sjediste).Trim
+        For Each dio As String In {bOpcijeTvrtka.DajPunuAdresu(), grad, If(bOpcijeTvrtka.OIB.Length > 0, bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB, "")}
+            If dio.Length > 0 Then tekst.Append(vbNewLine & dio)
+        Next
+        Dim paragraf As Paragraph = sekcija.Headers.Primary.AddParagraph(tekst.ToString)
+        paragraf.Style = "Header"
+        paragraf.Format.Font = mjerac.Font.Clone
+        Return mjerac.MeasureString(tekst.ToString, UnitType.Millimeter).Height + sekcija.Document.DefaultPageSetup.HeaderDistance.Millimeter
+    End Function
+
+    ''' <summary>
+    ''' The company's details chosen by a template's Footer* settings, in four lines (name and
+    ''' address, contacts, numbers and bank, capital and responsible person); empty lines are left out.
+    ''' </summary>
+    Private Function DajFooterString(ime As Boolean, adresa As Boolean, sjediste As Boolean, drzava As Boolean, telefon As Boolean, mobitel As Boolean, email As Boolean, web As Boolean, fax As Boolean, oib As Boolean, mbs As Boolean, iban As Boolean, ziro As Boolean, banka As Boolean, kapital As Boolean, osoba As Boolean) As String
+        Dim t = bOpcijeTvrtka
+        Dim redovi()() As String = {
+            New String() {If(ime, t.NazivTvrtke, ""), If(adresa, t.DajPunuAdresu(), ""), If(sjediste, (t.Posta & " " & t.Sjediste).Trim, ""), If(drzava, t.Drzava, "")},
+            New String() {If(telefon AndAlso t.Telefon.Length > 0, "Tel : " & t.Telefon, ""), If(mobitel AndAlso t.Mobitel.Length > 0, "Mob : " & t.Mobitel, ""), If(fax AndAlso t.Fax.Length > 0, "Fax : " & t.Fax, ""), If(email, t.Mail, ""), If(web, t.WEB, "")},
+            New String() {If(oib AndAlso t.OIB.Length > 0, bTrenutniJezik.OIB_TEXT & t.OIB, ""), If(mbs AndAlso t.MBS.Length > 0, "MBS: " & t.MBS, ""), If(iban AndAlso t.IBAN.Length > 0, bTrenutniJezik.IBAN_TEXT & t.IBAN, ""), If(ziro AndAlso t.Ziro.Length > 0, bTrenutniJezik.ZiroRacun & t.Ziro, ""), If(banka, t.Banka, "")},
+            New String() {If(kapital AndAlso t.TemeljniKapital.Length > 0, "Temeljni kapital: " & t.TemeljniKapital, ""), If(osoba AndAlso t.OdgovornaOsoba.Length > 0, "Odgovorna osoba: " & t.OdgovornaOsoba, "")}}
+        Return String.Join(vbNewLine, redovi.Select(Function(r) String.Join(", ", r.Where(Function(d) Not String.IsNullOrEmpty(d)))).Where(Function(r) r.Length > 0))
+    End Function
+
+    Private Function DajFooterStringFaktura() As String
+        With bPredlozakFaktura
+            Return DajFooterString(.FakturaFooterImeTvrtke, .FakturaFooterAdresa, .FakturaFooterSjediste, .FakturaFooterDrzava, .FakturaFooterTelefon, .FakturaFooterMobitel, .FakturaFooterEmail, .FakturaFooterWeb, .FakturaFooterFax, .FakturaFooterOIB, .FakturaFooterMBS, .FakturaFooterIBAN, .FakturaFooterZiro, .FakturaFooterBanka, .FakturaFooterTemeljniKapital, .FakturaFooterOdgovornaOsoba)
+        End With
+    End Function
+
+    Private Function DajFooterStringOtpremnica() As String
+        With bPredlozakOtpremnica
+            Return DajFooterString(.OtpremnicaFooterImeTvrtke, .OtpremnicaFooterAdresa, .OtpremnicaFooterSjediste, .OtpremnicaFooterDrzava, .OtpremnicaFooterTelefon, .OtpremnicaFooterMobitel, .OtpremnicaFooterEmail, .OtpremnicaFooterWeb, .OtpremnicaFooterFax, .OtpremnicaFooterOIB, .OtpremnicaFooterMBS, .OtpremnicaFooterIBAN, .OtpremnicaFooterZiro, .OtpremnicaFooterBanka, .OtpremnicaFooterTemeljniKapital, .OtpremnicaFooterOdgovornaOsoba)
+        End With
+    End Function
+
+    Private Function DajFooterStringNarudzbenica() As String
+        With bPredlozakNarudzbenica
+            Return DajFooterString(.NarudzbenicaFooterImeTvrtke, .NarudzbenicaFooterAdresa, .NarudzbenicaFooterSjediste, .NarudzbenicaFooterDrzava, .NarudzbenicaFooterTelefon, .NarudzbenicaFooterMobitel, .NarudzbenicaFooterEmail, .NarudzbenicaFooterWeb, .NarudzbenicaFooterFax, .NarudzbenicaFooterOIB, .NarudzbenicaFooterMBS, False, .NarudzbenicaFooterZiro, .NarudzbenicaFooterBanka, .NarudzbenicaFooterTemeljniKapital, .NarudzbenicaFooterOdgovornaOsoba)
+        End With
+    End Function
+
+    Private Function DajFooterStringPonuda() As String
+        With bPredlozakPonuda
+            Return DajFooterString(.PonudaFooterImeTvrtke, .PonudaFooterAdresa, .PonudaFooterSjediste, .PonudaFooterDrzava, .PonudaFooterTelefon, .PonudaFooterMobitel, .PonudaFooterEmail, .PonudaFooterWeb, .PonudaFooterFax, .PonudaFooterOIB, .PonudaFooterMBS, .PonudaFooterIBAN, .PonudaFooterZiro, .PonudaFooterBanka, .PonudaFooterTemeljniKapital, .PonudaFooterOdgovornaOsoba)
+        End With
+    End Function
+
+    Private Function PonudaHeader(sekcija As Section, mjerac As TextMeasurement, sirinamargine As Double) As Double
+        Dim sirina As Double
+        Dim pozicijaLogo As Integer
+        Dim pozicijaTvrtka As Integer
+        Dim paragraf As Paragraph
+        Dim tablica As Table = sekcija.Headers.Primary.AddTable
+        tablica.TopPadding = 0
+        Dim sirinaColumna As Double = sirinamargine / 3
+        tablica.AddColumn(Unit.FromMillimeter(sirinaColumna))
+        tablica.AddColumn(Unit.FromMillimeter(sirinaColumna))
+        tablica.AddColumn(Unit.FromMillimeter(sirinaColumna))
+        Dim red As Row = tablica.AddRow()
+        red.HeightRule = RowHeightRule.Exactly
+        red.Height = Unit.FromCentimeter(3)
+        Dim stringHeader As New System.Text.StringBuilder
+        Dim naslovFont As Font
+        Dim fontV As New Font(bPredlozakPonuda.PonudaFontV.Name, bPredlozakPonuda.PonudaFontV.Size) With {.Bold = bPredlozakPonuda.PonudaFontV.Bold, .Underline = bPredlozakPonuda.PonudaFontV.Underline, .Italic = bPredlozakPonuda.PonudaFontV.Italic, .Color = New Color(bPredlozakPonuda.PonudaBojaHeader.A, bPredlozakPonuda.PonudaBojaHeader.R, bPredlozakPonuda.PonudaBojaHeader.G, bPredlozakPonuda.PonudaBojaHeader.B)}
+        Dim tvrtkaFont As Font
+        Dim brojRedova As Double
+        naslovFont = fontV
+        Dim tvrtkaFontNaziv As New Font(bPredlozakPonuda.PonudaFontVNaziv.Name, bPredlozakPonuda.PonudaFontVNaziv.Size) With {.Bold = bPredlozakPonuda.PonudaFontVNaziv.Bold, .Underline = bPredlozakPonuda.PonudaFontVNaziv.Underline, .Italic = bPredlozakPonuda.PonudaFontVNaziv.Italic, .Color = New Color(bPredlozakPonuda.PonudaBojaHeader.A, bPredlozakPonuda.PonudaBojaHeader.R, bPredlozakPonuda.PonudaBojaHeader.G, bPredlozakPonuda.PonudaBojaHeader.B)}
+        tvrtkaFont = tvrtkaFontNaziv
+        brojRedova = 0
+        With stringHeader
+            If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
+                mjerac.Font = tvrtkaFont.Clone
+                If mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Width > sirina Then
+                    sirina = mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Width
+                End If
+                mjerac.Font = naslovFont.Clone
+                If bOpcijeTvrtka.Dodatno.Length > 0 Then
+                    .Append(bOpcijeTvrtka.Dodatno)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Dodatno, UnitType.Millimeter).Width > sirina Then
+                        sirina = mjerac.MeasureString(bOpcijeTvrtka.Dodatno, UnitType.Millimeter).Width
+                    End If
+                End If
+                If bOpcijeTvrtka.Dodatno1.Length > 0 Then
+                    If .ToString.Length > 0 Then .Append(vbNewLine)
+                    .Append(bOpcijeTvrtka.Dodatno1)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Dodatno1, UnitType.Millimeter).Width > sirina Then
+                        sirina = mjerac.MeasureString(bOpcijeTvrtka.Dodatno1, UnitType.Millimeter).Width
+                    End If
+                End If
+                If .ToString.Length > 0 Then .Append(vbNewLine)
+            End If
+            If bPredlozakPonuda.PonudaIspisAdresaTvrtka Then
+                .Append(bOpcijeTvrtka.DajPunuAdresu())
+                brojRedova += 1
+                If mjerac.MeasureString(bOpcijeTvrtka.DajPunuAdresu(), UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.DajPunuAdresu(), UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+            Dim grad As String
+            If bPredlozakPonuda.PonudaIspisSjedisteTvrtka Then
+                If bOpcijeTvrtka.Posta.Length > 0 Then
+                    grad = bOpcijeTvrtka.Posta & " " & bOpcijeTvrtka.Sjediste
+                Else
+                    grad = bOpcijeTvrtka.Sjediste
+                End If
+                If bPredlozakPonuda.PonudaIspisSjedisteDrzava Then
+                    If bOpcijeTvrtka.Drzava.Length > 0 Then
+                        grad = grad & ", " & bOpcijeTvrtka.Drzava
+                    End If
+                End If
+
+                .Append(grad)
+                brojRedova += 1
+                If mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+            If bPredlozakPonuda.PonudaHeaderOIB Then
+                If bOpcijeTvrtka.OIB.Length > 0 Then
+                    .Append(bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB, UnitType.Millimeter).Width
+                    .Append(vbNewLine)
+                End If
+            End If
+
+            If bPredlozakPonuda.PonudaIspisMBTvrtke And bOpcijeTvrtka.MB.Length > 0 Then
+                .Append(bTrenutniJezik.MB & bOpcijeTvrtka.MB)
+                brojRedova += 1
+                If mjerac.MeasureString(bTrenutniJezik.MB & bOpcijeTvrtka.MB, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.MB & bOpcijeTvrtka.MB, UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+
+            If bPredlozakPonuda.PonudaHeaderIBAN And bOpcijeTvrtka.IBAN.Length > 0 Then
+                .Append(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN)
+                brojRedova += 1
+                If mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN, UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+            If bPredlozakPonuda.PonudaIspisZiroTvrtka And bOpcijeTvrtka.Ziro.Length > 0 Then
+                .Append(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro)
+                brojRedova += 1
+                If mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro, UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+            If bPredlozakPonuda.PonudaIspisBanka Then
+                If bOpcijeTvrtka.Banka.Length > 0 Then
+                    .Append(bOpcijeTvrtka.Banka)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Banka, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Banka, UnitType.Millimeter).Width
+                    .Append(vbNewLine)
+                End If
+            End If
+
+            If bPredlozakPonuda.PonudaHeaderIBAN And bOpcijeTvrtka.IBAN1.Length > 0 Then
+                .Append(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN1)
+                brojRedova += 1
+                If mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN1, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN1, UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+            If bPredlozakPonuda.PonudaIspisZiroTvrtka And bOpcijeTvrtka.Ziro1.Length > 0 Then
+                .Append(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro1)
+                brojRedova += 1
+                If mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro1, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro1, UnitType.Millimeter).Width
+                .Append(vbNewLine)
+            End If
+            If bPredlozakPonuda.PonudaIspisBanka Then
+                If bOpcijeTvrtka.Banka1.Length > 0 Then
+                    .Append(bOpcijeTvrtka.Banka1)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Banka1, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Banka1, UnitType.Millimeter).Width
+                    .Append(vbNewLine)
+                End If
+            End If
+
+            If bPredlozakPonuda.PonudaIspisKontaktTvrtka Then
+                If bOpcijeTvrtka.Kontakt.Length > 0 Then
+                    .Append(bOpcijeTvrtka.Kontakt)
+                    .Append(vbNewLine)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Kontakt, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Kontakt, UnitType.Millimeter).Width
+                End If
+            End If
+            If bPredlozakPonuda.PonudaIspisMail Then
+                If bOpcijeTvrtka.Mail.Length > 0 Then
+                    .Append(bOpcijeTvrtka.Mail)
+                    .Append(vbNewLine)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Mail, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Mail, UnitType.Millimeter).Width
+                End If
+            End If
+
+            If bPredlozakPonuda.PonudaIspisTelefon Then
+                If bOpcijeTvrtka.Telefon.Length > 0 Then
+                    .Append("Tel : " & bOpcijeTvrtka.Telefon)
+                    .Append(vbNewLine)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
+                End If
+            End If
+            If bPredlozakPonuda.PonudaIspisMobitel Then
+                If bOpcijeTvrtka.Mobitel.Length > 0 Then
+                    .Append("Mob : " & bOpcijeTvrtka.Mobitel)
+                    .Append(vbNewLine)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
+                End If
+            End If
+            If bPredlozakPonuda.PonudaIspisFax Then
+                If bOpcijeTvrtka.Fax.Length > 0 Then
+                    .Append("Fax : " & bOpcijeTvrtka.Fax)
+                    brojRedova += 1
+                    If mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
+                End If
+            End If
+        End With
+
+        sirina += mjerac.MeasureString("AA", UnitType.Millimeter).Width
+
+        Dim textHEader As String = stringHeader.ToString
+
+        If textHEader.Length = 0 Then textHEader = "  "
+        Dim headerVisina As Double = mjerac.MeasureString(textHEader, UnitType.Millimeter).Height
+        If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
+            mjerac.Font = tvrtkaFont.Clone
+            headerVisina += mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Height
+            mjerac.Font = naslovFont.Clone
+        End If
+        Select Case bPredlozakPonuda.PonudaZaglavljeTekst
+            Case 0, 1
+                pozicijaTvrtka = 0
+                pozicijaLogo = 2
+            Case 2
+                pozicijaTvrtka = 2
+                pozicijaLogo = 0
+        End Select
+        If textHEader.Length > 2 Then
+            paragraf = red.Cells(pozicijaTvrtka).AddParagraph
+            If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
+                paragraf.AddFormattedText(bOpcijeTvrtka.NazivTvrtke & vbNewLine, tvrtkaFont.Clone)
+            End If
+            paragraf.AddText(textHEader)
+            paragraf.Style = "Header"
+        End If
+        red.Cells(pozicijaTvrtka).VerticalAlignment = VerticalAlignment.Center
+        tablica.Columns(pozicijaTvrtka).Width = Unit.FromMillimeter(sirina + (sirina * 0.1))
+
+        If bPredlozakPonuda.PonudaLOGO Then
+            If textHEader.Length = 2 Then
+                Select Case bPredlozakPonuda.PonudaZaglavljeLogo
+                    Case 0
+                        pozicijaLogo = 2
+                    Case 1
+                        pozicijaLogo = 1
+                    Case 2
+                        pozicijaLogo = 0
+                End Select
+            End If
+            If System.IO.File.Exists(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoPathString)) Then
+                Dim SLIKA As MigraDoc.DocumentObjectModel.Shapes.Image = red.Cells(pozicijaLogo).AddImage(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoPathString))
+                If bPredlozakPonuda.PonudaAutoLogoSize Then
+                    SLIKA.SetValue("Height", Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoVisina))
+                    SLIKA.SetValue("Width", Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoSirina))
+
+
+                    tablica.Columns(pozicijaLogo).Width = SLIKA.Width
+                    If Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoVisina).Millimeter > headerVisina Then
+                        red.Height = Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoVisina)
+                    End If
+                Else
+                    If _AutoImageWidth = 0 Then
+                        Dim xImage As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoPathString))
+
+                        _AutoImageWidth = XUnit.FromPoint(xImage.Size.Width).Millimeter
+                        _AutoImageHeight = XUnit.FromPoint(xImage.Size.Height).Millimeter
+                    End If
+
+                    tablica.Columns(pozicijaLogo).Width = Unit.FromMillimeter(_AutoImageWidth)
+
+
+                    Select Case bPredlozakPonuda.PonudaZaglavljeLogo
+                        Case 0, 1
+                            tablica.Columns(pozicijaLogo).Format.Alignment = ParagraphAlignment.Left
+                            SLIKA.Left = Unit.FromMillimeter(0)
+                        Case 2
+                            tablica.Columns(pozicijaLogo).Format.Alignment = ParagraphAlignment.Right
+                    End Select
+
+                    If _AutoImageHeight > headerVisina Then
+                        red.Height = Unit.FromMillimeter(_AutoImageHeight)
+                    End If
+                End If
+            End If
+        End If
+        If red.Height.Millimeter < headerVisina Then
+            red.Height = Unit.FromMillimeter(headerVisina)
+        End If
+        If textHEader.Length > 2 Then
+            tablica.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (tablica.Columns(pozicijaLogo).Width.Millimeter + tablica.Columns(pozicijaTvrtka).Width.Millimeter))
+        Else
+            red.Cells(pozicijaLogo).VerticalAlignment = VerticalAlignment.Center
+            If bPredlozakPonuda.PonudaAutoLogoSize Then
+                red.Height = Unit.FromMillimeter((bPredlozakPonuda.PonudaLogoVisina * 10) + 0.2)
+            Else
+                red.Height = Unit.FromMillimeter(_AutoImageHeight + 0.2)
+            End If
+
+            Select Case bPredlozakPonuda.PonudaZaglavljeLogo
+                Case 1
+                    tablica.Columns(0).Width = Unit.FromMillimeter((sirinamargine / 2) - ((tablica.Columns(pozicijaLogo).Width.Millimeter / 2)))
+                    tablica.Columns(2).Width = Unit.FromMillimeter(sirinamargine - tablica.Columns(pozicijaLogo).Width.Millimeter - tablica.Columns(0).Width.Millimeter)
+                Case 0
+                    tablica.Columns(0).Width = Unit.FromMillimeter(0)
+                    tablica.Columns(1).Width = Unit.FromMillimeter(sirinamargine - tablica.Columns(pozicijaLogo).Width.Millimeter)
+                Case 2
+                    tablica.Columns(1).Width = Unit.FromMillimeter(0)
+                    tablica.Columns(2).Width = Unit.FromMillimeter(sirinamargine - tablica.Columns(pozicijaLogo).Width.Millimeter)
+            End Select
+        End If
+        If bPredlozakPonuda.PonudaHeaderLinijaIspod Then tablica.SetEdge(0, 0, 3, 1, Edge.Bottom, BorderStyle.Single, Unit.FromPoint(bPredlozakPonuda.PonudaHeaderLinijaIspodWidth), New Color(bPredlozakPonuda.PonudaHeaderLinijaIspodBoja.A, bPredlozakPonuda.PonudaHeaderLinijaIspodBoja.R, bPredlozakPonuda.PonudaHeaderLinijaIspodBoja.G, bPredlozakPonuda.PonudaHeaderLinijaIspodBoja.B))
+        Return red.Height.Millimeter + sekcija.Document.DefaultPageSetup.HeaderDistance.Millimeter
+    End Function
+
+    Private Function PonudaFooter(sekcija As Section, mjerac As TextMeasurement, sirinamargine As Double, PDFFontF As Font) As Double
+        Dim TL As Integer
+        Dim TLL As Integer
+        Dim TF = sekcija.Footers.Primary.AddTextFrame
+        TF.RelativeVertical = RelativeVertical.Margin
+        TF.RelativeHorizontal = RelativeHorizontal.Margin
+        TF.Top = ShapePosition.Bottom
+        TF.Left = ShapePosition.Left
+        TF.WrapFormat.Style = WrapStyle.None
+        TF.Width = Unit.FromMillimeter(sirinamargine)
+
+        mjerac.Font = PDFFontF.Clone
+        TF.MarginTop = Unit.FromCentimeter(0)
+        Dim PF As Paragraph
+        If bOpcijeLokalno.DokumentiPDFIspisBrojStranice = 1 Then
+            PF = TF.AddParagraph()
+            PF.AddText(bTrenutniJezik.Stranica & " ")
+            PF.AddPageField()
+            PF.AddText("/")
+            PF.AddSectionPagesField()
+            PF.Format.Font = PDFFontF.Clone
+        End If
+
+        Dim T = TF.AddTable
+        T.TopPadding = Unit.FromPoint(0)
+        T.BottomPadding = Unit.FromPoint(0)
+        T.RightPadding = Unit.FromPoint(0)
+        T.LeftPadding = Unit.FromPoint(0)
+        mjerac.Font = PDFFontF.Clone
+        T.Format.Font = PDFFontF.Clone
+        Dim SS As Double
+        SS = sirinamargine / 3
+        T.AddColumn(Unit.FromMillimeter(SS))
+        T.AddColumn(Unit.FromMillimeter(SS))
+        T.AddColumn(Unit.FromMillimeter(SS))
+        Dim R = T.AddRow
+        R.HeightRule = RowHeightRule.Exactly
+
+        Dim FS As String = DajFooterStringPonuda()
+        If FS.Length = 0 Then
+            FS = "  "
+        End If
+        Dim iVisinaFootera As Double
+        Dim MS = mjerac.MeasureString(FS, UnitType.Millimeter)
+        iVisinaFootera = MS.Height
+        Select Case bPredlozakPonuda.PonudaFooterAlajn
+            Case 0, 1
+                TL = 0
+                TLL = 2
+            Case 2
+                TL = 2
+                TLL = 0
+        End Select
+
+
+        If FS.Length > 2 Then
+            PF = R.Cells(TL).AddParagraph(FS)
+            Select Case bPredlozakPonuda.PonudaFooterAlajn
+                Case 0
+                    PF.Format.Alignment = ParagraphAlignment.Left
+                Case 1
+                    PF.Format.Alignment = ParagraphAlignment.Center
+                Case 2
+                    PF.Format.Alignment = ParagraphAlignment.Right
+            End Select
+
+
+        End If
+        If bPredlozakPonuda.PonudaFooterDodatniTekst.Length > 0 Then
+            MS = mjerac.MeasureString(bPredlozakPonuda.PonudaFooterDodatniTekst, UnitType.Millimeter)
+            Dim iDodatniVisinaFootera As Double
+            iDodatniVisinaFootera = MS.Height
+            iVisinaFootera = iVisinaFootera + iDodatniVisinaFootera
+            PF = R.Cells(TL).AddParagraph(bPredlozakPonuda.PonudaFooterDodatniTekst)
+            Select Case bPredlozakPonuda.PonudaFooterDodatniTekstAlajn
+                Case 0
+                    PF.Format.Alignment = ParagraphAlignment.Left
+                Case 1
+                    PF.Format.Alignment = ParagraphAlignment.Center
+                Case 2
+                    PF.Format.Alignment = ParagraphAlignment.Right
+            End Select
+        End If
+        If bPredlozakPonuda.PonudaLOGO_DOLE Then
+            If FS.Length = 2 Then
+                Select Case bPredlozakPonuda.PonudaZaglavljeLogo
+                    Case 0
+                        TLL = 2
+                    Case 1
+                        TLL = 1
+                    Case 2
+                        TLL = 0
+                End Select
+            End If
+
+            If System.IO.File.Exists(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoDolePathString)) Then
+                Dim SLI As XImage
+                Dim I = R.Cells(TLL).AddImage(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoDolePathString))
+                If bPredlozakPonuda.PonudaDoleAutoLogoSize Then
+                    I.SetValue("Height", (Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoDoleVisina)))
+                    I.SetValue("Width", (Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoDoleSirina)))
+                    T.Columns(TLL).Width = I.Width
+                    If Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoDoleVisina).Millimeter > iVisinaFootera Then
+                        R.Height = Unit.FromCentimeter(bPredlozakPonuda.PonudaLogoDoleVisina)
+                    End If
+                Else
+                    If _AutoImageWidth = 0 Then
+                        SLI = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoPathString))
+                        _AutoImageWidth = XUnit.FromPoint(SLI.Size.Width).Millimeter
+                        _AutoImageHeight = XUnit.FromPoint(SLI.Size.Height).Millimeter
+                    End If
+                    T.Columns(TLL).Width = Unit.FromMillimeter(_AutoImageWidth)
+                    Select Case bPredlozakPonuda.PonudaFooterLogo
+                        Case 0, 1
+                            T.Columns(TLL).Format.Alignment = ParagraphAlignment.Left
+                            I.Left = Unit.FromMillimeter(0)
+                        Case 2
+                            T.Columns(TLL).Format.Alignment = ParagraphAlignment.Right
+                    End Select
+                    If _AutoImageHeight > iVisinaFootera Then
+                        R.Height = Unit.FromMillimeter(_AutoImageHeight)
+                    End If
+                End If
+            Else
+                T.Columns(TLL).Width = Unit.FromMillimeter(0)
+            End If
+        Else
+            T.Columns(TLL).Width = Unit.FromMillimeter(0)
+        End If
+        T.Columns(TL).Width = Unit.FromMillimeter(sirinamargine - T.Columns(TLL).Width.Millimeter)
+        If R.Height.Millimeter < iVisinaFootera Then
+            R.Height = Unit.FromMillimeter(iVisinaFootera)
+        End If
+        If FS.Length > 2 OrElse bPredlozakPonuda.PonudaFooterDodatniTekst.Length > 0 Then
+            T.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (T.Columns(TLL).Width.Millimeter + T.Columns(TL).Width.Millimeter))
+        ElseIf bPredlozakPonuda.PonudaLOGO_DOLE Then
+            R(TLL).VerticalAlignment = VerticalAlignment.Center
+            If bPredlozakPonuda.PonudaDoleAutoLogoSize Then
+                R.Height = Unit.FromMillimeter(bPredlozakPonuda.PonudaLogoDoleVisina * 10 + 0.2)
+            Else
+                R.Height = Unit.FromMillimeter(_AutoImageHeight + 0.2)
+            End If
+            Select Case bPredlozakPonuda.PonudaFooterLogo
+                Case 1
+                    T.Columns(0).Width = Unit.FromMillimeter(sirinamargine / 2 - (T.Columns(TLL).Width.Millimeter / 2))
+                    T.Columns(2).Width = Unit.FromMillimeter(sirinamargine - T.Columns(TLL).Width.Millimeter - T.Columns(0).Width.Millimeter)
+                Case 0
+                    T.Columns(0).Width = Unit.FromMillimeter(0)
+                    T.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (T.Columns(TLL).Width.Millimeter))
+                Case 2
+                    T.Columns(1).Width = Unit.FromMillimeter(0)
+                    T.Columns(2).Width = Unit.FromMillimeter(sirinamargine - (T.Columns(TLL).Width.Millimeter))
+            End Select
+        End If
+        If bPredlozakPonuda.PonudaFooterLinijaIznad Then
+            T.SetEdge(0, 0, 3, 1, Edge.Top, BorderStyle.Single, Unit.FromPoint(bPredlozakPonuda.PonudaFooterLinijaIznadWidth), New Color(bPredlozakPonuda.PonudaFooterLinijaIznadBoja.A, bPredlozakPonuda.PonudaFooterLinijaIznadBoja.R, bPredlozakPonuda.PonudaFooterLinijaIznadBoja.G, bPredlozakPonuda.PonudaFooterLinijaIznadBoja.B))
+        End If
+        If bOpcijeLokalno.DokumentiPDFIspisBrojStranice = 1 Then
+            TF.Height = Unit.FromMillimeter(R.Height.Millimeter + mjerac.MeasureString("A", UnitType.Millimeter).Height)
+        Else
+            TF.Height = Unit.FromMillimeter(R.Height.Millimeter)
+        End If
+        Return TF.Height.Millimeter + sekcija.Document.DefaultPageSetup.FooterDistance.Millimeter
+    End Function
+
+End Class
