@@ -23,11 +23,11 @@ Partial Public Class Exporter
 
         ' An existing file for this item means the folder already exists, so the folder is only
         ' checked when there is no file.
-        If IO.File.Exists(bOpcijeLokalno.DatabaseTvrtkaDirectory + "\Slike\" + redak("ID").ToString() + ".png") = True Then
-            IO.File.Delete(bOpcijeLokalno.DatabaseTvrtkaDirectory + "\Slike\" + redak("ID").ToString() + ".png")
+        If IO.File.Exists(bOpcijeLokalno.DatabaseTvrtkaDirectory + "/Slike/" + redak("ID").ToString() + ".png") = True Then
+            IO.File.Delete(bOpcijeLokalno.DatabaseTvrtkaDirectory + "/Slike/" + redak("ID").ToString() + ".png")
         Else
-            If IO.Directory.Exists(bOpcijeLokalno.DatabaseTvrtkaDirectory + "\Slike") = False Then
-                IO.Directory.CreateDirectory(bOpcijeLokalno.DatabaseTvrtkaDirectory + "\Slike")
+            If IO.Directory.Exists(bOpcijeLokalno.DatabaseTvrtkaDirectory + "/Slike") = False Then
+                IO.Directory.CreateDirectory(bOpcijeLokalno.DatabaseTvrtkaDirectory + "/Slike")
             End If
         End If
 
@@ -70,9 +70,9 @@ Partial Public Class Exporter
         End If
 
 
-        imagex1.Save(bOpcijeLokalno.DatabaseTvrtkaDirectory + "\Slike\" + redak("ID").ToString() + ".png", Imaging.ImageFormat.Png)
+        imagex1.Save(bOpcijeLokalno.DatabaseTvrtkaDirectory + "/Slike/" + redak("ID").ToString() + ".png", Imaging.ImageFormat.Png)
 
-        Dim image = cell.AddImage(bOpcijeLokalno.DatabaseTvrtkaDirectory + "\Slike\" + redak("ID").ToString() + ".png")
+        Dim image = cell.AddImage(bOpcijeLokalno.DatabaseTvrtkaDirectory + "/Slike/" + redak("ID").ToString() + ".png")
 
         ' Mode 1 fits the longer side to the template size with the ratio locked. Mode 2 forces a
         ' square. Mode 0 keeps the saved bitmap's size.

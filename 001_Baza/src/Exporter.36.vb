@@ -204,11 +204,11 @@ Partial Public Class Exporter
         Dim odnos As Double = slik.Width / (rectSize.Width / 10)
         ' Removing the old file guarantees that Save writes a fresh picture. When no file exists,
         ' the Slike folder may be missing, so it is created.
-        If IO.File.Exists($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}\Slike\{redak("IDArtikal").ToString}.png") Then
-            IO.File.Delete($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}\Slike\{redak("IDArtikal").ToString}.png")
+        If IO.File.Exists($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}/Slike/{redak("IDArtikal").ToString}.png") Then
+            IO.File.Delete($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}/Slike/{redak("IDArtikal").ToString}.png")
         Else
-            If Not IO.Directory.Exists($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}\Slike") Then
-                IO.Directory.CreateDirectory($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}\Slike")
+            If Not IO.Directory.Exists($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}/Slike") Then
+                IO.Directory.CreateDirectory($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}/Slike")
             End If
         End If
         If bPredlozakPonuda.PonudaArtikliSlikaAutoSize = 0 Then
@@ -247,10 +247,10 @@ Partial Public Class Exporter
             'NOVI SMALL
         End If
 
-        slik.Save($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}\Slike\{redak("IDArtikal").ToString}.png", System.Drawing.Imaging.ImageFormat.Png)
+        slik.Save($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}/Slike/{redak("IDArtikal").ToString}.png", System.Drawing.Imaging.ImageFormat.Png)
         ' The cell image refers to this file by path, so the file has to stay on disk until the
         ' document is rendered. Rows with the same IDArtikal share one file.
-        Dim slikica As MigraDoc.DocumentObjectModel.Shapes.Image = cell.AddImage($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}\Slike\{redak("IDArtikal").ToString}.png")
+        Dim slikica As MigraDoc.DocumentObjectModel.Shapes.Image = cell.AddImage($"{bOpcijeLokalno.DatabaseTvrtkaDirectory}/Slike/{redak("IDArtikal").ToString}.png")
 
         ' In mode 1 the longer side is set to the template size and the aspect ratio is kept. Mode
         ' 2 forces a square and may distort the picture. Mode 0 sets no size because the bitmap is

@@ -576,25 +576,30 @@ Partial Public Class Glavna
         Return True
     End Function
 
-    ''' <summary>The products an article line of a document is made of, as "Sifra Naziv xKolicina" lines.</summary>
+    ''' <summary>
+    ''' What a product line of a document (its line ID) is made of, as "Naziv xKolicina" joined by
+    ''' commas: vrsta 3 wholesale and 4 retail invoices, 5 and 6 the delivery notes. It runs on the
+    ''' caller's connection and leaves the caller's command as it is.
+    ''' </summary>
     Public Function PrintanjeNormativSastavnica(_vrsta As Integer, _id As Integer, cmd As SQLiteCommand) As String
-        Dim tablica As String
+        Dim tablica, stupac As String
         Select Case _vrsta
-            Case 3 : tablica = "FakturaNormativ"
-            Case 4 : tablica = "FakturaMaloNormativ"
-            Case Else : tablica = "DostavnicaNormativ"
+            Case 3 : tablica = "FakturaNormativ" : stupac = "IDFakturaArtikli"
+            Case 4 : tablica = "FakturaMaloNormativ" : stupac = "IDFakturaArtikli"
+            Case 6 : tablica = "DostavnicaMaloNormativ" : stupac = "IDDostavnicaArtikli"
+            Case Else : tablica = "DostavnicaNormativ" : stupac = "IDDostavnicaArtikli"
         End Select
-        cmd.Parameters.Clear()
-        cmd.CommandText = "SELECT * FROM " & tablica & " WHERE IDStavka = @ID"
-        cmd.Parameters.AddWithValue("@ID", _id)
         Dim sb As New Text.StringBuilder
-        Using citac = cmd.ExecuteReader()
-            Do While citac.Read
-                If sb.Length > 0 Then sb.Append(", ")
-                sb.Append(citac("Naziv").ToString & " x" & FormatNumber(citac("Kolicina"), 2))
-            Loop
+        Using upit As New SQLiteCommand("SELECT IFNULL(a.Naziv, u.Naziv) AS Naziv, n.Kolicina FROM " & tablica & " n LEFT JOIN Artikli a ON n.Artikal = 1 AND a.ID = n.IDArtikal " &
+                                        "LEFT JOIN Usluge u ON n.Artikal <> 1 AND u.ID = n.IDArtikal WHERE n." & stupac & " = @ID ORDER BY n.rbr", cmd.Connection, cmd.Transaction)
+            upit.Parameters.AddWithValue("@ID", _id)
+            Using citac = upit.ExecuteReader()
+                Do While citac.Read
+                    If sb.Length > 0 Then sb.Append(", ")
+                    sb.Append(citac("Naziv").ToString & " x" & FormatNumber(citac("Kolicina"), 2))
+                Loop
+            End Using
         End Using
-        cmd.Parameters.Clear()
         Return sb.ToString
     End Function
 

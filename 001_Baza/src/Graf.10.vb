@@ -149,14 +149,14 @@ Partial Public Class Graf
         _tm.Font = NaslovFakture.Clone
         If imgGraf IsNot Nothing Then
             Dim pt As String = DajInternetCache()
-            If (Directory.Exists(pt & "\inFarkturiranje") = False) Then Directory.CreateDirectory(pt & "\inFarkturiranje")
+            If (Directory.Exists(pt & "/inFarkturiranje") = False) Then Directory.CreateDirectory(pt & "/inFarkturiranje")
 
             ' A single fixed temp path is reused and overwritten on each call. MigraDoc reads the
             ' image from this path when the document is rendered, so the file must still exist
             ' when Save or Render runs below.
-            imgGraf.Save(pt & "\inFarkturiranje\" & "tmp.png", Imaging.ImageFormat.Png)
+            imgGraf.Save(pt & "/inFarkturiranje/" & "tmp.png", Imaging.ImageFormat.Png)
 
-            Dim sourceImage As MigraDoc.DocumentObjectModel.Shapes.Image = section.AddImage(pt & "\inFarkturiranje\" & "tmp.png")
+            Dim sourceImage As MigraDoc.DocumentObjectModel.Shapes.Image = section.AddImage(pt & "/inFarkturiranje/" & "tmp.png")
             ' The chart spans the full printable width, and its height follows the image's aspect
             ' ratio.
             sourceImage.LockAspectRatio = True

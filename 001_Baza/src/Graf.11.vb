@@ -175,16 +175,16 @@ Partial Public Class Graf
         mTm.Font = fn.Clone
 
         If Not imgGraf Is Nothing Then
-            If Not IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
-                IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+            If Not IO.Directory.Exists(DajInternetCache() & "/inFarkturiranje") Then
+                IO.Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
             End If
 
             ' An existing tmp.png is overwritten by the new chart.
-            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", Drawing.Imaging.ImageFormat.Png)
+            imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", Drawing.Imaging.ImageFormat.Png)
 
             ' The image is added by path and read when the document is rendered, so tmp.png must
             ' stay in place until the renderer finishes. Every export shares this one file name.
-            Dim Slika As MigraDoc.DocumentObjectModel.Shapes.Image = s.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+            Dim Slika As MigraDoc.DocumentObjectModel.Shapes.Image = s.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
 
             With Slika
                 .LockAspectRatio = True

@@ -166,12 +166,12 @@ Partial Public Class Graf
                 ' that each export overwrites. That file must still exist when the document is
                 ' rendered below.
                 If Not imgGraf Is Nothing Then
-                    If Not IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
-                        IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+                    If Not IO.Directory.Exists(DajInternetCache() & "/inFarkturiranje") Then
+                        IO.Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
                     End If
-                    imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+                    imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", System.Drawing.Imaging.ImageFormat.Png)
 
-                    Dim _slika As MigraDoc.DocumentObjectModel.Shapes.Image = .AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+                    Dim _slika As MigraDoc.DocumentObjectModel.Shapes.Image = .AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
                     _slika.LockAspectRatio = True
 
                     ' With the aspect ratio locked, only the width is set, to match the table, and

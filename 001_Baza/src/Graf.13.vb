@@ -158,8 +158,8 @@ Partial Public Class Graf
             ' AddImage needs a file path, so the chart is saved as a PNG with a fixed name. Every
             ' export overwrites it, and it must still exist when the document is rendered further
             ' down.
-            If System.IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") = False Then System.IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
-            chart_file = DajInternetCache() & "\inFarkturiranje\tmp.png"
+            If System.IO.Directory.Exists(DajInternetCache() & "/inFarkturiranje") = False Then System.IO.Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
+            chart_file = DajInternetCache() & "/inFarkturiranje/tmp.png"
             imgGraf.Save(chart_file, System.Drawing.Imaging.ImageFormat.Png)
 
             Dim thumbnail As Shapes.Image = section.AddImage(chart_file)

@@ -194,15 +194,15 @@ Partial Public Class Graf
         'addImgZ
         If imgGraf IsNot Nothing Then
             Dim _direktorij As String = DajInternetCache()
-            If Not System.IO.Directory.Exists(_direktorij & "\inFarkturiranje") Then
-                System.IO.Directory.CreateDirectory(_direktorij & "\inFarkturiranje")
+            If Not System.IO.Directory.Exists(_direktorij & "/inFarkturiranje") Then
+                System.IO.Directory.CreateDirectory(_direktorij & "/inFarkturiranje")
             End If
             ' MigraDoc stores only the image path and reads the file during rendering, so this
             ' fixed temp file must still exist when RenderDocument or Render runs below. Each
             ' export overwrites it.
-            imgGraf.Save(_direktorij & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+            imgGraf.Save(_direktorij & "/inFarkturiranje/tmp.png", System.Drawing.Imaging.ImageFormat.Png)
 
-            Dim img As MigraDoc.DocumentObjectModel.Shapes.Image = sektija.AddImage(_direktorij & "\inFarkturiranje\tmp.png")
+            Dim img As MigraDoc.DocumentObjectModel.Shapes.Image = sektija.AddImage(_direktorij & "/inFarkturiranje/tmp.png")
             img.LockAspectRatio = True
             ' With the aspect ratio locked, only the width is set and the height follows from it.
             img.Width = Unit.FromMillimeter(_sirinaStranice)

@@ -175,13 +175,13 @@ Partial Public Class Graf
 
         '//dodati graf na vrh documenta
         If imgGraf IsNot Nothing Then
-            If Not Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
-                Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+            If Not Directory.Exists(DajInternetCache() & "/inFarkturiranje") Then
+                Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
             End If
-            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+            imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", System.Drawing.Imaging.ImageFormat.Png)
             ' MigraDoc keeps only this path, so tmp.png must stay on disk until rendering below.
             ' Every export overwrites the same file.
-            Dim img As Image = sct.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+            Dim img As Image = sct.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
 
             ' The chart spans the usable width, and its height follows from its aspect ratio.
             img.LockAspectRatio = True

@@ -145,11 +145,11 @@ Partial Public Class Graf
 		sekcija.PageSetup.TopMargin = Unit.FromMillimeter(visinaHeadera)
 		mjerenje.Font = fontNaslov.Clone()
 		If imgGraf IsNot Nothing Then
-			If Not Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
-				Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+			If Not Directory.Exists(DajInternetCache() & "/inFarkturiranje") Then
+				Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
 			End If
-			imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
-			Dim slika As MigraDoc.DocumentObjectModel.Shapes.Image = sekcija.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+			imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+			Dim slika As MigraDoc.DocumentObjectModel.Shapes.Image = sekcija.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
 			slika.LockAspectRatio = True
 			' With the aspect ratio locked, the height follows the width.
 			slika.Width = Unit.FromMillimeter(sirinaSadrzaja)

@@ -184,16 +184,16 @@ Partial Public Class Graf
 
         'graf - slika
         If imgGraf IsNot Nothing Then
-            If Directory.Exists(DajInternetCache() & "\inFarkturiranje") = False Then
-                Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+            If Directory.Exists(DajInternetCache() & "/inFarkturiranje") = False Then
+                Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
             End If
             ' Every export overwrites the same tmp.png in the cache folder. MigraDoc keeps only
             ' the path and reads the file during rendering, so it must still exist when the
             ' renderer runs below.
-            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png",
+            imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png",
                          Drawing.Imaging.ImageFormat.Png)
 
-            Dim imgFaktura As MigraDoc.DocumentObjectModel.Shapes.Image = section.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+            Dim imgFaktura As MigraDoc.DocumentObjectModel.Shapes.Image = section.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
             imgFaktura.LockAspectRatio = True
             ' With the aspect ratio locked, the height follows from this width, so the chart spans
             ' the full content width.

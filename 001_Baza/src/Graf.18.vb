@@ -201,17 +201,17 @@ Partial Public Class Graf
         measure.Font = fontNaslov.Clone
 
         If imgGraf IsNot Nothing Then
-            If Not Directory.Exists(DajInternetCache() & "\inFarkturiranje") Then
-                Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+            If Not Directory.Exists(DajInternetCache() & "/inFarkturiranje") Then
+                Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
             End If
 
             ' Every export overwrites the same tmp.png. The image is added by path, so this file
             ' must stay in place until rendering.
-            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+            imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", System.Drawing.Imaging.ImageFormat.Png)
 
             Dim imgFile As Shapes.Image
 
-            imgFile = sectionMaster.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+            imgFile = sectionMaster.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
 
             imgFile.LockAspectRatio = True
             ' With the aspect ratio locked, the chart height follows from filling the usable

@@ -164,15 +164,15 @@ Partial Public Class Graf
         measure.Font = _naslovFont.Clone()
 
         If imgGraf IsNot Nothing Then
-            If Directory.Exists(DajInternetCache() & "\inFarkturiranje") = False _
-                Then Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+            If Directory.Exists(DajInternetCache() & "/inFarkturiranje") = False _
+                Then Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
 
             ' The chart is written to one fixed file that each call overwrites.
-            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", Imaging.ImageFormat.Png)
+            imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", Imaging.ImageFormat.Png)
             ' The image is added by path, so the file has to stay in place until the document is
             ' rendered below.
             Dim _imgGraf As Shapes.Image =
-                    _section.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+                    _section.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
             ' With the aspect ratio locked, setting the width alone scales the height to match.
             _imgGraf.LockAspectRatio = True
             _imgGraf.Width = MigraDoc.DocumentObjectModel.Unit.FromMillimeter(_pgWidth)

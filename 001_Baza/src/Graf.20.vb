@@ -203,16 +203,16 @@ Partial Public Class Graf
 
             ' The chart is saved to a fixed file under the user's internet cache folder, and the
             ' folder is created on first use.
-            If Not System.IO.Directory.Exists(DajInternetCache() + "\inFarkturiranje") Then
-                System.IO.Directory.CreateDirectory(DajInternetCache() + "\inFarkturiranje")
+            If Not System.IO.Directory.Exists(DajInternetCache() + "/inFarkturiranje") Then
+                System.IO.Directory.CreateDirectory(DajInternetCache() + "/inFarkturiranje")
             End If
-            imgGraf.Save(DajInternetCache() + "\inFarkturiranje\tmp.png",
+            imgGraf.Save(DajInternetCache() + "/inFarkturiranje/tmp.png",
                                          System.Drawing.Imaging.ImageFormat.Png)
 
 
             ' MigraDoc stores only the path and reads the file when rendering. tmp.png must still
             ' exist at RenderDocument or Render below, and every export overwrites it.
-            Dim saveGraf = _Stranica.AddImage(DajInternetCache() + "\inFarkturiranje\tmp.png")
+            Dim saveGraf = _Stranica.AddImage(DajInternetCache() + "/inFarkturiranje/tmp.png")
             ' With the aspect ratio locked, the height follows the full-width setting.
             saveGraf.LockAspectRatio = True
             saveGraf.Width = Unit.FromMillimeter(sirinaPolja)

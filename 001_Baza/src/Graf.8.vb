@@ -174,12 +174,12 @@ Partial Public Class Graf
             ' is overwritten on every export. The folder is created first because Save fails on a
             ' missing directory.
             If imgGraf Is Nothing = False Then
-                If System.IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") = False Then
-                    System.IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
+                If System.IO.Directory.Exists(DajInternetCache() & "/inFarkturiranje") = False Then
+                    System.IO.Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
                 End If
-                imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", Imaging.ImageFormat.Png)
+                imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", Imaging.ImageFormat.Png)
                 Dim imageLOGO As MigraDoc.DocumentObjectModel.Shapes.Image
-                imageLOGO = oSection.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+                imageLOGO = oSection.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
                 imageLOGO.LockAspectRatio = True
                 ' The chart spans the full table width, and LockAspectRatio scales its height to
                 ' match.

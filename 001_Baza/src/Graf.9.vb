@@ -150,9 +150,9 @@ Partial Public Class Graf
         If imgGraf IsNot Nothing Then
             ' The chart is written to a PNG file because AddImage takes a path. The same file name
             ' is overwritten on every export.
-            If System.IO.Directory.Exists(DajInternetCache() & "\inFarkturiranje") = False Then System.IO.Directory.CreateDirectory(DajInternetCache() & "\inFarkturiranje")
-            imgGraf.Save(DajInternetCache() & "\inFarkturiranje\tmp.png", System.Drawing.Imaging.ImageFormat.Png)
-            Dim imgLogo As Shapes.Image = section.AddImage(DajInternetCache() & "\inFarkturiranje\tmp.png")
+            If System.IO.Directory.Exists(DajInternetCache() & "/inFarkturiranje") = False Then System.IO.Directory.CreateDirectory(DajInternetCache() & "/inFarkturiranje")
+            imgGraf.Save(DajInternetCache() & "/inFarkturiranje/tmp.png", System.Drawing.Imaging.ImageFormat.Png)
+            Dim imgLogo As Shapes.Image = section.AddImage(DajInternetCache() & "/inFarkturiranje/tmp.png")
             ' With the aspect ratio locked, setting only the width to the table width scales the
             ' height to match.
             imgLogo.LockAspectRatio = True

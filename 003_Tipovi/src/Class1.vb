@@ -38,12 +38,6 @@ Public Class Class1
         Dokument = 12
     End Enum
 
-    ''' <summary>The document system a list works in: 0 wholesale, 1 retail (the Sustav of Fakture, Otpremnice).</summary>
-    Public Enum SustavTvrtki
-        Veleprodaja = 0
-        Maloprodaja = 1
-    End Enum
-
     ''' <summary>Values as MigraDoc's Orientation (Portrait 0, Landscape 1).</summary>
     Public Enum PredlozakOrientation
         Portrait = 0

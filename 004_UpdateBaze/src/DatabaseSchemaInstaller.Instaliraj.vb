@@ -13,12 +13,13 @@ Partial Public Class DatabaseSchemaInstaller
     ''' <summary>
     ''' The languages database (ConnectionStringJezici): table Opcije holds each company's settings
     ''' (OpcijeTvrtka) as an XML string, one row per IDTvrtka; tables Jezici (the languages, Osnovni
-    ''' marks the base one) and JeziciTekst (a language's text for each caption) serve Jezici.TrenutniJezik.
+    ''' marks the base one) and JeziciTekst (a language's text for each caption) serve Jezici.TrenutniJezik; Predlosci holds the document templates (Jezici.Predlosci).
     ''' </summary>
     Public Shared ReadOnly SchemaJezici() As String = {
         "CREATE TABLE IF NOT EXISTS Opcije (IDTvrtka INTEGER PRIMARY KEY NOT NULL, OpcijeString TEXT)",
         "CREATE TABLE IF NOT EXISTS Jezici (ID INTEGER PRIMARY KEY NOT NULL, Naziv TEXT NOT NULL, Osnovni INTEGER NOT NULL DEFAULT 0)",
-        "CREATE TABLE IF NOT EXISTS JeziciTekst (IDJezik INTEGER NOT NULL, Naziv TEXT NOT NULL, Tekst TEXT, PRIMARY KEY (IDJezik, Naziv))"}
+        "CREATE TABLE IF NOT EXISTS JeziciTekst (IDJezik INTEGER NOT NULL, Naziv TEXT NOT NULL, Tekst TEXT, PRIMARY KEY (IDJezik, Naziv))",
+        "CREATE TABLE IF NOT EXISTS Predlosci (ID INTEGER PRIMARY KEY NOT NULL, Vrsta INTEGER NOT NULL, Naziv TEXT, Opcije TEXT)"}
 
     ''' <summary>
     ''' Creates the program's database when it is missing: CreateDatabase's whole script runs in one

@@ -1,0 +1,58 @@
+''' <summary>
+''' Outgoing invoices: saved by NovaFaktura, listed by Fakture, cancelled and deleted, and the
+''' numbering they rest on.
+''' </summary>
+Public Class Grupa2FaktureTests
+    Implements IDisposable
+
+    Private ReadOnly baza As New TestBaza
+    Private ReadOnly partnerID As Integer
+
+    Public Sub New()
+        partnerID = PripremiPodatke(baza)
+        ' The lists the start makes, which an invoice's deletion updates.
+        kPonude = New Ponude
+        kDostavnice = New Otpremnice(0, 0)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        kFakture = Nothing
+        kPonude = Nothing
+        kDostavnice = Nothing
+        baza.Dispose()
+    End Sub
+
+    Private Function NovaSpremljena(kolicina As Decimal) As Integer
+        Using f As New NovaFaktura(0, 1, 0)
+            f.Partner = partnerID
+            DodajUslugu(f.Tablica, kolicina)
+            Dim indexi(10) As Integer
+            Assert.True(f.SpremiFakturu(indexi))
+            Return f.IDFakture
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Racun_SeSpremaIzlistavaStornira_IBrise()
+        Dim id As Integer = NovaSpremljena(2D)
+
+        Assert.Equal(250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Fakture WHERE ID = @p0", id)))
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Broj FROM Fakture WHERE ID = @p0", id)))
+        Assert.Equal(50D, CDec(baza.Izvrsi("SELECT Iznos FROM FakturePorezi WHERE IDFaktura = @p0", id)))
+
+        Dim lista As New Fakture(0)
+        Dim red As DataRow = lista.Tablica.Select("ID = " & id.ToString).Single
+        Assert.Equal(partnerID, CInt(red("Partner")))
+
+        Dim idStorno As Integer
+        Dim indexi(10) As Integer
+        Assert.True(lista.StornoFakture(id, 1, False, True, Now, idStorno, indexi))
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT storno FROM Fakture WHERE ID = @p0", id)))
+        Assert.Equal(-250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Fakture WHERE ID = @p0", idStorno)))
+
+        Assert.True(lista.BrisiFakturu(idStorno, 0, False, indexi))
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Fakture WHERE ID = @p0", idStorno)))
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM FakturaArtikli WHERE IDFaktura = @p0", idStorno)))
+    End Sub
+
+End Class

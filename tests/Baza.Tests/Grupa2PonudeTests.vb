@@ -1,0 +1,72 @@
+''' <summary>
+''' Offers (NovaPonuda, Ponude), an invoice made from an offer, and the licence that foreign
+''' invoices and offers need.
+''' </summary>
+Public Class Grupa2PonudeTests
+    Implements IDisposable
+
+    Private ReadOnly baza As New TestBaza
+    Private ReadOnly partnerID As Integer
+
+    Public Sub New()
+        partnerID = PripremiPodatke(baza)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        kPonude = Nothing
+        baza.Dispose()
+    End Sub
+
+    Private Function SpremljenaPonuda() As Integer
+        Using p As New NovaPonuda(0, 1)
+            p.Partner = partnerID
+            DodajUslugu(p.Tablica, 2D)
+            Assert.Equal(250D, p.SveUkupno)
+            Assert.True(p.SpremiPonudu())
+            Return p.IDPonude
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Ponuda_SeSpremaOtvaraIIzlistava()
+        Dim id As Integer = SpremljenaPonuda()
+
+        Assert.Equal(250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Ponude WHERE ID = @p0", id)))
+        Using p As New NovaPonuda(0, 1, id)
+            Assert.Equal(1, p.Tablica.Rows.Count)
+            Assert.Equal(200D, p.Iznos)
+            Assert.Equal(250D, p.SveUkupno)
+            Assert.Equal(partnerID, p.Partner)
+        End Using
+        Dim lista As New Ponude
+        Assert.Equal(250D, CDec(lista.Tablica.Select("ID = " & id.ToString).Single()("Sveukupno")))
+    End Sub
+
+    <Fact>
+    Public Sub Racun_IzPonude_PamtiPonuduIStavke()
+        Dim idPonude As Integer = SpremljenaPonuda()
+
+        Using f As New NovaFaktura(0, 1, idPonude, 0, True)
+            Assert.Equal(1, f.Tablica.Rows.Count)
+            Assert.True(f.SpremiFakturu(New Integer(10) {}))
+            Assert.Equal(CLng(idPonude), CLng(baza.Izvrsi("SELECT IDPonuda FROM Fakture WHERE ID = @p0", f.IDFakture)))
+            Assert.Equal(250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Fakture WHERE ID = @p0", f.IDFakture)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub InoRacunIInoPonuda_BezLicenceSeNeSpremaju()
+        Assert.Equal(String.Empty, kGlavna.Licenca)
+        Using f As New NovaInoFaktura(0, 1, 0)
+            f.Partner = partnerID
+            Assert.False(f.SpremiFakturu(New Integer(10) {}))
+        End Using
+        Using p As New NovaInoPonuda(0, 1)
+            p.Partner = partnerID
+            Assert.False(p.SpremiPonudu())
+        End Using
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Fakture")))
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Ponude")))
+    End Sub
+
+End Class

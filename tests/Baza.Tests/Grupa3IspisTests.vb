@@ -1,0 +1,109 @@
+Imports System.IO
+
+''' <summary>
+''' Print data and their PDF/RTF exports: Printanje loads a document or a book into its tables and
+''' Exporter writes them; the files are read back.
+''' </summary>
+Public Class Grupa3IspisTests
+    Implements IDisposable
+
+    Private ReadOnly baza As New TestBaza
+
+    Public Sub New()
+        PocetniPodaci(baza)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        baza.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub Racun_UPdfIRtf_NosiBrojPartneraStavkuIZbroj()
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
+        Assert.Equal(1, ispis.Tablica.Rows.Count)
+        Assert.Equal(1, ispis.TablicaArtikli.Rows.Count)
+
+        Dim pdf As String = Path.Combine(baza.Folder, "racun.pdf")
+        Dim rtf As String = Path.Combine(baza.Folder, "racun.rtf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakture(pdf, 0, Enumi.iSustav.Veleprodaja, True, 0, False, Pisac(), ispis, False))
+            Assert.True(izvoz.ExportFakture(rtf, 1, Enumi.iSustav.Veleprodaja, True, 0, False, Pisac(), ispis, False))
+        End Using
+
+        ' The RTF writes č and the euro sign as \u escapes; the number, names and amounts stand plain.
+        For Each tekst In {PdfTekst(pdf), File.ReadAllText(rtf)}
+            Assert.Contains("UN br. 7", tekst)
+            Assert.Contains("Kupac Jedan d.o.o.", tekst)
+            Assert.Contains("Vijak M8", tekst)
+            Assert.Contains(Iznos(100D), tekst)
+            Assert.Contains(Iznos(125D), tekst)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Racun_StavkaNosiKataloskiBrojArtikla()
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
+        Assert.Equal("KAT-A-001", ispis.TablicaArtikli.Rows(0)("Kataloski"))
+    End Sub
+
+    <Fact>
+    Public Sub RacunZaExcel_NabavnaCijenaIzArtikla()
+        baza.Izvrsi("UPDATE Artikli SET NabCijena = 33 WHERE ID = 1")
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja, True)
+        Assert.Equal(33D, CDec(ispis.TablicaArtikli.Rows(0)("NabCijena")))
+        ' Printed, not for Excel, the line keeps the purchase price it was sold with.
+        ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja, False)
+        Assert.Equal(30D, CDec(ispis.TablicaArtikli.Rows(0)("NabCijena")))
+    End Sub
+
+    <Fact>
+    Public Sub KnjigaIRA_UPdf()
+        Dim ispis As New Printanje
+        ' Its fourth argument (Fifo) picks the wholesale invoices.
+        ispis.IRA(New Date(2026, 3, 1), New Date(2026, 3, 31), True, True, False, 0, String.Empty)
+        Dim pdf As String = Path.Combine(baza.Folder, "ira.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportIRA(pdf, 0, New Date(2026, 3, 1), New Date(2026, 3, 31), Enumi.iSustav.Veleprodaja, True, True, True, Pisac(), ispis, False))
+        End Using
+        ' The book's row: the partner, its OIB, the total and the 25% rate's base and tax.
+        Dim tekst As String = PdfTekst(pdf)
+        Assert.Contains("KNJIGA IZDANIH (IZLAZNIH) RA", tekst)
+        Assert.Contains("Kupac Jedan", tekst)
+        Assert.Contains("12345678901", tekst)
+        Assert.Contains(Iznos(125D), tekst)
+        Assert.Contains(Iznos(100D), tekst)
+        Assert.Contains(Iznos(25D), tekst)
+    End Sub
+
+    <Fact>
+    Public Sub PopisPartnera_UPdf()
+        Dim pdf As String = Path.Combine(baza.Folder, "partneri.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportPartneri(pdf, 0, "Naziv", Pisac()))
+        End Using
+        Assert.Contains("Kupac Jedan d.o.o.", PdfTekst(pdf))
+    End Sub
+
+    <Fact>
+    Public Sub KarticePartnera_FilterPlacenihUPodacimaIPdf()
+        UpisiRacun(baza, 2, 8, New Date(2026, 3, 11), 1, 1, 4D, 50D, placeno:=1)
+        Dim ispis As New Printanje
+        ispis.KarticePartnera({1}, New Date(2026, 3, 1), New Date(2026, 3, 31), True, FilterPlacanjeMogucnosti.Placeno, String.Empty)
+        Dim placeni = ispis.TablicaArtikli.Select("Placeno > 0")
+        Assert.Single(placeni)
+        Assert.Equal(250D, CDec(placeni(0)("Ukupno")))
+
+        Dim pdf As String = Path.Combine(baza.Folder, "kartice.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportKarticePartnera(pdf, 0, New Date(2026, 3, 1), New Date(2026, 3, 31), True, True, FilterPlacanjeMogucnosti.Placeno, Pisac(), ispis))
+        End Using
+        Dim tekst As String = PdfTekst(pdf)
+        Assert.Contains("Kupac Jedan d.o.o.", tekst)
+        Assert.Contains(Iznos(250D), tekst)
+        Assert.DoesNotContain(Iznos(125D), tekst)
+    End Sub
+
+End Class
