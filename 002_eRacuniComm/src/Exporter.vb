@@ -132,7 +132,7 @@ Public Class Exporter
 
         Catch ex As Exception
             ErrorMessage = $"Greška pri serijalizaciji računa : {ex.Message}"
-            strXML = False
+            strXML = String.Empty
         End Try
         Return strXML
     End Function
