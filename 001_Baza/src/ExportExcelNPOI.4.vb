@@ -285,7 +285,7 @@ Partial Public Class ExportExcelNPOI
             cell.CellStyle = cellStyleNaslovLijevo
 
 
-            If iBrojKolona > 3 Then
+            If iBrojKolona > 5 Then
                 arrMerge.Add(New NPOI.SS.Util.CellRangeAddress(iRed, iRed, 4, iBrojKolona - 1))
             End If
 

@@ -340,10 +340,7 @@ Partial Public Class Exporter
                 celija.AddParagraph(drArtikli(a)("Sifra").ToString)
                 s = s + 1
                 celija = NoviRed.Cells(s)
-                ' The unit cell is read from the column named by the current language's
-                ' MjernaJedinica text, so TablicaArtikli must have a column with exactly that
-                ' name.
-                celija.AddParagraph(drArtikli(a)(bTrenutniJezik.MjernaJedinica).ToString)
+                celija.AddParagraph(drArtikli(a)("Mjera").ToString)
                 s = s + 1
                 celija = NoviRed.Cells(s)
                 celija.AddParagraph(FormatNumber(drArtikli(a)("Kolicina"), 2))

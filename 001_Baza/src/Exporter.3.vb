@@ -367,9 +367,7 @@ Partial Public Class Exporter
                 _wCells += 1
                 rArtikl.Cells(_wCells).AddParagraph(nizRowsArtikli(idx).Item("Sifra").ToString)
                 _wCells += 1
-                ' The unit column is looked up by the current language's label text, so the data
-                ' column must be named exactly like that label.
-                rArtikl.Cells(_wCells).AddParagraph(nizRowsArtikli(idx).Item(bTrenutniJezik.MjernaJedinica).ToString)
+                rArtikl.Cells(_wCells).AddParagraph(nizRowsArtikli(idx).Item("Mjera").ToString)
                 _wCells += 1
                 rArtikl.Cells(_wCells).AddParagraph(FormatNumber(nizRowsArtikli(idx).Item("Kolicina"), 2))
                 _wCells += 1

@@ -354,10 +354,7 @@ Partial Public Class Exporter
                     brojac += 1
                     rowArtikl.Cells(brojac).AddParagraph(_dataSet(i).Item("Sifra").ToString)
                     brojac += 1
-                    ' The unit column is looked up by the language text
-                    ' bTrenutniJezik.MjernaJedinica. The item table must have a column with
-                    ' exactly that name.
-                    rowArtikl.Cells(brojac).AddParagraph(_dataSet(i).Item(bTrenutniJezik.MjernaJedinica).ToString)
+                    rowArtikl.Cells(brojac).AddParagraph(_dataSet(i).Item("Mjera").ToString)
                     brojac += 1
                     ' Quantities show three decimals and a thousands separator in the current
                     ' culture.

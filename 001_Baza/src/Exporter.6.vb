@@ -299,10 +299,7 @@ Partial Public Class Exporter
                 ColCounter = ColCounter + 1
                 tableNewRow.Cells(ColCounter).AddParagraph(results(j).Item("Sifra").ToString)
                 ColCounter = ColCounter + 1
-                ' The unit column is looked up by the same localized text that labels the header
-                ' cell. The data column name and bTrenutniJezik.MjernaJedinica must therefore
-                ' match.
-                tableNewRow.Cells(ColCounter).AddParagraph(results(j).Item(bTrenutniJezik.MjernaJedinica).ToString)
+                tableNewRow.Cells(ColCounter).AddParagraph(results(j).Item("Mjera").ToString)
                 ColCounter = ColCounter + 1
                 ' The quantity is shown with three decimals and group separators, while prices use
                 ' two decimals.

@@ -70,12 +70,12 @@ Partial Public Class SinkronizacijaBaze
                     TableDa = {"FakturaArtikli", "FakturaDostavnice", "FakturePlacanje", "FakturaArtikliProlazni"}
                     TableDw = {"FakturaArtikliIno", "FakturaNormativ"}
                     IDGlavniString = "IDFaktura"
-                    IDUFakture = "IDUFakture"
+                    IDUFakture = "IDFakture"
                 Case "FaktureMalo"
                     TableDa = {"FakturaArtikliMalo", "FakturaMaloDostavnice", "FaktureMaloPlacanje", "FakturaArtikliMaloProlazni"}
                     IDGlavniString = "IDFaktura"
                     TableDw = {"FakturaArtikliMaloIno", "FakturaMaloNormativ"}
-                    IDUFakture = "IDUFakture"
+                    IDUFakture = "IDFakture"
                 Case "PovratKupcima"
                     TableDa = {"PovratKupciArtikli"}
                     IDGlavniString = "IDPovrat"

@@ -55,4 +55,21 @@ Public Class Grupa2FaktureTests
         Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM FakturaArtikli WHERE IDFaktura = @p0", idStorno)))
     End Sub
 
+    <Fact>
+    Public Sub ProdajaNaRate_PrviRacunJePrvaRata()
+        Using f As New NovaFaktura(0, 1, 0)
+            f.Partner = partnerID
+            DodajUslugu(f.Tablica, 2D)
+            Dim rate As NovaProdajaRate = f.DajKlasuZaProdajuNaRate()
+            rate.BrojRata = 5
+            Assert.Equal(5, rate.TablaRate.Rows.Count)
+            f.RataBroj = 1
+            Assert.True(f.SpremiFakturu(New Integer(10) {}))
+            Assert.Equal(50D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Fakture WHERE ID = @p0", f.IDFakture)))
+        End Using
+        Assert.Equal(250D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM Rate")))
+        Assert.Equal(250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM RateOsnovni")))
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Rata FROM Rate WHERE IDDokument IS NOT NULL")))
+    End Sub
+
 End Class

@@ -50,13 +50,23 @@ Public Class Grupa2NabavaTests
     End Sub
 
     <Fact>
-    Public Sub PovratKupca_VracaRobuNaZalihu()
-        Using p As New NovaPovratKupci()
-            p.Partner = partnerID
-            DodajPovrat(p.Tablica, 3D)
+    Public Sub PovratKupca_PoRacunu_VracaRobuNaZalihu()
+        Dim idRacuna As Integer
+        Using f As New NovaFaktura(0, 1, 0)
+            f.Partner = partnerID
+            DodajArtikal(f.Tablica, 5D)
+            Assert.True(f.SpremiFakturu(New Integer(10) {}))
+            idRacuna = f.IDFakture
+        End Using
+        Assert.Equal(95D, Zaliha())
+
+        Using p As New NovaPovratKupci(partnerID, idRacuna, 0)
+            Dim red As DataRow = p.Tablica.Rows.Cast(Of DataRow).Single()
+            red("c") = 1
+            red("Kolicina") = 3D
             Assert.True(p.SpremiPovrat(New Integer(10) {}))
         End Using
-        Assert.Equal(103D, Zaliha())
+        Assert.Equal(98D, Zaliha())
     End Sub
 
     <Fact>

@@ -69,4 +69,20 @@ Public Class Grupa2PonudeTests
         Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Ponude")))
     End Sub
 
+    <Fact>
+    Public Sub AvansniRacun_PoPonudi_RasporedjujePorez()
+        Dim idPonude As Integer = SpremljenaPonuda()
+
+        Using a As New NovaAvansniRacun(idPonude)
+            Assert.Equal(250D, a.PonudaSveukupno)
+            a.NacinPlacanja = 0
+            a.Uplata = 125D
+            Assert.Equal(100D, a.UplataIznos)
+            Assert.Equal(25D, a.UplataPorez)
+            Assert.True(a.SpremiRacun())
+            Assert.Equal(125D, CDec(baza.Izvrsi("SELECT Sveukupno FROM AvansRacun WHERE ID = @p0", a.IDAvansRacun)))
+            Assert.Equal(25D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM AvansRacunPorezi WHERE IDAvans = @p0", a.IDAvansRacun)))
+        End Using
+    End Sub
+
 End Class

@@ -87,4 +87,21 @@ Public Class Grupa3ExcelTests
         Assert.Contains("Kupac Jedan d.o.o.", html)
     End Sub
 
+    <Fact>
+    Public Sub Narudzbenica_UXls()
+        baza.Izvrsi("INSERT INTO Narudzbenica (ID, IDPartner, Datum, Broj, Vrijednost) VALUES (1, 1, @p0, 2, 60)", New Date(2026, 3, 5))
+        baza.Izvrsi("INSERT INTO NarudzbenicaArtikli (IDNarudzbenica, IDArtikal, Sifra, Naziv, Kolicina, NabCijena, rbr, Mjera) VALUES (1, 1, 'A-001', 'Vijak M8', 2, 30, 1, 'KOM')")
+        Call New PredlozakNarudzbenica().UcitajOpcije("<root><Opcije/></root>", False)
+        Dim ispis As New Printanje
+        ispis.Narudzbenice({1})
+        Assert.Equal("KAT-A-001", ispis.TablicaArtikli.Rows(0)("Kataloski"))
+        Dim datoteka As String = Path.Combine(baza.Folder, "narudzba.xls")
+        Assert.True(New ExportExcelNPOI().ExcelIzvozNarudzbenica(datoteka, ispis.Tablica, ispis.TablicaArtikli))
+        Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+            Dim list = New HSSFWorkbook(f).GetSheetAt(0)
+            Dim red = (From r As NPOI.SS.UserModel.IRow In list Where r.Cells.Any(Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Vijak M8")).Single
+            Assert.Contains(red.Cells, Function(c) c.CellType = NPOI.SS.UserModel.CellType.Numeric AndAlso c.NumericCellValue = 2.0)
+        End Using
+    End Sub
+
 End Class

@@ -60,6 +60,46 @@ Public Class Grupa3IspisTests
     End Sub
 
     <Fact>
+    Public Sub Ponuda_UPdf_SaZaglavljemIPodnozjemPredloskaPonude()
+        UpisiPonudu(baza, 1, 3, New Date(2026, 3, 9), 1, 1, 2D, 50D)
+        bOpcijeTvrtka.MBS = "080000001"
+        Call New PredlozakPonuda().UcitajOpcije("<root><Opcije/></root>", False)
+        bPredlozakPonuda.PonudaFooterMBS = True
+        bPredlozakPonuda.PonudaFooterAdresa = True
+        Dim ispis As New Printanje
+        ispis.Ponude(False, True, {1})
+        Dim pdf As String = Path.Combine(baza.Folder, "ponuda.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportPonude(pdf, 0, True, 0, False, Pisac(), ispis, False))
+        End Using
+        Dim tekst As String = PdfTekst(pdf)
+        Assert.Contains("Kupac Jedan d.o.o.", tekst)
+        Assert.Contains("Vijak M8", tekst)
+        Assert.Contains(Iznos(125D), tekst)
+        ' The header names the company; the footer line its address and its registration number (MBS).
+        Assert.Contains("Moja Tvrtka d.o.o.", tekst)
+        Assert.Contains("Glavna 5", tekst)
+        Assert.Contains("MBS: 080000001", tekst)
+    End Sub
+
+    <Fact>
+    Public Sub PovratnicaKupca_UPdf_NosiJedinicuMjere()
+        baza.Izvrsi("INSERT INTO PovratKupcima (ID, Broj, Datum, Partner, storno, NabavaUkupno, ProdajaUkupno, Ukupno, Porez, Sveukupno) VALUES (1, 1, @p0, 1, 0, 30, 50, 50, 12.5, 62.5)", New Date(2026, 3, 4))
+        baza.Izvrsi("INSERT INTO PovratKupciArtikli (IDPovrat, IDArtikal, Sifra, Naziv, Kolicina, NabCijena, ProdCijena, rbr, Mjera) VALUES (1, 1, 'A-001', 'Vijak M8', 1, 30, 50, 1, 0)")
+        Dim ispis As New Printanje
+        ispis.PovratniceKupaca({1})
+        Dim pdf As String = Path.Combine(baza.Folder, "povrat.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportPovratniceKupcu(pdf, 0, Pisac(), ispis, False, False))
+        End Using
+        Dim tekst As String = PdfTekst(pdf)
+        Assert.Contains("Kupac Jedan d.o.o.", tekst)
+        Assert.Contains("Vijak M8", tekst)
+        ' The line's unit comes from the table's Mjera column, whatever the language calls it.
+        Assert.Contains("KOM", tekst)
+    End Sub
+
+    <Fact>
     Public Sub KnjigaIRA_UPdf()
         Dim ispis As New Printanje
         ' Its fourth argument (Fifo) picks the wholesale invoices.

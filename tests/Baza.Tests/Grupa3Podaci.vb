@@ -30,6 +30,16 @@ Friend Module Grupa3Podaci
         baza.Izvrsi("INSERT INTO " & t & "Porezi (IDFaktura, IDPorez, Stopa, Osnovica, Iznos) VALUES (@p0, 0, 25, @p1, @p2)", id, neto, porez)
     End Sub
 
+    ''' <summary>An offer of one goods line with 25% tax, as NovaPonuda stores it.</summary>
+    Friend Sub UpisiPonudu(ByVal baza As TestBaza, ByVal id As Integer, ByVal broj As Integer, ByVal datum As Date, ByVal partner As Integer, ByVal artikal As Integer, ByVal kolicina As Decimal, ByVal cijena As Decimal)
+        Dim neto As Decimal = kolicina * cijena
+        Dim porez As Decimal = Math.Round(neto * 0.25D, 2)
+        baza.Izvrsi("INSERT INTO Ponude (ID, Broj, Datum, Partner, Iznos, Rabat, Ukupno, Porez, Sveukupno, Odgoda, storno, Skonto, Prolazna, IspisJezik) VALUES (@p0, @p1, @p2, @p3, @p4, 0, @p4, @p5, @p6, 15, 0, 0, 0, 0)", id, broj, datum, partner, neto, porez, neto + porez)
+        baza.Izvrsi("INSERT INTO PonudaArtikli (IDPonuda, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, NabCijena, Cijena, RabatPosto, Rabat, Skonto, SkontoPosto, PorezStopa, PorezIznos, Ukupno, TBP, CijenaNabava) " &
+                    "SELECT @p0, 1, ID, 1, 0, Sifra, Naziv, @p1, @p2, @p2, 0, 0, 0, 0, 25, @p3, @p4, 0, NabCijena FROM Artikli WHERE ID = @p5", id, kolicina, cijena, porez, neto + porez, artikal)
+        baza.Izvrsi("INSERT INTO PonudePorezi (IDPonuda, IDPorez, Stopa, Osnovica, Iznos) VALUES (@p0, 0, 25, @p1, @p2)", id, neto, porez)
+    End Sub
+
     ''' <summary>
     ''' The tests' starting data: partner 1, article A-001 (purchase 30, sale 50) and wholesale
     ''' invoice 1, no. 7 of 10 March 2026, for two of them (100 + 25% tax = 125); kGlavna loaded

@@ -1,0 +1,67 @@
+''' <summary>
+''' Money besides invoices: a fund's deposits and withdrawals, the cash book's totals, and the
+''' documents offered for a bank statement line.
+''' </summary>
+Public Class Grupa2NovacTests
+    Implements IDisposable
+
+    Private ReadOnly baza As New TestBaza
+    Private ReadOnly partnerID As Integer
+
+    Public Sub New()
+        partnerID = PripremiPodatke(baza)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        kFondoviPrometi = Nothing
+        kBankeIzvodi = Nothing
+        baza.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub Fond_UplataIIsplata()
+        Dim fond As New FondoviPrometi
+        fond.SelektiraniFond = 1
+        Assert.True(fond.DodajUplatuIsplatu(Now, 100D, "Polog", True, False))
+        Assert.True(fond.DodajUplatuIsplatu(Now, 30D, "Trošak", False, False))
+
+        Assert.Equal(70D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = 1")))
+        Assert.Equal({100D, -30D}, fond.TablicaPrometi.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Iznos"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Blagajna_ZbrajaUplateIIsplateIStanje()
+        baza.Izvrsi("INSERT INTO Blagajna (ID, Naziv, DatumOtvoren, PocetnoStanje, IDValuta) VALUES (1, 'Glavna', @p0, 50, 0)", New Date(Now.Year, 1, 1))
+        baza.Izvrsi("INSERT INTO BlagajnaPrometi (IDBlagajna, Broj, Datum, Iznos, Subjekt, Vrsta) VALUES (1, 1, @p0, 200, 'Kupac', 0), (1, 1, @p0, 80, 'Dobavljač', 1)", Now)
+
+        Using b As New BlagajnickoPoslovanje
+            b.IDOdabranaBlagajna = 1
+            Assert.Equal(200D, b.UplateSUM)
+            Assert.Equal(80D, b.IsplateSUM)
+            Assert.True(b.RekapitulacijaBlagajne(1))
+        End Using
+        Assert.Equal(170D, CDec(baza.Izvrsi("SELECT Stanje FROM Blagajna WHERE ID = 1")))
+    End Sub
+
+    <Fact>
+    Public Sub IzvodBanke_NudiNeplaceneRacuneOsimVecVezanih()
+        Dim ids As New List(Of Integer)
+        For i = 1 To 2
+            Using f As New NovaFaktura(0, 1, 0)
+                f.Partner = partnerID
+                DodajUslugu(f.Tablica, i)
+                Assert.True(f.SpremiFakturu(New Integer(10) {}))
+                ids.Add(f.IDFakture)
+            End Using
+        Next
+        kBankeIzvodi = New BankaIzvodi
+        kBankeIzvodi.IgnorirajIDFakture.Add(ids(0))
+
+        Using odabir As New BankaIzvodiOdabirRacuna
+            Dim racuni As DataRow() = odabir.TablicaRacuni.Select("Vrsta = 0 AND ID > 0")
+            Assert.Equal(ids(1), CInt(racuni.Single()("ID")))
+            Assert.Equal(250D, CDec(racuni.Single()("Sveukupno")))
+        End Using
+    End Sub
+
+End Class

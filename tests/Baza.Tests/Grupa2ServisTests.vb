@@ -1,0 +1,63 @@
+''' <summary>A service intake through to its delivery note, and a work order with its products and material.</summary>
+Public Class Grupa2ServisTests
+    Implements IDisposable
+
+    Private ReadOnly baza As New TestBaza
+    Private ReadOnly partnerID As Integer
+
+    Public Sub New()
+        partnerID = PripremiPodatke(baza)
+        baza.Izvrsi("INSERT INTO ServisGrupe (ID, Naziv) VALUES (1, 'Računala')")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        baza.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ServisnaPrimka_DoOtpremnice()
+        Dim idPrimke As Integer
+        Using p As New UnosServisPrimke()
+            p.IDPartner = partnerID
+            p.Naziv = "Laptop"
+            p.OpisKvara = "Ne pali se"
+            p.Kolicina = 1D
+            p.IDGrupa = 1
+            p.IDMjera = 0
+            Assert.True(p.DodajArtikal())
+            Assert.True(p.SpremiPrimku())
+            idPrimke = p.UrediID
+        End Using
+        Assert.Equal("Laptop", baza.Izvrsi("SELECT Naziv FROM ServisPrimkeArtikli WHERE IDPrimka = @p0", idPrimke).ToString)
+
+        Dim o As New UnosServisOtpremnica(idPrimke)
+        Assert.Equal(1, o.Broj)
+        Assert.True(o.SpremiOtpremnicu())
+        Assert.Equal(CLng(partnerID), CLng(baza.Izvrsi("SELECT IDPartner FROM ServisOtpremnice WHERE ID = @p0", o.IDOtpremnica)))
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM ServisOtpremniceArtikli WHERE IDOtpremnica = @p0", o.IDOtpremnica)))
+    End Sub
+
+    <Fact>
+    Public Sub RadniNalog_SeSpremaSProizvodomIUtroskom()
+        Dim idNaloga As Integer
+        Using n As New UnosRadniNalog()
+            n.IDPartner = partnerID
+            Dim proizvod As DataRow = n.TablicaProizvodi.NewRow
+            proizvod("ID") = n.DajNoviProizvodId() : proizvod("Sifra") = "P1" : proizvod("Naziv") = "Stol"
+            proizvod("Kolicina") = 2D : proizvod("IDMjera") = 0 : proizvod("IDPorez") = 0
+            n.TablicaProizvodi.Rows.Add(proizvod)
+            Dim utrosak As DataRow = n.TablicaUtrosak.NewRow
+            utrosak("IDProizvod") = proizvod("ID") : utrosak("IDArtikal") = 9 : utrosak("Sifra") = "A9" : utrosak("Naziv") = "Vijak"
+            utrosak("Kolicina") = 8D : utrosak("Cijena") = 20D : utrosak("NabCijena") = 10D : utrosak("Artikal") = 1
+            n.TablicaUtrosak.Rows.Add(utrosak)
+            Assert.True(n.SpremiNalog())
+            idNaloga = n.IDNalog
+        End Using
+        Assert.Equal(CLng(partnerID), CLng(baza.Izvrsi("SELECT IDPartner FROM RadniNalog WHERE ID = @p0", idNaloga)))
+        Using n As New UnosRadniNalog(idNaloga, True)
+            Assert.Equal("Stol", n.TablicaProizvodi.Rows(0)("Naziv").ToString)
+            Assert.Equal(8D, CDec(n.TablicaUtrosak.Rows(0)("Kolicina")))
+        End Using
+    End Sub
+
+End Class
