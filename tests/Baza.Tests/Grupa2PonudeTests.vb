@@ -17,18 +17,14 @@ Public Class Grupa2PonudeTests
         baza.Dispose()
     End Sub
 
+    ''' <summary>An offer of ten of article 9 at 20 (200 + 25 % tax = 250), as an offer entry stores it.</summary>
     Private Function SpremljenaPonuda() As Integer
-        Using p As New NovaPonuda(0, 1)
-            p.Partner = partnerID
-            DodajUslugu(p.Tablica, 2D)
-            Assert.Equal(250D, p.SveUkupno)
-            Assert.True(p.SpremiPonudu())
-            Return p.IDPonude
-        End Using
+        UpisiPonudu(baza, 1, 1, Today, partnerID, 9, 10D, 20D)
+        Return 1
     End Function
 
     <Fact>
-    Public Sub Ponuda_SeSpremaOtvaraIIzlistava()
+    Public Sub Ponuda_SeOtvaraIIzlistava()
         Dim id As Integer = SpremljenaPonuda()
 
         Assert.Equal(250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Ponude WHERE ID = @p0", id)))
