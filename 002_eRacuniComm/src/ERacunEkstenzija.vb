@@ -2,25 +2,21 @@ Imports System.Data.SQLite
 
 ''' <summary>
 ''' One document's e-invoice extension (references, profile, invoice type code, VAT on payment),
-''' loaded on construction through Baza's ERacunDodatnoHelper.UcitajERacunDodatno: on the
-''' caller's command when one is given, else on a connection of its own to connectionString.
-''' With no saved row it keeps the model's defaults.
+''' loaded on construction through Baza's ERacunDodatnoHelper.UcitajERacunDodatno on a connection
+''' of its own to connectionString (the caller passes no command). With no saved row it keeps the
+''' model's defaults.
 ''' </summary>
 Public Class ERacunEkstenzija
     Inherits ERacunEkstenzijaModel
 
     Public Sub New(connectionString As String, vrstaDokumenta As Integer, idDokument As Integer, dbKomanda As SQLiteCommand)
         Dim model As ERacunEkstenzijaModel
-        If dbKomanda IsNot Nothing Then
-            model = UcitajERacunDodatno(dbKomanda, idDokument, vrstaDokumenta)
-        Else
-            Using db As New SQLiteConnection(connectionString)
-                db.Open()
-                Using komanda As New SQLiteCommand With {.Connection = db}
-                    model = UcitajERacunDodatno(komanda, idDokument, vrstaDokumenta)
-                End Using
+        Using db As New SQLiteConnection(connectionString)
+            db.Open()
+            Using komanda As New SQLiteCommand With {.Connection = db}
+                model = UcitajERacunDodatno(komanda, idDokument, vrstaDokumenta)
             End Using
-        End If
+        End Using
 
         ' The loaded model's values, property by property.
         For Each svojstvo In GetType(ERacunEkstenzijaModel).GetProperties()

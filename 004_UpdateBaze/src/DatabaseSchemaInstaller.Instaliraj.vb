@@ -7,9 +7,6 @@ Imports System.IO
 ''' </summary>
 Partial Public Class DatabaseSchemaInstaller
 
-    ''' <summary>The version CreateDatabase's script writes into Verzije.</summary>
-    Public Const TrenutnaVerzija As Integer = 1405
-
     ''' <summary>
     ''' The languages database (ConnectionStringJezici): table Opcije holds each company's settings
     ''' (OpcijeTvrtka) as an XML string, one row per IDTvrtka; tables Jezici (the languages, Osnovni

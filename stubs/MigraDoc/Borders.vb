@@ -37,10 +37,7 @@ Namespace MigraDoc.DocumentObjectModel
             Me.Core = core
         End Sub
 
-        Public Property Visible As Boolean
-            Get
-                Return Core.Visible
-            End Get
+        Public WriteOnly Property Visible As Boolean
             Set(value As Boolean)
                 Core.Visible = value
             End Set

@@ -46,37 +46,25 @@ Namespace MigraDoc.DocumentObjectModel
             Me.Core = core
         End Sub
 
-        Public Property Title As String
-            Get
-                Return Core.Title
-            End Get
+        Public WriteOnly Property Title As String
             Set(value As String)
                 Core.Title = value
             End Set
         End Property
 
-        Public Property Subject As String
-            Get
-                Return Core.Subject
-            End Get
+        Public WriteOnly Property Subject As String
             Set(value As String)
                 Core.Subject = value
             End Set
         End Property
 
-        Public Property Comment As String
-            Get
-                Return Core.Comment
-            End Get
+        Public WriteOnly Property Comment As String
             Set(value As String)
                 Core.Comment = value
             End Set
         End Property
 
-        Public Property Author As String
-            Get
-                Return Core.Author
-            End Get
+        Public WriteOnly Property Author As String
             Set(value As String)
                 Core.Author = value
             End Set
@@ -174,22 +162,16 @@ Namespace MigraDoc.DocumentObjectModel
             End Set
         End Property
 
-        Public Property HeaderDistance As Unit
+        Public ReadOnly Property HeaderDistance As Unit
             Get
                 Return New Unit(Core.HeaderDistance)
             End Get
-            Set(value As Unit)
-                Core.HeaderDistance = value.Core
-            End Set
         End Property
 
-        Public Property FooterDistance As Unit
+        Public ReadOnly Property FooterDistance As Unit
             Get
                 Return New Unit(Core.FooterDistance)
             End Get
-            Set(value As Unit)
-                Core.FooterDistance = value.Core
-            End Set
         End Property
     End Class
 

@@ -36,19 +36,13 @@ Namespace MigraDoc.DocumentObjectModel
             End Set
         End Property
 
-        Public Property Bold As Boolean
-            Get
-                Return Core.Bold
-            End Get
+        Public WriteOnly Property Bold As Boolean
             Set(value As Boolean)
                 Core.Bold = value
             End Set
         End Property
 
-        Public Property Italic As Boolean
-            Get
-                Return Core.Italic
-            End Get
+        Public WriteOnly Property Italic As Boolean
             Set(value As Boolean)
                 Core.Italic = value
             End Set
@@ -56,12 +50,9 @@ Namespace MigraDoc.DocumentObjectModel
 
         ' The callers copy a System.Drawing font's Underline, a Boolean (True arrives as -1): any
         ' value other than None underlines with a single line.
-        Public Property Underline As Underline
-            Get
-                Return CType(CInt(Core.Underline), Underline)
-            End Get
+        Public WriteOnly Property Underline As Underline
             Set(value As Underline)
-                Core.Underline = If(value = Underline.None, M.Underline.None, M.Underline.Single)
+                Core.Underline = If(value = DocumentObjectModel.Underline.None, M.Underline.None, M.Underline.Single)
             End Set
         End Property
 
@@ -74,10 +65,7 @@ Namespace MigraDoc.DocumentObjectModel
             End Set
         End Property
 
-        Public Property Superscript As Boolean
-            Get
-                Return Core.Superscript
-            End Get
+        Public WriteOnly Property Superscript As Boolean
             Set(value As Boolean)
                 Core.Superscript = value
             End Set

@@ -51,19 +51,13 @@ Namespace MigraDoc.DocumentObjectModel
             Core.AddSectionPagesField()
         End Sub
 
-        Public Property Format As ParagraphFormat
+        Public ReadOnly Property Format As ParagraphFormat
             Get
                 Return New ParagraphFormat(Core.Format)
             End Get
-            Set(value As ParagraphFormat)
-                Core.Format = value.Core
-            End Set
         End Property
 
-        Public Property Style As String
-            Get
-                Return Core.Style
-            End Get
+        Public WriteOnly Property Style As String
             Set(value As String)
                 Core.Style = value
             End Set
@@ -85,10 +79,7 @@ Namespace MigraDoc.DocumentObjectModel
             Core.AddTabStop(position.Core, CType(CInt(alignment), M.TabAlignment))
         End Sub
 
-        Public Property Alignment As ParagraphAlignment
-            Get
-                Return CType(CInt(Core.Alignment), ParagraphAlignment)
-            End Get
+        Public WriteOnly Property Alignment As ParagraphAlignment
             Set(value As ParagraphAlignment)
                 Core.Alignment = CType(CInt(value), M.ParagraphAlignment)
             End Set
@@ -103,73 +94,49 @@ Namespace MigraDoc.DocumentObjectModel
             End Set
         End Property
 
-        Public Property Borders As Borders
+        Public ReadOnly Property Borders As Borders
             Get
                 Return New Borders(Core.Borders)
             End Get
-            Set(value As Borders)
-                Core.Borders = value.Core
-            End Set
         End Property
 
-        Public Property SpaceBefore As Unit
-            Get
-                Return New Unit(Core.SpaceBefore)
-            End Get
+        Public WriteOnly Property SpaceBefore As Unit
             Set(value As Unit)
                 Core.SpaceBefore = value.Core
             End Set
         End Property
 
-        Public Property SpaceAfter As Unit
-            Get
-                Return New Unit(Core.SpaceAfter)
-            End Get
+        Public WriteOnly Property SpaceAfter As Unit
             Set(value As Unit)
                 Core.SpaceAfter = value.Core
             End Set
         End Property
 
-        Public Property LeftIndent As Unit
-            Get
-                Return New Unit(Core.LeftIndent)
-            End Get
+        Public WriteOnly Property LeftIndent As Unit
             Set(value As Unit)
                 Core.LeftIndent = value.Core
             End Set
         End Property
 
-        Public Property RightIndent As Unit
-            Get
-                Return New Unit(Core.RightIndent)
-            End Get
+        Public WriteOnly Property RightIndent As Unit
             Set(value As Unit)
                 Core.RightIndent = value.Core
             End Set
         End Property
 
-        Public Property KeepWithNext As Boolean
-            Get
-                Return Core.KeepWithNext
-            End Get
+        Public WriteOnly Property KeepWithNext As Boolean
             Set(value As Boolean)
                 Core.KeepWithNext = value
             End Set
         End Property
 
-        Public Property KeepTogether As Boolean
-            Get
-                Return Core.KeepTogether
-            End Get
+        Public WriteOnly Property KeepTogether As Boolean
             Set(value As Boolean)
                 Core.KeepTogether = value
             End Set
         End Property
 
-        Public Property OutlineLevel As OutlineLevel
-            Get
-                Return CType(CInt(Core.OutlineLevel), OutlineLevel)
-            End Get
+        Public WriteOnly Property OutlineLevel As OutlineLevel
             Set(value As OutlineLevel)
                 Core.OutlineLevel = CType(CInt(value), M.OutlineLevel)
             End Set
@@ -183,10 +150,7 @@ Namespace MigraDoc.DocumentObjectModel
             Me.Core = core
         End Sub
 
-        Public Property Superscript As Boolean
-            Get
-                Return Core.Superscript
-            End Get
+        Public WriteOnly Property Superscript As Boolean
             Set(value As Boolean)
                 Core.Superscript = value
             End Set

@@ -6,18 +6,13 @@ Namespace MigraDoc.Rendering
 
     Public Class PdfDocumentRenderer
         Private ReadOnly _core As MR.PdfDocumentRenderer
-        Private _document As DocumentObjectModel.Document
 
         Public Sub New(unicode As Boolean)
             _core = New MR.PdfDocumentRenderer(unicode)
         End Sub
 
-        Public Property Document As DocumentObjectModel.Document
-            Get
-                Return _document
-            End Get
+        Public WriteOnly Property Document As DocumentObjectModel.Document
             Set(value As DocumentObjectModel.Document)
-                _document = value
                 _core.Document = value.Core
             End Set
         End Property

@@ -80,8 +80,6 @@ Namespace MigraDoc.RtfRendering
                     WriteTable(rtf, DirectCast(element, MT.Table), width)
                 ElseIf TypeOf element Is MSh.TextFrame Then
                     WriteElements(rtf, DirectCast(element, MSh.TextFrame).Elements, width, inTable)
-                ElseIf TypeOf element Is M.PageBreak Then
-                    rtf.Append("\page").AppendLine()
                 End If
             Next
         End Sub
@@ -129,31 +127,13 @@ Namespace MigraDoc.RtfRendering
                 ElseIf TypeOf element Is M.Hyperlink Then
                     WriteInline(rtf, DirectCast(element, M.Hyperlink).Elements)
                 ElseIf TypeOf element Is M.Character Then
-                    WriteCharacter(rtf, DirectCast(element, M.Character))
+                    ' The program's text gives tabs and line breaks only (AddText, AddTab, AddLineBreak).
+                    rtf.Append(If(DirectCast(element, M.Character).SymbolName = M.SymbolName.Tab, "\tab ", "\line "))
                 ElseIf TypeOf element Is M.Fields.PageField Then
                     rtf.Append("{\field{\*\fldinst PAGE}{\fldrslt 1}}")
-                ElseIf TypeOf element Is M.Fields.NumPagesField Then
-                    rtf.Append("{\field{\*\fldinst NUMPAGES}{\fldrslt 1}}")
                 ElseIf TypeOf element Is M.Fields.SectionPagesField Then
                     rtf.Append("{\field{\*\fldinst SECTIONPAGES}{\fldrslt 1}}")
                 End If
-            Next
-        End Sub
-
-        Private Sub WriteCharacter(rtf As StringBuilder, character As M.Character)
-            Dim text As String
-            Select Case character.SymbolName
-                Case M.SymbolName.Tab : text = "\tab "
-                Case M.SymbolName.LineBreak : text = "\line "
-                Case M.SymbolName.ParaBreak : text = "\par "
-                Case M.SymbolName.Blank, M.SymbolName.En, M.SymbolName.Em, M.SymbolName.EmQuarter, M.SymbolName.Em4, M.SymbolName.NonBreakableBlank, M.SymbolName.HardBlank : text = " "
-                Case M.SymbolName.Euro : text = Escape(ChrW(&H20AC))
-                Case M.SymbolName.EmDash, M.SymbolName.EnDash : text = "-"
-                Case M.SymbolName.Bullet : text = Escape(ChrW(&H2022))
-                Case Else : text = If(character.Char = ChrW(0), "", Escape(character.Char))
-            End Select
-            For n = 1 To Math.Max(character.Count, 1)
-                rtf.Append(text)
             Next
         End Sub
 

@@ -21,10 +21,7 @@ Namespace MigraDoc.DocumentObjectModel.Shapes
             End Set
         End Property
 
-        Public Property Left As LeftPosition
-            Get
-                Return New LeftPosition(CoreShape.Left)
-            End Get
+        Public WriteOnly Property Left As LeftPosition
             Set(value As LeftPosition)
                 CoreShape.Left = value.Core
             End Set
@@ -48,19 +45,13 @@ Namespace MigraDoc.DocumentObjectModel.Shapes
             End Set
         End Property
 
-        Public Property RelativeVertical As RelativeVertical
-            Get
-                Return CType(CInt(CoreShape.RelativeVertical), RelativeVertical)
-            End Get
+        Public WriteOnly Property RelativeVertical As RelativeVertical
             Set(value As RelativeVertical)
                 CoreShape.RelativeVertical = CType(CInt(value), MSh.RelativeVertical)
             End Set
         End Property
 
-        Public Property RelativeHorizontal As RelativeHorizontal
-            Get
-                Return CType(CInt(CoreShape.RelativeHorizontal), RelativeHorizontal)
-            End Get
+        Public WriteOnly Property RelativeHorizontal As RelativeHorizontal
             Set(value As RelativeHorizontal)
                 CoreShape.RelativeHorizontal = CType(CInt(value), MSh.RelativeHorizontal)
             End Set
@@ -102,10 +93,7 @@ Namespace MigraDoc.DocumentObjectModel.Shapes
             Return New Tables.Table(Core.AddTable())
         End Function
 
-        Public Property MarginTop As Unit
-            Get
-                Return New Unit(Core.MarginTop)
-            End Get
+        Public WriteOnly Property MarginTop As Unit
             Set(value As Unit)
                 Core.MarginTop = value.Core
             End Set
@@ -121,10 +109,7 @@ Namespace MigraDoc.DocumentObjectModel.Shapes
             Me.Core = core
         End Sub
 
-        Public Property LockAspectRatio As Boolean
-            Get
-                Return Core.LockAspectRatio
-            End Get
+        Public WriteOnly Property LockAspectRatio As Boolean
             Set(value As Boolean)
                 Core.LockAspectRatio = value
             End Set
@@ -142,28 +127,19 @@ Namespace MigraDoc.DocumentObjectModel.Shapes
             Me.Core = core
         End Sub
 
-        Public Property Style As WrapStyle
-            Get
-                Return CType(CInt(Core.Style), WrapStyle)
-            End Get
+        Public WriteOnly Property Style As WrapStyle
             Set(value As WrapStyle)
                 Core.Style = CType(CInt(value), MSh.WrapStyle)
             End Set
         End Property
 
-        Public Property DistanceTop As Unit
-            Get
-                Return New Unit(Core.DistanceTop)
-            End Get
+        Public WriteOnly Property DistanceTop As Unit
             Set(value As Unit)
                 Core.DistanceTop = value.Core
             End Set
         End Property
 
-        Public Property DistanceBottom As Unit
-            Get
-                Return New Unit(Core.DistanceBottom)
-            End Get
+        Public WriteOnly Property DistanceBottom As Unit
             Set(value As Unit)
                 Core.DistanceBottom = value.Core
             End Set

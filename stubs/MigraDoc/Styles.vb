@@ -43,13 +43,10 @@ Namespace MigraDoc.DocumentObjectModel
             End Set
         End Property
 
-        Public Property ParagraphFormat As ParagraphFormat
+        Public ReadOnly Property ParagraphFormat As ParagraphFormat
             Get
                 Return New ParagraphFormat(Core.ParagraphFormat)
             End Get
-            Set(value As ParagraphFormat)
-                Core.ParagraphFormat = value.Core
-            End Set
         End Property
     End Class
 

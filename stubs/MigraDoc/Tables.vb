@@ -44,55 +44,37 @@ Namespace MigraDoc.DocumentObjectModel.Tables
             End Get
         End Property
 
-        Public Property Format As ParagraphFormat
+        Public ReadOnly Property Format As ParagraphFormat
             Get
                 Return New ParagraphFormat(Core.Format)
             End Get
-            Set(value As ParagraphFormat)
-                Core.Format = value.Core
-            End Set
         End Property
 
-        Public Property Style As String
-            Get
-                Return Core.Style
-            End Get
+        Public WriteOnly Property Style As String
             Set(value As String)
                 Core.Style = value
             End Set
         End Property
 
-        Public Property TopPadding As Unit
-            Get
-                Return New Unit(Core.TopPadding)
-            End Get
+        Public WriteOnly Property TopPadding As Unit
             Set(value As Unit)
                 Core.TopPadding = value.Core
             End Set
         End Property
 
-        Public Property BottomPadding As Unit
-            Get
-                Return New Unit(Core.BottomPadding)
-            End Get
+        Public WriteOnly Property BottomPadding As Unit
             Set(value As Unit)
                 Core.BottomPadding = value.Core
             End Set
         End Property
 
-        Public Property LeftPadding As Unit
-            Get
-                Return New Unit(Core.LeftPadding)
-            End Get
+        Public WriteOnly Property LeftPadding As Unit
             Set(value As Unit)
                 Core.LeftPadding = value.Core
             End Set
         End Property
 
-        Public Property RightPadding As Unit
-            Get
-                Return New Unit(Core.RightPadding)
-            End Get
+        Public WriteOnly Property RightPadding As Unit
             Set(value As Unit)
                 Core.RightPadding = value.Core
             End Set
@@ -135,13 +117,10 @@ Namespace MigraDoc.DocumentObjectModel.Tables
             End Set
         End Property
 
-        Public Property Format As ParagraphFormat
+        Public ReadOnly Property Format As ParagraphFormat
             Get
                 Return New ParagraphFormat(Core.Format)
             End Get
-            Set(value As ParagraphFormat)
-                Core.Format = value.Core
-            End Set
         End Property
     End Class
 
@@ -194,22 +173,16 @@ Namespace MigraDoc.DocumentObjectModel.Tables
             End Get
         End Property
 
-        Public Property Format As ParagraphFormat
+        Public ReadOnly Property Format As ParagraphFormat
             Get
                 Return New ParagraphFormat(Core.Format)
             End Get
-            Set(value As ParagraphFormat)
-                Core.Format = value.Core
-            End Set
         End Property
 
-        Public Property Borders As Borders
+        Public ReadOnly Property Borders As Borders
             Get
                 Return New Borders(Core.Borders)
             End Get
-            Set(value As Borders)
-                Core.Borders = value.Core
-            End Set
         End Property
 
         Public Property Height As Unit
@@ -221,28 +194,19 @@ Namespace MigraDoc.DocumentObjectModel.Tables
             End Set
         End Property
 
-        Public Property HeightRule As RowHeightRule
-            Get
-                Return CType(CInt(Core.HeightRule), RowHeightRule)
-            End Get
+        Public WriteOnly Property HeightRule As RowHeightRule
             Set(value As RowHeightRule)
                 Core.HeightRule = CType(CInt(value), MT.RowHeightRule)
             End Set
         End Property
 
-        Public Property VerticalAlignment As VerticalAlignment
-            Get
-                Return CType(CInt(Core.VerticalAlignment), VerticalAlignment)
-            End Get
+        Public WriteOnly Property VerticalAlignment As VerticalAlignment
             Set(value As VerticalAlignment)
                 Core.VerticalAlignment = CType(CInt(value), MT.VerticalAlignment)
             End Set
         End Property
 
-        Public Property KeepWith As Integer
-            Get
-                Return Core.KeepWith
-            End Get
+        Public WriteOnly Property KeepWith As Integer
             Set(value As Integer)
                 Core.KeepWith = value
             End Set
@@ -286,46 +250,31 @@ Namespace MigraDoc.DocumentObjectModel.Tables
             Return New Shapes.Image(Core.AddImage(Engine.ImageFromFile(fileName)))
         End Function
 
-        Public Property Format As ParagraphFormat
+        Public ReadOnly Property Format As ParagraphFormat
             Get
                 Return New ParagraphFormat(Core.Format)
             End Get
-            Set(value As ParagraphFormat)
-                Core.Format = value.Core
-            End Set
         End Property
 
-        Public Property Borders As Borders
+        Public ReadOnly Property Borders As Borders
             Get
                 Return New Borders(Core.Borders)
             End Get
-            Set(value As Borders)
-                Core.Borders = value.Core
-            End Set
         End Property
 
-        Public Property VerticalAlignment As VerticalAlignment
-            Get
-                Return CType(CInt(Core.VerticalAlignment), VerticalAlignment)
-            End Get
+        Public WriteOnly Property VerticalAlignment As VerticalAlignment
             Set(value As VerticalAlignment)
                 Core.VerticalAlignment = CType(CInt(value), MT.VerticalAlignment)
             End Set
         End Property
 
-        Public Property MergeRight As Integer
-            Get
-                Return Core.MergeRight
-            End Get
+        Public WriteOnly Property MergeRight As Integer
             Set(value As Integer)
                 Core.MergeRight = value
             End Set
         End Property
 
-        Public Property MergeDown As Integer
-            Get
-                Return Core.MergeDown
-            End Get
+        Public WriteOnly Property MergeDown As Integer
             Set(value As Integer)
                 Core.MergeDown = value
             End Set

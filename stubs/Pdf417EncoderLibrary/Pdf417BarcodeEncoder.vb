@@ -9,29 +9,20 @@ Imports ZXing.PDF417.Internal
 
 Namespace Pdf417EncoderLibrary
 
-    ''' <summary>How the data is compacted into codewords.</summary>
+    ''' <summary>How the data is compacted into codewords: the program asks for byte compaction.</summary>
     Public Enum EncodingControl
-        Auto
         ByteOnly
     End Enum
 
-    ''' <summary>PDF417 error correction levels 0 to 8.</summary>
+    ''' <summary>The PDF417 error correction level the program uses; the value is the level.</summary>
     Public Enum ErrorCorrectionLevel
-        Level_0
-        Level_1
-        Level_2
-        Level_3
-        Level_4
-        Level_5
-        Level_6
-        Level_7
-        Level_8
+        Level_4 = 4
     End Enum
 
     Public Class Pdf417BarcodeEncoder
 
-        Public Property EncodingControl As EncodingControl = EncodingControl.Auto
-        Public Property ErrorCorrection As ErrorCorrectionLevel = ErrorCorrectionLevel.Level_2
+        Public Property EncodingControl As EncodingControl
+        Public Property ErrorCorrection As ErrorCorrectionLevel = ErrorCorrectionLevel.Level_4
         ''' <summary>Width of the narrowest bar (one module), in pixels.</summary>
         Public Property NarrowBarWidth As Integer = 2
         ''' <summary>Height of one row, in narrow bar widths (1 to 4).</summary>
@@ -48,7 +39,7 @@ Namespace Pdf417EncoderLibrary
             If text Is Nothing Then Throw New ArgumentNullException(NameOf(text))
             Dim opcije As New PDF417EncodingOptions With {
                 .ErrorCorrection = CType(ErrorCorrection, PDF417ErrorCorrectionLevel),
-                .Compaction = If(EncodingControl = EncodingControl.ByteOnly, Compaction.BYTE, Compaction.AUTO),
+                .Compaction = Compaction.BYTE,
                 .AspectRatio = CType(Math.Min(Math.Max(RowHeight, 1), 4), PDF417AspectRatio),
                 .Dimensions = New Dimensions(DefaultDataColumns, DefaultDataColumns, 3, 90),
                 .Margin = QuietZone,

@@ -174,13 +174,9 @@ Module Program
 
     Private Function RacunOdgovor(idPoruke As String, jir As String, greske As List(Of String())) As XmlDocument
         Dim doc As New XmlDocument()
-        Dim envelope As XmlElement = doc.CreateElement("soapenv", "Envelope", SoapNs)
-        doc.AppendChild(envelope)
-        Dim body As XmlElement = doc.CreateElement("soapenv", "Body", SoapNs)
-        envelope.AppendChild(body)
         Dim odgovor As XmlElement = doc.CreateElement("tns", "RacunOdgovor", Ns)
         odgovor.SetAttribute("Id", "RacunOdgovor-" & Guid.NewGuid().ToString())
-        body.AppendChild(odgovor)
+        SoapTijelo(doc).AppendChild(odgovor)
         Dim zaglavlje As XmlElement = Dodaj(odgovor, "Zaglavlje", Nothing)
         Dodaj(zaglavlje, "IdPoruke", If(idPoruke, ""))
         Dodaj(zaglavlje, "DatumVrijeme", DateTime.Now.ToString(OblikVremena, CultureInfo.InvariantCulture))
@@ -196,14 +192,16 @@ Module Program
         Return doc
     End Function
 
-    Private Function Fault(kod As String, poruka As String) As XmlDocument
-        Dim doc As New XmlDocument()
+    Private Function SoapTijelo(doc As XmlDocument) As XmlElement
         Dim envelope As XmlElement = doc.CreateElement("soapenv", "Envelope", SoapNs)
         doc.AppendChild(envelope)
-        Dim body As XmlElement = doc.CreateElement("soapenv", "Body", SoapNs)
-        envelope.AppendChild(body)
+        Return DirectCast(envelope.AppendChild(doc.CreateElement("soapenv", "Body", SoapNs)), XmlElement)
+    End Function
+
+    Private Function Fault(kod As String, poruka As String) As XmlDocument
+        Dim doc As New XmlDocument()
         Dim f As XmlElement = doc.CreateElement("soapenv", "Fault", SoapNs)
-        body.AppendChild(f)
+        SoapTijelo(doc).AppendChild(f)
         f.AppendChild(doc.CreateElement("faultcode")).InnerText = kod
         f.AppendChild(doc.CreateElement("faultstring")).InnerText = poruka
         Return doc

@@ -33,7 +33,7 @@ Public Class DatabaseSchemaInstallerTests
         Assert.Equal(String.Empty, New DatabaseSchemaInstaller().InstalirajBazu(cs))
 
         Assert.True(IO.File.Exists(file))
-        Assert.Equal(CLng(DatabaseSchemaInstaller.TrenutnaVerzija), CLng(Scalar(cs, "SELECT MAX(Verzija) FROM Verzije")))
+        Assert.Equal(1405L, CLng(Scalar(cs, "SELECT MAX(Verzija) FROM Verzije")))
         Assert.Equal("EUR", Scalar(cs, "SELECT Sifra FROM Valute WHERE ID = 1"))
 
         ' Fixed SQL from 001_Baza (BankaIzvodiOdabirRacuna, Graf.3, Printanje.6) runs on the new schema.
