@@ -60,11 +60,6 @@ Namespace Global.ExcelExportLib
 
     Public Enum eFontFamily
         Automatic
-        Decorative
-        Modern
-        Roman
-        Script
-        Swiss
     End Enum
 
     Public Enum eDateType
@@ -266,7 +261,6 @@ Namespace Global.ExcelExportLib
             If _cellMergeAcros > 0 Then w.WriteAttributeString("MergeAcross", ss, _cellMergeAcros.ToString)
             If _cellMergeDown > 0 Then w.WriteAttributeString("MergeDown", ss, _cellMergeDown.ToString)
             If Not String.IsNullOrEmpty(HRef) Then w.WriteAttributeString("HRef", ss, HRef)
-            If Not String.IsNullOrEmpty(_cellFormula) Then w.WriteAttributeString("Formula", ss, _cellFormula)
             w.WriteStartElement("Data", ss)
             Select Case type
                 Case eCellType.Date
@@ -286,7 +280,6 @@ Namespace Global.ExcelExportLib
 
     Public Class ExcelCellStyleFont
         Public Bold As Boolean?
-        Public Italic As Boolean?
         Public Underline As Boolean?
         Public Size As Double?
         Public Color As System.Drawing.Color?
@@ -362,19 +355,9 @@ Namespace Global.ExcelExportLib
             End If
             w.WriteStartElement("Font", ss)
             If Font.Bold.HasValue Then w.WriteAttributeString("Bold", ss, If(Font.Bold.Value, "1", "0"))
-            If Font.Italic.HasValue Then w.WriteAttributeString("Italic", ss, If(Font.Italic.Value, "1", "0"))
-            If Font.Underline.HasValue AndAlso Font.Underline.Value Then w.WriteAttributeString("Underline", ss, "Single")
-            If Font.Size.HasValue Then w.WriteAttributeString("Size", ss, Font.Size.Value.ToString(Globalization.CultureInfo.InvariantCulture))
             If Font.Color.HasValue Then w.WriteAttributeString("Color", ss, Boja(Font.Color.Value))
             If Font.VerticalAlign.HasValue AndAlso Font.VerticalAlign.Value <> eFontVerticalAlign.None Then w.WriteAttributeString("VerticalAlign", ss, Font.VerticalAlign.Value.ToString)
-            If Font.FontFamily.HasValue AndAlso Font.FontFamily.Value <> eFontFamily.Automatic Then w.WriteAttributeString("Family", "urn:schemas-microsoft-com:office:excel", Font.FontFamily.Value.ToString)
             w.WriteEndElement()
-            If BacgroundColor.HasValue Then
-                w.WriteStartElement("Interior", ss)
-                w.WriteAttributeString("Color", ss, Boja(BacgroundColor.Value))
-                w.WriteAttributeString("Pattern", ss, "Solid")
-                w.WriteEndElement()
-            End If
             If Not String.IsNullOrEmpty(numberFormat) Then
                 w.WriteStartElement("NumberFormat", ss)
                 w.WriteAttributeString("Format", ss, numberFormat)

@@ -96,158 +96,43 @@ Partial Public Class Exporter
         Dim naslovFont As Font
         Dim fontV As New Font(bPredlozakPonuda.PonudaFontV.Name, bPredlozakPonuda.PonudaFontV.Size) With {.Bold = bPredlozakPonuda.PonudaFontV.Bold, .Underline = bPredlozakPonuda.PonudaFontV.Underline, .Italic = bPredlozakPonuda.PonudaFontV.Italic, .Color = New Color(bPredlozakPonuda.PonudaBojaHeader.A, bPredlozakPonuda.PonudaBojaHeader.R, bPredlozakPonuda.PonudaBojaHeader.G, bPredlozakPonuda.PonudaBojaHeader.B)}
         Dim tvrtkaFont As Font
-        Dim brojRedova As Double
         naslovFont = fontV
         Dim tvrtkaFontNaziv As New Font(bPredlozakPonuda.PonudaFontVNaziv.Name, bPredlozakPonuda.PonudaFontVNaziv.Size) With {.Bold = bPredlozakPonuda.PonudaFontVNaziv.Bold, .Underline = bPredlozakPonuda.PonudaFontVNaziv.Underline, .Italic = bPredlozakPonuda.PonudaFontVNaziv.Italic, .Color = New Color(bPredlozakPonuda.PonudaBojaHeader.A, bPredlozakPonuda.PonudaBojaHeader.R, bPredlozakPonuda.PonudaBojaHeader.G, bPredlozakPonuda.PonudaBojaHeader.B)}
         tvrtkaFont = tvrtkaFontNaziv
-        brojRedova = 0
-        With stringHeader
-            If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
-                mjerac.Font = tvrtkaFont.Clone
-                If mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Width > sirina Then
-                    sirina = mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Width
-                End If
-                mjerac.Font = naslovFont.Clone
-                If bOpcijeTvrtka.Dodatno.Length > 0 Then
-                    .Append(bOpcijeTvrtka.Dodatno)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Dodatno, UnitType.Millimeter).Width > sirina Then
-                        sirina = mjerac.MeasureString(bOpcijeTvrtka.Dodatno, UnitType.Millimeter).Width
-                    End If
-                End If
-                If bOpcijeTvrtka.Dodatno1.Length > 0 Then
-                    If .ToString.Length > 0 Then .Append(vbNewLine)
-                    .Append(bOpcijeTvrtka.Dodatno1)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Dodatno1, UnitType.Millimeter).Width > sirina Then
-                        sirina = mjerac.MeasureString(bOpcijeTvrtka.Dodatno1, UnitType.Millimeter).Width
-                    End If
-                End If
-                If .ToString.Length > 0 Then .Append(vbNewLine)
-            End If
-            If bPredlozakPonuda.PonudaIspisAdresaTvrtka Then
-                .Append(bOpcijeTvrtka.DajPunuAdresu())
-                brojRedova += 1
-                If mjerac.MeasureString(bOpcijeTvrtka.DajPunuAdresu(), UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.DajPunuAdresu(), UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-            Dim grad As String
-            If bPredlozakPonuda.PonudaIspisSjedisteTvrtka Then
-                If bOpcijeTvrtka.Posta.Length > 0 Then
-                    grad = bOpcijeTvrtka.Posta & " " & bOpcijeTvrtka.Sjediste
-                Else
-                    grad = bOpcijeTvrtka.Sjediste
-                End If
-                If bPredlozakPonuda.PonudaIspisSjedisteDrzava Then
-                    If bOpcijeTvrtka.Drzava.Length > 0 Then
-                        grad = grad & ", " & bOpcijeTvrtka.Drzava
-                    End If
-                End If
-
-                .Append(grad)
-                brojRedova += 1
-                If mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-            If bPredlozakPonuda.PonudaHeaderOIB Then
-                If bOpcijeTvrtka.OIB.Length > 0 Then
-                    .Append(bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.OIB_TEXT & bOpcijeTvrtka.OIB, UnitType.Millimeter).Width
-                    .Append(vbNewLine)
-                End If
-            End If
-
-            If bPredlozakPonuda.PonudaIspisMBTvrtke And bOpcijeTvrtka.MB.Length > 0 Then
-                .Append(bTrenutniJezik.MB & bOpcijeTvrtka.MB)
-                brojRedova += 1
-                If mjerac.MeasureString(bTrenutniJezik.MB & bOpcijeTvrtka.MB, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.MB & bOpcijeTvrtka.MB, UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-
-            If bPredlozakPonuda.PonudaHeaderIBAN And bOpcijeTvrtka.IBAN.Length > 0 Then
-                .Append(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN)
-                brojRedova += 1
-                If mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN, UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-            If bPredlozakPonuda.PonudaIspisZiroTvrtka And bOpcijeTvrtka.Ziro.Length > 0 Then
-                .Append(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro)
-                brojRedova += 1
-                If mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro, UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-            If bPredlozakPonuda.PonudaIspisBanka Then
-                If bOpcijeTvrtka.Banka.Length > 0 Then
-                    .Append(bOpcijeTvrtka.Banka)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Banka, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Banka, UnitType.Millimeter).Width
-                    .Append(vbNewLine)
-                End If
-            End If
-
-            If bPredlozakPonuda.PonudaHeaderIBAN And bOpcijeTvrtka.IBAN1.Length > 0 Then
-                .Append(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN1)
-                brojRedova += 1
-                If mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN1, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.IBAN_TEXT & bOpcijeTvrtka.IBAN1, UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-            If bPredlozakPonuda.PonudaIspisZiroTvrtka And bOpcijeTvrtka.Ziro1.Length > 0 Then
-                .Append(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro1)
-                brojRedova += 1
-                If mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro1, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bTrenutniJezik.ZiroRacun & bOpcijeTvrtka.Ziro1, UnitType.Millimeter).Width
-                .Append(vbNewLine)
-            End If
-            If bPredlozakPonuda.PonudaIspisBanka Then
-                If bOpcijeTvrtka.Banka1.Length > 0 Then
-                    .Append(bOpcijeTvrtka.Banka1)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Banka1, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Banka1, UnitType.Millimeter).Width
-                    .Append(vbNewLine)
-                End If
-            End If
-
-            If bPredlozakPonuda.PonudaIspisKontaktTvrtka Then
-                If bOpcijeTvrtka.Kontakt.Length > 0 Then
-                    .Append(bOpcijeTvrtka.Kontakt)
-                    .Append(vbNewLine)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Kontakt, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Kontakt, UnitType.Millimeter).Width
-                End If
-            End If
-            If bPredlozakPonuda.PonudaIspisMail Then
-                If bOpcijeTvrtka.Mail.Length > 0 Then
-                    .Append(bOpcijeTvrtka.Mail)
-                    .Append(vbNewLine)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Mail, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Mail, UnitType.Millimeter).Width
-                End If
-            End If
-
-            If bPredlozakPonuda.PonudaIspisTelefon Then
-                If bOpcijeTvrtka.Telefon.Length > 0 Then
-                    .Append("Tel : " & bOpcijeTvrtka.Telefon)
-                    .Append(vbNewLine)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
-                End If
-            End If
-            If bPredlozakPonuda.PonudaIspisMobitel Then
-                If bOpcijeTvrtka.Mobitel.Length > 0 Then
-                    .Append("Mob : " & bOpcijeTvrtka.Mobitel)
-                    .Append(vbNewLine)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
-                End If
-            End If
-            If bPredlozakPonuda.PonudaIspisFax Then
-                If bOpcijeTvrtka.Fax.Length > 0 Then
-                    .Append("Fax : " & bOpcijeTvrtka.Fax)
-                    brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
-                End If
-            End If
-        End With
+        ' One header line: its text (with a line break unless noviRed is False), and the widest
+        ' measured width so far; as in FakturaHeader, a line may be measured without its label.
+        Dim redak = Sub(tekst As String, mjera As String, noviRed As Boolean)
+                        stringHeader.Append(tekst)
+                        If noviRed Then stringHeader.Append(vbNewLine)
+                        If mjerac.MeasureString(mjera, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(mjera, UnitType.Millimeter).Width
+                    End Sub
+        Dim t = bOpcijeTvrtka
+        If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
+            mjerac.Font = tvrtkaFont.Clone
+            If mjerac.MeasureString(t.NazivTvrtke, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(t.NazivTvrtke, UnitType.Millimeter).Width
+            mjerac.Font = naslovFont.Clone
+            If t.Dodatno.Length > 0 Then redak(t.Dodatno, t.Dodatno, True)
+            If t.Dodatno1.Length > 0 Then redak(t.Dodatno1, t.Dodatno1, True)
+        End If
+        If bPredlozakPonuda.PonudaIspisAdresaTvrtka Then redak(t.DajPunuAdresu(), t.DajPunuAdresu(), True)
+        If bPredlozakPonuda.PonudaIspisSjedisteTvrtka Then
+            Dim grad As String = If(t.Posta.Length > 0, t.Posta & " " & t.Sjediste, t.Sjediste)
+            If bPredlozakPonuda.PonudaIspisSjedisteDrzava AndAlso t.Drzava.Length > 0 Then grad = grad & ", " & t.Drzava
+            redak(grad, t.Sjediste, True)
+        End If
+        If bPredlozakPonuda.PonudaHeaderOIB AndAlso t.OIB.Length > 0 Then redak(bTrenutniJezik.OIB_TEXT & t.OIB, bTrenutniJezik.OIB_TEXT & t.OIB, True)
+        If bPredlozakPonuda.PonudaIspisMBTvrtke And t.MB.Length > 0 Then redak(bTrenutniJezik.MB & t.MB, bTrenutniJezik.MB & t.MB, True)
+        If bPredlozakPonuda.PonudaHeaderIBAN And t.IBAN.Length > 0 Then redak(bTrenutniJezik.IBAN_TEXT & t.IBAN, bTrenutniJezik.IBAN_TEXT & t.IBAN, True)
+        If bPredlozakPonuda.PonudaIspisZiroTvrtka And t.Ziro.Length > 0 Then redak(bTrenutniJezik.ZiroRacun & t.Ziro, bTrenutniJezik.ZiroRacun & t.Ziro, True)
+        If bPredlozakPonuda.PonudaIspisBanka AndAlso t.Banka.Length > 0 Then redak(t.Banka, t.Banka, True)
+        If bPredlozakPonuda.PonudaHeaderIBAN And t.IBAN1.Length > 0 Then redak(bTrenutniJezik.IBAN_TEXT & t.IBAN1, bTrenutniJezik.IBAN_TEXT & t.IBAN1, True)
+        If bPredlozakPonuda.PonudaIspisZiroTvrtka And t.Ziro1.Length > 0 Then redak(bTrenutniJezik.ZiroRacun & t.Ziro1, bTrenutniJezik.ZiroRacun & t.Ziro1, True)
+        If bPredlozakPonuda.PonudaIspisBanka AndAlso t.Banka1.Length > 0 Then redak(t.Banka1, t.Banka1, True)
+        If bPredlozakPonuda.PonudaIspisKontaktTvrtka AndAlso t.Kontakt.Length > 0 Then redak(t.Kontakt, t.Kontakt, True)
+        If bPredlozakPonuda.PonudaIspisMail AndAlso t.Mail.Length > 0 Then redak(t.Mail, t.Mail, True)
+        If bPredlozakPonuda.PonudaIspisTelefon AndAlso t.Telefon.Length > 0 Then redak("Tel : " & t.Telefon, t.Telefon, True)
+        If bPredlozakPonuda.PonudaIspisMobitel AndAlso t.Mobitel.Length > 0 Then redak("Mob : " & t.Mobitel, t.Mobitel, True)
+        If bPredlozakPonuda.PonudaIspisFax AndAlso t.Fax.Length > 0 Then redak("Fax : " & t.Fax, t.Fax, False)
 
         sirina += mjerac.MeasureString("AA", UnitType.Millimeter).Width
 

@@ -721,9 +721,6 @@ Partial Public Class Glavna
 
 #Region "INotifyPropertyChanged, IDisposable"
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
-    Private Sub NotifyPropertyChanged(ByVal info As String)
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(info))
-    End Sub
 
     Private disposedValue As Boolean
     Protected Overridable Sub Dispose(disposing As Boolean)

@@ -24,7 +24,6 @@ End Enum
 ''' <summary>OpcijeTvrtka.PartnerIspisMBOIB: 0 prints the partner's registration number, 1 the OIB.</summary>
 Public Enum MBOIB_TYPE
     Maticni_Broj = 0
-    OIB = 1
 End Enum
 
 ''' <summary>OpcijeTvrtka.NumeriranjeRacuna: number/year, year-month-number or the custom string.</summary>
@@ -36,6 +35,5 @@ End Enum
 
 ''' <summary>Order of the name and code columns (the templates' RedosljedNazivSifra).</summary>
 Public Enum NazivSifra
-    NazivŠifra = 0
     ŠifraNaziv = 1
 End Enum

@@ -75,14 +75,10 @@ Partial Public Class NovaInoPonuda
         End Set
     End Property
 
-    Public Property IznosPrvi() As Decimal
+    Public ReadOnly Property IznosPrvi() As Decimal
         Get
             Return m_IznosPrvi
         End Get
-        Set(ByVal value As Decimal)
-            m_IznosPrvi = value
-            NotifyPropertyChanged("IznosPrvi")
-        End Set
     End Property
 
     Public Property Rabat() As Decimal
