@@ -52,10 +52,12 @@ Namespace Global.ExcelExportLib
         JustifyDistributed
     End Enum
 
+    ''' <summary>Underline (the hyperlink style of ExportExcel) is written as the font's single underline.</summary>
     Public Enum eFontVerticalAlign
         None
         Subscript
         Superscript
+        Underline
     End Enum
 
     Public Enum eFontFamily
@@ -356,7 +358,11 @@ Namespace Global.ExcelExportLib
             w.WriteStartElement("Font", ss)
             If Font.Bold.HasValue Then w.WriteAttributeString("Bold", ss, If(Font.Bold.Value, "1", "0"))
             If Font.Color.HasValue Then w.WriteAttributeString("Color", ss, Boja(Font.Color.Value))
-            If Font.VerticalAlign.HasValue AndAlso Font.VerticalAlign.Value <> eFontVerticalAlign.None Then w.WriteAttributeString("VerticalAlign", ss, Font.VerticalAlign.Value.ToString)
+            If Font.VerticalAlign.HasValue AndAlso Font.VerticalAlign.Value = eFontVerticalAlign.Underline Then
+                w.WriteAttributeString("Underline", ss, "Single")
+            ElseIf Font.VerticalAlign.HasValue AndAlso Font.VerticalAlign.Value <> eFontVerticalAlign.None Then
+                w.WriteAttributeString("VerticalAlign", ss, Font.VerticalAlign.Value.ToString)
+            End If
             w.WriteEndElement()
             If Not String.IsNullOrEmpty(numberFormat) Then
                 w.WriteStartElement("NumberFormat", ss)

@@ -86,7 +86,7 @@ Partial Public Class ExportExcel
             kstyle = ExcelCellStyle.AddCellStyle("Style_HyperLink")
             kstyle.excelStyleName = "Hyperlink"
             kstyle.Font.Color = Color.Gray
-            kstyle.Font.VerticalAlign = eFontVerticalAlign.Superscript
+            kstyle.Font.VerticalAlign = eFontVerticalAlign.Underline
             kstyle.wrapText = False
 
 

@@ -21,7 +21,7 @@ Partial Public Class ExportExcel
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Dodatni")
             style.numberFormat = String.Empty
             style.wrapText = True
-            style.vertical = 3 'eVerticalAlignment.Center
+            style.vertical = 3 'eVerticalAlignment.VerticalAlignCenter
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
             style.numberFormat = String.Empty

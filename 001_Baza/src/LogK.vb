@@ -493,8 +493,7 @@ Public Class LogK
     Private Function ProvijeriBazu() As Boolean
         Dim vratiVrijednost As Boolean
 
-        ' The log database is made here when it is missing, so it may not fail on a missing file.
-        Using conn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionStringLog.Replace("FailIfMissing=True", "FailIfMissing=False"))
+        Using conn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionStringLog)
             Dim msg As String = String.Empty
             Try
                 conn.Open()
