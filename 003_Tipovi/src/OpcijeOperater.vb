@@ -21,9 +21,9 @@ Partial Public Class OpcijeOperater
         For Each polje As Reflection.FieldInfo In GetType(OpcijeOperater).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
             If polje.FieldType Is GetType(String) AndAlso polje.GetValue(Me) Is Nothing Then polje.SetValue(Me, String.Empty)
         Next
-        ' The report fonts until config.xml sets them: every report reads their name and size.
-        _IzvjestaFontM = New Font("Arial", 8)
-        _IzvjestajFontV = New Font("Arial", 10, FontStyle.Bold)
+        ' The report fonts until config.xml sets them, UcitajFont's fallback: every report reads them.
+        _IzvjestaFontM = New Font("Tahoma", 9, FontStyle.Regular)
+        _IzvjestajFontV = New Font("Tahoma", 8, FontStyle.Regular)
         bOpcijeOperater = Me
     End Sub
 

@@ -36,7 +36,6 @@ Namespace Pdf417EncoderLibrary
 
         ''' <summary>Encodes the text (each character as one ISO-8859-1 byte) with the settings above.</summary>
         Public Sub Encode(text As String)
-            If text Is Nothing Then Throw New ArgumentNullException(NameOf(text))
             Dim opcije As New PDF417EncodingOptions With {
                 .ErrorCorrection = CType(ErrorCorrection, PDF417ErrorCorrectionLevel),
                 .Compaction = Compaction.BYTE,
@@ -52,7 +51,6 @@ Namespace Pdf417EncoderLibrary
 
         ''' <summary>The last encoded code as a black and white bitmap, NarrowBarWidth pixels a module.</summary>
         Public Function CreateBarcodeBitmap() As Bitmap
-            If _matrica Is Nothing Then Throw New InvalidOperationException("Encode must be called first.")
             Dim m As Integer = Math.Max(NarrowBarWidth, 1)
             Dim bmp As New Bitmap(_matrica.Width * m, _matrica.Height * m, PixelFormat.Format24bppRgb)
             Using g As Graphics = Graphics.FromImage(bmp)

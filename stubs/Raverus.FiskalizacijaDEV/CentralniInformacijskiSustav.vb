@@ -32,9 +32,6 @@ Namespace Raverus.FiskalizacijaDEV
         ''' answer holds errors (then in OdgovorGreska) or when no answer came (service unreachable or time out).
         ''' </summary>
         Public Function PosaljiRacun(racun As RacunType, certifikat As X509Certificate2) As XmlDocument
-            If racun Is Nothing Then Throw New ArgumentNullException(NameOf(racun))
-            If certifikat Is Nothing Then Throw New ArgumentNullException(NameOf(certifikat))
-            If String.IsNullOrEmpty(CisUrl) Then Throw New InvalidOperationException("CisUrl nije postavljen.")
             OdgovorGreska = Nothing
 
             Dim idPoruke As String = Guid.NewGuid().ToString()

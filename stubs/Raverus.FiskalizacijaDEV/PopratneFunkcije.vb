@@ -32,7 +32,6 @@ Namespace Raverus.FiskalizacijaDEV.PopratneFunkcije
         ''' and the MD5 of that signature is returned as 32 lower-case hex digits.
         ''' </summary>
         Public Shared Function ZastitniKodIzracun(certifikat As X509Certificate2, oib As String, datumVrijeme As String, brojRacuna As String, oznakaPoslovnogProstora As String, oznakaNaplatnogUredaja As String, ukupniIznos As String) As String
-            If certifikat Is Nothing Then Throw New ArgumentNullException(NameOf(certifikat))
             Dim rsa As RSA = certifikat.GetRSAPrivateKey()
             If rsa Is Nothing Then Throw New CryptographicException("Certifikat nema privatni ključ.")
             ' The code takes the time with a space where the request's form has the T.
