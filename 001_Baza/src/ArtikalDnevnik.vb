@@ -148,7 +148,7 @@ Public Class ArtikalDnevnik
                         ' a count of 50 followed by +10 and -4 gives a DONOS of 56.
                         red("Kolicina") = CDec(brojacIzvora + CDec(vrijednost))
                     Else
-                        red("Kolicina") = vrijednost
+                        red("Kolicina") = CDec(brojacIzvora + CDec(vrijednost))
                     End If
                     red("ABSKolicina") = red("Kolicina")
                     red("Broji") = 1

@@ -26,10 +26,10 @@ Public Class AutoTecajna
         Dim Rd() As DataRow = kGlavna.TablicaValute.Select("Sifra = '" & m_sifra_valute & "'")
         If Rd.Length = 1 Then
             Dim IDValuta As Integer = Rd(0).Item("ID")
-            ' The unit is read at offsets 7 to 9 and the rate at offsets 25 to 39. Both use VB
-            ' string conversion, so the decimal separator follows the current culture.
+            ' The unit is read at offsets 7 to 9 and the rate at offsets 25 to 39. The list writes
+            ' the rate with a decimal comma, so it is read as Croatian whatever the machine's culture.
             Dim jedinica As Integer = Ulaz.Substring(7, 3)
-            Dim iznos As Decimal = Ulaz.Substring(25, 15)
+            Dim iznos As Decimal = Decimal.Parse(Ulaz.Substring(25, 15), Globalization.CultureInfo.GetCultureInfo("hr-HR"))
             _Tablica.Rows.Add(IDValuta, jedinica, iznos)
         End If
     End Function
@@ -40,7 +40,7 @@ Public Class AutoTecajna
             Try
                 ' Only the first line must be exactly 21 characters long. Every later line is read
                 ' at fixed character offsets.
-                Dim kor() As String = StrTecaj.Split(Chr(13))
+                Dim kor() As String = StrTecaj.TrimEnd.Split(Chr(13))
                 If kor.Length > 1 AndAlso kor(0).Length = 21 Then
                     ' The header holds the date as day, month and year at offsets 11, 13 and 15.
                     ' The string-to-Integer conversions throw on non-digits, and New Date throws

@@ -415,6 +415,7 @@ Public Class CjeniciPoPartnerima
 
                 Next
 
+                CanSave = False
                 Return True
 
             Catch ex As Exception
@@ -426,7 +427,6 @@ Public Class CjeniciPoPartnerima
                 veza.Close()
             End Try
         End Using
-        CanSave = False
     End Function
 
 

@@ -45,7 +45,7 @@ Partial Public Class Glavna
                                    IFNULL(mail, ''),
                                    Ziro,
                                    MB,
-                                   Rabat,
+                                   IFNULL(Rabat, 0),
                                    OIB,
                                    Dodatno,
                                    IFNULL(WebAdresa, ''),

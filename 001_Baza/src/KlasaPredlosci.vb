@@ -92,6 +92,7 @@ Public Class KlasaPredlosci
 
                 If sqlCMD.ExecuteNonQuery() > 0 Then
                     BrisiRedak = True
+                    _Tablica.Rows.Remove(redak)
                 End If
 
             Catch ex As Exception

@@ -121,9 +121,9 @@ Public Class PartnerDnevnik
                 Dim DatumOd1 As Date = New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
                 Dim DatumDo1 As Date = New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
 
-                ' Only the document table is cleared here. The second result set below adds to the
-                ' attachment table as it stands.
+                ' Both tables are cleared here: the second result set below refills the attachments.
                 _Tablica.Rows.Clear()
+                _TablaPartnerPrivitci.Rows.Clear()
 
                 conn.Open()
                 ' Two statements in one command. The reader returns documents first, then

@@ -27,7 +27,7 @@ Module Pokretanje
             bOpcijeTvrtka = New OpcijeTvrtka
             bOpcijeTvrtka.UcitajOpcije()
             bOpcijeOperater = New OpcijeOperater
-            bOpcijeOperater.UcitajSetings()
+            bOpcijeOperater.IDFirme = bOpcijeLokalno.IDTvrtke
             bTrenutniJezik = New Jezici.TrenutniJezik
             bPredlosci = New Jezici.Predlosci
             bLogger.Information("Opcije tvrtke {OIB}, operatera i jezika učitane", bOpcijeTvrtka.OIB)
@@ -46,10 +46,7 @@ Module Pokretanje
                                 kGlavna.TablaPorezi.Rows.Count, kGlavna.TablicaValute.Rows.Count)
             Dim uplate As New ZiracUplate
             kBankeIzvodi = New BankaIzvodi
-            bPredlozakFaktura = New PredlozakFaktura
-            bPredlozakOtpremnica = New PredlozakOtpremnica
-            bPredlozakNarudzbenica = New PredlozakNarudzbenica
-            bPredlozakPonuda = New PredlozakPonuda
+            UcitajPredloske()
             bTecaj = New Tecaj
             bPlaner = New Planer
             bZabiljeske = New Zabiljeske
@@ -100,6 +97,24 @@ Module Pokretanje
             CType(bLogger, IDisposable).Dispose()
         End Try
     End Function
+
+    ''' <summary>
+    ''' Makes the four print templates and loads each: the one the languages database's Predlosci
+    ''' holds for its kind (0 order, 1 offer, 2 delivery note, 3 invoice), else its defaults.
+    ''' </summary>
+    Friend Sub UcitajPredloske()
+        Dim predlosci() As Object = {New PredlozakNarudzbenica, New PredlozakPonuda, New PredlozakOtpremnica, New PredlozakFaktura}
+        Using cn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionStringJezici)
+            cn.Open()
+            For vrsta As Integer = 0 To 3
+                Using cmd As New SQLite.SQLiteCommand("SELECT MIN(ID) FROM Predlosci WHERE Vrsta = @Vrsta", cn)
+                    cmd.Parameters.AddWithValue("@Vrsta", vrsta)
+                    Dim id As Object = cmd.ExecuteScalar()
+                    If IsDBNull(id) OrElse Not kGlavna.UcitajPredlozak(vrsta, CInt(id)) Then predlosci(vrsta).UcitajOpcije("<root><Opcije/></root>", False)
+                End Using
+            Next
+        End Using
+    End Sub
 
     Private Sub Zapisi(ByVal dio As String, ByVal tablica As DataTable)
         bLogger.Information("{Dio}: {Redova} redova", dio, If(tablica Is Nothing, 0, tablica.Rows.Count))

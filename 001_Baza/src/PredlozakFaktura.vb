@@ -1918,10 +1918,11 @@ Public Class PredlozakFaktura
                 End Try
             Next
             'Ako postoji HUB'
-            If RootNode.ChildNodes.Count > 1 Then
-                ' More than one child under the root is taken to mean HUB data is present.
+            If RootNode("HUB") IsNot Nothing Then
+                ' A HUB element under the root holds the HUB data, which XmlOpcije writes only
+                ' when HUB printing is on.
                 PredlozakHUB.UcitajOpcije(xmlDoc)
-                _IspisHUB = 255
+                _IspisHUB = 1
             Else
                 ' Without HUB data, HUB printing is switched off whatever an earlier load had set.
                 _IspisHUB = 0

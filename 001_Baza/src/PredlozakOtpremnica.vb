@@ -3283,7 +3283,7 @@ Public Class PredlozakOtpremnica
         RedosljedKolona.Add(New Kolona("PopustPosto", 11, OtpremnicaArtikliPopust, CellWidth * 10, bTrenutniJezik.PopustPosto))
         RedosljedKolona.Add(New Kolona("Popust", 12, OtpremnicaArtikliPopustPosto, CellWidth * 10, bTrenutniJezik.PopustIznos))
         RedosljedKolona.Add(New Kolona("PoreznaStopa", 13, OtpremnicaArtikliPoreznaStopa, CellWidth * 10, bTrenutniJezik.PorezKolona))
-        RedosljedKolona.Add(New Kolona("Iznos", 14, Not DostavnicaIspisSamoKolicina, CellWidth * 10, bTrenutniJezik.PorezKolona))
+        RedosljedKolona.Add(New Kolona("Iznos", 14, Not DostavnicaIspisSamoKolicina, CellWidth * 10, bTrenutniJezik.Iznos))
 
         ' The extra item columns start hidden and take their captions from the company options.
         RedosljedKolona.Add(New Kolona("Dodatno1", 15, False, CellWidth * 10, bOpcijeTvrtka.ArtikalDodatno1))

@@ -1727,8 +1727,8 @@ Public Class PredlozakPonuda
             ' Runs after the attribute loop and uses the whole document, not only the <Opcije>
             ' element.
             ReadRedosljedXml(doc)
-            ' A second child under the root means HUB options were saved.
-            If RootNode.ChildNodes.Count > 1 Then
+            ' A HUB element under the root holds the HUB options.
+            If RootNode("HUB") IsNot Nothing Then
                 _PredlozakHUB.UcitajOpcije(doc)
             End If
             uspjeh = True
@@ -1873,6 +1873,7 @@ Public Class PredlozakPonuda
         If IspisHUB Then
             xmlNodeOpcije = doc.CreateElement("HUB")
             _PredlozakHUB.SpremiOpcije(xmlNodeOpcije)
+            root.AppendChild(xmlNodeOpcije)
         End If
         ' The column order is written after the <Opcije> attributes, which is where
         ' ReadRedosljedXml looks for it on load.

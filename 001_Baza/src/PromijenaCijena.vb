@@ -503,9 +503,9 @@ Public Class PromijenaCijena
                     .Add("ID", GetType(Integer))
                     .Add("Naziv", GetType(String))
                 End With
-                _TablicaAktivnost.Rows.Add(New Object() {0, "Sve usluge"})
+                _TablicaAktivnost.Rows.Add(New Object() {-1, "Sve usluge"})
                 _TablicaAktivnost.Rows.Add(New Object() {1, "Aktivne usluge"})
-                _TablicaAktivnost.Rows.Add(New Object() {2, "Neaktivne usluge"})
+                _TablicaAktivnost.Rows.Add(New Object() {0, "Neaktivne usluge"})
 
         End Select
     End Function

@@ -68,7 +68,7 @@ Public Class Encoder
         strvrati = strvrati.Replace("Ž", "<ZH>")
         strvrati = strvrati.Replace("Ć", "<CH>")
         strvrati = strvrati.Replace("Š", "<SH>")
-        strvrati = strvrati.Replace("đ", "<DH>")
+        strvrati = strvrati.Replace("Đ", "<DH>")
         Return strvrati
     End Function
     Private Function EnkripcijaHr(strvrati As String) As String
@@ -81,7 +81,7 @@ Public Class Encoder
         strvrati = strvrati.Replace("<ZH>", "Ž")
         strvrati = strvrati.Replace("<CH>", "Ć")
         strvrati = strvrati.Replace("<SH>", "Š")
-        strvrati = strvrati.Replace("<DH>", "đ")
+        strvrati = strvrati.Replace("<DH>", "Đ")
         Return strvrati
     End Function
 End Class

@@ -1200,6 +1200,21 @@ CREATE TABLE IF NOT EXISTS NarudzbenicaArtikli (
     DodatniTekst   TEXT,
     rbr            INTEGER,
     Mjera          TEXT
+);-- Table: NarudzbenicaArtikliDodatno
+
+CREATE TABLE IF NOT EXISTS NarudzbenicaArtikliDodatno (
+    ID        INTEGER PRIMARY KEY
+                      NOT NULL,
+    Dodatno1  TEXT,
+    Dodatno2  TEXT,
+    Dodatno3  TEXT,
+    Dodatno4  TEXT,
+    Dodatno5  TEXT,
+    Dodatno6  TEXT,
+    Dodatno7  TEXT,
+    Dodatno8  TEXT,
+    Dodatno9  NUMERIC,
+    Dodatno10 NUMERIC
 );-- Table: NarudzbenicaPrivitci
 
 CREATE TABLE IF NOT EXISTS NarudzbenicaPrivitci (

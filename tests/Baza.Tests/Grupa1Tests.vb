@@ -89,7 +89,7 @@ Public Class Grupa1OperaterTests
             Dim operateri As New Operateri
             operateri.FormaOperaterIme = "Ana"
             operateri.FormaOperaterSifra = "ana"
-            operateri.FormaOperaterLozinka = "tajna"
+            operateri.FormaOperaterLozinka = "Đurđa-Đ1"
             operateri.FormaOperaterOIB = "11111111111"
             Assert.True(operateri.DodajOperatera())
             Dim id As Integer = CInt(operateri.ih.Select("Sifra = 'ana'")(0)("ID"))
@@ -109,10 +109,10 @@ Public Class Grupa1OperaterTests
             Assert.True(prijava.KlasaOperater.Fondovi)
             Assert.True(prijava.KlasaOperater.Planer)
             Assert.False(prijava.KlasaOperater.TecajnaLista)
-            ' The password is stored encoded and is read back with the same key.
-            Assert.NotEqual("tajna", baza.Izvrsi("SELECT Lozinka FROM Operateri WHERE ID = @p0", id).ToString)
+            ' The password is stored encoded and is read back with the same key, capital Đ as well.
+            Assert.NotEqual("Đurđa-Đ1", baza.Izvrsi("SELECT Lozinka FROM Operateri WHERE ID = @p0", id).ToString)
             Assert.Equal(-1, prijava.PromijenaLozinke("kriva", "nova"))
-            Assert.Equal(1, prijava.PromijenaLozinke("tajna", "nova"))
+            Assert.Equal(1, prijava.PromijenaLozinke("Đurđa-Đ1", "nova"))
         End Using
     End Sub
 
@@ -138,8 +138,25 @@ Public Class Grupa1PredlozakTests
             Assert.True(ucitan.ArtikliKolonaVidljiva("Naziv"))
             Assert.False(ucitan.ArtikliKolonaVidljiva("NemaTakveKolone"))
             Assert.Equal(predlozak.RedosljedKolona.Count, ucitan.RedosljedKolona.Count)
+            Assert.False(ucitan.IspisHUB)
             Assert.Equal(predlozak.KoloneFillUkupno(), ucitan.KoloneFillUkupno())
             Assert.Equal(ucitan.RedosljedKolona.Where(Function(k) k.Vidljiva AndAlso k.NazivKolone <> "RedniBroj").Count, ucitan.BrojVidljivihKolona())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UplatnicaHUBOstajeNakonUcitavanja()
+        Using baza As New TestBaza
+            Dim racun As New PredlozakFaktura With {.IspisHUB = True}
+            racun.UcitajOpcije(racun.XmlOpcije(), False)
+            Assert.True(racun.IspisHUB)
+            Assert.Contains("<HUB ", racun.XmlOpcije())
+
+            Dim ponuda As New PredlozakPonuda With {.IspisHUB = True}
+            ponuda.PredlozakHUB.OpisPlacanja = "Ponuda"
+            Dim ucitana As New PredlozakPonuda
+            ucitana.UcitajOpcije(ponuda.XmlOpcije(), False)
+            Assert.Equal("Ponuda", ucitana.PredlozakHUB.OpisPlacanja)
         End Using
     End Sub
 
@@ -232,7 +249,7 @@ End Class
 Public Class Grupa1TecajTests
 
     Private Shared Function Redak(sifra As String, broj As String, srednji As Decimal) As String
-        Dim iznos As String = srednji.ToString("0.000000", CultureInfo.CurrentCulture)
+        Dim iznos As String = srednji.ToString("0.000000", CultureInfo.GetCultureInfo("hr-HR"))
         Return vbLf & broj & sifra & "001" & iznos.PadLeft(15) & iznos.PadLeft(15) & iznos.PadLeft(15)
     End Function
 
@@ -240,7 +257,8 @@ Public Class Grupa1TecajTests
     Public Sub TecajnaListaSeCitaITecajUnosi()
         Using baza As New TestBaza
             Dim glavna As Glavna = baza.UcitajGlavnu()
-            Dim lista As String = "12300000000" & "15122022" & "00" & vbCr & Redak("USD", "840", 0.95D) & vbCr & Redak("JPY", "392", 0.0071D)
+            ' The bank writes its rates with decimal commas and ends the list with a line break.
+            Dim lista As String = "12300000000" & "15122022" & "00" & vbCr & Redak("USD", "840", 0.95D) & vbCr & Redak("JPY", "392", 0.0071D) & vbCrLf
 
             Dim autoTecaj As New AutoTecajna(lista)
             autoTecaj.ProcitajTecaj()

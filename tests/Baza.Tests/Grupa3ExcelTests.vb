@@ -91,7 +91,6 @@ Public Class Grupa3ExcelTests
     Public Sub Narudzbenica_UXls()
         baza.Izvrsi("INSERT INTO Narudzbenica (ID, IDPartner, Datum, Broj, Vrijednost) VALUES (1, 1, @p0, 2, 60)", New Date(2026, 3, 5))
         baza.Izvrsi("INSERT INTO NarudzbenicaArtikli (IDNarudzbenica, IDArtikal, Sifra, Naziv, Kolicina, NabCijena, rbr, Mjera) VALUES (1, 1, 'A-001', 'Vijak M8', 2, 30, 1, 'KOM')")
-        Call New PredlozakNarudzbenica().UcitajOpcije("<root><Opcije/></root>", False)
         Dim ispis As New Printanje
         ispis.Narudzbenice({1})
         Assert.Equal("KAT-A-001", ispis.TablicaArtikli.Rows(0)("Kataloski"))

@@ -63,7 +63,6 @@ Public Class Grupa3IspisTests
     Public Sub Ponuda_UPdf_SaZaglavljemIPodnozjemPredloskaPonude()
         UpisiPonudu(baza, 1, 3, New Date(2026, 3, 9), 1, 1, 2D, 50D)
         bOpcijeTvrtka.MBS = "080000001"
-        Call New PredlozakPonuda().UcitajOpcije("<root><Opcije/></root>", False)
         bPredlozakPonuda.PonudaFooterMBS = True
         bPredlozakPonuda.PonudaFooterAdresa = True
         Dim ispis As New Printanje
@@ -80,6 +79,23 @@ Public Class Grupa3IspisTests
         Assert.Contains("Moja Tvrtka d.o.o.", tekst)
         Assert.Contains("Glavna 5", tekst)
         Assert.Contains("MBS: 080000001", tekst)
+    End Sub
+
+    <Fact>
+    Public Sub Otpremnica_UPdf_StupacIznosNosiSvojNaslov()
+        baza.Izvrsi("INSERT INTO Dostavnice (ID, Broj, Datum, Partner, Iznos, Rabat, Ukupno, Porez, Sveukupno, storno) VALUES (1, 4, @p0, 1, 100, 0, 100, 25, 125, 0)", New Date(2026, 3, 6))
+        baza.Izvrsi("INSERT INTO DostavnicaArtikli (IDDostavnica, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, NabCijena, Cijena, RabatPosto, Rabat, PorezStopa, PorezIznos, Ukupno, TBP) " &
+                    "VALUES (1, 1, 1, 1, 0, 'A-001', 'Vijak M8', 2, 50, 50, 0, 0, 25, 25, 125, 0)")
+        Dim ispis As New Printanje
+        ispis.OtpremniceKupcu({1}, Enumi.iSustav.Veleprodaja)
+        Dim pdf As String = Path.Combine(baza.Folder, "otpremnica.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportDostavnice(pdf, 0, Enumi.iSustav.Veleprodaja, Pisac(), ispis, False))
+        End Using
+        Dim tekst As String = PdfTekst(pdf)
+        Assert.Contains("Vijak M8", tekst)
+        Assert.Contains("Iznos", tekst)
+        Assert.DoesNotContain("PDV %", tekst)
     End Sub
 
     <Fact>

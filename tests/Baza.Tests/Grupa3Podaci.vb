@@ -43,7 +43,7 @@ Friend Module Grupa3Podaci
     ''' <summary>
     ''' The tests' starting data: partner 1, article A-001 (purchase 30, sale 50) and wholesale
     ''' invoice 1, no. 7 of 10 March 2026, for two of them (100 + 25% tax = 125); kGlavna loaded
-    ''' and the invoice template's defaults loaded, as the start does.
+    ''' and the four print templates loaded by the start's own code.
     ''' </summary>
     Friend Sub PocetniPodaci(ByVal baza As TestBaza)
         bOpcijeTvrtka.NazivTvrtke = "Moja Tvrtka d.o.o."
@@ -55,7 +55,7 @@ Friend Module Grupa3Podaci
         UpisiArtikal(baza, 1, "A-001", "Vijak M8", 30D, 50D)
         UpisiRacun(baza, 1, 7, New Date(2026, 3, 10), 1, 1, 2D, 50D, nabCijena:=30D)
         baza.UcitajGlavnu()
-        Call New PredlozakFaktura().UcitajOpcije("<root><Opcije/></root>", False)
+        Pokretanje.UcitajPredloske()
     End Sub
 
     ''' <summary>The text of a PDF file, as poppler's pdftotext reads it.</summary>

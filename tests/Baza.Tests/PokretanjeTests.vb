@@ -6,10 +6,10 @@ Public Class PokretanjeTests
 
     Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "BazaStart_" & Guid.NewGuid().ToString("N"))
 
-    Private Function Postavke(ByVal bazaFolder As String) As String
+    Private Function Postavke(ByVal bazaFolder As String, Optional ByVal idTvrtke As Integer = 0) As String
         Directory.CreateDirectory(Folder)
         Dim datoteka As String = Path.Combine(Folder, "OpcijeLokalno.xml")
-        File.WriteAllText(datoteka, "<OpcijeLokalno><DatabaseDirectory>" & bazaFolder & "</DatabaseDirectory></OpcijeLokalno>")
+        File.WriteAllText(datoteka, "<OpcijeLokalno><DatabaseDirectory>" & bazaFolder & "</DatabaseDirectory><IDTvrtke>" & idTvrtke & "</IDTvrtke></OpcijeLokalno>")
         Return datoteka
     End Function
 
@@ -37,21 +37,40 @@ Public Class PokretanjeTests
     End Sub
 
     <Fact>
-    Public Sub DrugoPokretanjeOstaviBazuIUcitaSpremljenogPartnera()
+    Public Sub DrugoPokretanjeOstaviBazuIUcitaSpremljenogPartneraIPredlozak()
         Dim datoteka As String = Postavke("Podaci")
         Assert.Equal(0, Pokretanje.Main({datoteka}))
-        Using cn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
-            cn.Open()
-            Using cmd As New SQLite.SQLiteCommand("INSERT INTO Partneri (Naziv, OIB, Rabat) VALUES (@Naziv, @OIB, 0)", cn)
-                cmd.Parameters.AddWithValue("@Naziv", "Drugi start d.o.o.")
-                cmd.Parameters.AddWithValue("@OIB", "12345678903")
-                cmd.ExecuteNonQuery()
+        ' A partner saved without a discount (Rabat NULL) and an invoice template stored in the
+        ' languages database.
+        bPredlozakFaktura.NaslovFaktura = "RAČUN IZ BAZE"
+        For Each upis In {({bOpcijeLokalno.ConnectionString, "INSERT INTO Partneri (Naziv, OIB) VALUES (@p0, '12345678903')", "Drugi start d.o.o."}),
+                          ({bOpcijeLokalno.ConnectionStringJezici, "INSERT INTO Predlosci (ID, Vrsta, Naziv, Opcije) VALUES (5, 3, 'Moj', @p0)", bPredlozakFaktura.XmlOpcije()})}
+            Using cn As New SQLite.SQLiteConnection(upis(0))
+                cn.Open()
+                Using cmd As New SQLite.SQLiteCommand(upis(1), cn)
+                    cmd.Parameters.AddWithValue("@p0", upis(2))
+                    cmd.ExecuteNonQuery()
+                End Using
             End Using
-        End Using
+        Next
         SQLite.SQLiteConnection.ClearAllPools()
 
         Assert.Equal(0, Pokretanje.Main({datoteka}))
-        Assert.Single(kGlavna.TablaPartneri.Select("Naziv = 'Drugi start d.o.o.'"))
+        Assert.Equal(0D, CDec(kGlavna.TablaPartneri.Select("Naziv = 'Drugi start d.o.o.'").Single()("Rabat")))
+        Assert.Equal("RAČUN IZ BAZE", bPredlozakFaktura.NaslovFaktura)
+    End Sub
+
+    <Fact>
+    Public Sub PostavkeOperateraTvrtkeUFolderuTvrtke()
+        Dim datoteka As String = Postavke("Podaci", 2)
+        Assert.Equal(0, Pokretanje.Main({datoteka}))
+        bOpcijeOperater.PonudeCijeneMaloprodaja = True
+        bOpcijeOperater.SpremiSettings()
+        Assert.True(File.Exists(Path.Combine(Folder, "Podaci", "2", "config.xml")))
+        Assert.False(File.Exists(Path.Combine(Folder, "Podaci", "config.xml")))
+
+        Assert.Equal(0, Pokretanje.Main({datoteka}))
+        Assert.True(bOpcijeOperater.PonudeCijeneMaloprodaja)
     End Sub
 
     <Fact>
