@@ -843,7 +843,7 @@ Partial Public Class Exporter
             If _IspisPDF417 = True AndAlso bPredlozakFaktura.PDFBarcode = True Then
                 ' Built after _Naslov because the barcode carries the title with the invoice
                 ' number.
-                DajPDF417(_Row.Item("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, _Row.Item("Ukupno"), _Row.Item("Model").ToString, _Row.Item("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, _Naslov, _Row.Item("Posta").ToString & IIf(_Row.Item("Mjesto").ToString.Length > 0, " " & _Row.Item("Mjesto").ToString, "").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), _Row.Item("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", _Row.Item("Datum")), bPredlozakFaktura.PDFBarcodeNEHRBool).Save(Path.GetTempPath & _dostringJs, System.Drawing.Imaging.ImageFormat.Bmp)
+                DajPDF417(_Row.Item("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, _Row.Item("Ukupno"), _Row.Item("Model").ToString, _Row.Item("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, _Naslov, _Row.Item("Mjesto").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), _Row.Item("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", _Row.Item("Datum")), bPredlozakFaktura.PDFBarcodeNEHRBool).Save(Path.GetTempPath & _dostringJs, System.Drawing.Imaging.ImageFormat.Bmp)
 
             End If
 

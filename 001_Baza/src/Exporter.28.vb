@@ -651,7 +651,7 @@ Partial Public Class Exporter : Implements IDisposable
             Dim opTempFile As String = System.Guid.NewGuid.ToString & ".bmp"
             Dim pdfIMG As MigraDoc.DocumentObjectModel.Shapes.Image = Nothing
             If _IspisPDF417 AndAlso bPredlozakAvans.PDFBarcode Then
-                Dim pdfBitmap As System.Drawing.Image = DajPDF417(aRow("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, aRow("Ukupno"), aRow("Model").ToString, aRow("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, NazivRacuna, aRow("Posta").ToString & IIf(aRow("Mjesto").ToString.Length > 0, " " & aRow("Mjesto").ToString, "").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), aRow("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", aRow("Datum")), bPredlozakAvans.PDFBarcodeNEHR)
+                Dim pdfBitmap As System.Drawing.Image = DajPDF417(aRow("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, aRow("Ukupno"), aRow("Model").ToString, aRow("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, NazivRacuna, aRow("Mjesto").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), aRow("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", aRow("Datum")), bPredlozakAvans.PDFBarcodeNEHR)
                 pdfBitmap.Save(System.IO.Path.GetTempPath & opTempFile, System.Drawing.Imaging.ImageFormat.Bmp)
             End If
 

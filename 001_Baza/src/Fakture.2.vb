@@ -198,7 +198,7 @@ Partial Public Class Fakture
                                                     Valute ON Fakture.IDValuta = Valute.ID
                                                     LEFT OUTER JOIN
                                                     FiskalizacijaRacuni ON Fakture.ID = FiskalizacijaRacuni.IDRacun AND 
-                                                                            FiskalizacijaRacuni.VrstaRacun = 1
+                                                                            FiskalizacijaRacuni.VrstaRacun = " & _Sustav.ToString & "
                                                     LEFT JOIN
                                                     ArtikliCTE ON Fakture.ID = ArtikliCTE.IDFaktura
                                                     LEFT JOIN

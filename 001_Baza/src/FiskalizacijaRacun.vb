@@ -238,10 +238,6 @@ Public Class FiskalizacijaRacun
 
         Dim success As Boolean
 
-        ' A demo certificate selects the test endpoint below, and any other certificate selects
-        ' the production endpoint.
-        Dim DEMO_CERTIFIKAT_SERIAL As Boolean = kFiskalizacija.JeCertifikatDemo()
-
         MojBrojRacunaType.BrOznRac = BrojRacun.ToString
         ' The device and business unit marks depend on VrstaRacun, so different receipt types can
         ' carry different marks.
@@ -260,6 +256,10 @@ Public Class FiskalizacijaRacun
         MojRacunType.OznSlijed = MojOznakaSlijednostiType
 
         Try
+
+            ' A demo certificate selects the test endpoint below, and any other certificate selects
+            ' the production endpoint.
+            Dim DEMO_CERTIFIKAT_SERIAL As Boolean = kFiskalizacija.JeCertifikatDemo()
 
             ' The security code is computed from the formatted date/time and the receipt number
             ' parts, so those must be assigned above first. IznosUkupno is never set in this class

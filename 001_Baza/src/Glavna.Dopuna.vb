@@ -618,11 +618,11 @@ Partial Public Class Glavna
         Return DajImeParentFond(CInt(r(0)("IDFondParent")), _naziv)
     End Function
 
-    ''' <summary>An invoice's number as printed (DajBrojRacuna of Module1), or its fiscal number where it was fiscalized.</summary>
+    ''' <summary>A document's number as printed (DajBrojRacuna of Module1): an invoice (_Sustav 0, retail 1) or a delivery note (2, retail 3).</summary>
     Public Function DajBrojRacuna(_id_racun As Integer, _Sustav As Integer) As String
         Using db As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             db.Open()
-            Using cmd As New SQLiteCommand("SELECT Broj, Datum, BrojDodatno FROM " & If(_Sustav = 1, "FaktureMalo", "Fakture") & " WHERE ID = @ID", db)
+            Using cmd As New SQLiteCommand("SELECT Broj, Datum, BrojDodatno FROM " & If(_Sustav < 2, "Fakture", "Dostavnice") & If(_Sustav Mod 2 = 1, "Malo", "") & " WHERE ID = @ID", db)
                 cmd.Parameters.AddWithValue("@ID", _id_racun)
                 Using citac = cmd.ExecuteReader()
                     If Not citac.Read Then Return String.Empty

@@ -1187,7 +1187,7 @@ Public Class NovaAvansniRacun
                     Me._Placeno = 0 'prvi put nema ukupno
                 End Try
 
-                Me.Uplata = Me._PonudaSveukupno - Me._Placeno
+                If Me.Uredi = 0 Then Me.Uplata = Me._PonudaSveukupno - Me._Placeno
 
                 If Me._PonudaJeProlazna = True Then
                     Komanda1.CommandText = "SELECT TBP, PorezStopa,  SUM(Ukupno) AS Iznos FROM PonudaArtikliProlazni WHERE IDPonuda = @ID GROUP BY TBP, PorezStopa ORDER BY PorezStopa DESC"

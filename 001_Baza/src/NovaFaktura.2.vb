@@ -72,7 +72,7 @@ Partial Public Class NovaFaktura
                     "WHEN 2 THEN (SELECT IDMjera FROM NormativPravi WHERE ID = IDArtikal) " &
                     "END, TBP, PorezPosto, " &
                     "CijenaNabava, NabCijena, Cijena, Rabat, RabatPosto, " &
-                    "Kolicina, rbr, artikal, PorezIznos, DodatniTekst, SkontoPosto, Skonto " &
+                    "Kolicina, rbr, artikal, PorezIznos, Ukupno, DodatniTekst, SkontoPosto, Skonto " &
                     "FROM RateOsnovniArtikli WHERE IDRateOsnovni = @IDRateOsnovni ORDER BY rbr"
 
                 komanda.Parameters.Clear()
@@ -110,7 +110,7 @@ Partial Public Class NovaFaktura
                         If bOpcijeTvrtka.StriktnoRacunanje Then
                             datRed.Item("Iznos") = Math.Round(CDec(datRed.Item("Cijena")) * CDec(datRed.Item("Kolicina")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             datRed.Item("IznosMinusPopust") = Math.Round(CDec(.Item("Ukupno")) - CDec(.Item("PorezIznos")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
-                            datRed.Item("Ukupno") = CDec(datRed.Item("IznosMinusPopust")) + CDec(datRed.Item("Iznos"))
+                            datRed.Item("Ukupno") = CDec(datRed.Item("IznosMinusPopust")) + CDec(datRed.Item("PorezIznos"))
                             datRed.Item("rbr") = .Item("rbr")
                             datRed.Item("artikal") = .Item("artikal")
                             datRed.Item("RabatIznos") = Math.Round(CDec(datRed.Item("Rabat")) * CDec(datRed.Item("Kolicina")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)

@@ -280,7 +280,7 @@ Public Class NovaPovratKupci
                 ' Cijena becomes a gross unit price. Example: price 10, tax 5 on quantity 2 gives
                 ' 10 + 2.50 = 12.50. In SQLite a zero quantity turns the division, and so the
                 ' price, into NULL.
-                Sql = "SELECT IDArtikal, Sifra, Naziv, Mjera, Kolicina, CijenaNabava, round(Cijena + round(poreziznos / kolicina,2),2) AS Cijena, rbr, TBP, artikal, ID FROM "
+                Sql = "SELECT IDArtikal, Sifra, Naziv, Mjera, Kolicina, CijenaNabava, round(Cijena + round(poreziznos * 1.0 / kolicina,2),2) AS Cijena, rbr, TBP, artikal, ID FROM "
                 Select Case _Temelj
                     Case 0
                         Sql &= " FakturaArtikli WHERE IDFaktura = " & mFakturaTemelj.ToString
@@ -763,12 +763,12 @@ Public Class NovaPovratKupci
                         ' These subtractions read the previously saved lines, so they must run
                         ' before those lines are deleted further down. Direct items (kind 1) come
                         ' first, then the components of kind 2 lines times their quantity.
-                        Pokusaj.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 1) " &
+                        Pokusaj.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 1 AND IDArtikal = Artikli.ID) " &
                                                     "WHERE ID IN (SELECT IDArtikal FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 1)"
                         Pokusaj.ExecuteNonQuery()
 
                         'prvo maknem kolicinu od normativa
-                        Pokusaj.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 2) " &
+                        Pokusaj.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 2 AND pkan.IDArtikal = Artikli.ID) " &
                                                         "WHERE ID IN (SELECT pkan.IDArtikal FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 2)"
 
                         Pokusaj.ExecuteNonQuery()
@@ -910,12 +910,12 @@ Public Class NovaPovratKupci
 
                     ' Stock goes back only after the lines and their components exist, since both
                     ' updates read them from PovratKupciArtikli.
-                    .CommandText = "UPDATE Artikli SET Kolicina = Kolicina + (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 1) " &
+                    .CommandText = "UPDATE Artikli SET Kolicina = Kolicina + (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 1 AND IDArtikal = Artikli.ID) " &
                         "WHERE ID IN (SELECT IDArtikal FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 1)"
                     .ExecuteNonQuery()
 
                     'najprije povećam kolicinu svih uključenih normativa
-                    .CommandText = "UPDATE Artikli SET Kolicina = Kolicina + (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 2) " &
+                    .CommandText = "UPDATE Artikli SET Kolicina = Kolicina + (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 2 AND pkan.IDArtikal = Artikli.ID) " &
                         "WHERE ID IN (SELECT pkan.IDArtikal FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDPovratnice.ToString & " and ArtikalVrsta = 2)"
                     .ExecuteNonQuery()
 

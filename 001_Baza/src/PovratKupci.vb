@@ -616,11 +616,11 @@ Public Class PovratKupci
 					' Runs only when stornirana is 0. The return had added stock, so cancelling
 					' takes the quantities back out. Type 2 items go through their normativ
 					' components, scaled by both quantities: 2 returned with 3 per unit removes 6.
-					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1) WHERE ID IN (SELECT IDArtikal FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1)"
+					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1 AND IDArtikal = Artikli.ID) WHERE ID IN (SELECT IDArtikal FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1)"
 
 					sqlCmd.ExecuteNonQuery()
 
-					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2) WHERE ID IN (SELECT pkan.IDArtikal FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2)"
+					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2 AND pkan.IDArtikal = Artikli.ID) WHERE ID IN (SELECT pkan.IDArtikal FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2)"
 
 					sqlCmd.ExecuteNonQuery()
 
@@ -716,11 +716,11 @@ Public Class PovratKupci
 					'SQL deduct
 #Region "Makni iz skladišta"
 
-					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1) WHERE ID IN (SELECT IDArtikal FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1)"
+					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1 AND IDArtikal = Artikli.ID) WHERE ID IN (SELECT IDArtikal FROM PovratKupciArtikli WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 1)"
 
 					sqlCmd.ExecuteNonQuery()
 
-					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2) WHERE ID IN (SELECT pkan.IDArtikal FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2)"
+					sqlCmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - (SELECT SUM(pka.Kolicina * pkan.Kolicina) FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2 AND pkan.IDArtikal = Artikli.ID) WHERE ID IN (SELECT pkan.IDArtikal FROM PovratKupciArtikli pka JOIN PovratKupciArtikliNormativ pkan ON pka.ID = pkan.IDPovratArtikal WHERE IDPovrat = " & m_IDFakture.ToString & " and ArtikalVrsta = 2)"
 
 					sqlCmd.ExecuteNonQuery()
 

@@ -242,16 +242,16 @@ Public Class UnosRadniNalog
         End With
     End Function
     ''' <summary>
-    ''' Any status other than -1, 1 or 2 shows as an empty string.
+    ''' Any status other than -1, 0 or 1 shows as an empty string.
     ''' </summary>
     Private Function DajStatusString() As String
         Dim stringic = String.Empty
         Select Case _Status
             Case -1
-                stringic = "Na čekanju"
-            Case 1
+                stringic = "U pripremi"
+            Case 0
                 stringic = "U radu"
-            Case 2
+            Case 1
                 stringic = "Gotov"
         End Select
         Return stringic
@@ -695,11 +695,11 @@ Public Class UnosRadniNalog
                     zapis = sqlk.ExecuteScalar
 
                     If Not zapis Is Nothing AndAlso Not zapis.Equals(DBNull.Value) Then
-                        primjeni_skladiste_proizvodi = CInt(zapis) = 2
+                        primjeni_skladiste_proizvodi = CInt(zapis) = 1
                     End If
 
 
-                    ' A stored NalogStatus of 2 means finished products were already added to
+                    ' A stored NalogStatus of 1 means finished products were already added to
                     ' stock. They are taken off here and added back from the new rows further
                     ' down. Quantities are summed per product, so two lines of the same product
                     ' with 2 and 3 come off as 5.

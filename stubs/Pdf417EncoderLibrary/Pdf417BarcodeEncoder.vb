@@ -34,11 +34,12 @@ Namespace Pdf417EncoderLibrary
 
         Private _matrica As BitMatrix
 
-        ''' <summary>Encodes the text (each character as one ISO-8859-1 byte) with the settings above.</summary>
+        ''' <summary>Encodes the text (each character as one ISO-8859-2 byte, as the HUB-3 slip has it) with the settings above.</summary>
         Public Sub Encode(text As String)
             Dim opcije As New PDF417EncodingOptions With {
                 .ErrorCorrection = CType(ErrorCorrection, PDF417ErrorCorrectionLevel),
                 .Compaction = Compaction.BYTE,
+                .CharacterSet = "ISO-8859-2",
                 .AspectRatio = CType(Math.Min(Math.Max(RowHeight, 1), 4), PDF417AspectRatio),
                 .Dimensions = New Dimensions(DefaultDataColumns, DefaultDataColumns, 3, 90),
                 .Margin = QuietZone,

@@ -4,7 +4,7 @@ Imports ZXing
 ''' <summary>The HUB-3 payment slip's PDF417 barcode (Module1.DajPDF417, PDFGenerator).</summary>
 Public Class Grupa2BarkodTests
 
-    Private Shared Function Procitaj(slika As Bitmap) As String
+    Friend Shared Function Procitaj(slika As Bitmap) As String
         Dim citac As New BarcodeReader With {.Options = New Common.DecodingOptions With {.PossibleFormats = {BarcodeFormat.PDF_417}, .TryHarder = True}}
         Dim rezultat As Result = citac.Decode(slika)
         Assert.NotNull(rezultat)

@@ -70,6 +70,17 @@ Public Class Grupa2FaktureTests
         Assert.Equal(250D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM Rate")))
         Assert.Equal(250D, CDec(baza.Izvrsi("SELECT Sveukupno FROM RateOsnovni")))
         Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Rata FROM Rate WHERE IDDokument IS NOT NULL")))
+
+        ' The second instalment is built from the stored sale's lines (RateOsnovniArtikli).
+        Dim idProdaje As Integer = CInt(baza.Izvrsi("SELECT ID FROM ProdajaRate"))
+        Assert.Empty(TestBaza.Poruke(
+            Sub()
+                Using f As New NovaFaktura(True, idProdaje, 2, 0, 0)
+                    Assert.Equal(50D, f.SveUkupno)
+                    Assert.True(f.SpremiFakturu(New Integer(10) {}))
+                End Using
+            End Sub))
+        Assert.Equal(2L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Rate WHERE IDDokument IS NOT NULL")))
     End Sub
 
 End Class

@@ -13,6 +13,7 @@ Public Class Grupa2NabavaTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        kPovratKupci = Nothing
         baza.Dispose()
     End Sub
 
@@ -67,6 +68,57 @@ Public Class Grupa2NabavaTests
             Assert.True(p.SpremiPovrat(New Integer(10) {}))
         End Using
         Assert.Equal(98D, Zaliha())
+    End Sub
+
+    ''' <summary>Stock of articles 1 and 2.</summary>
+    Private Function Zalihe() As Decimal()
+        Return {CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 1")), CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 2"))}
+    End Function
+
+    ''' <summary>A customer's return of the delivery note's lines in these quantities, saved.</summary>
+    Private Function SpremljenPovrat(idOtpremnice As Integer, ParamArray kolicine() As Decimal) As Integer
+        Using p As New NovaPovratKupci(partnerID, idOtpremnice, 2)
+            For i = 0 To kolicine.Length - 1
+                p.Tablica.Rows(i)("c") = 1 : p.Tablica.Rows(i)("Kolicina") = kolicine(i)
+            Next
+            Assert.True(p.SpremiPovrat(New Integer(10) {}))
+            Return p.IDPovratnice
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PovratKupca_PoOtpremnici_SvakiArtikalVracaSvojuKolicinu()
+        ' Articles 1 and 2 (10 and 20 in stock), and bundle 5 of one of article 1 and two of article 2.
+        baza.Izvrsi("INSERT INTO Artikli (ID, Sifra, Naziv, Mjera, Grupa, TBP, NabCijena, Kolicina, Cijena, IDSkladiste) VALUES (1, 'A-1', 'Matica', 0, 0, 0, 5, 10, 10, 0), (2, 'A-2', 'Podloška', 0, 0, 0, 5, 20, 10, 0)")
+        baza.Izvrsi("INSERT INTO NormativPravi (ID, Sifra, Naziv, IDPorez, IDMjera, Cijena) VALUES (5, 'N-1', 'Komplet', 0, 0, 10)")
+        baza.Izvrsi("INSERT INTO NormativPraviArtikli (IDNormativ, IDArtikal, Artikal, Kolicina, rbr) VALUES (5, 1, 1, 1, 1), (5, 2, 1, 2, 2)")
+        kGlavna.MrezaPopuniArtikle()
+        Dim idOtpremnice As Integer
+        Using o As New NovaDostavnica(0, 1, 0)
+            o.Partner = partnerID
+            DodajRed(o.Tablica, 1, "A-1", "Matica", 1, 4D, 10D)
+            DodajRed(o.Tablica, 2, "A-2", "Podloška", 1, 4D, 10D)
+            DodajRed(o.Tablica, 5, "N-1", "Komplet", 2, 2D, 10D)
+            Assert.True(o.SpremiOtpremnicu(New Integer(10) {}))
+            idOtpremnice = o.IDOtpremnica
+        End Using
+        Assert.Equal({4D, 12D}, Zalihe())
+
+        Dim id As Integer = SpremljenPovrat(idOtpremnice, 2D, 3D, 1D)
+        ' The price with its tax (10 of tax on 4 pieces) and the number of the delivery note.
+        Assert.Equal(12.5D, CDec(baza.Izvrsi("SELECT ProdCijena FROM PovratKupciArtikli WHERE IDPovrat = @p0 AND IDArtikal = 1", id)))
+        Assert.Equal("001/" & Today.Year.ToString, baza.Izvrsi("SELECT BrojFaktura FROM PovratKupcima WHERE ID = @p0", id).ToString)
+        Assert.Equal({7D, 17D}, Zalihe())
+        Using p As New NovaPovratKupci(id)
+            p.Tablica.Rows(0)("Kolicina") = 1D
+            Assert.True(p.SpremiPovrat(New Integer(10) {}))
+        End Using
+        Assert.Equal({6D, 17D}, Zalihe())
+        Dim lista As New PovratKupci
+        Assert.True(lista.BrisiFakturu(id, 0))
+        Assert.Equal({4D, 12D}, Zalihe())
+        Assert.True(lista.Storno(SpremljenPovrat(idOtpremnice, 2D, 3D, 1D), 0))
+        Assert.Equal({4D, 12D}, Zalihe())
     End Sub
 
     <Fact>

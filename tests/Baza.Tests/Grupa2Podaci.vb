@@ -20,7 +20,7 @@ Friend Module Grupa2Podaci
         DodajRed(tablica, 9, "A9", "Vijak", 1, kolicina, 20D)
     End Sub
 
-    Private Sub DodajRed(tablica As DataTable, id As Integer, sifra As String, naziv As String, artikal As Integer, kolicina As Decimal, cijena As Decimal)
+    Friend Sub DodajRed(tablica As DataTable, id As Integer, sifra As String, naziv As String, artikal As Integer, kolicina As Decimal, cijena As Decimal)
         Dim red As DataRow = tablica.NewRow
         red("IDArtikal") = id : red("Sifra") = sifra : red("Naziv") = naziv : red("Mjera") = 0
         red("TBP") = 0 : red("PorezStopa") = 25D : red("Kolicina") = kolicina

@@ -68,6 +68,7 @@ Public Class Grupa2PonudeTests
     <Fact>
     Public Sub AvansniRacun_PoPonudi_RasporedjujePorez()
         Dim idPonude As Integer = SpremljenaPonuda()
+        Dim idAvansa As Integer
 
         Using a As New NovaAvansniRacun(idPonude)
             Assert.Equal(250D, a.PonudaSveukupno)
@@ -76,8 +77,15 @@ Public Class Grupa2PonudeTests
             Assert.Equal(100D, a.UplataIznos)
             Assert.Equal(25D, a.UplataPorez)
             Assert.True(a.SpremiRacun())
-            Assert.Equal(125D, CDec(baza.Izvrsi("SELECT Sveukupno FROM AvansRacun WHERE ID = @p0", a.IDAvansRacun)))
-            Assert.Equal(25D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM AvansRacunPorezi WHERE IDAvans = @p0", a.IDAvansRacun)))
+            idAvansa = a.IDAvansRacun
+            Assert.Equal(125D, CDec(baza.Izvrsi("SELECT Sveukupno FROM AvansRacun WHERE ID = @p0", idAvansa)))
+            Assert.Equal(25D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM AvansRacunPorezi WHERE IDAvans = @p0", idAvansa)))
+        End Using
+
+        ' Reopened, it shows its stored payment, not what is left of the offer.
+        Using a As New NovaAvansniRacun(idAvansa, idPonude)
+            Assert.Equal(125D, a.Uplata)
+            Assert.Equal(25D, a.UplataPorez)
         End Using
     End Sub
 

@@ -11,6 +11,7 @@ Public Class Grupa2ServisTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        bRadniNalog = Nothing
         baza.Dispose()
     End Sub
 
@@ -54,10 +55,20 @@ Public Class Grupa2ServisTests
             idNaloga = n.IDNalog
         End Using
         Assert.Equal(CLng(partnerID), CLng(baza.Izvrsi("SELECT IDPartner FROM RadniNalog WHERE ID = @p0", idNaloga)))
+        ' Finished (status 1, "Gotov"): the products go to stock and the material leaves it.
+        Assert.True(New RadniNalog().PromjeniStatusNalog(idNaloga, 1, -1))
+        Assert.Equal(2D, CDec(baza.Izvrsi("SELECT Kolicina FROM GotoviProizvodiSkladiste WHERE Sifra = 'P1'")))
         Using n As New UnosRadniNalog(idNaloga, True)
             Assert.Equal("Stol", n.TablicaProizvodi.Rows(0)("Naziv").ToString)
             Assert.Equal(8D, CDec(n.TablicaUtrosak.Rows(0)("Kolicina")))
+            n.Status = 1
+            Assert.Equal("Gotov", n.StatusString)
+            ' The finished order edited: the stock follows the new quantity.
+            n.TablicaProizvodi.Rows(0)("Kolicina") = 3D
+            Assert.True(n.SpremiNalog())
         End Using
+        Assert.Equal(3D, CDec(baza.Izvrsi("SELECT Kolicina FROM GotoviProizvodiSkladiste WHERE Sifra = 'P1'")))
+        Assert.Equal(92D, CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 9")))
     End Sub
 
 End Class

@@ -41,6 +41,47 @@ Public Class Grupa3IspisTests
         Next
     End Sub
 
+    ''' <summary>The lines of the HUB-3 barcode in a PDF, read back from its image as poppler's pdfimages gives it.</summary>
+    Private Function Barkod(ByVal pdf As String) As String()
+        Process.Start(New ProcessStartInfo("pdfimages", "-png """ & pdf & """ """ & pdf & """") With {.UseShellExecute = False}).WaitForExit()
+        Using slika As New Drawing.Bitmap(Directory.GetFiles(baza.Folder, Path.GetFileName(pdf) & "*.png").Single())
+            Return Grupa2BarkodTests.Procitaj(slika).Split(ChrW(10))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub RacunIPredujam_UPdf_BarkodHUB3SHrvatskimSlovimaIMjestomPlatitelja()
+        bOpcijeTvrtka.IBAN = "HR1210010051863000160"
+        bPredlozakFaktura.PDFBarcode = True
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
+        Dim pdf As String = Path.Combine(baza.Folder, "racun.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakture(pdf, 0, Enumi.iSustav.Veleprodaja, True, 0, True, Pisac(), ispis, False))
+        End Using
+        Dim redovi As String() = Barkod(pdf)
+        Assert.Equal("10000 Zagreb", redovi(5))
+        Assert.StartsWith("RAČUN br. 7", redovi(13))
+
+        ' An advance invoice on an offer, printed with the same template.
+        UpisiPonudu(baza, 1, 3, New Date(2026, 3, 9), 1, 1, 2D, 50D)
+        Dim idAvansa As Integer
+        Using a As New NovaAvansniRacun(1)
+            a.NacinPlacanja = 0
+            a.Uplata = 100D
+            Assert.True(a.SpremiRacun())
+            idAvansa = a.IDAvansRacun
+        End Using
+        ispis.AvansniRacuni(False, True, {idAvansa})
+        pdf = Path.Combine(baza.Folder, "predujam.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakturePredujam(pdf, 0, False, True, 0, True, Pisac(), ispis, bPredlozakFaktura, False))
+        End Using
+        redovi = Barkod(pdf)
+        Assert.Equal("10000 Zagreb", redovi(5))
+        Assert.StartsWith("RAČUN ZA PRIMLJENI PREDUJAM br. 1", redovi(13))
+    End Sub
+
     <Fact>
     Public Sub Racun_StavkaNosiKataloskiBrojArtikla()
         Dim ispis As New Printanje

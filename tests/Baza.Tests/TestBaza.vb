@@ -61,6 +61,26 @@ Public Class TestBaza
         End Using
     End Function
 
+    ''' <summary>
+    ''' Runs radnja and returns the texts of the message boxes it showed, each closed as a click
+    ''' would close it (a message box waits for a click under Xvfb). A timer of this thread reads
+    ''' them inside the message box's own loop; Mono's message box keeps its text in msgbox_text.
+    ''' </summary>
+    Public Shared Function Poruke(radnja As Action) As List(Of String)
+        Dim tekstovi As New List(Of String)
+        Using sat As New Windows.Forms.Timer With {.Interval = 100}
+            AddHandler sat.Tick, Sub()
+                                     For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToList
+                                         tekstovi.Add(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f).ToString)
+                                         f.Close()
+                                     Next
+                                 End Sub
+            sat.Start()
+            radnja()
+        End Using
+        Return tekstovi
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If kGlavna IsNot Nothing Then kGlavna.Dispose()
         kGlavna = Nothing
