@@ -1808,7 +1808,7 @@ Public Class EuroConversion
     Public Function LoadSnapshot(ByVal fileName As String) As Boolean
         If fileName.Length > 0 Then
             Try
-                _mySet.ReadXml(fileName, XmlReadMode.DiffGram)
+                _mySet.ReadXml(fileName, XmlReadMode.IgnoreSchema)
                 Return True
             Catch ex As Exception
                 MsgBox("Greška kod učitavanja datoteke !" & vbNewLine & "Opis greške : " & ex.Message, vbOKOnly, "Greška")
@@ -2037,7 +2037,6 @@ Public Class EuroConversion
                 With sdrNormativiArtikli
                     While .Read
                         row = _tablaNormativiArtikli.NewRow
-                        row("ID") = sdrNormativiArtikli("ID")
                         row("IDArtikal") = sdrNormativiArtikli("IDArtikal")
                         row("Artikal") = sdrNormativiArtikli("Artikal")
                         Dim ra() As DataRow
@@ -2050,15 +2049,14 @@ Public Class EuroConversion
                                 If ra.Length > 0 Then
                                     row("Sifra") = ra(0)("Sifra")
                                     row("Naziv") = ra(0)("Naziv")
-                                    row("CijenaKN") = ra(0)("Cijena")
+                                    row("CijenaKN") = ra(0)("CijenaKN")
                                 End If
                             Case 1 'roba
                                 ra = _tablaSkladiste.Select("ID = " & row("IDArtikal").ToString)
                                 If ra.Length > 0 Then
                                     row("Sifra") = ra(0)("Sifra")
                                     row("Naziv") = ra(0)("Naziv")
-                                    row("CijenaKN") = ra(0)("Cijena")
-                                    row("NabCijena") = ra(0)("NabCijena")
+                                    row("CijenaKN") = ra(0)("CijenaKN")
                                 End If
                         End Select
                         ' Kolicina and rbr come from the database for every row, whether or not

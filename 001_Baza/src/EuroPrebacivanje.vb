@@ -525,6 +525,7 @@ Public Class EuroPrebacivanje
 
     Public Function PrebaciNaEuro(cnnString As String) As Boolean
 
+        PopuniPodatke(cnnString)
         Using cnn As New SQLite.SQLiteConnection(cnnString)
             ' Each statement commits on its own. Rows written before an error keep their ...Euro
             ' entries, so a later run picks up only the rest.

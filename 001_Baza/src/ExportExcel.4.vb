@@ -279,7 +279,7 @@ Partial Public Class ExportExcel
                                 ex_red.AddCell(fRow.Item("Naziv").ToString)
                                 If bPredlozakFaktura.FakturaArtikliDodatno AndAlso Not fRow.Item("Dodatno").Equals(DBNull.Value) AndAlso fRow.Item("Dodatno").ToString.Length > 0 Then
                                     ex_red.AddCell(fRow.Item("Dodatno").ToString)
-                                Else
+                                ElseIf bPredlozakFaktura.FakturaArtikliDodatno Then
                                     ex_red.SkipCell()
                                 End If
                                 ex_red.AddCell(fRow.Item("Sifra").ToString)

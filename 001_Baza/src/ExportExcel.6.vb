@@ -242,7 +242,7 @@ Partial Public Class ExportExcel
                             rw.AddCell(DRowAtk("Naziv").ToString())
                             If (bPredlozakPonuda.PonudaArtikliDodatno = True) AndAlso (DRowAtk("Dodatno").Equals(DBNull.Value) = False) AndAlso (DRowAtk("Dodatno").ToString().Length > 0) Then
                                 rw.AddCell(DRowAtk("Dodatno").ToString())
-                            Else
+                            ElseIf (bPredlozakPonuda.PonudaArtikliDodatno = True) Then
                                 rw.SkipCell()
                             End If
                             rw.AddCell(DRowAtk("Sifra").ToString())

@@ -494,7 +494,7 @@ Partial Public Class ExportExcel
                             kRow.AddCell(CDec(kRowArtikl("Rabat"))).cellStyle = "Broj2"
                             kRow.AddCell(CDec(kRowArtikl("Iznos"))).cellStyle = "Broj2"
                             kRow.AddCell(CDec(kRowArtikl("Porez"))).cellStyle = "Broj2"
-                            kRow.AddCell(CDec(kRowArtikl("Iznos"))).cellStyle = "Broj2"
+                            kRow.AddCell(CDec(kRowArtikl("Ukupno"))).cellStyle = "Broj2"
 
                         Next
 

@@ -17,8 +17,7 @@ Partial Public Class ExportExcelNPOI
     ''' <summary>
     ''' Builds an .xls workbook from the given tables and writes it to strFileName. With _Razvrstaj
     ''' each row of _TablicaDokumenti gets its own sheet listing its items. Otherwise all rows of
-    ''' _TablicaArtikli go on one sheet named Artikli. The result is True only on the per-document
-    ''' path; the summary path returns False even when the file is written.
+    ''' _TablicaArtikli go on one sheet named Artikli. The result is True on both paths.
     ''' </summary>
     Public Function ExcelIzvozNabavaPoRacunima(ByVal strFileName As String, _TablicaDokumenti As DataTable, _TablicaArtikli As DataTable, _
    ByVal _VrstaDokumenta As Integer, _UkljuciPorez As Boolean, _Razvrstaj As Boolean, _
@@ -273,7 +272,6 @@ Partial Public Class ExportExcelNPOI
             Next
 
 
-            M = True
         Else
             'ovo ispod je dok ne razvrstava
             rowsArtikli = _TablicaArtikli.Select("", "rbr")
@@ -404,7 +402,7 @@ Partial Public Class ExportExcelNPOI
             End If
 
         End If
-
+        M = True
 
         Try
             ' FileMode.Create replaces an existing file of the same name.

@@ -347,7 +347,9 @@ Partial Public Class ExportExcelNPOI
             Cell = irow.CreateCell(Kolona + 3)
             Cell.SetCellValue(CDate(row("Datum")))
             Cell.CellStyle = csCentriranoSatMinuta
-            MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            If BrojKolona > Kolona + 4 Then
+                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            End If
 
             RedniBroj += 1
             irow = sheet.CreateRow(RedniBroj)
@@ -368,7 +370,9 @@ Partial Public Class ExportExcelNPOI
             Cell = irow.CreateCell(Kolona + 3)
             Cell.SetCellValue(row("NacinPlacanja").ToString)
             Cell.CellStyle = csCentriranoLijevo
-            MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            If BrojKolona > Kolona + 4 Then
+                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            End If
 
             RedniBroj += 1
             irow = sheet.CreateRow(RedniBroj)
@@ -399,7 +403,9 @@ Partial Public Class ExportExcelNPOI
             ' date 15 days after Datum.
             Cell.SetCellValue(CDate(row("Datum")).AddDays(CInt(row("Odgoda"))))
             Cell.CellStyle = csCentriranoDatumValute
-            MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            If BrojKolona > Kolona + 4 Then
+                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            End If
 
             RedniBroj += 1
 
@@ -436,7 +442,9 @@ Partial Public Class ExportExcelNPOI
                 Cell.SetCellValue(CDate(row("Datum")))
             End If
             Cell.CellStyle = csCentriranoDatumValute
-            MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            If BrojKolona > Kolona + 4 Then
+                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            End If
 
             Dim JeDodatno As Boolean = False
 
@@ -472,7 +480,9 @@ Partial Public Class ExportExcelNPOI
             Cell = irow.CreateCell(Kolona + 3)
             Cell.SetCellValue(row("Izradio").ToString)
             Cell.CellStyle = csCentriranoLijevo
-            MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            If BrojKolona > Kolona + 4 Then
+                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, Kolona + 3, BrojKolona - 1))
+            End If
 
             RedniBroj += 1
 

@@ -592,13 +592,13 @@ Partial Public Class Graf
             End Try
 
             Try
-                NabavaMAX = _TablaProdajaTemp.Compute("MIN(nabava)", "nabava IS NOT NULL AND nabava <> 0" & FilterHlp)
+                NabavaMAX = _TablaProdajaTemp.Compute("MAX(nabava)", "nabava IS NOT NULL AND nabava <> 0" & FilterHlp)
             Catch ex As Exception
                 NabavaMAX = 0
             End Try
 
             Try
-                NabavaMIN = _TablaProdajaTemp.Compute("MAX(nabava)", "nabava IS NOT NULL AND nabava <> 0" & FilterHlp)
+                NabavaMIN = _TablaProdajaTemp.Compute("MIN(nabava)", "nabava IS NOT NULL AND nabava <> 0" & FilterHlp)
             Catch ex As Exception
                 NabavaMIN = 0
             End Try

@@ -1046,6 +1046,7 @@ Public Class LogK
                     RaiseEvent Azuriranje("Popunjavam narudžbenice")
 
                     If idRadnja < 84 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 59 Then
                             kNarudzbenice.MrezaBrisiNarudzbenicu(idRefID)
                         Else
@@ -1069,6 +1070,7 @@ Public Class LogK
                     RaiseEvent Azuriranje("Popunjavam ponude kupcima")
 
                     If idRadnja < 86 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 65 Then
                             kPonude.MrezaBrisiPonudu(idRefID)
                         Else
@@ -1082,6 +1084,7 @@ Public Class LogK
                     RaiseEvent Azuriranje("Popunjavam povratnice dobavljaču")
 
                     If idRadnja < 88 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 68 Then
                             kPovratniceDobavljacima.MrezaBrisiPovratnicu(idRefID)
                         Else
@@ -1099,6 +1102,7 @@ Public Class LogK
                     RaiseEvent Azuriranje("Popunjavam povratnice kupaca")
 
                     If idRadnja < 90 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 71 Then
                             kPovratKupci.MrezaBrisiPovratnicuKupcu(idRefID)
                         Else
@@ -1116,6 +1120,7 @@ Public Class LogK
                     RaiseEvent Azuriranje("Popunjavam ulazne račune")
 
                     If idRadnja < 92 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 74 Then
                             kUFakture.MrezaBrisiUlazniRacun(idRefID)
                         Else
@@ -1132,12 +1137,14 @@ Public Class LogK
 
                 Case 93, 94 'uplata
                     RaiseEvent Azuriranje("Popunjavam račune")
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If kFakture.Sustav.ToString = changeRowsArtikal(i)("sustav").ToString Then
                         kFakture.Popuni(idRefID, "")
                     End If
                 Case 95, 96 'isplata
                     RaiseEvent Azuriranje("Popunjavam ulazne račune")
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     kUFakture.Popuni(idRefID)
 
                 Case 97, 98 'tecaj
@@ -1179,6 +1186,7 @@ Public Class LogK
 
                 Case 107, 108, 109 'servisna otpremnica
                     RaiseEvent Azuriranje("Popunjavam servisne otpremnice")
+                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     If idRadnja = 109 Then
                         bServisOtpremnice.MrezaBrisiServisOtpremnica(idRefID)
@@ -1287,7 +1295,7 @@ Public Class LogK
                 If RefID.Length > 0 Then
                     RefID = RefID & " UNION "
                 End If
-                RefID = RefID & " SELECT IDArtikal FROM UFaktureArikli WHERE artikal = 1 AND IDUFaktura IN " & Module1.DajIndexiSqlIn(idUfakture)
+                RefID = RefID & " SELECT IDArtikal FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN " & Module1.DajIndexiSqlIn(idUfakture)
             End If
 
             If countDostavnicaServer > 0 Then

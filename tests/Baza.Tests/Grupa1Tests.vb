@@ -196,6 +196,32 @@ Public Class Grupa1LogTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BrisanjePonudeIStornoUlaznogRacunaSeOdigravajuNaDrugojRadnojStanici()
+        Using baza As New TestBaza
+            PocetniPodaci(baza)
+            UpisiPonudu(baza, 5, 1, Now, 1, 1, 2D, 50D)
+            UpisiUlazniRacun(baza, 3, Now, 1, 4D, 70D)
+            Dim prvaStanica As LogK = bLog
+            Dim ponude As New Ponude, ulazni As New UFakture
+            Dim drugaStanica As New LogK(baza.Opcije)
+            bLog = prvaStanica
+            ' The second workstation's lists.
+            kPonude = New Ponude
+            kUFakture = New UFakture
+
+            Assert.True(ponude.BrisiPonudu(5))
+            Assert.True(ulazni.Storno(3, 0, Nothing))
+
+            Assert.True(drugaStanica.provjeriPromijene())
+            Assert.Empty(kPonude.Tablica.Select("ID = 5"))
+            ' The cancelled receipt takes its 4 pieces back off the stock of 0.
+            Assert.Equal(-4D, CDec(kGlavna.TablaArtikli.Select("ID = 1").Single()("Kolicina")))
+            kPonude = Nothing
+            kUFakture = Nothing
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Planner entries and notes: saved as rows are added, and loaded again.</summary>

@@ -29,6 +29,15 @@ Public Class Grupa3ExcelTests
         Return ispis
     End Function
 
+    ''' <summary>The text of the first node an XPath (prefix ss) finds in an Excel XML spreadsheet.</summary>
+    Private Shared Function Procitaj(ByVal datoteka As String, ByVal xpath As String) As String
+        Dim xml As New XmlDocument
+        xml.Load(datoteka)
+        Dim ns As New XmlNamespaceManager(xml.NameTable)
+        ns.AddNamespace("ss", ss)
+        Return xml.SelectSingleNode(xpath, ns).InnerText
+    End Function
+
     <Fact>
     Public Sub RobnoStanje_UExcelXml()
         Dim datoteka As String = Path.Combine(baza.Folder, "robno.xml")
@@ -101,6 +110,63 @@ Public Class Grupa3ExcelTests
             Dim list = New HSSFWorkbook(f).GetSheetAt(0)
             Dim red = (From r As NPOI.SS.UserModel.IRow In list Where r.Cells.Any(Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Vijak M8")).Single
             Assert.Contains(red.Cells, Function(c) c.CellType = NPOI.SS.UserModel.CellType.Numeric AndAlso c.NumericCellValue = 2.0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RacunIPonuda_UExcelXml_StavkaJeIspodZaglavlja()
+        ' The templates show no Dodatno column, so the item rows leave no cell for it.
+        UpisiPonudu(baza, 1, 1, New Date(2026, 3, 12), 1, 1, 2D, 50D)
+        Call New PredlozakPonuda().UcitajOpcije("<root><Opcije/></root>", False)
+        kFakture = New Fakture(Enumi.iSustav.Veleprodaja)
+        Dim racun As New Printanje, ponuda As New Printanje
+        racun.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja, True)
+        ponuda.Ponude(False, True, {1}, 0, True)
+        Dim datoteke() As String = {Path.Combine(baza.Folder, "racun.xml"), Path.Combine(baza.Folder, "ponuda.xml")}
+        Assert.True(New ExportExcel().FakturaExportExcel(datoteke(0), racun))
+        Assert.True(New ExportExcel().PonudaExportExcel(datoteke(1), ponuda))
+        For Each datoteka As String In datoteke
+            Assert.Equal(Procitaj(datoteka, "//ss:Cell[ss:Data='Šifra']/@ss:Index"), Procitaj(datoteka, "//ss:Cell[ss:Data='A-001']/@ss:Index"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub UlazniRacun_UExcelXml_UkupnoSPorezom()
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 12), 1, 4D, 70D)
+        Dim ispis As New Printanje
+        ispis.UlazniRacuni({1})
+        Dim datoteka As String = Path.Combine(baza.Folder, "ulazni.xml")
+        Assert.True(New ExportExcel().UlazniRacuniExportExcel(datoteka, ispis))
+        ' 280 net and 70 tax: the item's last column is the total.
+        Assert.Equal(350D, Decimal.Parse(Procitaj(datoteka, "//ss:Row[ss:Cell/ss:Data='A-001']/ss:Cell[last()]/ss:Data"), Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    <Fact>
+    Public Sub AvansniRacun_UXls()
+        UpisiPonudu(baza, 1, 1, New Date(2026, 3, 12), 1, 1, 2D, 50D)
+        Dim ispis As New Printanje
+        Using a As New NovaAvansniRacun(1)
+            a.NacinPlacanja = 0
+            a.Uplata = 125D
+            Assert.True(a.SpremiRacun())
+            ispis.AvansniRacuni(False, True, {a.IDAvansRacun}, True)
+        End Using
+        Dim datoteka As String = Path.Combine(baza.Folder, "predujam.xls")
+        Assert.True(New ExportExcelNPOI().ExcelIzvozRacunPredujam(datoteka, ispis.Tablica, ispis.TablicaArtikli, ispis.TablicaArtikli1, True, True, False, bPredlozakFaktura))
+        Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+            Dim list = New HSSFWorkbook(f).GetSheetAt(0)
+            Assert.Contains(list.Cast(Of NPOI.SS.UserModel.IRow).SelectMany(Function(r) r.Cells), Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Kupac Jedan d.o.o.")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NabavaPoRacunima_BezRazvrstavanja_UXls()
+        Dim ispis As New Printanje
+        ispis.NabVrijednostProdaje(od, [do], 0, 0, 3, False, False)
+        Dim datoteka As String = Path.Combine(baza.Folder, "nabava.xls")
+        Assert.True(New ExportExcelNPOI().ExcelIzvozNabavaPoRacunima(datoteka, ispis.Tablica, ispis.TablicaArtikli, 0, False, False, od, [do], 0))
+        Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+            Assert.NotNull(New HSSFWorkbook(f).GetSheet("Artikli"))
         End Using
     End Sub
 

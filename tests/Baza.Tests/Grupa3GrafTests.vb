@@ -99,4 +99,14 @@ Public Class Grupa3GrafTests
         Assert.Equal(String.Empty, graf.BindOdnosDaniFilter())
     End Sub
 
+    <Fact>
+    Public Sub NabavaPoDanima_NajvecaINajmanja()
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 5), 1, 4D, 56D)
+        UpisiUlazniRacun(baza, 2, New Date(2026, 3, 6), 1, 1D, 60D)
+        graf.NabavaDaniIznos()
+        graf.FilterStringInterno = String.Empty
+        Assert.Equal(280D, graf.NabavaMAX)
+        Assert.Equal(75D, graf.NabavaMIN)
+    End Sub
+
 End Class

@@ -14,6 +14,15 @@ Friend Module Grupa3Podaci
         baza.Izvrsi("INSERT INTO Artikli (ID, Sifra, Naziv, Kataloski, NabCijena, Cijena, TBP, Mjera, Grupa, Kolicina, PocetnoStanje, IDSkladiste) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, 0, 0, 0, 0, 0, 0)", id, sifra, naziv, "KAT-" & sifra, nabCijena, cijena)
     End Sub
 
+    ''' <summary>A supplier's invoice from partner 1 of one goods line: kolicina × nabCijena net and 25% tax, as the entry stores it.</summary>
+    Friend Sub UpisiUlazniRacun(ByVal baza As TestBaza, ByVal id As Integer, ByVal datum As Date, ByVal artikal As Integer, ByVal kolicina As Decimal, ByVal nabCijena As Decimal)
+        Dim neto As Decimal = kolicina * nabCijena
+        Dim porez As Decimal = Math.Round(neto * 0.25D, 2)
+        baza.Izvrsi("INSERT INTO UFakture (ID, Broj, Datum, Partner, Ukupno, Porez, Sveukupno, Odgoda, storno, Placeno) VALUES (@p0, @p0, @p1, 1, @p2, @p3, @p4, 15, 0, 0)", id, datum, neto, porez, neto + porez)
+        baza.Izvrsi("INSERT INTO UFaktureArtikli (IDUFaktura, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, Kupovna, NabCijena, Rabat, PorezNabava, PorezStopaNabava, tbp) " &
+                    "SELECT @p0, 1, ID, 1, 0, Sifra, Naziv, @p1, @p2, @p2, 0, @p3, 25, 0 FROM Artikli WHERE ID = @p4", id, kolicina, nabCijena, porez, artikal)
+    End Sub
+
     ''' <summary>
     ''' An invoice of one goods line with 25% tax: kolicina × cijena net, its tax and the gross total,
     ''' with its tax summary, in the wholesale tables or the retail ones (malo), as NovaFaktura stores them.
