@@ -1716,6 +1716,7 @@ Public Class EuroConversion
             .Add("IDSkladiste", GetType(Integer))
             .Add("IDDobavljac", GetType(Integer))
             .Add("Aktivan", GetType(Integer))
+            .Add("NabCijena", GetType(Decimal))
             .Add("CijenaEUR", GetType(Decimal))
             .Add("MaloprodajnaCijenaEUR", GetType(Decimal))
             .Add("Editiran", GetType(Integer))
@@ -1846,7 +1847,8 @@ Public Class EuroConversion
                                                a.Grupa,
                                                a.IDSkladiste,
                                                a.IDDobavljac,
-                                               a.Aktivan
+                                               a.Aktivan,
+                                               a.NabCijena
                                           FROM Artikli a                                               
                                                LEFT JOIN
                                                Grupe g ON a.Grupa = g.ID
@@ -1923,7 +1925,7 @@ Public Class EuroConversion
                         mRow = _tablaSkladiste.NewRow()
                         ' Reader fields are copied by position, not by name. The SELECT list and
                         ' the column order in InitializeTables must therefore match one to one.
-                        ' The article query returns 15 fields, which fill Id through Aktivan.
+                        ' The article query returns 16 fields, which fill Id through NabCijena.
                         ' CijenaEUR, MaloprodajnaCijenaEUR and Editiran lie beyond FieldCount and
                         ' are left to the next two lines and to the column default.
                         For ii As Integer = 0 To .FieldCount - 1
@@ -2057,6 +2059,7 @@ Public Class EuroConversion
                                     row("Sifra") = ra(0)("Sifra")
                                     row("Naziv") = ra(0)("Naziv")
                                     row("CijenaKN") = ra(0)("CijenaKN")
+                                    row("NabCijena") = ra(0)("NabCijena")
                                 End If
                         End Select
                         ' Kolicina and rbr come from the database for every row, whether or not

@@ -58,6 +58,7 @@ Public Class Grupa2EuroTests
         Dim stavke As DataRow() = euro.TablaNormativiArtikli.Select("", "rbr")
         Assert.Equal(2, stavke.Length)
         Assert.Equal(40D, CDec(stavke(0)("ProdIznos")))
+        Assert.Equal(20D, CDec(stavke(0)("NabIznos")))
         Assert.Equal(100D, CDec(stavke(1)("CijenaKN")))
     End Sub
 
