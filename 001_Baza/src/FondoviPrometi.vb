@@ -134,7 +134,7 @@ Public Class FondoviPrometi
         ' OR ". With VrstaDokument -1 and all flags set, the display part ends "AND (VrstaDokument
         ' = 0 OR VrstaDokument = 1 OR  VrstaDokument = 2 OR  VrstaDokument = -2 OR VrstaDokument =
         ' -1)".
-        If FilterVrstaDokumentIzlazni And _VrstaDokument <> 0 Then
+        If FilterVrstaDokumentIzlazni And _VrstaDokument <= 0 Then
             m_FilterString &= " AND (VrstaDokument = 0 OR VrstaDokument = 1"
             ' The deposit filter takes the clause for types 0 and 1 together with the date part.
             ' The withdrawal filter never gets it.
@@ -142,7 +142,7 @@ Public Class FondoviPrometi
             MaloVelikoPREDZAPOCETO = True
             MaloVelikoPREDZAPOCETO_uplata = True
         End If
-        If FilterVrstaDokumentUlazni And _VrstaDokument <= 0 Then
+        If FilterVrstaDokumentUlazni And _VrstaDokument <> 0 Then
             If MaloVelikoPREDZAPOCETO Then
                 m_FilterString &= " OR "
             Else
@@ -175,19 +175,19 @@ Public Class FondoviPrometi
             End If
 
 
-            ' The free-entry codes depend on the kind. -1 adds -2 to the deposit filter and -1 to
-            ' the withdrawal filter. 0 adds only -1, and 1 adds only -2.
+            ' The free-entry codes depend on the kind. -1 adds -1 (deposit) to the deposit filter
+            ' and -2 (payout) to the withdrawal filter. 0 adds only -1, and 1 adds only -2.
             Select Case _VrstaDokument
                 Case -1 'svi slobodni unosi - uplate i isplate
                     m_FilterString &= " VrstaDokument = -2 OR VrstaDokument = -1"
-                    m_FilterStringUplata &= " VrstaDokument = -2"
-                    m_FilterStringIsplata &= " VrstaDokument = -1"
+                    m_FilterStringUplata &= " VrstaDokument = -1"
+                    m_FilterStringIsplata &= " VrstaDokument = -2"
                 Case 0  ' uplate
                     m_FilterString &= " VrstaDokument = -1"
-                    m_FilterStringIsplata &= " VrstaDokument = -1"
+                    m_FilterStringUplata &= " VrstaDokument = -1"
                 Case 1  'isplate
                     m_FilterString &= " VrstaDokument = -2 OR VrstaDokument = -1"
-                    m_FilterStringUplata &= " VrstaDokument = -2"
+                    m_FilterStringIsplata &= " VrstaDokument = -2"
             End Select
 
 
@@ -212,25 +212,25 @@ Public Class FondoviPrometi
         If _Popunjavam = False Then
 
             Try
-                ' The PrometiUplate values are taken over the m_FilterStringIsplata rows (types 2
-                ' and -1). The PrometiIsplate values are taken over the m_FilterStringUplata rows
-                ' (types 0, 1 and -2).
-                PrometiUplateSUM = _TablicaPrometi.Compute("SUM(Iznos)", m_FilterStringIsplata)
+                ' The PrometiUplate values are taken over the m_FilterStringUplata rows (types 0,
+                ' 1 and -1). The PrometiIsplate values are taken over the m_FilterStringIsplata
+                ' rows (types 2 and -2).
+                PrometiUplateSUM = _TablicaPrometi.Compute("SUM(Iznos)", m_FilterStringUplata)
             Catch ex As Exception
                 PrometiUplateSUM = 0
             End Try
             Try
-                PrometiUplateAVG = _TablicaPrometi.Compute("AVG(Iznos)", m_FilterStringIsplata)
+                PrometiUplateAVG = _TablicaPrometi.Compute("AVG(Iznos)", m_FilterStringUplata)
             Catch ex As Exception
                 PrometiUplateAVG = 0
             End Try
             Try
-                PrometiUplateMIN = _TablicaPrometi.Compute("MIN(Iznos)", m_FilterStringIsplata)
+                PrometiUplateMIN = _TablicaPrometi.Compute("MIN(Iznos)", m_FilterStringUplata)
             Catch ex As Exception
                 PrometiUplateMIN = 0
             End Try
             Try
-                PrometiUplateMAX = _TablicaPrometi.Compute("MAX(Iznos)", m_FilterStringIsplata)
+                PrometiUplateMAX = _TablicaPrometi.Compute("MAX(Iznos)", m_FilterStringUplata)
             Catch ex As Exception
                 PrometiUplateMAX = 0
             End Try
@@ -239,22 +239,22 @@ Public Class FondoviPrometi
                 ' MIN(Iznos) is the largest payout, so PrometiIsplateMIN holds the largest
                 ' magnitude and PrometiIsplateMAX the smallest. Example: -50 and -200 give MIN 200
                 ' and MAX 50.
-                PrometiIsplateSUM = Math.Abs(CDec(_TablicaPrometi.Compute("SUM(Iznos)", m_FilterStringUplata)))
+                PrometiIsplateSUM = Math.Abs(CDec(_TablicaPrometi.Compute("SUM(Iznos)", m_FilterStringIsplata)))
             Catch ex As Exception
                 PrometiIsplateSUM = 0
             End Try
             Try
-                PrometiIsplateAVG = Math.Abs(CDec(_TablicaPrometi.Compute("AVG(Iznos)", m_FilterStringUplata)))
+                PrometiIsplateAVG = Math.Abs(CDec(_TablicaPrometi.Compute("AVG(Iznos)", m_FilterStringIsplata)))
             Catch ex As Exception
                 PrometiIsplateAVG = 0
             End Try
             Try
-                PrometiIsplateMIN = Math.Abs(CDec(_TablicaPrometi.Compute("MIN(Iznos)", m_FilterStringUplata)))
+                PrometiIsplateMIN = Math.Abs(CDec(_TablicaPrometi.Compute("MIN(Iznos)", m_FilterStringIsplata)))
             Catch ex As Exception
                 PrometiIsplateMIN = 0
             End Try
             Try
-                PrometiIsplateMAX = Math.Abs(CDec(_TablicaPrometi.Compute("MAX(Iznos)", m_FilterStringUplata)))
+                PrometiIsplateMAX = Math.Abs(CDec(_TablicaPrometi.Compute("MAX(Iznos)", m_FilterStringIsplata)))
             Catch ex As Exception
                 PrometiIsplateMAX = 0
             End Try
@@ -709,8 +709,8 @@ Public Class FondoviPrometi
                                                    "WHEN VrstaDokument = 1 THEN (SELECT BrojDodatno FROM FaktureMalo WHERE ID = IDDokument) WHEN VrstaDokument = 2 THEN (SELECT DobavljacBroj FROM UFakture WHERE ID = IDDokument) " &   ' 1.4.0.4
                                                    "ELSE NULL END AS DokumentDodatno, " &
                                                    "Iznos, Komentar, 0 AS Donos , IDPrometParent, " &
-                                                   "CASE  WHEN VrstaDokument = 0 THEN (SELECT Naziv FROM Fakture INNER JOIN Partneri ON Fakture.Partner = Partneri.Naziv WHERE Fakture.ID = IDDokument) " &
-                                                   "WHEN VrstaDokument = 1 THEN (SELECT Naziv FROM FaktureMalo INNER JOIN Partneri ON FaktureMalo.Partner = Partneri.Naziv WHERE FaktureMalo.ID = IDDokument) WHEN VrstaDokument = 2 THEN (SELECT Naziv FROM UFakture INNER JOIN Partneri ON UFakture.Partner = Partneri.Naziv WHERE UFakture.ID = IDDokument) ELSE NULL END AS DokumentPartner " &
+                                                   "CASE  WHEN VrstaDokument = 0 THEN (SELECT Naziv FROM Fakture INNER JOIN Partneri ON Fakture.Partner = Partneri.ID WHERE Fakture.ID = IDDokument) " &
+                                                   "WHEN VrstaDokument = 1 THEN (SELECT Naziv FROM FaktureMalo INNER JOIN Partneri ON FaktureMalo.Partner = Partneri.ID WHERE FaktureMalo.ID = IDDokument) WHEN VrstaDokument = 2 THEN (SELECT Naziv FROM UFakture INNER JOIN Partneri ON UFakture.Partner = Partneri.ID WHERE UFakture.ID = IDDokument) ELSE NULL END AS DokumentPartner " &
                                                    "FROM FondoviPrometi " &
                                                    "WHERE IDFond = @ID", cn)
                 dbKomanda.Parameters.AddWithValue("@ID", _SelektiraniFond)

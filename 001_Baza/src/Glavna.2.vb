@@ -27,7 +27,7 @@ Partial Public Class Glavna
                                                DobavljacBroj,
                                                Sveukupno,
                                                (
-                                                   SELECT SUM(Iznos) 
+                                                   SELECT IFNULL(SUM(Iznos), 0) 
                                                      FROM UFakturePlacanje
                                                     WHERE IDUFakture = UFakture.ID
                                                )
@@ -46,7 +46,7 @@ Partial Public Class Glavna
                 cmd.CommandText = sql
                 cmd.Parameters.AddWithValue("@entryRefernce", inParametar.entryReference)
                 ' SingleRow means only the first linked invoice is read.
-                Dim dr As SQLite.SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.SingleRow)
+                Using dr As SQLite.SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.SingleRow)
                 If dr.Read Then
                     rezultat.DocumentId = dr.Item("ID")
                     rezultat.Broj = dr.Item("Broj")
@@ -58,13 +58,13 @@ Partial Public Class Glavna
                     ' for a match found by reference or IBAN.
                     rezultat.Povezano = 1
                 End If
-                dr.Close()
+                End Using
 
                 ' The reference/IBAN search runs only when no already-linked invoice was found.
                 If rezultat.DocumentId = -1 Then
                     sql = "SELECT UFakture.ID, Broj, Datum, IFNULL(Model || ' ','') || IFNULL(PozivBroj,'') AS PozivNaBroj," _
                     & " DobavljacBroj, Sveukupno," _
-                    & " (SELECT SUM(Iznos) FROM UFakturePlacanje WHERE IDUFakture = UFakture.ID) AS PlacenoIznos, Placeno" _
+                    & " (SELECT IFNULL(SUM(Iznos), 0) FROM UFakturePlacanje WHERE IDUFakture = UFakture.ID) AS PlacenoIznos, Placeno" _
                     & " FROM UFakture "
                     Dim usePozivNaBroj As Boolean = False
                     If String.IsNullOrEmpty(inParametar.Iban) = False Then
@@ -97,7 +97,7 @@ Partial Public Class Glavna
                     sql &= " ORDER BY Datum DESC"
                     cmd.CommandText = sql
 
-                    dr = cmd.ExecuteReader(CommandBehavior.SingleRow)
+                    Using dr As SQLite.SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.SingleRow)
                     If dr.Read Then
                         rezultat.DocumentId = dr.Item("ID")
                         rezultat.Broj = dr.Item("Broj")
@@ -107,7 +107,7 @@ Partial Public Class Glavna
                         rezultat.Sveukupno = dr.Item("Sveukupno")
                         rezultat.Povezano = 0
                     End If
-                    dr.Close()
+                    End Using
 
                 End If
 

@@ -360,9 +360,15 @@ Partial Public Class Glavna
                       "IFNULL((SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = Fondovi.ID AND Iznos > 0), 0) AS Uplata FROM Fondovi", _id_fond, "")
     End Function
 
-    ''' <summary>Reloads a fund's sums after its movements changed; with its parent too when asked.</summary>
+    ''' <summary>
+    ''' Reloads a fund's sums after its movements changed, and its sub-funds' (a split deposit
+    ''' books into them); with its parent too when asked.
+    ''' </summary>
     Public Function RefreshFond(_id_fond As Integer, Optional iParent As Boolean = False) As Byte
         MrezaPopuniFondove(_id_fond)
+        For Each podFond In _TablicaFondovi.Select("IDFondParent = " & _id_fond.ToString)
+            RefreshFond(CInt(podFond("ID")))
+        Next
         If iParent Then
             Dim r As DataRow() = _TablicaFondovi.Select("ID = " & _id_fond.ToString)
             If r.Length = 1 AndAlso Not IsDBNull(r(0)("IDFondParent")) Then MrezaPopuniFondove(CInt(r(0)("IDFondParent")))

@@ -279,17 +279,17 @@ Public Class RekapitulacijaFond
         Dim m_Zagrada_I As Boolean
         Dim m_Zagrada_I2 As Boolean
         Dim m_Zagrada_U As Boolean
-        If _FilterVrstaDokumentIzlazni And _VrstaDokument <> 0 Then
+        If _FilterVrstaDokumentIzlazni And _VrstaDokument <= 0 Then
             m_FilterString = m_FilterString & " AND (VrstaDokument = 0 OR VrstaDokument = 1"
-            ' _FilterIsplata is copied here, so document types 0 and 1 count on the payout side.
-            ' _FilterUplata keeps only fund and date at this point.
-            _FilterIsplata = m_FilterString
+            ' _FilterUplata is copied here, so document types 0 and 1 count on the deposit side.
+            ' _FilterIsplata keeps only fund and date at this point.
+            _FilterUplata = m_FilterString
             m_Zagrada_I = True
-            m_Zagrada_I2 = True
+            m_Zagrada_U = True
         End If
-        ' Purchase invoices (type 2) are shown only for "all" or "deposits", and they count on the
-        ' deposit side.
-        If _FilterVrstaDokumentUlazni And _VrstaDokument <= 0 Then
+        ' Purchase invoices (type 2) are shown only for "all" or "payouts", and they count on the
+        ' payout side.
+        If _FilterVrstaDokumentUlazni And _VrstaDokument <> 0 Then
             If m_Zagrada_I Then
                 m_FilterString = m_FilterString & " OR "
             Else
@@ -297,8 +297,8 @@ Public Class RekapitulacijaFond
                 m_Zagrada_I = True
             End If
             m_FilterString = m_FilterString & " VrstaDokument = 2"
-            _FilterUplata = _FilterUplata & " AND (VrstaDokument = 2"
-            m_Zagrada_U = True
+            _FilterIsplata = _FilterIsplata & " AND (VrstaDokument = 2"
+            m_Zagrada_I2 = True
 
         End If
         If _FilterVrstaDokumentSlobodniUnos Then
@@ -1879,7 +1879,7 @@ Public Class RekapitulacijaFond
                         .Item("@IDDokument").Value = _TablicaPrometi.Rows(K).Item("IDDokument")
 
                         .Item("@VrstaDokument").Value = _TablicaPrometi.Rows(K).Item("VrstaDokument")
-                        .Item("@Datum").Value = _TablicaPrometi.Rows(K).Item("DokumentDatum")
+                        .Item("@Datum").Value = _TablicaPrometi.Rows(K).Item("Datum")
                         .Item("@Iznos").Value = _TablicaPrometi.Rows(K).Item("Iznos")
                         .Item("@Komentar").Value = _TablicaPrometi.Rows(K).Item("Komentar")
                         .Item("@IDPrometParent").Value = _TablicaPrometi.Rows(K).Item("IDPrometParent")

@@ -51,7 +51,7 @@ Public Class ServisPeriodicni
                     WHEN 2 THEN DATE(t4.Datum,'+' || t2.PonavljanjeBroj  || ' month')    
                     WHEN 3 THEN DATE(t4.Datum,'+' || t2.PonavljanjeBroj  || ' year')   
                   end AS DatumServis   
-                 FROM ServisPrimkePeriod t2 LEFT OUTER JOIN ServisPrimkePeriodIzvrseno t3 ON t2.ID = t3.IDPeriod LEFT OUTER JOIN ServisPrimke t4 on t3.IDPrimka = t4.ID LEFT OUTER JOIN Partneri ON t4.IDPartner= Partneri.ID LEFT OUTER JOIN PartneriKontakti ON t4.IDKontakt =  PartneriKontakti.ID WHERE Zavrseno = 0 AND DatumServis BETWEEN @DatumOd AND @DatumDo ORDER BY DatumServis"
+                 FROM ServisPrimkePeriod t2 LEFT OUTER JOIN ServisPrimkePeriodIzvrseno t3 ON t3.IDPrimka = (SELECT MAX(IDPrimka) FROM ServisPrimkePeriodIzvrseno WHERE IDPeriod = t2.ID) LEFT OUTER JOIN ServisPrimke t4 on t3.IDPrimka = t4.ID LEFT OUTER JOIN Partneri ON t4.IDPartner= Partneri.ID LEFT OUTER JOIN PartneriKontakti ON t4.IDKontakt =  PartneriKontakti.ID WHERE Zavrseno = 0 AND DatumServis BETWEEN @DatumOd AND @DatumDo ORDER BY DatumServis"
                 occ = New SQLiteCommand(aSQL, conn)
                 occ.Parameters.AddWithValue("@DatumOd", nDatumOd)
                 occ.Parameters.AddWithValue("@DatumDo", nDatumDo)

@@ -704,9 +704,9 @@ Public Class UnosServisPrimke
                         ' its run count and set the finished flag.
                         razlogZaGresku = " - unos periodičnog servisa"
                         Dim zavrseno As Integer = 0
-                        ' Finished only on exact equality. With PonavljanjeBroj 3 and IzvrsenoPuta
-                        ' 2, 2 + 1 = 3, so Zavrseno is 1.
-                        If (_PeriodicniIzvrsenoPuta + 1) = _PeriodicniPonavljanjeBroj Then zavrseno = 1
+                        ' Finished only on exact equality with the number of runs. With PonavljajPuta 3
+                        ' and IzvrsenoPuta 2, 2 + 1 = 3, so Zavrseno is 1.
+                        If (_PeriodicniIzvrsenoPuta + 1) = _PeriodicniZavrsetakBroj Then zavrseno = 1
                         sqlcCommand.CommandText = "UPDATE ServisPrimkePeriod SET IzvrsenoPuta=IzvrsenoPuta+1, Zavrseno= @Zavrseno WHERE ID = @IDPeriodicni"
                         sqlcCommand.Parameters.AddWithValue("@Zavrseno", zavrseno)
                         sqlcCommand.Parameters.AddWithValue("@IDPeriodicni", _IDPeriodicni)
@@ -807,7 +807,7 @@ Public Class UnosServisPrimke
 
 
                 Dim sqlCommand As New SQLiteCommand("SELECT Broj, Datum, IDPartner, IDOperater, IDKontakt, Komentar FROM ServisPrimke WHERE ID = @ID;
-SELECT ID, PonavljanjeBroj, PonavljanjeValuta, Zavrsetak, ZavrsetakDatum, PonavljajPuta, IzvrsenoPuta FROM ServisPrimkePeriod WHERE IDPrimka =@ID ;
+SELECT ID, PonavljanjeBroj, PonavljanjeValuta, Zavrsetak, ZavrsetakDatum, PonavljajPuta, IzvrsenoPuta FROM ServisPrimkePeriod WHERE ID = (SELECT IDPeriod FROM ServisPrimkePeriodIzvrseno WHERE IDPrimka =@ID) ;
 SELECT Naziv, OpisKvara, Komentar, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Kolicina, IDGrupa, IDMjera FROM ServisPrimkeArtikli WHERE IDPrimka =@ID ORDER BY Rbr", sqlConn)
                 sqlCommand.Parameters.AddWithValue("@ID", _UrediID)
                 rdDat = sqlCommand.ExecuteReader(CommandBehavior.CloseConnection)
@@ -850,6 +850,9 @@ SELECT Naziv, OpisKvara, Komentar, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodat
                     If rdDat.Read Then
                         _Periodicni = True
                         _IDPeriodicni = CInt(rdDat.Item("ID"))
+                        _PeriodicniZavrsetak = CInt(rdDat.Item("Zavrsetak"))
+                        _PeriodicniZavrsetakBroj = CInt(rdDat.Item("PonavljajPuta"))
+                        _PeriodicniIzvrsenoPuta = CInt(rdDat.Item("IzvrsenoPuta"))
                     End If
                 End If
                 rdDat.NextResult()

@@ -328,12 +328,12 @@ Public Class UplataRacun
                 Dim rez As Integer = myCMD.ExecuteNonQuery
                 ' The account movement is deleted only when exactly one payment row was deleted.
                 ' The movement is matched by the payment ID and by its kind: Vrsta 1 with the
-                ' document type for issued invoices, Vrsta 0 otherwise.
+                ' document type for issued invoices, Vrsta 2 (as DodajIsplatu writes it) otherwise.
                 If rez = 1 Then
                     If _PlacanjeIzlazni = True Then
                         myCMD.CommandText = "DELETE FROM ZiracPromet WHERE IDDokument= " & id_uplate.ToString & " AND Vrsta=1 AND VrstaDokumenta =" & _Sustav.ToString
                     Else
-                        myCMD.CommandText = "DELETE FROM ZiracPromet WHERE IDDokument= " & id_uplate.ToString & " AND Vrsta= 0"
+                        myCMD.CommandText = "DELETE FROM ZiracPromet WHERE IDDokument= " & id_uplate.ToString & " AND Vrsta= 2"
                     End If
                     myCMD.ExecuteNonQuery()
                 End If
@@ -390,13 +390,14 @@ Public Class UplataRacun
                 If _TabliceUplate.Rows.Count > 0 And Placeno = 0 Then
                     If _PlacanjeIzlazni = True Then
                         myCMD.CommandText = "INSERT INTO FondoviPrometi(IDFond, IDDokument, VrstaDokument, Datum, Iznos)" &
-                                         "SELECT " & iFondID.ToString & ", IDFakture, " & kFakture.Sustav.ToString & ", Datum, 0 -Iznos FROM FakturePlacanje WHERE IDFakture = " &
+                                         "SELECT " & iFondID.ToString & ", IDFakture, " & kFakture.Sustav.ToString & ", Datum, Iznos FROM FakturePlacanje WHERE IDFakture = " &
                                          _IDRacun.ToString
                     Else
                         myCMD.CommandText = "INSERT INTO FondoviPrometi(IDFond, IDDokument, VrstaDokument, Datum, Iznos)" &
                                         "SELECT " & iFondID.ToString & ", IDUFakture, 2, Datum, 0 -Iznos FROM UFakturePlacanje WHERE IDUFakture = " &
                                         _IDRacun.ToString
                     End If
+                    myCMD.ExecuteNonQuery()
                 End If
 
                 myTrans.Commit()

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Money besides invoices: a fund's deposits and withdrawals, the cash book's totals, and the
-''' documents offered for a bank statement line.
+''' Money besides invoices: a fund's deposits and withdrawals (a deposit split into a sub-fund),
+''' the cash book's totals, and the documents offered for a bank statement line.
 ''' </summary>
 Public Class Grupa2NovacTests
     Implements IDisposable
@@ -20,13 +20,17 @@ Public Class Grupa2NovacTests
 
     <Fact>
     Public Sub Fond_UplataIIsplata()
+        baza.Izvrsi("INSERT INTO Fondovi (ID, Naziv, Posto, IDFondParent, RbrFondParent) VALUES (6, 'Pričuva', 40, 1, 0)")
+        kGlavna.MrezaPopuniFondove(6)
         Dim fond As New FondoviPrometi
         fond.SelektiraniFond = 1
-        Assert.True(fond.DodajUplatuIsplatu(Now, 100D, "Polog", True, False))
+        Assert.True(fond.DodajUplatuIsplatu(Now, 100D, "Polog", True, True))
         Assert.True(fond.DodajUplatuIsplatu(Now, 30D, "Trošak", False, False))
 
         Assert.Equal(70D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = 1")))
         Assert.Equal({100D, -30D}, fond.TablicaPrometi.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Iznos"))).ToArray())
+        ' The split deposit's share shows in the sub-fund's sums at once.
+        Assert.Equal(40D, CDec(kGlavna.TablicaFondovi.Select("ID = 6").Single()("Uplata")))
     End Sub
 
     <Fact>

@@ -1,4 +1,7 @@
-''' <summary>A service intake through to its delivery note, and a work order with its products and material.</summary>
+''' <summary>
+''' A service intake through to its delivery note, a periodic service run by copying its latest
+''' intake, and a work order with its products and material.
+''' </summary>
 Public Class Grupa2ServisTests
     Implements IDisposable
 
@@ -11,6 +14,7 @@ Public Class Grupa2ServisTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        bServisPeriodicni = Nothing
         baza.Dispose()
     End Sub
 
@@ -35,6 +39,36 @@ Public Class Grupa2ServisTests
         Assert.True(o.SpremiOtpremnicu())
         Assert.Equal(CLng(partnerID), CLng(baza.Izvrsi("SELECT IDPartner FROM ServisOtpremnice WHERE ID = @p0", o.IDOtpremnica)))
         Assert.Equal(1L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM ServisOtpremniceArtikli WHERE IDOtpremnica = @p0", o.IDOtpremnica)))
+    End Sub
+
+    ''' <summary>The next run of a periodic service: a copy of the given intake, saved.</summary>
+    Private Shared Function SljedecaPrimka(izPrimke As Integer) As Integer
+        Using p As New UnosServisPrimke(izPrimke, False, True)
+            Assert.Equal(2, p.PeriodicniZavrsetak)
+            Assert.True(p.SpremiPrimku())
+            Return p.UrediID
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PeriodicniServis_SeNastavljaKopijomZadnjePrimkeIZavrsavaNakonZadanihPuta()
+        Dim prva As Integer
+        Using p As New UnosServisPrimke()
+            p.IDPartner = partnerID
+            p.Periodicni = True
+            p.PeriodicniPonavljanjeBroj = 1   ' every day
+            p.PeriodicniZavrsetak = 2         ' ends after PonavljajPuta runs
+            p.PeriodicniZavrsetakBroj = 3
+            Assert.True(p.SpremiPrimku())
+            prva = p.UrediID
+        End Using
+        Dim druga As Integer = SljedecaPrimka(prva)
+        Dim lista As New ServisPeriodicni With {.DatumDo = Now.AddYears(1)}
+        Assert.Equal(druga, CInt(lista.TablicaServisi.Rows.Cast(Of DataRow).Single()("IDZadnjaPrimka")))
+
+        SljedecaPrimka(druga)
+        Assert.Equal(3L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM ServisPrimkePeriodIzvrseno")))
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Zavrseno FROM ServisPrimkePeriod WHERE IzvrsenoPuta = 3")))
     End Sub
 
     <Fact>

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' A payment entered against an invoice (UplataRacun) and the partner's balance before and after
-''' it; a part payment leaves the invoice unpaid.
+''' it; a part payment leaves the invoice unpaid. Payments and payouts in the funds, their
+''' deletion, and the e-plati look-up of an incoming invoice.
 ''' </summary>
 Public Class Grupa2UplateTests
     Implements IDisposable
@@ -22,6 +23,8 @@ Public Class Grupa2UplateTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         kFakture = Nothing
+        kUFakture = Nothing
+        kFondoviPrometi = Nothing
         baza.Dispose()
     End Sub
 
@@ -37,6 +40,18 @@ Public Class Grupa2UplateTests
             u.DodajUplatu(0, 0)
         End Using
     End Sub
+
+    ''' <summary>An unpaid incoming invoice no. 7 of 100 from the partner, reference 7-2026.</summary>
+    Private Function UlazniRacun() As Integer
+        Return CInt(baza.Izvrsi("INSERT INTO UFakture (Broj, Datum, Partner, Sveukupno, storno, Placeno, Model, PozivBroj) VALUES (7, @p0, @p1, 100, 0, 0, 'HR00', '7-2026'); SELECT last_insert_rowid()", Now, partnerID))
+    End Function
+
+    ''' <summary>A payout of the incoming invoice, from account 1 or from none (-1).</summary>
+    Private Function Isplata(idUlazni As Integer, iznos As Decimal, ziro As Integer) As UplataRacun
+        Dim u As New UplataRacun(idUlazni, 0, 100D, "7", False) With {.IDZiro = ziro, .IznosUplate = iznos}
+        u.DodajIsplatu(0, 0)
+        Return u
+    End Function
 
     <Fact>
     Public Sub Uplata_ZatvaraRacunIDugPartnera()
@@ -55,6 +70,86 @@ Public Class Grupa2UplateTests
 
         Assert.Equal(0L, CLng(baza.Izvrsi("SELECT Placeno FROM Fakture WHERE ID = @p0", idRacuna)))
         Assert.Equal(150D, Dug())
+    End Sub
+
+    <Fact>
+    Public Sub Fond_ZbrajaUplateIIsplateRacunaISlobodneUnose()
+        Uplati(20D)
+        Isplata(UlazniRacun(), 10D, -1).Dispose()
+        Dim fond As New FondoviPrometi
+        fond.FilterString()
+        fond.SelektiraniFond = 5
+        Assert.True(fond.DodajUplatuIsplatu(Now, 7D, "Polog", True, False))
+        Assert.True(fond.DodajUplatuIsplatu(Now, 3D, "Trošak", False, False))
+
+        Assert.Equal({27D, 13D}, {fond.PrometiUplateSUM, fond.PrometiIsplateSUM})
+        Assert.EndsWith(", Kupac d.o.o.", fond.TablicaPrometi.Select("VrstaDokument = 2").Single()("Opis").ToString)
+        ' The deposits view (0) sums the deposits only, the payouts view (1) the payouts only.
+        fond.VrstaDokument = 0 : fond.FilterString() : fond.Tabla_RowChanged(Nothing, Nothing)
+        Assert.Equal({27D, 0D}, {fond.PrometiUplateSUM, fond.PrometiIsplateSUM})
+        fond.VrstaDokument = 1 : fond.FilterString() : fond.Tabla_RowChanged(Nothing, Nothing)
+        Assert.Equal({0D, 13D}, {fond.PrometiUplateSUM, fond.PrometiIsplateSUM})
+    End Sub
+
+    <Fact>
+    Public Sub RekapitulacijaFonda_ZbrajaISpremaSlobodneUnose()
+        baza.Izvrsi("UPDATE Usluge SET IDFond = 4 WHERE ID = 7; UPDATE Artikli SET IDFond = 4 WHERE ID = 9")
+        Uplati(250D)
+        ' A paid incoming invoice for two of article 9 at 10.
+        baza.Izvrsi("UPDATE UFakture SET Placeno = 1 WHERE ID = @p0; INSERT INTO UFaktureArtikli (IDUFaktura, IDArtikal, Kolicina, NabCijena, PorezNabava, tbp) VALUES (@p0, 9, 2, 10, 5, 0)", UlazniRacun())
+        Dim fond As New FondoviPrometi
+        fond.SelektiraniFond = 4
+        fond.DodajUplatuIsplatu(Now, 100D, "Polog", True, False)
+        fond.DodajUplatuIsplatu(Now, 30D, "Trošak", False, False)
+
+        Using r As New RekapitulacijaFond
+            r.SelektiraniFond = 4
+            r.IzracunaNabavaRobaNabava = False
+            r.FilterString()
+            r.PopuniPromete()
+            Assert.Equal({300D, 50D}, {r.PrometiUplateSUM, r.PrometiIsplateSUM})
+            r.VrstaDokument = 0 : r.FilterString() : r.Tabla_RowChanged(Nothing, Nothing)
+            Assert.Equal({300D, 0D}, {r.PrometiUplateSUM, r.PrometiIsplateSUM})
+            r.VrstaDokument = 1 : r.FilterString() : r.Tabla_RowChanged(Nothing, Nothing)
+            Assert.Equal({0D, 50D}, {r.PrometiUplateSUM, r.PrometiIsplateSUM})
+            Assert.True(r.SpremiFondove())
+        End Using
+        Assert.Equal(70D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE VrstaDokument < 0")))
+    End Sub
+
+    <Fact>
+    Public Sub BrisanjeUplate_OstatakOstajeUFonduNepotpunihPlacanja()
+        Uplati(100D)
+        Uplati(150D)
+        Using u As New UplataRacun(idRacuna, 0, 250D, "1", True)
+            u.BrisiRedakUplata(u.TablicaUplate.Select("Iznos = 150").Single())
+        End Using
+        Assert.Equal(100D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = 5")))
+    End Sub
+
+    <Fact>
+    Public Sub BrisanjeIsplate_BrisePrometRacuna()
+        kUFakture = New UFakture
+        Using u As UplataRacun = Isplata(UlazniRacun(), 40D, 1)
+            Assert.Equal(-40D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM ZiracPromet WHERE IDZirac = 1")))
+            u.BrisiRedakUplata(u.TablicaUplate.Rows(0))
+        End Using
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM ZiracPromet")))
+    End Sub
+
+    <Fact>
+    Public Sub EPlati_NalaziUlazniRacunBezIsplataIOtpustaBazu()
+        Dim id As Integer = UlazniRacun()
+        Dim zahtjev As New EPlatiTraziFakturaRequest With {.remittanceInformationStructured = "HR007-2026"}
+        Dim nadjen As EPlatiTraziFakturaResponse = kGlavna.EPlatiTraziDokumentUplata(zahtjev)
+        Assert.Equal(id, nadjen.DocumentId)
+        Assert.Equal(100D, nadjen.Sveukupno)
+        Assert.Equal(0D, nadjen.PlacenoIznos)
+
+        ' A record the look-up cannot read (no date) must not leave the database locked either.
+        baza.Izvrsi("UPDATE UFakture SET Datum = NULL WHERE ID = @p0", id)
+        kGlavna.EPlatiTraziDokumentUplata(zahtjev)
+        baza.Izvrsi("UPDATE UFakture SET Placeno = 1 WHERE ID = @p0", id)
     End Sub
 
 End Class
