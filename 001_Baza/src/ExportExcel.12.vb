@@ -275,7 +275,6 @@ Partial Public Class ExportExcel
                     Else
                         red.AddCell("---").cellStyle = "Tekst"
                     End If
-                    red.AddCell("---").cellStyle = "Tekst"
                     If CInt(rows(a).Item("Vrsta")) > 0 Then
                         If Not rows(a).Item("Ukupno").Equals(DBNull.Value) Then
                             red.AddCell(CDec(rows(a).Item("Ukupno"))).cellStyle = "Broj"
@@ -286,13 +285,13 @@ Partial Public Class ExportExcel
                         red.AddCell("---").cellStyle = "Tekst"
                     End If
 
-                    red.AddCell("---").cellStyle = "Tekst"
                     If CInt(rows(a).Item("Vrsta")) = 0 Then
                         If CInt(rows(a).Item("NacinPlacanja")) = gotovina Then
                             If Not rows(a).Item("Iznos").Equals(DBNull.Value) Then
                                 red.AddCell(CDec(rows(a).Item("Iznos"))).cellStyle = "Broj"
                                 neDingIstPredhodni += CDec(rows(a).Item("Iznos"))
                                 ukupnoIznosPovPorez += CDec(rows(a).Item("Iznos"))
+                                red.AddCell("---").cellStyle = "Tekst"
                             Else
                                 red.AddCell("---").cellStyle = "Tekst"
                             End If

@@ -201,7 +201,7 @@ Partial Public Class ExportExcel
                             kRow.AddCell(CDec(rowStavka.Item("Rabat"))).cellStyle = "Broj2"
                             kRow.AddCell(CDec(rowStavka.Item("Iznos"))).cellStyle = "Broj2"
                             kRow.AddCell(CDec(rowStavka.Item("Porez"))).cellStyle = "Broj2"
-                            kRow.AddCell(CDec(rowStavka.Item("Iznos"))).cellStyle = "Broj2"
+                            kRow.AddCell(CDec(rowStavka.Item("Ukupno"))).cellStyle = "Broj2"
 
                         Next
 

@@ -424,8 +424,8 @@ Partial Public Class ExportExcel
                                 exRow.AddCell(_Kolicina).cellStyle = "Broj3"
 
                                 exRow.AddCell(CDec(row_art("NabCijena"))).cellStyle = "Broj2"
-                                exRow.AddCell(String.Empty)
                                 exRow.AddCell(CDec(row_art("IznosNabava"))).cellStyle = "Broj2"
+                                exRow.AddCell(String.Empty)
                                 _IznosNabava += CDec(row_art("IznosNabava"))
                                 _IznosNabavaUkupno += CDec(row_art("IznosNabava"))
                                 exRow.AddCell(_IznosNabava).cellStyle = "Broj2"
@@ -438,8 +438,8 @@ Partial Public Class ExportExcel
                                 exRow.AddCell(_Kolicina).cellStyle = "Broj3"
 
                                 exRow.AddCell(CDec(row_art("NabCijena"))).cellStyle = "Broj2"
-                                exRow.AddCell(CDec(row_art("Iznos"))).cellStyle = "Broj2"
                                 exRow.AddCell(String.Empty)
+                                exRow.AddCell(CDec(row_art("Iznos"))).cellStyle = "Broj2"
 
                                 ' Issues lower the running value by Kolicina times Cijena, not by
                                 ' Iznos. For example, 2 pieces at a Cijena of 10.50 lower it by

@@ -225,7 +225,7 @@ Partial Public Class Graf
         ' idx starts at 0 here because an Integer defaults to 0.
         _r1.Cells(idx).AddParagraph("Dobavljač")
         idx += 1
-        _r1.Cells(idx).AddParagraph("Prodaja")
+        _r1.Cells(idx).AddParagraph("Nabava")
         idx += 1
 
         ' At this point the table holds only the header row, so these borders frame just the

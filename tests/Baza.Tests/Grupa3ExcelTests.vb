@@ -141,6 +141,45 @@ Public Class Grupa3ExcelTests
     End Sub
 
     <Fact>
+    Public Sub DostavnicaDobavljaca_UExcelXml_UkupnoSPorezom()
+        baza.Izvrsi("INSERT INTO DostavniceDobavljaca (ID, Broj, Datum, Partner, storno, Ukupno, Porez, Sveukupno) VALUES (1, 1, @p0, 1, 0, 280, 70, 350)", New Date(2026, 3, 12))
+        baza.Izvrsi("INSERT INTO DostavniceDobavljacaArtikli (IDDostavnica, IDArtikal, Sifra, Naziv, Kolicina, Kupovna, Rabat, NabCijena, PorezNabava, rbr, Mjera) VALUES (1, 1, 'A-001', 'Vijak M8', 4, 70, 0, 70, 70, 1, 0)")
+        Dim ispis As New Printanje
+        ispis.DostavniceDobavljaca({1})
+        Dim datoteka As String = Path.Combine(baza.Folder, "dostavnica.xml")
+        Assert.True(New ExportExcel().DostavniceDobavljacaExportExcel(datoteka, ispis))
+        ' Under "Ukupno" the item's 280 net with its 70 tax.
+        Assert.Equal(350D, Decimal.Parse(Procitaj(datoteka, "//ss:Row[ss:Cell/ss:Data='A-001']/ss:Cell[@ss:Index = //ss:Cell[ss:Data='Ukupno']/@ss:Index]/ss:Data"), Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    <Fact>
+    Public Sub KnjigaKPI_UExcelXml_StavkeIspodSvojihKolona()
+        ' A supplier's invoice on account (280 + 70) and one paid in cash (60 + 15); the first cell of a value is the item row's.
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 12), 1, 4D, 70D)
+        UpisiUlazniRacun(baza, 2, New Date(2026, 3, 13), 1, 1D, 60D)
+        baza.Izvrsi("UPDATE UFakture SET IDNacPlac = 1 WHERE ID = 2")
+        Dim ispis As New Printanje
+        ispis.KPI(od, [do], True)
+        Dim datoteka As String = Path.Combine(baza.Folder, "kpi.xml")
+        Assert.True(New ExportExcel().ObrazacKPI(datoteka, od, [do], ispis))
+        Assert.Equal("9", Procitaj(datoteka, "//ss:Cell[ss:Data=125]/@ss:Index"))
+        Assert.Equal("15", Procitaj(datoteka, "//ss:Cell[ss:Data=350]/@ss:Index"))
+        Assert.Equal("15", Procitaj(datoteka, "//ss:Cell[ss:Data=75]/@ss:Index"))
+    End Sub
+
+    <Fact>
+    Public Sub RobnaKartica_UExcelXml_VrijednostiIspodUlazaIIzlaza()
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 5), 1, 4D, 70D)
+        Dim ispis As New Printanje
+        ispis.IzvjestajiRobnaKartica(od, [do])
+        Dim datoteka As String = Path.Combine(baza.Folder, "kartica.xml")
+        Assert.True(New ExportExcel().RobnaKarticaExportExcelSinglePage(datoteka, od, [do], True, False, False, ispis))
+        ' The purchase of 280 under "Ulaza", the sale of 100 under "Izlaza".
+        Assert.Equal(Procitaj(datoteka, "//ss:Cell[ss:Data='Ulaza']/@ss:Index"), Procitaj(datoteka, "//ss:Cell[ss:Data=280]/@ss:Index"))
+        Assert.Equal(Procitaj(datoteka, "//ss:Cell[ss:Data='Izlaza']/@ss:Index"), Procitaj(datoteka, "//ss:Cell[ss:Data=100]/@ss:Index"))
+    End Sub
+
+    <Fact>
     Public Sub AvansniRacun_UXls()
         UpisiPonudu(baza, 1, 1, New Date(2026, 3, 12), 1, 1, 2D, 50D)
         Dim ispis As New Printanje

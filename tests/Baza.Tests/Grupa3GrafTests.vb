@@ -109,4 +109,12 @@ Public Class Grupa3GrafTests
         Assert.Equal(75D, graf.NabavaMIN)
     End Sub
 
+    <Fact>
+    Public Sub NabavaPoDobavljacima_UPdfStupacNabava()
+        graf.NabavaDobavljaci()
+        Dim pdf As String = Path.Combine(baza.Folder, "dobavljaci.pdf")
+        graf.ExportNabavaDobavljaciPDF(pdf, 0, Pisac(), Nothing)
+        Assert.Matches("Dobavljač\s+Nabava", PdfTekst(pdf))
+    End Sub
+
 End Class
