@@ -379,7 +379,7 @@ Partial Public Class Fakture
                 dbCitac.Close()
                 dbCitac = Nothing
 
-                dbKomanda.CommandText = "DELETE FROM FondoviPrometi WHERE IDDokument In (Select ID FROM FakturePlacanje WHERE IDFakture = " & id_faktura.ToString & ") And VrstaDokument= " & _Sustav.ToString & " And IDFond =" & IDFondPorez.ToString
+                dbKomanda.CommandText = "DELETE FROM FondoviPrometi WHERE IDDokument = " & id_faktura.ToString & " And VrstaDokument= " & _Sustav.ToString & " And IDFond =" & IDFondPorez.ToString
                 If dbKomanda.ExecuteNonQuery > 0 Then
                     _TablicaFondRefresh.Add(IDFondPorez)
                 End If

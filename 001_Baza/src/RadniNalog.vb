@@ -356,7 +356,7 @@ Public Class RadniNalog
 
                 sUpit = String.Empty
 
-                ' Raw material goes back to stock only when RobaSkinuta says it was taken.
+                ' Raw material and finished goods move back only when RobaSkinuta says the order moved them.
                 If ProvijeriArtikliKolicinaSkinuta(_DBKonekcija, id_nalog) = True Then
                     sUpit = "UPDATE Artikli SET Kolicina = Kolicina + 
                                                                 (
@@ -368,10 +368,7 @@ Public Class RadniNalog
                                                                   WHERE IDNalogProizvod IN 
                                                                         (SELECT ID FROM RadniNalogProizvodi WHERE IDRadniNalog =" & id_nalog.ToString & ")
                                              );"
-                End If
-
-                ' Finished-goods stock is reduced here whether or not RobaSkinuta is set.
-                sUpit &= "UPDATE GotoviProizvodiSkladiste SET Kolicina = Kolicina - 
+                    sUpit &= "UPDATE GotoviProizvodiSkladiste SET Kolicina = Kolicina - 
                                                                                 (
                                                                                     SELECT SUM(Kolicina) FROM RadniNalogProizvodi WHERE IDRadniNalog =" & id_nalog.ToString & " AND IDProizvod = GotoviProizvodiSkladiste.Id
                                                                                 )
@@ -379,6 +376,7 @@ Public Class RadniNalog
                                                 SELECT IDProizvod FROM RadniNalogProizvodi WHERE IDRadniNalog =" & id_nalog.ToString & "
                                              );
 "
+                End If
                 ' Child rows are deleted before RadniNalogProizvodi because their subqueries look
                 ' up product ids there. The stock updates above must also run first, since they
                 ' read RadniNalogRoba and RadniNalogProizvodi.

@@ -1602,7 +1602,7 @@ Zavrsi:
                 End While
                 dbRead.Close()
                 dbRead = Nothing
-                dbKomanda.CommandText = "DELETE FROM FondoviPrometi WHERE IDDokument IN (SELECT ID FROM UFakturePlacanje WHERE IDUFakture = " & id_faktura.ToString & ") AND VrstaDokument= 2 AND IDFond =" & IDFondRabat.ToString
+                dbKomanda.CommandText = "DELETE FROM FondoviPrometi WHERE IDDokument = " & id_faktura.ToString & " AND VrstaDokument= 2 AND IDFond =" & IDFondRabat.ToString
                 If dbKomanda.ExecuteNonQuery > 0 Then
                     _TablicaFondRefresh.Add(IDFondRabat)
                 End If

@@ -675,8 +675,8 @@ Public Class UnosRadniNalog
                 ' When editing, the stock effects of the saved version are undone before its child
                 ' rows are deleted. The undo statements read the old RadniNalogProizvodi and
                 ' RadniNalogRoba rows, so deleting first would leave nothing to sum. Both flags
-                ' come from the stored RobaSkinuta and NalogStatus columns, not from the in-memory
-                ' Status, and the UPDATE above does not change either column.
+                ' come from the stored RobaSkinuta column (what the order moved on stock), not from
+                ' the in-memory Status, and the UPDATE above does not change it.
                 If res = True And promjena = True Then
                     'Prije brisanja vrati količine gotovim proizvodima
                     Dim zapis As Object = Nothing
@@ -689,7 +689,7 @@ Public Class UnosRadniNalog
                     If Not zapis Is Nothing AndAlso Not zapis.Equals(DBNull.Value) Then
                         primjeni_skladiste_artikal = CInt(zapis) = 1
                     End If
-                    temp_sql = "SELECT NalogStatus FROM RadniNalog WHERE ID =" + radni_nalog.ToString + ""
+                    temp_sql = "SELECT RobaSkinuta FROM RadniNalog WHERE ID =" + radni_nalog.ToString + ""
 
                     sqlk.CommandText = temp_sql
                     zapis = sqlk.ExecuteScalar
@@ -699,7 +699,7 @@ Public Class UnosRadniNalog
                     End If
 
 
-                    ' A stored NalogStatus of 1 means finished products were already added to
+                    ' A stored RobaSkinuta of 1 means finished products were already added to
                     ' stock. They are taken off here and added back from the new rows further
                     ' down. Quantities are summed per product, so two lines of the same product
                     ' with 2 and 3 come off as 5.

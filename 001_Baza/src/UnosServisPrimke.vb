@@ -668,9 +668,11 @@ Public Class UnosServisPrimke
 
                 '--------- unos ako postoji periodički----------
                 If primkaUnesena And Periodicni Then
-                    ' Not a further occurrence, so a new period row is inserted. IzvrsenoPuta
-                    ' starts at 1 because this document counts as the first run.
-                    If Not JeNoviPeriodicni Then
+                    If uredjujem And _IDPeriodicni > -1 Then
+                        ' An edited intake keeps its period and run count; only its link is written again.
+                    ElseIf Not JeNoviPeriodicni Then
+                        ' Not a further occurrence, so a new period row is inserted. IzvrsenoPuta
+                        ' starts at 1 because this document counts as the first run.
                         razlogZaGresku = " - unos postavki periodičnog servisa"
                         SqlUnos = "INSERT INTO ServisPrimkePeriod(IDPrimka, PonavljanjeBroj, PonavljanjeValuta, Zavrsetak, ZavrsetakDatum, PonavljajPuta, IzvrsenoPuta) VALUES (@ID,@PonavljanjeBroj, @PonavljanjeValuta, @Zavrsetak, @ZavrsetakDatum, @PonavljajPuta, 1);SELECT last_insert_rowid()"
                         sqlcCommand.CommandText = SqlUnos

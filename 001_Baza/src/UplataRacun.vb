@@ -392,6 +392,7 @@ Public Class UplataRacun
                         myCMD.CommandText = "INSERT INTO FondoviPrometi(IDFond, IDDokument, VrstaDokument, Datum, Iznos)" &
                                          "SELECT " & iFondID.ToString & ", IDFakture, " & kFakture.Sustav.ToString & ", Datum, Iznos FROM FakturePlacanje WHERE IDFakture = " &
                                          _IDRacun.ToString
+                        If _Sustav > 0 Then myCMD.CommandText = myCMD.CommandText.Replace("FakturePlacanje", "FaktureMaloPlacanje")
                     Else
                         myCMD.CommandText = "INSERT INTO FondoviPrometi(IDFond, IDDokument, VrstaDokument, Datum, Iznos)" &
                                         "SELECT " & iFondID.ToString & ", IDUFakture, 2, Datum, 0 -Iznos FROM UFakturePlacanje WHERE IDUFakture = " &

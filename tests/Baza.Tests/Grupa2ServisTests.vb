@@ -51,9 +51,8 @@ Public Class Grupa2ServisTests
         End Using
     End Function
 
-    <Fact>
-    Public Sub PeriodicniServis_SeNastavljaKopijomZadnjePrimkeIZavrsavaNakonZadanihPuta()
-        Dim prva As Integer
+    ''' <summary>The first intake of a daily periodic service of 3 runs, saved.</summary>
+    Private Function PrvaPeriodicnaPrimka() As Integer
         Using p As New UnosServisPrimke()
             p.IDPartner = partnerID
             p.Periodicni = True
@@ -61,15 +60,32 @@ Public Class Grupa2ServisTests
             p.PeriodicniZavrsetak = 2         ' ends after PonavljajPuta runs
             p.PeriodicniZavrsetakBroj = 3
             Assert.True(p.SpremiPrimku())
-            prva = p.UrediID
+            Return p.UrediID
         End Using
-        Dim druga As Integer = SljedecaPrimka(prva)
+    End Function
+
+    <Fact>
+    Public Sub PeriodicniServis_SeNastavljaKopijomZadnjePrimkeIZavrsavaNakonZadanihPuta()
+        Dim druga As Integer = SljedecaPrimka(PrvaPeriodicnaPrimka())
         Dim lista As New ServisPeriodicni With {.DatumDo = Now.AddYears(1)}
         Assert.Equal(druga, CInt(lista.TablicaServisi.Rows.Cast(Of DataRow).Single()("IDZadnjaPrimka")))
 
         SljedecaPrimka(druga)
         Assert.Equal(3L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM ServisPrimkePeriodIzvrseno")))
         Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Zavrseno FROM ServisPrimkePeriod WHERE IzvrsenoPuta = 3")))
+    End Sub
+
+    <Fact>
+    Public Sub PeriodicniServis_UredjivanjePrimkeNeDodajeIzvrsenje()
+        Dim prva As Integer = PrvaPeriodicnaPrimka()
+        For Each id In {SljedecaPrimka(prva), prva}
+            Using p As New UnosServisPrimke(id, True, False)
+                p.Komentar = "Izmijenjeno"
+                Assert.True(p.SpremiPrimku())
+            End Using
+        Next
+        ' Still the one period with its two runs.
+        Assert.Equal(2L, CLng(baza.Izvrsi("SELECT SUM(IzvrsenoPuta) FROM ServisPrimkePeriod")))
     End Sub
 
     <Fact>
@@ -103,6 +119,34 @@ Public Class Grupa2ServisTests
         End Using
         Assert.Equal(3D, CDec(baza.Izvrsi("SELECT Kolicina FROM GotoviProizvodiSkladiste WHERE Sifra = 'P1'")))
         Assert.Equal(92D, CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 9")))
+    End Sub
+
+    ''' <summary>A new order with one product P2 of the given quantity, saved.</summary>
+    Private Function NoviNalog(kolicina As Decimal) As Integer
+        Using n As New UnosRadniNalog()
+            Dim proizvod As DataRow = n.TablicaProizvodi.NewRow
+            proizvod("ID") = n.DajNoviProizvodId() : proizvod("Sifra") = "P2" : proizvod("Naziv") = "Stolac"
+            proizvod("Kolicina") = kolicina : proizvod("IDMjera") = 0 : proizvod("IDPorez") = 0
+            n.TablicaProizvodi.Rows.Add(proizvod)
+            Assert.True(n.SpremiNalog())
+            Return n.IDNalog
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub RadniNalog_GotoviProizvodiSeMicuSamoKadIhJeNalogStavioNaSkladiste()
+        Dim rn As New RadniNalog()
+        ' An order left "U pripremi", deleted.
+        Assert.True(rn.BrisiNalog(NoviNalog(1D)))
+        ' A finished order cancelled (its products off stock), then edited.
+        Dim id As Integer = NoviNalog(1D)
+        Assert.True(rn.PromjeniStatusNalog(id, 1, -1))
+        Assert.True(rn.StornoNalog(id))
+        Using n As New UnosRadniNalog(id, True)
+            n.TablicaProizvodi.Rows(0)("Kolicina") = 3D
+            Assert.True(n.SpremiNalog())
+        End Using
+        Assert.Equal(0D, CDec(baza.Izvrsi("SELECT Kolicina FROM GotoviProizvodiSkladiste WHERE Sifra = 'P2'")))
     End Sub
 
 End Class

@@ -34,7 +34,11 @@ Public Class Grupa2UplateTests
     End Function
 
     Private Sub Uplati(iznos As Decimal)
-        Using u As New UplataRacun(idRacuna, 0, 250D, "1", True)
+        Uplati(iznos, idRacuna, 0)
+    End Sub
+
+    Private Sub Uplati(iznos As Decimal, racun As Integer, sustav As Integer)
+        Using u As New UplataRacun(racun, sustav, 250D, "1", True)
             u.IDZiro = -1
             u.IznosUplate = iznos
             u.DodajUplatu(0, 0)
@@ -118,13 +122,62 @@ Public Class Grupa2UplateTests
     End Sub
 
     <Fact>
-    Public Sub BrisanjeUplate_OstatakOstajeUFonduNepotpunihPlacanja()
-        Uplati(100D)
-        Uplati(150D)
-        Using u As New UplataRacun(idRacuna, 0, 250D, "1", True)
+    Public Sub RekapitulacijaFonda_DjelomicnaIsplataUlaznogRacunaUmanjujeFond()
+        Isplata(UlazniRacun(), 60D, -1).Dispose()
+        Using r As New RekapitulacijaFond With {.SelektiraniFond = 5}
+            r.PopuniPromete()
+            Assert.Equal(-60D, r.StanjeFonda)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RekapitulacijaFonda_ZadrzavaSpremljenuProdaju()
+        baza.Izvrsi("UPDATE Usluge SET IDFond = 4 WHERE ID = 7")
+        Uplati(250D)
+        Using r As New RekapitulacijaFond With {.SelektiraniFond = 4, .IzracunProdaja = False}
+            Assert.Empty(TestBaza.Poruke(Sub() r.PopuniPromete()))
+            Assert.Equal(200D, r.StanjeFonda)
+        End Using
+    End Sub
+
+    ''' <summary>Pays 100 and 150 of an invoice of 250, deletes the 150 and gives the part-payment fund's (5) sum.</summary>
+    Private Function UplatiIBrisiDrugu(racun As Integer, sustav As Integer) As Decimal
+        Uplati(100D, racun, sustav)
+        Uplati(150D, racun, sustav)
+        Using u As New UplataRacun(racun, sustav, 250D, "1", True)
             u.BrisiRedakUplata(u.TablicaUplate.Select("Iznos = 150").Single())
         End Using
-        Assert.Equal(100D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = 5")))
+        Return CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = 5"))
+    End Function
+
+    <Fact>
+    Public Sub BrisanjeUplate_OstatakOstajeUFonduNepotpunihPlacanja()
+        Assert.Equal(100D, UplatiIBrisiDrugu(idRacuna, 0))
+    End Sub
+
+    <Fact>
+    Public Sub BrisanjeUplateMaloprodajnogRacuna_OstatakIzMaloprodajnihUplata()
+        kFakture = New Fakture(1)
+        Dim id As Integer = CInt(baza.Izvrsi("INSERT INTO FaktureMalo (Broj, Datum, Partner, Sveukupno, storno, Placeno) VALUES (1, @p0, @p1, 250, 0, 0); SELECT last_insert_rowid()", Now, partnerID))
+        Assert.Equal(100D, UplatiIBrisiDrugu(id, 1))
+    End Sub
+
+    <Fact>
+    Public Sub BrisanjeUplate_NeBriseDjelomicnuUplatuDrugogRacuna()
+        Dim drugi As Integer = CInt(baza.Izvrsi("INSERT INTO Fakture (Broj, Datum, Partner, Sveukupno, storno, Placeno) VALUES (2, @p0, @p1, 250, 0, 0); SELECT last_insert_rowid()", Now, partnerID))
+        Uplati(10D, drugi, 0)
+        ' The other invoice's 10 stays beside this one's 100.
+        Assert.Equal(110D, UplatiIBrisiDrugu(idRacuna, 0))
+        ' The same with incoming invoices: a payout of the first deleted, the second's part kept.
+        kUFakture = New UFakture
+        Dim prvi As Integer = UlazniRacun()
+        Dim drugiUlazni As Integer = UlazniRacun()
+        Isplata(drugiUlazni, 30D, -1).Dispose()
+        Isplata(prvi, 40D, -1).Dispose()
+        Using u As UplataRacun = Isplata(prvi, 60D, -1)
+            u.BrisiRedakUplata(u.TablicaUplate.Select("Iznos = 60").Single())
+        End Using
+        Assert.Equal(-30D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM FondoviPrometi WHERE IDFond = 5 AND IDDokument = @p0 AND VrstaDokument = 2", drugiUlazni)))
     End Sub
 
     <Fact>
