@@ -959,11 +959,11 @@ Public Class LogK
 
                 Case 45, 46, 47, 77, 78 'otpremnica
                     RaiseEvent Azuriranje("Popunjavam otpremnice kupcima")
-                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
 
                     ' Codes 78, 80, 82 and so on are renumberings, which are not tied to a single
                     ' document, so -1 is passed instead of a RefID.
                     If idRadnja < 78 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 47 Then
                             kDostavnice.MrezaBrisiDostavnicu(idRefID)
                         Else
@@ -989,8 +989,8 @@ Public Class LogK
 
                 Case 48, 49, 50, 79, 80 'ulazna otpremnica
                     RaiseEvent Azuriranje("Popunjavam dostavnice dobavljača")
-                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     If idRadnja < 80 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 50 Then
                             kDostavniceDobavljaca.MrezaBrisiDostavnicu(idRefID)
                         Else
@@ -1008,8 +1008,8 @@ Public Class LogK
 
                 Case 51, 52, 53, 81, 82 'faktura
                     RaiseEvent Azuriranje("Popunjavam izlazne račune")
-                    idRefID = CInt(changeRowsArtikal(i)("RefID"))
                     If idRadnja < 82 Then
+                        idRefID = CInt(changeRowsArtikal(i)("RefID"))
                         If idRadnja = 53 Then
                             kFakture.MrezaBrisiFakturu(idRefID)
                         Else

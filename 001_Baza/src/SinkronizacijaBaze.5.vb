@@ -51,7 +51,7 @@ Partial Public Class SinkronizacijaBaze
 
     ''' <summary>
     ''' Returns False with the exception message in strGreska if any step fails. The connection is
-    ''' closed and rows are counted either way.
+    ''' closed either way; rows are counted only when every step succeeded.
     ''' </summary>
     Public Function OtovoriBazuBackup(ByRef strGreska As String) As Boolean
         _MojSet = New DataSet
@@ -96,6 +96,7 @@ Partial Public Class SinkronizacijaBaze
             ProvijeraNormativiGrupeArtikliNaziv(kom)
             RaiseEvent ProgresOpis("Provjeravam zabilješke")
             ProvijeraPlanerZabiljeske(kom)
+            PrebrojiRedove()
 
         Catch ex As Exception
             strGreska = ex.Message
@@ -104,7 +105,6 @@ Partial Public Class SinkronizacijaBaze
         Finally
             ' Runs on failure too, so the connection is never left open.
             Disconnect()
-            PrebrojiRedove()
 
         End Try
 

@@ -638,7 +638,7 @@ Public Class UplataRacun
                 broj = kGlavna.DajBrojRacuna(_IDRacun, _Sustav)
                 Xml = bLog.SerijalizirajXML(red)
                 str_J = " br." & broj & " iznos = " & Format(_IznosUplate, "N2")
-                bLog.Upis(93, str_J, Xml, red("ID"), _Sustav)
+                bLog.Upis(93, str_J, Xml, _IDRacun, _Sustav)
             Catch ex As Exception
             End Try
         End If
@@ -768,6 +768,9 @@ Public Class UplataRacun
 
                 myTrans.Commit()
                 _TabliceUplate.AcceptChanges()
+                If bLog IsNot Nothing Then
+                    bLog.Upis(95, " br." & strBrojRacuna & " iznos = " & Format(_IznosUplate, "N2"), bLog.SerijalizirajXML(red), _IDRacun, _Sustav)
+                End If
 
             Catch ex As Exception
                 MsgBox("Greška kod unosa isplate !!!" & vbNewLine & "Opis greške : " & ex.Message, MsgBoxStyle.Critical, "Greška")

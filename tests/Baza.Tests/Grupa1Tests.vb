@@ -239,6 +239,28 @@ Public Class Grupa1LogTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PromjenaNakonRenumeracijeSeOdigravaNaDrugojRadnojStanici()
+        Using baza As New TestBaza
+            Dim id As Integer = CInt(baza.Izvrsi("INSERT INTO Partneri (Naziv, Rabat) VALUES ('Staro ime', 0); SELECT last_insert_rowid()"))
+            Dim glavna As Glavna = baza.UcitajGlavnu()
+            Dim prvaStanica As LogK = bLog
+            Dim fakture As New Fakture(0), dobavljaci As New DostavniceDobavljaca
+            Dim drugaStanica As New LogK(baza.Opcije)
+            bLog = prvaStanica
+
+            ' Renumberings are logged without a RefID.
+            Assert.True(fakture.Renumeriraj() AndAlso dobavljaci.Renumeriraj())
+            baza.Izvrsi("UPDATE Partneri SET Naziv = 'Novo ime' WHERE ID = @p0", id)
+            prvaStanica.Upis(10, "Novo ime", String.Empty, id, -1)
+
+            Assert.True(drugaStanica.provjeriPromijene())
+            Assert.Equal("Novo ime", glavna.DajPartnerNaziv(id))
+            kFakture = Nothing
+            kDostavniceDobavljaca = Nothing
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Planner entries and notes: saved as rows are added, and loaded again.</summary>

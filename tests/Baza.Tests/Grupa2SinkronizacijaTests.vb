@@ -38,4 +38,14 @@ Public Class Grupa2SinkronizacijaTests
         Assert.Equal(1L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM FakturaArtikli")))
     End Sub
 
+    <Fact>
+    Public Sub Backup_PutBezBazeVracaGresku()
+        Using s As New SinkronizacijaBaze
+            s.BackupBazePath = Path.Combine(baza.Folder, "nema", "backup.db")
+            Dim greska As String = String.Empty
+            Assert.False(s.OtovoriBazuBackup(greska))
+            Assert.NotEmpty(greska)
+        End Using
+    End Sub
+
 End Class

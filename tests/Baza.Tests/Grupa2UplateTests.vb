@@ -65,6 +65,21 @@ Public Class Grupa2UplateTests
     End Sub
 
     <Fact>
+    Public Sub Uplata_UDnevnikuNosiIDRacuna()
+        Uplati(100D)
+        Uplati(150D)
+        ' The second payment row has ID 2; both entries name the invoice that the other workstation refreshes.
+        Assert.Equal({idRacuna, idRacuna}, bLog.TablaPregled.Select("Radnja = 93").Select(Function(r) CInt(r("RefID"))))
+    End Sub
+
+    <Fact>
+    Public Sub Isplata_UpisujeSeUDnevnikSIDUlaznogRacuna()
+        Dim id As Integer = UlazniRacun()
+        Isplata(id, 40D, -1).Dispose()
+        Assert.Equal(id, CInt(bLog.TablaPregled.Select("Radnja = 95").Single()("RefID")))
+    End Sub
+
+    <Fact>
     Public Sub DjelomicnaUplata_OstavljaRacunNeplacenim()
         Uplati(100D)
 
