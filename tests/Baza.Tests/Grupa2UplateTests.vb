@@ -155,6 +155,20 @@ Public Class Grupa2UplateTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub RekapitulacijaFonda_ZadrzanaProdajaNeUdvostrucujeDjelomicneUplate()
+        Uplati(20D)
+        Isplata(UlazniRacun(), 60D, -1).Dispose()
+        For K = 1 To 2
+            Using r As New RekapitulacijaFond With {.SelektiraniFond = 5, .IzracunProdaja = False}
+                r.FilterString()
+                r.PopuniPromete()
+                Assert.Equal({20D, 60D, -40D}, {r.PrometiUplateSUM, r.PrometiIsplateSUM, r.StanjeFonda})
+                Assert.True(r.SpremiFondove())
+            End Using
+        Next
+    End Sub
+
     ''' <summary>Pays 100 and 150 of an invoice of 250, deletes the 150 and gives the part-payment fund's (5) sum.</summary>
     Private Function UplatiIBrisiDrugu(racun As Integer, sustav As Integer) As Decimal
         Uplati(100D, racun, sustav)
