@@ -63,6 +63,8 @@ namespace MojeKontrole
         {
             _control.KeyDown -= control_KeyDown;
             _control.KeyUp -= control_KeyUp;
+            _control.LostFocus -= control_LostFocus;
+            if (_control is Form) (_control as Form).Deactivate -= control_LostFocus;
 
             // A key released while detached would otherwise stay in the list for good.
             _pressedKeys.Clear();
@@ -72,6 +74,8 @@ namespace MojeKontrole
         {
             _control.KeyDown += control_KeyDown;
             _control.KeyUp += control_KeyUp;
+            _control.LostFocus += control_LostFocus;
+            if (_control is Form) (_control as Form).Deactivate += control_LostFocus;
             // With KeyPreview a form receives key events before its focused child control does.
             if (_control is Form) (_control as Form).KeyPreview = true;
 
@@ -101,6 +105,12 @@ namespace MojeKontrole
 
                 OnKeyDown(e);
             }
+        }
+
+        private void control_LostFocus(object sender, EventArgs e)
+        {
+            // Key releases are not delivered once focus is gone, so forget the held keys.
+            _pressedKeys.Clear();
         }
 
         private void control_KeyUp(object sender, KeyEventArgs e)

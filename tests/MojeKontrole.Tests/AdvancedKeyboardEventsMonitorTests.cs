@@ -13,6 +13,7 @@ namespace MojeKontrole.Tests
         {
             public void Down(Keys key) { OnKeyDown(new KeyEventArgs(key)); }
             public void Up(Keys key) { OnKeyUp(new KeyEventArgs(key)); }
+            public void Leave() { OnLostFocus(System.EventArgs.Empty); }
         }
 
         [Fact]
@@ -42,6 +43,23 @@ namespace MojeKontrole.Tests
 
                 Assert.Equal(new[] { "down A", "down B", "up A" }, events);
                 Assert.Empty(monitor.PressedKeys);
+            }
+        }
+
+        [Fact]
+        public void KeyHeldWhileFocusIsLostIsReportedAgainOnItsNextPress()
+        {
+            var control = new KeyControl();
+            using (var monitor = new AdvancedKeyboardEventsMonitor(control))
+            {
+                var downs = 0;
+                monitor.KeyDown += (s, e) => downs++;
+
+                control.Down(Keys.A);
+                control.Leave();        // its key-up goes to another control
+                control.Down(Keys.A);
+
+                Assert.Equal(2, downs);
             }
         }
     }
