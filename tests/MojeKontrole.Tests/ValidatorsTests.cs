@@ -21,6 +21,7 @@ namespace MojeKontrole.Tests
         [Theory]
         [InlineData("ivan.horvat@firma.hr", true)]
         [InlineData("racuni@mail.firma.com.hr", true)]
+        [InlineData("nabava@odjel.uprava.firma.hr", true)]
         [InlineData("ivan.horvat@firma", false)]
         [InlineData("ivan.horvat.firma.hr", false)]
         [InlineData("ivan@firma.h", false)]
