@@ -255,9 +255,9 @@ Partial Public Class OpcijeOperater
                 XMLDOK.XmlResolver = Nothing
                 XMLDOK.Load(cFilename)
 
+                Dim iAlpha As Integer
+                Dim iGreen As Integer
                 Dim iRed As Integer
-                Dim iKolona As Integer
-                Dim iColorRule As Integer
 
                 Dim xch As XmlNode
                 ' Only a declaration whose text matches exactly is skipped. The settings element
@@ -290,16 +290,15 @@ Partial Public Class OpcijeOperater
                                 Case "System.Decimal" : pi.SetValue(Me, Decimal.FromOACurrency(CLng(ch.Value)), Nothing)
                                 Case "System.Drawing.Color"
                                     ' Colors are stored as "A;R;G;B" and passed to FromArgb in
-                                    ' that order, whatever the local variable names say. For
-                                    ' example, "255;0;128;0" gives opaque green. Any other part
-                                    ' count leaves the property unchanged.
+                                    ' that order. For example, "255;0;128;0" gives opaque green.
+                                    ' Any other part count leaves the property unchanged.
                                     Dim strbrojevi() As String = ch.Value.Split(";".ToCharArray)
                                     If strbrojevi.Length = 4 Then
-                                        iRed = CInt(strbrojevi(0))
-                                        iColorRule = CInt(strbrojevi(1))
-                                        iKolona = CInt(strbrojevi(2))
-                                        Dim iImal As Integer = CInt(strbrojevi(3))
-                                        pi.SetValue(Me, System.Drawing.Color.FromArgb(iRed, iColorRule, iKolona, iImal), Nothing)
+                                        iAlpha = CInt(strbrojevi(0))
+                                        iRed = CInt(strbrojevi(1))
+                                        iGreen = CInt(strbrojevi(2))
+                                        Dim iBlue As Integer = CInt(strbrojevi(3))
+                                        pi.SetValue(Me, System.Drawing.Color.FromArgb(iAlpha, iRed, iGreen, iBlue), Nothing)
                                     End If
                                 Case "System.Drawing.Font"
                                     Dim font As Font = FontUcitajFont(ch.Value.ToString)
