@@ -369,18 +369,18 @@ Public Class Grupa1BrojeviTests
     Public Sub BrojRacunaPoNumeraciji()
         Using baza As New TestBaza
             Dim datum As New Date(2023, 5, 4)
-            bOpcijeTvrtka.NumeriranjeRacuna = 0
+            bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.Broj_Godina
             Assert.Equal("007/2023", DajBrojRacuna(TipFakture.R, 7, datum, ""))
             Assert.Equal("1234/2023", DajBrojRacuna(TipFakture.R, 1234, datum, ""))
-            bOpcijeTvrtka.NumeriranjeRacuna = 1
+            bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.Godina_Mjesec_Broj
             Assert.Equal("2023-05007", DajBrojRacuna(TipFakture.R, 7, datum, ""))
-            bOpcijeTvrtka.NumeriranjeRacuna = 2
+            bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.CustomString
             bOpcijeTvrtka.NumeriranjeCustomString = "<BBBB>-<GG>-<DODATNO>"
             Assert.Equal("0007-23-PJ1", DajBrojRacuna(TipFakture.R, 7, datum, "PJ1"))
             ' Without a custom string, and for other kinds of document, number/year is used.
             bOpcijeTvrtka.NumeriranjeCustomString = String.Empty
             Assert.Equal("007/2023", DajBrojRacuna(TipFakture.R, 7, datum, ""))
-            bOpcijeTvrtka.NumeriranjeRacuna = 1
+            bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.Godina_Mjesec_Broj
             Assert.Equal("007/2023", DajBrojRacuna(1, 7, datum, ""))
         End Using
     End Sub
