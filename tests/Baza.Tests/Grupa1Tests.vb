@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Threading
 
 ''' <summary>Master data in kGlavna: loaded from the database and looked up.</summary>
-Public Class Grupa1GlavnaTests
+Public Class GlavnaTests
 
     <Fact>
     Public Sub MaticniPodaciSeUcitavajuIDohvacaju()
@@ -80,7 +80,7 @@ Public Class Grupa1GlavnaTests
 End Class
 
 ''' <summary>Operators: saved with their rights by Operateri and logged in by TrenutniOperater.</summary>
-Public Class Grupa1OperaterTests
+Public Class OperaterTests
 
     <Fact>
     Public Sub OperaterSeSpremaIPrijavljujeSaSvojimOvlastima()
@@ -119,7 +119,7 @@ Public Class Grupa1OperaterTests
 End Class
 
 ''' <summary>Print templates: the options and the column order written to XML and read back.</summary>
-Public Class Grupa1PredlozakTests
+Public Class PredlozakTests
 
     <Fact>
     Public Sub PredlozakSeSpremaIUcitava()
@@ -173,7 +173,7 @@ Public Class Grupa1PredlozakTests
 End Class
 
 ''' <summary>The change log: an entry written on one workstation and replayed by another's poll.</summary>
-Public Class Grupa1LogTests
+Public Class LogTests
 
     <Fact>
     Public Sub PromjenaPartneraSeOdigravaNaDrugojRadnojStanici()
@@ -264,7 +264,7 @@ Public Class Grupa1LogTests
 End Class
 
 ''' <summary>Planner entries and notes: saved as rows are added, and loaded again.</summary>
-Public Class Grupa1PlanerTests
+Public Class PlanerTests
 
     <Fact>
     Public Sub SastanakIZabiljeskaSeSpremajuIUcitavaju()
@@ -294,7 +294,7 @@ Public Class Grupa1PlanerTests
 End Class
 
 ''' <summary>Exchange rates: the bank's list parsed by AutoTecajna, a rate entered through Tecaj.</summary>
-Public Class Grupa1TecajTests
+Public Class TecajTests
 
     Private Shared Function Redak(sifra As String, broj As String, srednji As Decimal) As String
         Dim iznos As String = srednji.ToString("0.000000", CultureInfo.GetCultureInfo("hr-HR"))
@@ -344,7 +344,7 @@ Public Class Grupa1TecajTests
 End Class
 
 ''' <summary>Amounts in words and document numbers in the company's formats.</summary>
-Public Class Grupa1BrojeviTests
+Public Class BrojeviTests
 
     <Fact>
     Public Sub IznosSlovima()
@@ -398,7 +398,7 @@ Public Class Grupa1BrojeviTests
 End Class
 
 ''' <summary>The print language: captions read from the languages database over the Croatian ones.</summary>
-Public Class Grupa1JeziciTests
+Public Class JeziciTests
 
     <Fact>
     Public Sub JezikSeUcitavaIzBazeJezika()

@@ -2,7 +2,7 @@ Imports System.Drawing
 Imports ZXing
 
 ''' <summary>The HUB-3 payment slip's PDF417 barcode (Module1.DajPDF417, PDFGenerator).</summary>
-Public Class Grupa2BarkodTests
+Public Class BarkodTests
 
     Friend Shared Function Procitaj(slika As Bitmap) As String
         Dim citac As New BarcodeReader With {.Options = New Common.DecodingOptions With {.PossibleFormats = {BarcodeFormat.PDF_417}, .TryHarder = True}}

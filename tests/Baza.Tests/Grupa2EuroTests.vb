@@ -1,5 +1,5 @@
 ''' <summary>The euro conversion of prices (EuroConversion): kuna and euro at the fixed rate 7.5345, and the saved change.</summary>
-Public Class Grupa2EuroTests
+Public Class EuroTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -2,7 +2,7 @@
 ''' Outgoing invoices: saved by NovaFaktura, listed by Fakture, cancelled and deleted, and the
 ''' numbering they rest on.
 ''' </summary>
-Public Class Grupa2FaktureTests
+Public Class FaktureTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -2,7 +2,7 @@
 ''' Stock in and out besides sales: a supplier's delivery note, a customer's return, a return to a
 ''' supplier, and an order.
 ''' </summary>
-Public Class Grupa2NabavaTests
+Public Class NabavaTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -2,7 +2,7 @@
 ''' Money besides invoices: a fund's deposits and withdrawals (a deposit split into a sub-fund),
 ''' the cash book's totals, and the documents offered for a bank statement line.
 ''' </summary>
-Public Class Grupa2NovacTests
+Public Class NovacTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

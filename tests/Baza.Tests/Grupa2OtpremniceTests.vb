@@ -2,7 +2,7 @@
 ''' Delivery notes (NovaDostavnica, Otpremnice): saved with their stock, then invoiced together by
 ''' NovaFakturaDostavnica.
 ''' </summary>
-Public Class Grupa2OtpremniceTests
+Public Class OtpremniceTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

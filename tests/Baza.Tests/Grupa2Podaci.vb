@@ -1,5 +1,5 @@
 ''' <summary>Master data and document lines the documents-and-money tests share.</summary>
-Friend Module Grupa2Podaci
+Friend Module DokumentiPodaci
 
     ''' <summary>A partner, service 7 (100, 25 % tax) and article 9 (20, 100 in stock), then kGlavna loaded.</summary>
     Friend Function PripremiPodatke(baza As TestBaza) As Integer

@@ -2,7 +2,7 @@
 ''' Offers (NovaPonuda, Ponude), an invoice made from an offer, and the licence that foreign
 ''' invoices and offers need.
 ''' </summary>
-Public Class Grupa2PonudeTests
+Public Class PonudeTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

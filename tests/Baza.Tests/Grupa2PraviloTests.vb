@@ -1,5 +1,5 @@
 ''' <summary>The numbering and tax rules the documents rest on.</summary>
-Public Class Grupa2PraviloTests
+Public Class PraviloTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -2,7 +2,7 @@
 ''' A service intake through to its delivery note, a periodic service run by copying its latest
 ''' intake, and a work order with its products and material.
 ''' </summary>
-Public Class Grupa2ServisTests
+Public Class ServisTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>A backup database merged into the program's database by SinkronizacijaBaze.</summary>
-Public Class Grupa2SinkronizacijaTests
+Public Class SinkronizacijaTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

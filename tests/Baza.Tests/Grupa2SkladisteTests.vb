@@ -1,5 +1,5 @@
 ''' <summary>The stock: an inventory count that sets the stock, and the reconciliation of the stored stock with the documents.</summary>
-Public Class Grupa2SkladisteTests
+Public Class SkladisteTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -3,7 +3,7 @@
 ''' it; a part payment leaves the invoice unpaid. Payments and payouts in the funds, their
 ''' deletion, and the e-plati look-up of an incoming invoice.
 ''' </summary>
-Public Class Grupa2UplateTests
+Public Class UplateTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -7,7 +7,7 @@ Imports NPOI.HSSF.UserModel
 ''' Excel XML spreadsheet, ExportExcelNPOI converts the same model to .xls (ExcelKonverter) and
 ''' writes the document tables as .xls or HTML.
 ''' </summary>
-Public Class Grupa3ExcelTests
+Public Class ExcelTests
     Implements IDisposable
 
     Private Const ss As String = "urn:schemas-microsoft-com:office:spreadsheet"

@@ -5,7 +5,7 @@ Imports System.Xml
 ''' The sales chart's data (Graf): the days' sums over both invoice tables for a period, their
 ''' totals, paging and sorting, and its exports to the Excel XML spreadsheet and to PDF.
 ''' </summary>
-Public Class Grupa3GrafTests
+Public Class GrafTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza

@@ -4,7 +4,7 @@ Imports System.IO
 ''' Print data and their PDF/RTF exports: Printanje loads a document or a book into its tables and
 ''' Exporter writes them; the files are read back.
 ''' </summary>
-Public Class Grupa3IspisTests
+Public Class IspisTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza
@@ -45,7 +45,7 @@ Public Class Grupa3IspisTests
     Private Function Barkod(ByVal pdf As String) As String()
         Process.Start(New ProcessStartInfo("pdfimages", "-png """ & pdf & """ """ & pdf & """") With {.UseShellExecute = False}).WaitForExit()
         Using slika As New Drawing.Bitmap(Directory.GetFiles(baza.Folder, Path.GetFileName(pdf) & "*.png").Single())
-            Return Grupa2BarkodTests.Procitaj(slika).Split(ChrW(10))
+            Return BarkodTests.Procitaj(slika).Split(ChrW(10))
         End Using
     End Function
 

@@ -4,7 +4,7 @@ Imports System.IO
 ''' The print and export tests' data: a partner, an article and invoices written into the test
 ''' database as the program stores them, and the means to read the exported files back.
 ''' </summary>
-Friend Module Grupa3Podaci
+Friend Module IspisPodaci
 
     Friend Sub UpisiPartnera(ByVal baza As TestBaza, ByVal id As Integer, ByVal naziv As String)
         baza.Izvrsi("INSERT INTO Partneri (ID, Naziv, Adresa, Posta, Mjesto, OIB, MB, Drzava, Rabat) VALUES (@p0, @p1, 'Ilica 1', '10000', 'Zagreb', '12345678901', '0123456', 'Hrvatska', 0)", id, naziv)

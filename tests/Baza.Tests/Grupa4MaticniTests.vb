@@ -2,7 +2,7 @@
 ''' Master data around the documents: comment templates, an order line's extra fields, the
 ''' article's and the partner's journals, services' price changes and a partner's price list.
 ''' </summary>
-Public Class Grupa4MaticniTests
+Public Class MaticniTests
     Implements IDisposable
 
     Private ReadOnly baza As New TestBaza
