@@ -197,7 +197,7 @@ Partial Public Class Graf
             imgFaktura.LockAspectRatio = True
             ' With the aspect ratio locked, the height follows from this width, so the chart spans
             ' the full content width.
-            imgFaktura.Width = MigraDoc.DocumentObjectModel.Unit.FromMillimeter(CDbl(_contentW))
+            imgFaktura.Width = MigraDoc.DocumentObjectModel.Unit.FromMillimeter(_contentW)
         End If
 
         Dim paragraph As MigraDoc.DocumentObjectModel.Paragraph = section.AddParagraph("Pregled nabave po dobavljačima" & vbNewLine &
