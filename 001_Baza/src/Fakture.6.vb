@@ -162,7 +162,7 @@ Partial Public Class Fakture : Implements IDisposable, INotifyPropertyChanged
 
         Dim mTrans As SQLiteTransaction = Nothing
         ' This is the starting index for appending changed article IDs to the caller's array.
-        Dim zsll As Integer = indexiArtikli.Length
+        Dim iUkupno As Integer = indexiArtikli.Length
         Using vezai_konekcija As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
 
             Try
@@ -262,9 +262,9 @@ Partial Public Class Fakture : Implements IDisposable, INotifyPropertyChanged
                         While .Read
                             ' IDs are appended after the entries already passed in. Array.Resize
                             ' replaces the array, which is why the parameter is ByRef.
-                            Array.Resize(indexiArtikli, zsll + 1)
-                            indexiArtikli.SetValue(CType(.Item(0), Integer), zsll)
-                            zsll = zsll + 1
+                            Array.Resize(indexiArtikli, iUkupno + 1)
+                            indexiArtikli.SetValue(CType(.Item(0), Integer), iUkupno)
+                            iUkupno = iUkupno + 1
                             PrijasnjaStavka = True
                         End While
                         .Close()
