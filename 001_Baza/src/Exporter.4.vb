@@ -94,18 +94,18 @@ Partial Public Class Exporter
             End If
 
             If bPredlozakNarudzbenica.NarudzbenicaIspisSjedisteTvrtka = True Then
-                Dim potonskimreferentom As String
+                Dim grad As String
                 If bOpcijeTvrtka.Posta.Length > 0 Then
-                    potonskimreferentom = bOpcijeTvrtka.Posta & " " & bOpcijeTvrtka.Sjediste
+                    grad = bOpcijeTvrtka.Posta & " " & bOpcijeTvrtka.Sjediste
                 Else
-                    potonskimreferentom = bOpcijeTvrtka.Sjediste
+                    grad = bOpcijeTvrtka.Sjediste
                 End If
                 If bPredlozakNarudzbenica.NarudzbenicaIspisSjedisteDrzava = True Then
                     If bOpcijeTvrtka.Drzava.Length > 0 Then
-                        potonskimreferentom = potonskimreferentom & ", " & bOpcijeTvrtka.Drzava
+                        grad = grad & ", " & bOpcijeTvrtka.Drzava
                     End If
                 End If
-                .Append(potonskimreferentom)
+                .Append(grad)
                 duzinaTekstaHeadera += 1
                 If maxsirinateksta < mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
                 .Append(Environment.NewLine)
