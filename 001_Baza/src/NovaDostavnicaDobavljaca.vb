@@ -474,10 +474,10 @@ Public Class NovaDostavnicaDobavljaca
                     If iznos.Equals(DBNull.Value) = False Then
                         m_Broj = CInt(iznos) + 1
                     Else
-                        m_Broj = CInt(1)
+                        m_Broj = 1
                     End If
                 Else
-                    m_Broj = CInt(1)
+                    m_Broj = 1
                 End If
                 ' If the year already holds a note numbered at or above the new one, the date
                 ' moves one second past the latest of those so numbers stay in date order. m_Datum

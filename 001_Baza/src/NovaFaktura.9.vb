@@ -182,7 +182,7 @@ Partial Public Class NovaFaktura
                             End If
                             dRow("IznosMinusPopust") = dRow("Iznos")
                             ' The total adds the rounded amount to the unrounded tax.
-                            dRow("Ukupno") = CDec(CDec(dRow("Iznos")) + CDec(dRow("PorezIznos")))
+                            dRow("Ukupno") = CDec(dRow("Iznos")) + CDec(dRow("PorezIznos"))
 
                             dRow("rbr") = mRbr
                             mRbr += 1

@@ -258,7 +258,7 @@ Partial Public Class NovaInoPonuda
                         If .Item(2).ToString.Length > 0 Then
                             Me._Komentar = .GetString(2)
                         End If
-                        Dim DatumIzBaze As Date = CDate(CDate(.Item("Datum")))
+                        Dim DatumIzBaze As Date = CDate(.Item("Datum"))
                         zatreceEuro = DatumIzBaze.Year < 2023 And Me._Datum.Year > 2022 And kGlavna.UcitajEuroIzKune()
 
                     End With
