@@ -695,8 +695,7 @@ Partial Public Class NovaInoFaktura
                 Dim rBr As Integer = 1
                 ' CloseConnection closes cn together with this reader. The Finally block and the
                 ' Using block close it as well.
-                Dim rdrX As SQLiteDataReader = cm.ExecuteReader(CommandBehavior.CloseConnection)
-                Dim rdr1 As SQLiteDataReader = rdrX
+                Dim rdr1 As SQLiteDataReader = cm.ExecuteReader(CommandBehavior.CloseConnection)
                 Do While rdr1.Read
 
                     ' Rows are appended to whatever m_Tablica already holds. This method does not
