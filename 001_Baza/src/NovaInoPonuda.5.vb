@@ -24,12 +24,12 @@ Partial Public Class NovaInoPonuda
                 mjenjam = True
                 cn.Open()
                 Dim _IDP As String = String.Empty
-                Dim sqek As String = "SELECT Partner, Odgoda, Komentar, IDNacPlac, IspisJezik, IDValuta, Jedinica, Tecaj, Datum FROM Fakture WHERE ID = @ID"
+                Dim upit As String = "SELECT Partner, Odgoda, Komentar, IDNacPlac, IspisJezik, IDValuta, Jedinica, Tecaj, Datum FROM Fakture WHERE ID = @ID"
                 If _Sustav = 1 Then
-                    sqek = sqek.Replace("Fakture", "FaktureMalo")
+                    upit = upit.Replace("Fakture", "FaktureMalo")
                 End If
-                Dim cmd As New SQLiteCommand(sqek, cn)
-                Dim DoNotConvert As Boolean
+                Dim cmd As New SQLiteCommand(upit, cn)
+                Dim konvertEuro As Boolean
                 cmd.Parameters.AddWithValue("@ID", ID_LIKE)
                 Dim rdr As SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.SingleRow)
 
@@ -57,30 +57,30 @@ Partial Public Class NovaInoPonuda
                         ' True only when the invoice is dated before 2023, the quote after 2022,
                         ' and kGlavna.UcitajEuroIzKune is set. In that case the converting query
                         ' below is used.
-                        DoNotConvert = _DatumFakture.Year < 2023 And _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune
+                        konvertEuro = _DatumFakture.Year < 2023 And _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune
                     End With
                 End If
                 rdr.Close()
 
-                sqek = "SELECT IDArtikal, IDFaktura, Sifra, Naziv, Mjera, TBP, PorezStopa, CijenaNabava, NabCijena, Cijena, Rabat, RabatPosto, PorezIznos, Kolicina, Ukupno, rbr, artikal, DodatniTekst, (SELECT Naziv FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalNaziv, (SELECT DodatniTekst FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalDodatniTekst, Skonto, SkontoPosto, FakturaArtikli.ID AS ID, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8, Dodatno9, Dodatno10 " & " FROM  FakturaArtikli LEFT OUTER JOIN FakturaArtikliDodatno ON FakturaArtikli.ID = FakturaArtikliDodatno.ID " & " WHERE IDFaktura = @ID ORDER BY rbr"
+                upit = "SELECT IDArtikal, IDFaktura, Sifra, Naziv, Mjera, TBP, PorezStopa, CijenaNabava, NabCijena, Cijena, Rabat, RabatPosto, PorezIznos, Kolicina, Ukupno, rbr, artikal, DodatniTekst, (SELECT Naziv FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalNaziv, (SELECT DodatniTekst FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalDodatniTekst, Skonto, SkontoPosto, FakturaArtikli.ID AS ID, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8, Dodatno9, Dodatno10 " & " FROM  FakturaArtikli LEFT OUTER JOIN FakturaArtikliDodatno ON FakturaArtikli.ID = FakturaArtikliDodatno.ID " & " WHERE IDFaktura = @ID ORDER BY rbr"
 
-                If DoNotConvert Then
+                If konvertEuro Then
                     ' Divides every amount column by the fixed 7.5345 kuna-per-euro rate and
                     ' rounds to 2 places, e.g. 753.45 becomes 100.00. Percentages, quantities and
                     ' text stay as stored.
-                    sqek = "SELECT IDArtikal, IDFaktura, Sifra, Naziv, Mjera, TBP, PorezStopa, round((CijenaNabava/7.5345),2) AS CijenaNabava, round((NabCijena/7.5345),2) AS NabCijena, round((Cijena/7.5345),2) AS Cijena, round((Rabat/7.5345),2) AS Rabat, RabatPosto, round((PorezIznos/7.5345),2) AS PorezIznos, Kolicina, round((Ukupno/7.5345),2) AS Ukupno, rbr, artikal, DodatniTekst, (SELECT Naziv FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalNaziv, (SELECT DodatniTekst FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalDodatniTekst, round((Skonto/7.5345),2) AS Skonto, SkontoPosto, FakturaArtikli.ID AS ID, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8, Dodatno9, Dodatno10 " & " FROM  FakturaArtikli LEFT OUTER JOIN FakturaArtikliDodatno ON FakturaArtikli.ID = FakturaArtikliDodatno.ID " & " WHERE IDFaktura = @ID ORDER BY rbr"
+                    upit = "SELECT IDArtikal, IDFaktura, Sifra, Naziv, Mjera, TBP, PorezStopa, round((CijenaNabava/7.5345),2) AS CijenaNabava, round((NabCijena/7.5345),2) AS NabCijena, round((Cijena/7.5345),2) AS Cijena, round((Rabat/7.5345),2) AS Rabat, RabatPosto, round((PorezIznos/7.5345),2) AS PorezIznos, Kolicina, round((Ukupno/7.5345),2) AS Ukupno, rbr, artikal, DodatniTekst, (SELECT Naziv FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalNaziv, (SELECT DodatniTekst FROM FakturaArtikliIno WHERE IDFaktura = @ID AND IDFakturaArtikal = IDArtikal) AS OriginalDodatniTekst, round((Skonto/7.5345),2) AS Skonto, SkontoPosto, FakturaArtikli.ID AS ID, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8, Dodatno9, Dodatno10 " & " FROM  FakturaArtikli LEFT OUTER JOIN FakturaArtikliDodatno ON FakturaArtikli.ID = FakturaArtikliDodatno.ID " & " WHERE IDFaktura = @ID ORDER BY rbr"
                 End If
 
                 If _Sustav = 1 Then
                     ' Replace rewrites every occurrence, so the subqueries, the join table and the
                     ' ID alias become FakturaArtikliMaloIno, FakturaArtikliMaloDodatno and
                     ' FakturaArtikliMalo.ID. All of these must exist in the database.
-                    sqek = sqek.Replace("FakturaArtikli", "FakturaArtikliMalo")
+                    upit = upit.Replace("FakturaArtikli", "FakturaArtikliMalo")
                 End If
-                Dim IakoBr As Integer = 1
+                Dim _Br As Integer = 1
                 ' The command keeps its @ID parameter, so the line query reads the same invoice as
                 ' the header query.
-                cmd.CommandText = sqek
+                cmd.CommandText = upit
                 rdr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Dim NoviRed As DataRow = Nothing
                 While rdr.Read
@@ -147,11 +147,11 @@ Partial Public Class NovaInoPonuda
                     End If
                     ' Rows arrive in rbr order and are renumbered 1, 2, 3, and so on, so gaps or
                     ' duplicates in the stored rbr disappear. This overrides the rbr copied above.
-                    NoviRed("rbr") = IakoBr
+                    NoviRed("rbr") = _Br
                     For Each i As Integer In {1, 2, 3, 4, 5, 6, 7, 8, 9, 10}
                         NoviRed("Dodatno" & i.ToString) = rdr.Item("Dodatno" & i.ToString)
                     Next
-                    IakoBr += 1
+                    _Br += 1
                     m_Tablica.Rows.Add(NoviRed)
                 End While
                 rdr.Close()
@@ -234,58 +234,58 @@ Partial Public Class NovaInoPonuda
                 ' No CloseConnection here, because the attachment query still needs the
                 ' connection. The last reader closes it.
                 rdr = cmd.ExecuteReader()
-                Dim teplica As DataRow = Nothing
+                Dim red As DataRow = Nothing
                 With rdr
                     While .Read
-                        teplica = m_Tablica.NewRow
-                        teplica("IDArtikal") = rdr.Item("IDArtikal")
-                        teplica("Sifra") = rdr.Item("Sifra")
-                        teplica("Naziv") = rdr.Item("Naziv")
-                        teplica("Mjera") = rdr.Item("Mjera")
-                        teplica("TBP") = rdr.Item("TBP")
-                        teplica("PorezStopa") = rdr.Item("PorezStopa")
-                        teplica("CijenaNabava") = rdr.Item("CijenaNabava")
-                        teplica("PorezIznos") = rdr.Item("PorezIznos")
-                        teplica("Kolicina") = rdr.Item("Kolicina")
-                        teplica("Cijena") = rdr.Item("Cijena")
-                        teplica("Rabat") = rdr.Item("Rabat")
+                        red = m_Tablica.NewRow
+                        red("IDArtikal") = rdr.Item("IDArtikal")
+                        red("Sifra") = rdr.Item("Sifra")
+                        red("Naziv") = rdr.Item("Naziv")
+                        red("Mjera") = rdr.Item("Mjera")
+                        red("TBP") = rdr.Item("TBP")
+                        red("PorezStopa") = rdr.Item("PorezStopa")
+                        red("CijenaNabava") = rdr.Item("CijenaNabava")
+                        red("PorezIznos") = rdr.Item("PorezIznos")
+                        red("Kolicina") = rdr.Item("Kolicina")
+                        red("Cijena") = rdr.Item("Cijena")
+                        red("Rabat") = rdr.Item("Rabat")
                         ' Unlike the invoice copy, NabCijena and Iznos here come from the stored
                         ' Cijena. For example, Cijena 27.5, Rabat 2.5 and Kolicina 4 give
                         ' NabCijena 30 and Iznos 110.
-                        teplica("NabCijena") = CDec(rdr.Item("Cijena")) + CDec(rdr.Item("Rabat"))
-                        teplica("RabatPosto") = rdr.Item("RabatPosto")
-                        teplica("Iznos") = CDec(rdr.Item("Cijena")) * CDec(rdr.Item("Kolicina"))
-                        teplica("PopustPosto") = rdr.Item("SkontoPosto")
-                        teplica("Popust") = rdr.Item("Skonto")
-                        teplica("IznosMinusPopust") = CDec(rdr.Item("Ukupno")) - CDec(rdr.Item("PorezIznos"))
-                        teplica("Ukupno") = rdr.Item("Ukupno")
-                        teplica("rbr") = rdr.Item("rbr")
-                        teplica("artikal") = rdr.Item("artikal")
+                        red("NabCijena") = CDec(rdr.Item("Cijena")) + CDec(rdr.Item("Rabat"))
+                        red("RabatPosto") = rdr.Item("RabatPosto")
+                        red("Iznos") = CDec(rdr.Item("Cijena")) * CDec(rdr.Item("Kolicina"))
+                        red("PopustPosto") = rdr.Item("SkontoPosto")
+                        red("Popust") = rdr.Item("Skonto")
+                        red("IznosMinusPopust") = CDec(rdr.Item("Ukupno")) - CDec(rdr.Item("PorezIznos"))
+                        red("Ukupno") = rdr.Item("Ukupno")
+                        red("rbr") = rdr.Item("rbr")
+                        red("artikal") = rdr.Item("artikal")
 
                         If bOpcijeTvrtka.StriktnoRacunanje Then
-                            teplica("RabatIznos") = Math.Round(CDec(teplica("Rabat")) * CDec(teplica("Kolicina")), bOpcijeTvrtka.PonudaKolicinaDecimala)
-                            teplica("NabavaIznos") = Math.Round(CDec(teplica("NabCijena")) * CDec(teplica("Kolicina")), bOpcijeTvrtka.PonudaKolicinaDecimala)
+                            red("RabatIznos") = Math.Round(CDec(red("Rabat")) * CDec(red("Kolicina")), bOpcijeTvrtka.PonudaKolicinaDecimala)
+                            red("NabavaIznos") = Math.Round(CDec(red("NabCijena")) * CDec(red("Kolicina")), bOpcijeTvrtka.PonudaKolicinaDecimala)
                         Else
-                            teplica("RabatIznos") = CDec(teplica("Rabat")) * CDec(teplica("Kolicina"))
-                            teplica("NabavaIznos") = CDec(teplica("NabCijena")) * CDec(teplica("Kolicina"))
+                            red("RabatIznos") = CDec(red("Rabat")) * CDec(red("Kolicina"))
+                            red("NabavaIznos") = CDec(red("NabCijena")) * CDec(red("Kolicina"))
                         End If
-                        teplica("DodatniTekst") = rdr.Item("DodatniTekst")
+                        red("DodatniTekst") = rdr.Item("DodatniTekst")
                         If Not IsDBNull(rdr.Item("OriginalNaziv")) Then
-                            teplica("NazivOsnovni") = rdr.Item("OriginalNaziv")
+                            red("NazivOsnovni") = rdr.Item("OriginalNaziv")
                         Else
-                            teplica("NazivOsnovni") = teplica("Naziv")
+                            red("NazivOsnovni") = red("Naziv")
                         End If
                         If Not IsDBNull(rdr.Item("OriginalDodatniTekst")) Then
-                            teplica("DodatniTekstOsnovni") = rdr.Item("OriginalDodatniTekst")
+                            red("DodatniTekstOsnovni") = rdr.Item("OriginalDodatniTekst")
                         Else
-                            teplica("DodatniTekstOsnovni") = teplica("DodatniTekst")
+                            red("DodatniTekstOsnovni") = red("DodatniTekst")
                         End If
-                        teplica("rbr") = _Br
+                        red("rbr") = _Br
                         For Each i As Integer In {1, 2, 3, 4, 5, 6, 7, 8, 9, 10}
-                            teplica("Dodatno" & i.ToString) = rdr.Item("Dodatno" & i.ToString)
+                            red("Dodatno" & i.ToString) = rdr.Item("Dodatno" & i.ToString)
                         Next
                         _Br += 1
-                        m_Tablica.Rows.Add(teplica)
+                        m_Tablica.Rows.Add(red)
                     End While
                     .Close()
                 End With
