@@ -935,7 +935,7 @@ Public Class NovaNarudzba
         Using con As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 con.Open()
-                Dim samstro As New SQLiteCommand(String.Empty, con)
+                Dim cmd As New SQLiteCommand(String.Empty, con)
 
                 Dim SQLdodatakArtikli As String = "SELECT ID, Sifra, Naziv, NabCijena, Dodatno, Mjera"
                 ' ProdanaKolicina is selected only in percentage mode, and it is read only in that
@@ -950,7 +950,7 @@ Public Class NovaNarudzba
                     "WHERE Datum > @DatumKolicinaNarudzbaProdajaOd AND Datum < @DatumKolicinaNarudzbaProdajaDo AND storno = 0 AND IDArtikal = Artikli.ID AND artikal =1 ) " + _
                     "IS NULL THEN 0 ELSE (SELECT SUM(Kolicina) FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID " + _
                     "WHERE Datum > @DatumKolicinaNarudzbaProdajaOd AND Datum < @DatumKolicinaNarudzbaProdajaDo AND storno = 0 AND IDArtikal = Artikli.ID AND artikal =1 ) END)) AS ProdanaKolicina "
-                    With samstro.Parameters
+                    With cmd.Parameters
                         ' The dates are widened to whole days, from 00:00:00 to 23:59:59.
                         .AddWithValue("@DatumKolicinaNarudzbaProdajaOd", New Date(_DatumNarudzbenicaOd.Year, _DatumNarudzbenicaOd.Month, _DatumNarudzbenicaOd.Day, 0, 0, 0))
                         .AddWithValue("@DatumKolicinaNarudzbaProdajaDo", New Date(_DatumNarudzbenicaDo.Year, _DatumNarudzbenicaDo.Month, _DatumNarudzbenicaDo.Day, 23, 59, 59))
@@ -966,8 +966,8 @@ Public Class NovaNarudzba
                         "WHERE Datum > @DatumRobaProdajaOd AND Datum < @DatumRobaProdajaDo AND storno = 0)) " + _
                         "OR (ID IN (SELECT IDArtikal FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID " + _
                         "WHERE Datum > @DatumRobaProdajaOd AND Datum < @DatumRobaProdajaDo AND storno = 0)))"
-                    samstro.Parameters.AddWithValue("@DatumRobaProdajaOd", New DateTime(_DatumProdaneOd.Year, _DatumProdaneOd.Month, _DatumProdaneOd.Day, 0, 0, 0))
-                    samstro.Parameters.AddWithValue("@DatumRobaProdajaDo", New DateTime(_DatumProdaneDo.Year, _DatumProdaneDo.Month, _DatumProdaneDo.Day, 23, 59, 59))
+                    cmd.Parameters.AddWithValue("@DatumRobaProdajaOd", New DateTime(_DatumProdaneOd.Year, _DatumProdaneOd.Month, _DatumProdaneOd.Day, 0, 0, 0))
+                    cmd.Parameters.AddWithValue("@DatumRobaProdajaDo", New DateTime(_DatumProdaneDo.Year, _DatumProdaneDo.Month, _DatumProdaneDo.Day, 23, 59, 59))
                     DaliVećImaWHERE = True
                 End If
                 If _ChkKolicinaSkladiste = True Then
@@ -979,7 +979,7 @@ Public Class NovaNarudzba
                     End If
                     If _rbKolicinaSkladiste = True Then
                         SQLdodatakArtikli += "Kolicina <= @KolicinaSkladiste"
-                        samstro.Parameters.AddWithValue("@KolicinaSkladiste", _KolicinaSkladisteKolicina)
+                        cmd.Parameters.AddWithValue("@KolicinaSkladiste", _KolicinaSkladisteKolicina)
                     Else
                         ' The stock limit is a percentage of the quantity sold in the
                         ' DatumSkladiste range. For example, 300 sold at 20 percent gives 300 /
@@ -993,9 +993,9 @@ Public Class NovaNarudzba
                         "THEN 0 ELSE (SELECT SUM(Kolicina) FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID " + _
                         "WHERE Datum > @DatumKolicinaRobaProdajaOd AND Datum < @DatumKolicinaRobaProdajaDo AND storno = 0 AND IDArtikal = Artikli.ID) END))/100) " + _
                         "* @PostotakRobaSkladiste)"
-                        samstro.Parameters.AddWithValue("@DatumKolicinaRobaProdajaOd", New DateTime(_DatumSkladisteOd.Year, _DatumSkladisteOd.Month, _DatumSkladisteOd.Day, 0, 0, 0))
-                        samstro.Parameters.AddWithValue("@DatumKolicinaRobaProdajaDo", New DateTime(_DatumSkladisteDo.Year, _DatumSkladisteDo.Month, _DatumSkladisteDo.Day, 23, 59, 59))
-                        samstro.Parameters.AddWithValue("@PostotakRobaSkladiste", _KolicinaSkladistePosto)
+                        cmd.Parameters.AddWithValue("@DatumKolicinaRobaProdajaOd", New DateTime(_DatumSkladisteOd.Year, _DatumSkladisteOd.Month, _DatumSkladisteOd.Day, 0, 0, 0))
+                        cmd.Parameters.AddWithValue("@DatumKolicinaRobaProdajaDo", New DateTime(_DatumSkladisteDo.Year, _DatumSkladisteDo.Month, _DatumSkladisteDo.Day, 23, 59, 59))
+                        cmd.Parameters.AddWithValue("@PostotakRobaSkladiste", _KolicinaSkladistePosto)
                     End If
                 End If
 
@@ -1009,12 +1009,12 @@ Public Class NovaNarudzba
                     End If
                     SQLdodatakArtikli += " (SELECT COUNT(IDArtikal) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON UFaktureArtikli.IDUfaktura = UFakture.ID " + _
                         "WHERE IDArtikal = Artikli.ID AND Partner = @Partner) > 0"
-                    samstro.Parameters.AddWithValue("@Partner", m_Partner)
+                    cmd.Parameters.AddWithValue("@Partner", m_Partner)
                 End If
                 SQLdodatakArtikli += " ORDER BY Naziv"
 
-                samstro.CommandText = SQLdodatakArtikli
-                Dim dr As SQLiteDataReader = samstro.ExecuteReader(CommandBehavior.CloseConnection)
+                cmd.CommandText = SQLdodatakArtikli
+                Dim dr As SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Dim il As Integer = 1
                 With dr
                     Dim dr2 As DataRow = Nothing
