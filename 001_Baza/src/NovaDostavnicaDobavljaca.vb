@@ -802,12 +802,12 @@ Public Class NovaDostavnicaDobavljaca
                                     sljezeciIndex = CInt(PostojiID)
                                     MyCommand.Parameters.Item(0).Value = sljezeciIndex
                                     'provjeriti druge artikle koji su upitnik u fakturi a imaju ovu sifru i upisati im ID artikla
-                                    Dim paLasta As DataRow() = m_TablaArtikli.Select("rbr <> " & PRRow.Item("rbr").ToString & " AND ISNULL(ID_Artikla,-1) = -1 AND Sifra = '" & PRRow("Sifra").ToString.Replace("'", "''") & "'")
+                                    Dim redoviIsteSifre As DataRow() = m_TablaArtikli.Select("rbr <> " & PRRow.Item("rbr").ToString & " AND ISNULL(ID_Artikla,-1) = -1 AND Sifra = '" & PRRow("Sifra").ToString.Replace("'", "''") & "'")
 
-                                    If paLasta.Length > 0 Then
+                                    If redoviIsteSifre.Length > 0 Then
                                         Dim j As Integer
-                                        For j = 0 To (paLasta.Length) - 1
-                                            paLasta(j).Item("ID_Artikla") = sljezeciIndex
+                                        For j = 0 To (redoviIsteSifre.Length) - 1
+                                            redoviIsteSifre(j).Item("ID_Artikla") = sljezeciIndex
                                         Next
                                     End If
                                 End If
@@ -1090,16 +1090,16 @@ Public Class NovaDostavnicaDobavljaca
                             ' Sale price, unit, group, tax and warehouse come from the in-memory
                             ' catalogue. Without exactly one match, the line gets price 0 and tax
                             ' -1.
-                            Dim pferireds As DataRow() = kGlavna.TablaArtikli.Select("ID = " & NovaStavka.Item("ID_Artikla").ToString)
+                            Dim Redovi As DataRow() = kGlavna.TablaArtikli.Select("ID = " & NovaStavka.Item("ID_Artikla").ToString)
 
-                            If pferireds.Length = 1 Then
-                                NovaStavka.Item("Cijena") = pferireds(0).Item("Cijena")
-                                NovaStavka.Item("MaloprodajnaCijena") = pferireds(0).Item("MaloprodajnaCijena")
-                                NovaStavka.Item("Mjera") = pferireds(0).Item("IDMjera")
-                                NovaStavka.Item("Grupa") = pferireds(0).Item("IDGrupa")
-                                NovaStavka.Item("TBP") = pferireds(0).Item("IDPorez")
+                            If Redovi.Length = 1 Then
+                                NovaStavka.Item("Cijena") = Redovi(0).Item("Cijena")
+                                NovaStavka.Item("MaloprodajnaCijena") = Redovi(0).Item("MaloprodajnaCijena")
+                                NovaStavka.Item("Mjera") = Redovi(0).Item("IDMjera")
+                                NovaStavka.Item("Grupa") = Redovi(0).Item("IDGrupa")
+                                NovaStavka.Item("TBP") = Redovi(0).Item("IDPorez")
                                 NovaStavka.Item("Ukupno") = CDec(NovaStavka.Item("Cijena")) * CDec(NovaStavka.Item("Kolicina"))
-                                NovaStavka.Item("IDSkladiste") = pferireds(0)("IDSkladiste")
+                                NovaStavka.Item("IDSkladiste") = Redovi(0)("IDSkladiste")
                             Else
                                 NovaStavka.Item("Cijena") = 0
                                 NovaStavka.Item("TBP") = -1
