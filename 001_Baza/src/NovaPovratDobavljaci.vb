@@ -298,7 +298,7 @@ Public Class NovaPovratDobavljaci
         Dim porukica As String = String.Empty
         Dim indexIzlaz As Integer = 0
 
-        Dim Veza As SQLiteTransaction = Nothing
+        Dim Transakcija As SQLiteTransaction = Nothing
         Dim Naredba As SQLiteCommand
 
         Dim Novi As DataRow
@@ -314,7 +314,7 @@ Public Class NovaPovratDobavljaci
         Using VezaSQLite As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 VezaSQLite.Open()
-                Veza = VezaSQLite.BeginTransaction()
+                Transakcija = VezaSQLite.BeginTransaction()
                 Naredba = New SQLiteCommand(String.Empty, VezaSQLite)
 
                 With Naredba
@@ -327,7 +327,7 @@ Public Class NovaPovratDobavljaci
                     "NabavaUkupno = @NabavaUkupno, storno = 0, IDOperater=@IDOperater WHERE ID = @ID"
                     End If
 
-                    .Transaction = Veza
+                    .Transaction = Transakcija
 
                     With .Parameters
                         .Clear()
@@ -557,14 +557,14 @@ Public Class NovaPovratDobavljaci
 
                     ' Nothing is written until this commit. Any exception above rolls back the
                     ' header, the lines, the stock changes and the attachments together.
-                    Veza.Commit()
+                    Transakcija.Commit()
                     nadjeno = True
 
                 End With
 
             Catch ex As Exception
 
-                If Not Veza Is Nothing Then Veza.Rollback()
+                If Not Transakcija Is Nothing Then Transakcija.Rollback()
 
                 nadjeno = False
                 porukica = ex.Message
