@@ -738,16 +738,16 @@ Public Class NovaAvansniRacun
                             Else
 
                                 Dim txtZa As String = "("
-                                Dim dolje As Boolean
+                                Dim vecDodan As Boolean
 
                                 For t = 0 To StoRedataka.Length - 1
 
-                                    If dolje Then
+                                    If vecDodan Then
                                         txtZa &= "," & StoRedataka(t).Item("ID").ToString()
 
                                     Else
                                         txtZa &= StoRedataka(t).Item("ID").ToString()
-                                        dolje = True
+                                        vecDodan = True
 
                                     End If
                                 Next

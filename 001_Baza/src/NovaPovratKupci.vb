@@ -949,13 +949,13 @@ Public Class NovaPovratKupci
                                 .ExecuteNonQuery()
                             Else
                                 Dim sbObrada As String = "("
-                                Dim limi As Boolean
+                                Dim vecDodan As Boolean
                                 For i = 0 To Obrada.Length - 1
-                                    If limi Then
+                                    If vecDodan Then
                                         sbObrada &= "," & Obrada(i).Item("ID").ToString
                                     Else
                                         sbObrada &= Obrada(i).Item("ID").ToString
-                                        limi = True
+                                        vecDodan = True
                                     End If
                                 Next
                                 sbObrada &= ")"
