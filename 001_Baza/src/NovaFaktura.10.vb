@@ -33,18 +33,18 @@ Partial Public Class NovaFaktura
                     ' invoice is dated after 2022 and the option to load kuna as euro is on. The
                     ' first note's date decides this for every note in the list.
                     Dim jeEUR As Boolean = ((dtt.Year < 2023 And _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune))
-                    Dim sIDvAL As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, DodatniTekst AS Dodatno FROM DostavniceDobavljacaArtikli  WHERE IDDostavnica IN "
+                    Dim sSQL As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, DodatniTekst AS Dodatno FROM DostavniceDobavljacaArtikli  WHERE IDDostavnica IN "
 
                     If (jeEUR = True) Then
                         ' Each kuna price is divided by the fixed rate and rounded to 2 decimals,
                         ' for example 75.35 / 7.5345 = 10.0007, which becomes 10.00.
-                        sIDvAL = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, round((NabCijena/7.5345),2) AS NabCijena, round((ProdCijena/7.5345),2) AS ProdCijena, 0, 0, round((ProdCijena/7.5345),2) , DodatniTekst AS Dodatno FROM DostavniceDobavljacaArtikli  WHERE IDDostavnica IN "
+                        sSQL = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, round((NabCijena/7.5345),2) AS NabCijena, round((ProdCijena/7.5345),2) AS ProdCijena, 0, 0, round((ProdCijena/7.5345),2) , DodatniTekst AS Dodatno FROM DostavniceDobavljacaArtikli  WHERE IDDostavnica IN "
                     End If
 
                     ' Items come in delivery note order and then line order. Their original rbr is
                     ' replaced by a running count that starts at 1.
-                    sIDvAL = sIDvAL & DajIndexiSqlIn(mIndexi) & " ORDER BY IDDostavnica, rbr"
-                    cmdDatum.CommandText = sIDvAL
+                    sSQL = sSQL & DajIndexiSqlIn(mIndexi) & " ORDER BY IDDostavnica, rbr"
+                    cmdDatum.CommandText = sSQL
                     ' CloseConnection closes the connection when the reader closes, so the Using
                     ' block and the Finally only close it a second time.
                     Dim dtrArtikli As SQLiteDataReader = cmdDatum.ExecuteReader(CommandBehavior.CloseConnection)
