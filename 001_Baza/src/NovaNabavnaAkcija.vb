@@ -1006,32 +1006,32 @@ Public Class NovaNabavnaAkcija
                     myconn.Open()
                     Dim myDataReader As SQLiteDataReader
                     myDataReader = New SQLiteCommand(SQLstring, myconn).ExecuteReader(CommandBehavior.CloseConnection)
-                    Dim QcRow As DataRow = Nothing
+                    Dim myRow As DataRow = Nothing
                     While myDataReader.Read
-                        QcRow = m_Tablica.NewRow
-                        QcRow.Item("IDArtikal") = myDataReader.Item(0)
-                        QcRow.Item("Sifra") = myDataReader.Item(1)
-                        QcRow.Item("Naziv") = myDataReader.Item(2)
-                        If bPredlozakPonuda.PonudaArtikliDodatno = True Then QcRow.Item("DodatniTekst") = myDataReader.Item("Dodatno")
-                        QcRow.Item("Mjera") = myDataReader.Item(3)
-                        QcRow.Item("TBP") = myDataReader.Item(4)
-                        QcRow.Item("PorezStopa") = myDataReader.Item(5)
-                        QcRow.Item("Kolicina") = myDataReader.Item(6)
-                        QcRow.Item("CijenaNabava") = myDataReader.Item(7)
-                        QcRow.Item("NabCijena") = myDataReader.Item(8)
-                        QcRow.Item("RabatPosto") = 0
-                        QcRow.Item("Rabat") = 0
-                        QcRow.Item("Cijena") = QcRow.Item("NabCijena")
+                        myRow = m_Tablica.NewRow
+                        myRow.Item("IDArtikal") = myDataReader.Item(0)
+                        myRow.Item("Sifra") = myDataReader.Item(1)
+                        myRow.Item("Naziv") = myDataReader.Item(2)
+                        If bPredlozakPonuda.PonudaArtikliDodatno = True Then myRow.Item("DodatniTekst") = myDataReader.Item("Dodatno")
+                        myRow.Item("Mjera") = myDataReader.Item(3)
+                        myRow.Item("TBP") = myDataReader.Item(4)
+                        myRow.Item("PorezStopa") = myDataReader.Item(5)
+                        myRow.Item("Kolicina") = myDataReader.Item(6)
+                        myRow.Item("CijenaNabava") = myDataReader.Item(7)
+                        myRow.Item("NabCijena") = myDataReader.Item(8)
+                        myRow.Item("RabatPosto") = 0
+                        myRow.Item("Rabat") = 0
+                        myRow.Item("Cijena") = myRow.Item("NabCijena")
                         ' The tax amount is Cijena * Kolicina / 100 * rate and is not rounded. For
                         ' example, 12.50 * 3 at 25 % gives 9.375.
-                        QcRow.Item("PorezIznos") = (CDec(QcRow.Item("Cijena")) * CDec(QcRow.Item("Kolicina")) / 100) * CDec(QcRow.Item("PorezStopa"))
+                        myRow.Item("PorezIznos") = (CDec(myRow.Item("Cijena")) * CDec(myRow.Item("Kolicina")) / 100) * CDec(myRow.Item("PorezStopa"))
                         ' Math.Round to 2 places uses banker's rounding by default: 2.345 becomes
                         ' 2.34 and 2.355 becomes 2.36.
-                        QcRow.Item("RabatIznos") = Math.Round((CDec(QcRow.Item("Rabat")) * CDec(QcRow.Item("Kolicina"))), 2)
-                        QcRow.Item("NabavaIznos") = Math.Round((CDec(QcRow.Item("NabCijena")) * CDec(QcRow.Item("Kolicina"))), 2)
-                        QcRow.Item("Iznos") = Math.Round((CDec(QcRow.Item("Cijena")) * CDec(QcRow.Item("Kolicina"))), 2)
-                        QcRow.Item("artikal") = myDataReader.Item(9)
-                        m_Tablica.Rows.Add(QcRow)
+                        myRow.Item("RabatIznos") = Math.Round((CDec(myRow.Item("Rabat")) * CDec(myRow.Item("Kolicina"))), 2)
+                        myRow.Item("NabavaIznos") = Math.Round((CDec(myRow.Item("NabCijena")) * CDec(myRow.Item("Kolicina"))), 2)
+                        myRow.Item("Iznos") = Math.Round((CDec(myRow.Item("Cijena")) * CDec(myRow.Item("Kolicina"))), 2)
+                        myRow.Item("artikal") = myDataReader.Item(9)
+                        m_Tablica.Rows.Add(myRow)
 
                     End While
                     myDataReader.Close()
