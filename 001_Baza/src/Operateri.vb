@@ -53,7 +53,7 @@ Public Class Operateri
 #End Region
 
 #Region "Properties do tablica"
-    Public Property ih As DataTable
+    Public Property TablaOperateri As DataTable
         Set(value As DataTable)
         End Set
         Get

@@ -92,7 +92,7 @@ Public Class OperaterTests
             operateri.FormaOperaterLozinka = "Đurđa-Đ1"
             operateri.FormaOperaterOIB = "11111111111"
             Assert.True(operateri.DodajOperatera())
-            Dim id As Integer = CInt(operateri.ih.Select("Sifra = 'ana'")(0)("ID"))
+            Dim id As Integer = CInt(operateri.TablaOperateri.Select("Sifra = 'ana'")(0)("ID"))
 
             operateri.TrenutniOperater = id
             operateri.KlasaOperater.SveFalse()
