@@ -24,7 +24,7 @@ Partial Public Class Printanje
                 Dim naredba As New SQLiteCommand(String.Empty, veza)
                 Dim citac As SQLiteDataReader = Nothing
                 Dim red As DataRow = Nothing
-                Dim filozrived As DataRow
+                Dim redPorez As DataRow
                 With naredba.Parameters
                     .Clear()
                     .AddWithValue("@DatumOd", _DatumOd)
@@ -185,7 +185,7 @@ Partial Public Class Printanje
                 Dim naredba As New SQLiteCommand(String.Empty, veza)
                 Dim citac As SQLiteDataReader = Nothing
                 Dim red As DataRow = Nothing
-                Dim filozrived As DataRow = Nothing
+                Dim redPorez As DataRow = Nothing
                 With naredba.Parameters
                     .Clear()
                     .AddWithValue("@DatumOd", _DatumOd)
@@ -475,20 +475,20 @@ Partial Public Class Printanje
                     With citac
                         Do While citac.Read()
 
-                            filozrived = mTablicaArtikli.NewRow()
+                            redPorez = mTablicaArtikli.NewRow()
                             ' Copies by position, so the query's column order must match the
                             ' PoreziRacuni columns: IDFaktura to IDFakture, and so on.
                             For i = 0 To citac.FieldCount - 1
-                                filozrived.Item(i) = citac(i)
+                                redPorez.Item(i) = citac(i)
                             Next
-                            mTablicaArtikli.Rows.Add(filozrived)
+                            mTablicaArtikli.Rows.Add(redPorez)
 
                             ' Keeps one row per tax ID in the Porezi table, whatever the number of
                             ' invoices using it.
-                            redovi = mTablicaArtikli1.Select("ID =" + filozrived("IDPorez").ToString)
+                            redovi = mTablicaArtikli1.Select("ID =" + redPorez("IDPorez").ToString)
 
                             If redovi.Length = 0 Then
-                                mTablicaArtikli1.Rows.Add(filozrived("IDPorez"), kGlavna.DajPorezNaziv(filozrived("IDPorez")), filozrived("Stopa"))
+                                mTablicaArtikli1.Rows.Add(redPorez("IDPorez"), kGlavna.DajPorezNaziv(redPorez("IDPorez")), redPorez("Stopa"))
                             End If
 
 
@@ -526,20 +526,20 @@ Partial Public Class Printanje
 
                             red.Item("IznosUkupno") = citac("Sveukupno")
 
-                            filozrived = mTablicaArtikli.NewRow
+                            redPorez = mTablicaArtikli.NewRow
                             ' Negating the negated row ID gives back the PovratKupcima ID.
-                            filozrived.Item("IDFakture") = -CInt(red.Item("ID"))
-                            filozrived.Item("IDPorez") = citac("IDPorez")
-                            filozrived.Item("Stopa") = kGlavna.DajPorezStopa(citac("IDPorez"))
-                            filozrived.Item("Osnovica") = citac("Ukupno")
-                            filozrived.Item("Porez") = citac("Porez")
-                            filozrived.Item("Datum") = citac("Datum")
+                            redPorez.Item("IDFakture") = -CInt(red.Item("ID"))
+                            redPorez.Item("IDPorez") = citac("IDPorez")
+                            redPorez.Item("Stopa") = kGlavna.DajPorezStopa(citac("IDPorez"))
+                            redPorez.Item("Osnovica") = citac("Ukupno")
+                            redPorez.Item("Porez") = citac("Porez")
+                            redPorez.Item("Datum") = citac("Datum")
 
-                            mTablicaArtikli.Rows.Add(filozrived)
+                            mTablicaArtikli.Rows.Add(redPorez)
 
-                            redovi = mTablicaArtikli1.Select("ID =" + filozrived("IDPorez").ToString)
+                            redovi = mTablicaArtikli1.Select("ID =" + redPorez("IDPorez").ToString)
                             If redovi.Length = 0 Then
-                                mTablicaArtikli1.Rows.Add(filozrived("IDPorez"), kGlavna.DajPorezNaziv(filozrived("IDPorez")), filozrived("Stopa"))
+                                mTablicaArtikli1.Rows.Add(redPorez("IDPorez"), kGlavna.DajPorezNaziv(redPorez("IDPorez")), redPorez("Stopa"))
                             End If
 
                             mTablica.Rows.Add(red)
