@@ -1975,7 +1975,7 @@ Public Class PredlozakNarudzbenica
                                             ' DateTime values round-trip through ToBinary and
                                             ' FromBinary, which keeps the Kind. No property in
                                             ' this class is of that type.
-                                            pOpcija.SetValue(Me, CType(DateTime.FromBinary(CType(attOpcije.Value, Long)), DateTime), Nothing)
+                                            pOpcija.SetValue(Me, DateTime.FromBinary(CType(attOpcije.Value, Long)), Nothing)
                                         Catch ex As Exception
                                         End Try
                                     ' Properties of these enum types are saved as their
@@ -1985,7 +1985,7 @@ Public Class PredlozakNarudzbenica
                                             ' The string converts to Integer implicitly. Text
                                             ' that is not a number throws and is skipped here.
                                             Dim iI As Integer = attOpcije.Value
-                                            pOpcija.SetValue(Me, CType(iI, Integer), Nothing)
+                                            pOpcija.SetValue(Me, iI, Nothing)
                                         Catch ex As Exception
                                         End Try
                                     ' Properties of this list type are not set when loading.
