@@ -332,7 +332,7 @@ Public Class RadniNalog
 
     Public Function BrisiNalog(id_nalog As Integer) As Boolean
         Dim uspjesno As Boolean
-        Dim transakcija = DirectCast(Nothing, SQLiteTransaction)
+        Dim transakcija As SQLiteTransaction = Nothing
         Dim artikli_ids() As Integer = Nothing
         Dim j As Integer = 0  'Index za resize niza
 
