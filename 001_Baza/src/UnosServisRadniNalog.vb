@@ -47,7 +47,6 @@ Public Class UnosServisRadniNalog
         _IDPrimka = m_id_primka
         ' The tables must exist before PopuniPrimku adds device rows to them.
         InicijalizirajTablice()
-        '#3153
         _Datum = Now
         ' Starting both dates equal means a later Datum assignment on the same day does not fetch
         ' a new number.
