@@ -79,7 +79,7 @@ Public Class TrenutniOperater
 
     Private Function PopuniOvlast() As Byte
         Dim loz As String = String.Empty
-        Dim OvlastiDont As Boolean
+        Dim ImaOvlasti As Boolean
         Using Konekcija As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 Konekcija.Open()
@@ -90,7 +90,7 @@ Public Class TrenutniOperater
                     _OperaterOvlast = Citac.GetByte(0)
                     If Not Citac.IsDBNull(1) Then
                         loz = Citac.GetString(1)
-                        OvlastiDont = True
+                        ImaOvlasti = True
                     End If
                     If Not Citac.IsDBNull(2) Then
                         OperaterIme = Citac.GetString(2)
@@ -109,7 +109,7 @@ Public Class TrenutniOperater
         End Using
         KlasaOperater.SveFalse()
         If _OperaterOvlast <> 0 Then
-            If OvlastiDont Then
+            If ImaOvlasti Then
                 Dim Dekoder As Encoder = New Encoder("ENCRYPTION_KEY_PLACEHOLDER")
                 Dim ovl As String = Dekoder.EnigmaDecrypt(loz)
 
