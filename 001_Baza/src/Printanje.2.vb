@@ -29,7 +29,7 @@ Partial Public Class Printanje
 		Using con As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
 			Try
 
-				Dim BezValute As Boolean
+				Dim valutaManjaOdOsnovne As Boolean
 				Dim ii As Integer
 
 				' Clearing keeps rows from an earlier call out of this print. A table that is
@@ -122,15 +122,15 @@ Partial Public Class Printanje
 
 								If Not _IspisUOsnovnojValuti Then
 
-									' Direction rule: when BezValute is false amounts are divided
+									' Direction rule: when valutaManjaOdOsnovne is false amounts are divided
 									' by Tecaj / TecajJedinica, otherwise they are multiplied.
 									' Example: Iznos 750.00, Tecaj 7.5 and TecajJedinica 1 give
 									' 100.00 when dividing. A zero TecajJedinica always throws,
 									' and a zero Tecaj throws only when dividing; either way the
 									' Catch below ends the run.
-									BezValute = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
+									valutaManjaOdOsnovne = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
 
-									If Not BezValute Then
+									If Not valutaManjaOdOsnovne Then
 										' predznak is spliced into the item SQL below as the
 										' conversion operator, so lines convert in the same
 										' direction as the header. It is always set here before
@@ -149,7 +149,7 @@ Partial Public Class Printanje
 									End If
 
 
-									If Not BezValute Then
+									If Not valutaManjaOdOsnovne Then
 										row("PDV") = Math.Round(CDec(row("PDV")) _
 																 / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
 									Else
@@ -158,7 +158,7 @@ Partial Public Class Printanje
 									End If
 
 
-									If Not BezValute Then
+									If Not valutaManjaOdOsnovne Then
 										row("Ukupno") = Math.Round(CDec(row("Ukupno")) _
 																  / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
 									Else
@@ -167,7 +167,7 @@ Partial Public Class Printanje
 									End If
 
 
-									If Not BezValute Then
+									If Not valutaManjaOdOsnovne Then
 										row("Rabat") = Math.Round(CDec(row("Rabat")) _
 																  / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
 									Else
@@ -175,7 +175,7 @@ Partial Public Class Printanje
 																  * (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
 									End If
 
-									If Not BezValute Then
+									If Not valutaManjaOdOsnovne Then
 										row("Popust") = Math.Round(CDec(row("Popust")) _
 																   / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
 									Else
@@ -787,16 +787,16 @@ Partial Public Class Printanje
 					End If
 
 					' Tax-summary amounts use the same rate and direction rule as the header. When
-					' IDValuta is empty, BezValute keeps the value it had earlier in the call.
+					' IDValuta is empty, valutaManjaOdOsnovne keeps the value it had earlier in the call.
 					If Not _IspisUOsnovnojValuti Then 'od vs
 
 						If row("IDValuta").ToString.Length > 0 Then
-							BezValute = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
+							valutaManjaOdOsnovne = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
 						End If
 
 						For jj = 0 To mTablicaArtikli1.Rows.Count - 1
 
-							If Not BezValute Then
+							If Not valutaManjaOdOsnovne Then
 								mTablicaArtikli1.Rows(jj)("Osnovica") = Math.Round(CDec(mTablicaArtikli1.Rows(jj)("Osnovica")) _
 																	  / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
 

@@ -273,20 +273,20 @@ Partial Public Class Printanje
                         ' 5625.00 when multiplying. A zero rate or unit throws, and so does a null
                         ' one, which ends the whole fill in the Catch below.
                         If row("IDValuta").ToString.Length > 0 AndAlso Not _je_fiskalizacija AndAlso Not _IspisUOsnovnojValuti Then
-                            Dim JeSvjetskaValuta = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
-                            If JeSvjetskaValuta = False Then
+                            Dim valutaManjaOdOsnovne = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
+                            If valutaManjaOdOsnovne = False Then
                                 tecaj_string = "/"
                                 row("Iznos") = Math.Round(CDec(row("Iznos")) / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
                             Else
                                 tecaj_string = "*"
                                 row("Iznos") = Math.Round(CDec(row("Iznos")) * (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
                             End If
-                            If JeSvjetskaValuta = False Then
+                            If valutaManjaOdOsnovne = False Then
                                 row("PDV") = Math.Round(CDec(row("PDV")) / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
                             Else
                                 row("PDV") = Math.Round(CDec(row("PDV")) * (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
                             End If
-                            If JeSvjetskaValuta = False Then
+                            If valutaManjaOdOsnovne = False Then
                                 row("Ukupno") = Math.Round(CDec(row("Ukupno")) / (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
                             Else
                                 row("Ukupno") = Math.Round(CDec(row("Ukupno")) * (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
