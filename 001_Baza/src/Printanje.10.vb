@@ -255,12 +255,12 @@ Partial Public Class Printanje
                     cmd.Parameters(0).Value = mTablica.Rows(a).Item(0)
 
                     Dim Reader As SQLiteDataReader = cmd.ExecuteReader
-                    Dim DateTipa As String
+                    Dim BrojRacuna As String
 
                     Do While Reader.Read
                         DRow = mTablicaArtikli.NewRow
 
-                        DateTipa = String.Empty
+                        BrojRacuna = String.Empty
                         DRow.Item(0) = mTablica.Rows(a).Item(0)
 
                         ' Reader columns 0 to 5 land in mTablicaArtikli columns 1 to 6, after the
@@ -275,12 +275,12 @@ Partial Public Class Printanje
                                             ' "00#" pads to at least three digits, so Broj 7 gives
                                             ' "007" and 1234 stays "1234". A "/" and the
                                             ' four-digit year follow.
-                                            DateTipa = Format(Reader("Broj"), "00#") + "/" + Format(CDate(Reader("Datum")), "yyyy")
+                                            BrojRacuna = Format(Reader("Broj"), "00#") + "/" + Format(CDate(Reader("Datum")), "yyyy")
                                         Case 1
                                             ' The result is year, dash, two-digit month, then the
                                             ' padded number with no separator. Month 3 and Broj 12
                                             ' give the year followed by "-03012".
-                                            DateTipa = Format(CDate(Reader("Datum")), "yyyy") + "-" + Format(CDate(Reader("Datum")), "MM") + Format(CInt(Reader("Broj")), "00#")
+                                            BrojRacuna = Format(CDate(Reader("Datum")), "yyyy") + "-" + Format(CDate(Reader("Datum")), "MM") + Format(CInt(Reader("Broj")), "00#")
                                         Case 2
                                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                                 Dim tmp_b As String
@@ -332,20 +332,20 @@ Partial Public Class Printanje
                                                 If Reader.IsDBNull(6) = False Then
                                                     tmp_b = tmp_b.Replace("<DODATNO>", Reader("BrojDodatno").ToString)
                                                 End If
-                                                DateTipa = tmp_b
+                                                BrojRacuna = tmp_b
                                             Else
                                                 ' An empty custom template falls back to the same
                                                 ' format as setting 0.
-                                                DateTipa = Format(Reader("Broj"), "00#") + "/" + Format(CDate(Reader("Datum")), "yyyy")
+                                                BrojRacuna = Format(Reader("Broj"), "00#") + "/" + Format(CDate(Reader("Datum")), "yyyy")
                                             End If
                                     End Select
                                     ' Source 2 is a retail invoice and gets the "(maloprodaja)"
                                     ' suffix.
                                     Select Case Reader.GetInt32(5)
                                         Case 1
-                                            DRow.Item(c + 1) = "Izlazni račun br." + DateTipa 'vrsta
+                                            DRow.Item(c + 1) = "Izlazni račun br." + BrojRacuna 'vrsta
                                         Case 2
-                                            DRow.Item(c + 1) = "Izlazni račun br." + DateTipa + " (maloprodaja)" 'vrsta
+                                            DRow.Item(c + 1) = "Izlazni račun br." + BrojRacuna + " (maloprodaja)" 'vrsta
                                     End Select
                                 Else
                                     ' Reader.Item(1) is the purchase invoice's Broj.
