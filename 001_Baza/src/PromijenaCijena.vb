@@ -346,11 +346,11 @@ Public Class PromijenaCijena
         If fRet = True Then
             ' This takes every row marked 2 since the last reload, including rows saved earlier in
             ' the same session. Only PopuniArtikle clears those marks.
-            Dim aIsplanirani() As Integer = (From x As DataRow In _TablicaArtikli.Rows
+            Dim aSpremljeni() As Integer = (From x As DataRow In _TablicaArtikli.Rows
                                              Where x("IsChanged").ToString = "2"
                                              Select CInt(x("ID"))).ToArray
-            If aIsplanirani.Length > 0 Then
-                Dim sIn As String = DajIndexiSqlIn(aIsplanirani)
+            If aSpremljeni.Length > 0 Then
+                Dim sIn As String = DajIndexiSqlIn(aSpremljeni)
                 Select Case _VrstaArtikal
                     Case Class1.VrstaArtikla.Artikal
                         kGlavna.MrezaPopuniArtikle(-1, sIn)
