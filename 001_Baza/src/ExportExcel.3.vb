@@ -408,7 +408,7 @@ Partial Public Class ExportExcel
                 ' The sheet name is the item name plus "_(Sifra)". Characters that would break a
                 ' sheet name, or the quoted '...' target in the hyperlinks, are stripped; /
                 ' becomes _.
-                Dim naziv_tabele As String = tr("Naziv").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty) & "_(" & tr("Sifra").ToString.ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty) & ")"
+                Dim naziv_tabele As String = tr("Naziv").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty) & "_(" & tr("Sifra").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty) & ")"
                 ' Names are capped at 30 characters, under Excel's 31-character limit. Long names
                 ' lose the suffix: a 28-character name keeps only "_(", so two such items can get
                 ' the same sheet name.
