@@ -539,13 +539,13 @@ Partial Public Class ExportExcelNPOI
             Celija1 = iRow.CreateCell(iCol)
             Celija1.SetCellType(CellType.Numeric)
             Celija1.CellStyle = stilArtikliNormalniDecimalni
-            Celija1.SetCellValue(CDec(margaArtikli))
+            Celija1.SetCellValue(margaArtikli)
             iCol += 1
             'usluge
             Celija1 = iRow.CreateCell(iCol)
             Celija1.SetCellType(CellType.Numeric)
             Celija1.CellStyle = stilArtikliNormalniDecimalni
-            Celija1.SetCellValue(CDec(margaUsluge))
+            Celija1.SetCellValue(margaUsluge)
         Next
 
 
