@@ -61,19 +61,19 @@ Partial Public Class ExportExcelNPOI
 
 
             Dim StilZaglavlje1 As ICellStyle
-            StilZaglavlje1 = CType(Workbook, IWorkbook).CreateCellStyle
+            StilZaglavlje1 = Workbook.CreateCellStyle
             ' CloneStyleFrom copies the font, colours and wrapping of VelikiNaslov, so the changes
             ' made after it affect only the copy.
             StilZaglavlje1.CloneStyleFrom(VelikiNaslov)
             StilZaglavlje1.BorderTop = BorderStyle.None
 
             Dim StiliKolicina As ICellStyle
-            StiliKolicina = CType(Workbook, IWorkbook).CreateCellStyle
+            StiliKolicina = Workbook.CreateCellStyle
             StiliKolicina.CloneStyleFrom(VelikiNaslov)
             StiliKolicina.Alignment = HorizontalAlignment.Right
 
             Dim StiliCijena As ICellStyle
-            StiliCijena = CType(Workbook, IWorkbook).CreateCellStyle
+            StiliCijena = Workbook.CreateCellStyle
             StiliCijena.CloneStyleFrom(VelikiNaslov)
             StiliCijena.WrapText = True
 
@@ -84,7 +84,7 @@ Partial Public Class ExportExcelNPOI
             StiliKolicina.DataFormat = dfor.GetFormat(Cijena)
 
             Dim StiliIznos As ICellStyle
-            StiliIznos = CType(Workbook, IWorkbook).CreateCellStyle
+            StiliIznos = Workbook.CreateCellStyle
             StiliIznos.CloneStyleFrom(VelikiNaslov)
             StiliIznos.Alignment = HorizontalAlignment.Right
 
@@ -93,7 +93,7 @@ Partial Public Class ExportExcelNPOI
             StiliIznos.DataFormat = dfor.GetFormat(Iznos)
 
             Dim StilUkupno As ICellStyle
-            StilUkupno = CType(Workbook, IWorkbook).CreateCellStyle
+            StilUkupno = Workbook.CreateCellStyle
 
 
             Dim StilDesno As ICellStyle
@@ -105,11 +105,11 @@ Partial Public Class ExportExcelNPOI
             StilDesno.Alignment = HorizontalAlignment.Right
 
             Dim StilDesno1 As ICellStyle
-            StilDesno1 = CType(Workbook, IWorkbook).CreateCellStyle
+            StilDesno1 = Workbook.CreateCellStyle
             StilDesno1.CloneStyleFrom(StilDesno)
 
             Dim StilDesnoIznos As ICellStyle
-            StilDesnoIznos = CType(Workbook, IWorkbook).CreateCellStyle
+            StilDesnoIznos = Workbook.CreateCellStyle
             StilDesnoIznos.CloneStyleFrom(StilDesno)
             StilDesnoIznos.Alignment = HorizontalAlignment.Right
             StilDesnoIznos.DataFormat = dfor.GetFormat(Cijena)
@@ -120,15 +120,15 @@ Partial Public Class ExportExcelNPOI
             StilUkupno.SetFont(KreirajFont(Workbook, New System.Drawing.Font(bPredlozakFaktura.FakturaFontM.FontFamily, bPredlozakFaktura.FakturaFontM.Size, FontStyle.Bold), bPredlozakFaktura.FakturaBojaContent))
 
             Dim StilDesnoUkupno As ICellStyle
-            StilDesnoUkupno = CType(Workbook, IWorkbook).CreateCellStyle
+            StilDesnoUkupno = Workbook.CreateCellStyle
             StilDesnoUkupno.CloneStyleFrom(StilDesnoIznos)
 
             Dim StilUkupnoBezOkvira As ICellStyle
-            StilUkupnoBezOkvira = CType(Workbook, IWorkbook).CreateCellStyle
+            StilUkupnoBezOkvira = Workbook.CreateCellStyle
             StilUkupnoBezOkvira.CloneStyleFrom(StilUkupno)
 
             Dim StilUkupnoBezOkvira1 As ICellStyle
-            StilUkupnoBezOkvira1 = CType(Workbook, IWorkbook).CreateCellStyle
+            StilUkupnoBezOkvira1 = Workbook.CreateCellStyle
             StilUkupnoBezOkvira1.CloneStyleFrom(StilUkupnoBezOkvira)
             StilUkupnoBezOkvira1.Alignment = HorizontalAlignment.Right
 
