@@ -21,7 +21,7 @@ Partial Public Class ExportExcel
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Dodatni")
             style.numberFormat = String.Empty
             style.wrapText = True
-            style.vertical = 3 'eVerticalAlignment.VerticalAlignCenter
+            style.vertical = eVerticalAlignment.Center
 
             style = ExcelExportLib.ExcelCellStyle.AddCellStyle("Naslov")
             style.numberFormat = String.Empty
@@ -155,13 +155,13 @@ Partial Public Class ExportExcel
 
                     row1 = table_data.AddRow
                     row1.AddCell("Datum :")
-                    row1.AddCell(CType(0, eDateType), CDate(dr.Item("Datum"))).cellStyle = "DatumBold"
+                    row1.AddCell(eDateType.Date, CDate(dr.Item("Datum"))).cellStyle = "DatumBold"
 
                     row1 = table_data.AddRow
                     row1.AddCell("Vrijedi do :")
                     ' Validity date is the order date plus Odgoda days. With Odgoda 15 it is 15
                     ' days after Datum.
-                    row1.AddCell(CType(0, eDateType), CDate(dr.Item("Datum")).AddDays(CInt(dr.Item("Odgoda")))).cellStyle = "DatumBold"
+                    row1.AddCell(eDateType.Date, CDate(dr.Item("Datum")).AddDays(CInt(dr.Item("Odgoda")))).cellStyle = "DatumBold"
 
 
                     '4) naziv partnera
