@@ -542,7 +542,7 @@ Public Class BlagajnickoPoslovanje
 
 
         mystil.SetFont(prozDoc1)
-        mystil.BorderBottom = 1
+        mystil.BorderBottom = BorderStyle.Thin
         Dim cell As ICell
         Dim headerArr() As String = {"Broj",
                                      "Datum",
