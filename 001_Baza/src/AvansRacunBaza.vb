@@ -1769,12 +1769,12 @@ Public Class AvansRacunBaza
                 Dim Enume As IDictionaryEnumerator = HashTable.GetEnumerator
                 Dim RowAvansRacun() As DataRow
                 Do While Enume.MoveNext = True
-                    Dim Kvar As DictionaryEntry = CType(Enume.Current, DictionaryEntry)
-                    dbKomanda.CommandText = "UPDATE AvansRacun SET Broj = " & Kvar.Value.ToString & " WHERE ID = " & Kvar.Key.ToString
+                    Dim Novi_Broj As DictionaryEntry = CType(Enume.Current, DictionaryEntry)
+                    dbKomanda.CommandText = "UPDATE AvansRacun SET Broj = " & Novi_Broj.Value.ToString & " WHERE ID = " & Novi_Broj.Key.ToString
                     If dbKomanda.ExecuteNonQuery > 0 Then
-                        RowAvansRacun = m_Tablica.Select("ID=" & Kvar.Key.ToString)
+                        RowAvansRacun = m_Tablica.Select("ID=" & Novi_Broj.Key.ToString)
                         If RowAvansRacun.Length = 1 Then
-                            RowAvansRacun(0).Item("BrojInt") = Kvar.Value
+                            RowAvansRacun(0).Item("BrojInt") = Novi_Broj.Value
                             Select Case bOpcijeTvrtka.NumeriranjeRacuna
                                 Case 0
                                     RowAvansRacun(0).Item("Broj") = Format(RowAvansRacun(0).Item("BrojInt"), "00#") & "/" & Format(RowAvansRacun(0).Item("Datum"), "yyyy")
