@@ -635,15 +635,15 @@ Public Class DostavniceDobavljaca
                 ' Hashtable order is arbitrary. That does not matter here, because each UPDATE
                 ' targets one ID with a number already fixed.
                 Dim hsEnumerator As IDictionaryEnumerator = hshBrojevi.GetEnumerator
-                Dim osnove As DictionaryEntry
+                Dim Novi_Broj As DictionaryEntry
                 Dim Pronadjeno() As DataRow
                 While hsEnumerator.MoveNext
-                    osnove = CType(hsEnumerator.Current, DictionaryEntry)
-                    dbKomanda.CommandText = "UPDATE DostavniceDobavljaca SET Broj = " & osnove.Value.ToString & " WHERE ID = " & osnove.Key.ToString
+                    Novi_Broj = CType(hsEnumerator.Current, DictionaryEntry)
+                    dbKomanda.CommandText = "UPDATE DostavniceDobavljaca SET Broj = " & Novi_Broj.Value.ToString & " WHERE ID = " & Novi_Broj.Key.ToString
                     If dbKomanda.ExecuteNonQuery > 0 Then
-                        Pronadjeno = Me.m_Tablica.Select("ID=" & osnove.Key.ToString)
+                        Pronadjeno = Me.m_Tablica.Select("ID=" & Novi_Broj.Key.ToString)
                         If Pronadjeno.Length = 1 Then
-                            Pronadjeno(0).Item("BrojInt") = osnove.Value
+                            Pronadjeno(0).Item("BrojInt") = Novi_Broj.Value
                             Pronadjeno(0).Item("Broj") = Format(Pronadjeno(0).Item("BrojInt"), "00#") & "/" & Format(Pronadjeno(0).Item("Datum"), "yyyy")
                         End If
                     End If
