@@ -63,11 +63,11 @@ Public Class AutoTecajna
         End If
     End Function
     Private Function UBazu() As Byte
-        Using skladiste = New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
+        Using bazaLokalno = New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             ' There is no transaction, so a failure stops at that row and keeps earlier inserts.
             Try
-                skladiste.Open()
-                Dim CMD As New SQLite.SQLiteCommand(String.Empty, skladiste)
+                bazaLokalno.Open()
+                Dim CMD As New SQLite.SQLiteCommand(String.Empty, bazaLokalno)
                 For x As Integer = 0 To _Tablica.Rows.Count - 1
                     ' A rate is inserted only if none exists yet for that currency and date.
                     ' Loading the same list twice therefore adds no duplicates.
@@ -98,8 +98,8 @@ Public Class AutoTecajna
                 Next
             Catch ex As Exception
             Finally
-                skladiste.Close()
-                skladiste.Dispose()
+                bazaLokalno.Close()
+                bazaLokalno.Dispose()
             End Try
         End Using
     End Function
@@ -165,7 +165,7 @@ Public Class UslugaDnevnik
     End Property
     Private _Popunjavam As Boolean
     Public Function Popuni() As Byte
-        Using skladiste As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
+        Using bazaLokalno As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try 'try.catch.finally
                 RemoveHandler Tablica.RowChanged, AddressOf Tabla_RowChanged
                 _Popunjavam = True
@@ -174,12 +174,12 @@ Public Class UslugaDnevnik
                 Dim dt_od As New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
                 Dim dt_do As New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
                 _Tablica.Rows.Clear()
-                skladiste.Open()
+                bazaLokalno.Open()
                 ' Opening balance comes from counted rows before the start. @DatumDo is unused
                 ' here but stays on the command for the second query, which reuses these
                 ' parameters.
                 Dim SQLQuery As String = "SELECT SUM(Kolicina) FROM UslugaDnevnik WHERE IDArtikal = @IDArtikal AND Broji = 1 AND Datum < @DatumOd"
-                Dim CMD As New SQLite.SQLiteCommand(SQLQuery, skladiste)
+                Dim CMD As New SQLite.SQLiteCommand(SQLQuery, bazaLokalno)
                 CMD.Parameters.AddWithValue("@IDArtikal", _IDUsluga)
                 CMD.Parameters.AddWithValue("@DatumOd", dt_od)
                 CMD.Parameters.AddWithValue("@DatumDo", dt_do)
@@ -303,7 +303,7 @@ Public Class UslugaDnevnik
                 MsgBox(ex.Message)
             Finally
 
-                skladiste.Close()
+                bazaLokalno.Close()
                 _Popunjavam = False
             End Try
             Tabla_RowChanged(Nothing, Nothing)
