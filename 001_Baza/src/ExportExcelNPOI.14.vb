@@ -53,10 +53,10 @@ Partial Public Class ExportExcelNPOI
         hssfworkbook.SummaryInformation = si
 
         ' Number of columns in the item table: the headers run from column 0 to 14, so 15 in all.
-        ' Column 14 is valuta - 1, the totals amounts are merged over columns 13 and 14 (valuta -
-        ' 2 to valuta - 1), and their labels over columns 1 to 12 (valuta - 3). A column added to
+        ' Column 14 is BrojKol - 1, the totals amounts are merged over columns 13 and 14 (BrojKol -
+        ' 2 to BrojKol - 1), and their labels over columns 1 to 12 (BrojKol - 3). A column added to
         ' the header and item rows must also raise this value.
-        Dim valuta As Integer = 15
+        Dim BrojKol As Integer = 15
         ' Must run before any bTrenutniJezik text is read for the header and totals labels.
         bTrenutniJezik.UcitajOsnovni()
 
@@ -224,7 +224,7 @@ Partial Public Class ExportExcelNPOI
             ' a date.
             eventOwner1Fim.SetCellValue(CDate(stavka("Datum")))
             eventOwner1Fim.CellStyle = styleDatumFim
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 4, valuta - 1))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 4, BrojKol - 1))
             rowIndexFim = rowIndexFim + 1
 
             'dodajemo adresu partnera
@@ -315,8 +315,8 @@ Partial Public Class ExportExcelNPOI
             eventOwner1Fim.SetCellType(CellType.String)
             eventOwner1Fim.SetCellValue(naslov)
             eventOwner1Fim.CellStyle = styleNaslov
-            ' The title is merged across all item-table columns, 0 to valuta - 1.
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 0, valuta - 1))
+            ' The title is merged across all item-table columns, 0 to BrojKol - 1.
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 0, BrojKol - 1))
 
             rowIndexFim = rowIndexFim + 2
 
@@ -328,7 +328,7 @@ Partial Public Class ExportExcelNPOI
                 eventOwner1Fim.SetCellType(CellType.String)
                 eventOwner1Fim.SetCellValue("DOBAVLJAČEV BROJ RAČUNA : " & stavka("PartnerBroj").ToString)
                 eventOwner1Fim.CellStyle = styleNormalniFontFim
-                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 0, valuta))
+                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 0, BrojKol))
                 rowIndexFim = rowIndexFim + 1
             End If
 
@@ -584,26 +584,26 @@ Partial Public Class ExportExcelNPOI
 
             ' Cells 2 to 12 get styleUkupno too, so its top border runs across the whole merged
             ' label region and not just its first cell.
-            For k As Integer = 2 To valuta - 3
+            For k As Integer = 2 To BrojKol - 3
                 eventOwner1Fim = rowFim.CreateCell(k)
                 eventOwner1Fim.SetCellType(CellType.String)
                 eventOwner1Fim.CellStyle = styleUkupno
             Next
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, valuta - 3))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, BrojKol - 3))
 
             ' Column 14 is created with the bordered style before the amount goes into column 13,
             ' so the top border shows on both halves of the merged 13–14 region.
-            vrijednostNaslova = valuta - 1
+            vrijednostNaslova = BrojKol - 1
             eventOwner1Fim = rowFim.CreateCell(vrijednostNaslova)
             eventOwner1Fim.CellStyle = styleUkupnoPoljeIznosaFimGornja
-            vrijednostNaslova = valuta - 2
+            vrijednostNaslova = BrojKol - 2
             eventOwner1Fim = rowFim.CreateCell(vrijednostNaslova)
             eventOwner1Fim.SetCellType(CellType.Numeric)
             eventOwner1Fim.CellStyle = styleUkupnoPoljeIznosaFimGornja
             ' Iznos is converted without an empty check, so a null or empty invoice amount throws
             ' here and stops the whole export.
             eventOwner1Fim.SetCellValue(CDec(stavka("Iznos")))
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, valuta - 2, valuta - 1))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, BrojKol - 2, BrojKol - 1))
             rowIndexFim = rowIndexFim + 1
 
 
@@ -616,16 +616,16 @@ Partial Public Class ExportExcelNPOI
             eventOwner1Fim.CellStyle = stylePoljeIznosaBoldFim
             eventOwner1Fim.SetCellValue(bTrenutniJezik.PorezUkupno)
 
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, valuta - 3))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, BrojKol - 3))
 
-            vrijednostNaslova = valuta - 2
+            vrijednostNaslova = BrojKol - 2
             eventOwner1Fim = rowFim.CreateCell(vrijednostNaslova)
             eventOwner1Fim.SetCellType(CellType.Numeric)
             eventOwner1Fim.CellStyle = styleUkupnoPoljeIznosaFim
             If stavka("Porez").ToString.Length > 0 Then
                 eventOwner1Fim.SetCellValue(CDec(stavka("Porez")))
             End If
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, valuta - 2, valuta - 1))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, BrojKol - 2, BrojKol - 1))
             rowIndexFim = rowIndexFim + 1
 
             vrijednostNaslova = 1
@@ -634,15 +634,15 @@ Partial Public Class ExportExcelNPOI
             eventOwner1Fim.SetCellType(CellType.String)
             eventOwner1Fim.CellStyle = stylePoljeIznosaBoldFim
             eventOwner1Fim.SetCellValue(bTrenutniJezik.DokumentUkupno)
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, valuta - 3))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, BrojKol - 3))
 
-            vrijednostNaslova = valuta - 2
+            vrijednostNaslova = BrojKol - 2
             eventOwner1Fim = rowFim.CreateCell(vrijednostNaslova)
             eventOwner1Fim.SetCellType(CellType.Numeric)
             eventOwner1Fim.CellStyle = styleUkupnoPoljeIznosaFim
             ' Sveukupno must also be present, since CDec on DBNull throws.
             eventOwner1Fim.SetCellValue(CDec(stavka("Sveukupno")))
-            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, valuta - 2, valuta - 1))
+            kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, BrojKol - 2, BrojKol - 1))
             rowIndexFim = rowIndexFim + 1
 
 
@@ -655,13 +655,13 @@ Partial Public Class ExportExcelNPOI
                 eventOwner1Fim.SetCellType(CellType.String)
                 eventOwner1Fim.CellStyle = stylePoljeIznosaBoldFim
                 eventOwner1Fim.SetCellValue("OVISNI TROŠKOVI :")
-                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, valuta - 3))
-                vrijednostNaslova = valuta - 2
+                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 1, BrojKol - 3))
+                vrijednostNaslova = BrojKol - 2
                 eventOwner1Fim = rowFim.CreateCell(vrijednostNaslova)
                 eventOwner1Fim.SetCellType(CellType.Numeric)
                 eventOwner1Fim.CellStyle = styleUkupnoPoljeIznosaFim
                 eventOwner1Fim.SetCellValue(CDec(stavka("Ovisni")))
-                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, valuta - 2, valuta - 1))
+                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, BrojKol - 2, BrojKol - 1))
             End If
 
             ' Merges are applied only after every cell of the sheet is written. A region that
