@@ -108,56 +108,56 @@ Partial Public Class ExportExcelNPOI
         Dim _Sheet = _WorkBook.CreateSheet(ozNaziv)
 
 
-        Dim cellStyleDouble As NPOI.SS.UserModel.IDataFormat = _WorkBook.CreateDataFormat()
+        Dim df As NPOI.SS.UserModel.IDataFormat = _WorkBook.CreateDataFormat()
 
-        Dim cellStylePostotakFill As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
-        cellStylePostotakFill.SetFont(KreirajFont(_WorkBook, bPredlozakOtpremnica.OtpremnicaFontM, bPredlozakOtpremnica.OtpremnicaBojaContent))
+        Dim cellStyleContent As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
+        cellStyleContent.SetFont(KreirajFont(_WorkBook, bPredlozakOtpremnica.OtpremnicaFontM, bPredlozakOtpremnica.OtpremnicaBojaContent))
         If bPredlozakOtpremnica.OtpremnicaGraniceArtikli = True Then
-            cellStylePostotakFill.BorderTop = NPOI.SS.UserModel.BorderStyle.Thin
-            cellStylePostotakFill.TopBorderColor = KreirajBoju(_WorkBook, bPredlozakOtpremnica.IspisOtpremnicaBojaArtikli)
+            cellStyleContent.BorderTop = NPOI.SS.UserModel.BorderStyle.Thin
+            cellStyleContent.TopBorderColor = KreirajBoju(_WorkBook, bPredlozakOtpremnica.IspisOtpremnicaBojaArtikli)
         End If
-        cellStylePostotakFill.WrapText = True
+        cellStyleContent.WrapText = True
 
-        Dim cellStylePostotak As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
+        Dim cellStyleContentNoBorder As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
         ' Same font and wrapping as the fill style, without the top border.
-        cellStylePostotak.CloneStyleFrom(cellStylePostotakFill)
-        cellStylePostotak.BorderTop = NPOI.SS.UserModel.BorderStyle.None
+        cellStyleContentNoBorder.CloneStyleFrom(cellStyleContent)
+        cellStyleContentNoBorder.BorderTop = NPOI.SS.UserModel.BorderStyle.None
 
         Dim cellStyleBroj As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
-        cellStyleBroj.CloneStyleFrom(cellStylePostotak)
+        cellStyleBroj.CloneStyleFrom(cellStyleContentNoBorder)
         cellStyleBroj.Alignment = NPOI.SS.UserModel.HorizontalAlignment.Right
         ' Appends one point and then one zero per decimal. With 2 decimals this gives
         ' "###,###,##0.00"; with 0 decimals there is no point.
-        Dim dateFormatString As String = "###,###,##0"
-        Dim dateFormat As Boolean = False
+        Dim strFormat As String = "###,###,##0"
+        Dim bDodanaDecimalnaTocka As Boolean = False
         For i = 1 To bOpcijeTvrtka.OtpremnicaCijenaDecimala
-            If dateFormat = False Then
-                dateFormatString = dateFormatString & "."
-                dateFormat = True
+            If bDodanaDecimalnaTocka = False Then
+                strFormat = strFormat & "."
+                bDodanaDecimalnaTocka = True
             End If
 
-            dateFormatString = dateFormatString & "0"
+            strFormat = strFormat & "0"
         Next i
-        cellStyleBroj.DataFormat = cellStyleDouble.GetFormat(dateFormatString)
+        cellStyleBroj.DataFormat = df.GetFormat(strFormat)
 
         Dim cellStyleKolicina As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
-        cellStyleKolicina.CloneStyleFrom(cellStylePostotak)
+        cellStyleKolicina.CloneStyleFrom(cellStyleContentNoBorder)
         cellStyleKolicina.Alignment = NPOI.SS.UserModel.HorizontalAlignment.Right
-        dateFormat = False
+        bDodanaDecimalnaTocka = False
         ' Quantities use the price decimal setting as well, not a separate one.
-        Dim dateFormatStringKol As String = "###,###,##0"
+        Dim strFormatKolicina As String = "###,###,##0"
         For i = 1 To bOpcijeTvrtka.OtpremnicaCijenaDecimala
-            If dateFormat = False Then
-                dateFormatStringKol = dateFormatStringKol & "."
-                dateFormat = True
+            If bDodanaDecimalnaTocka = False Then
+                strFormatKolicina = strFormatKolicina & "."
+                bDodanaDecimalnaTocka = True
             End If
 
-            dateFormatStringKol = dateFormatStringKol & "0"
+            strFormatKolicina = strFormatKolicina & "0"
         Next i
-        cellStyleKolicina.DataFormat = cellStyleDouble.GetFormat(dateFormatStringKol)
+        cellStyleKolicina.DataFormat = df.GetFormat(strFormatKolicina)
 
         Dim cellStyleTitle As NPOI.SS.UserModel.ICellStyle = _WorkBook.CreateCellStyle
-        cellStyleTitle.CloneStyleFrom(cellStylePostotakFill)
+        cellStyleTitle.CloneStyleFrom(cellStyleContent)
         cellStyleTitle.SetFont(KreirajFont(_WorkBook, New System.Drawing.Font(bPredlozakOtpremnica.OtpremnicaFontM.FontFamily, bPredlozakOtpremnica.OtpremnicaFontM.Size, FontStyle.Bold), bPredlozakOtpremnica.OtpremnicaBojaContent))
         cellStyleTitle.BorderBottom = NPOI.SS.UserModel.BorderStyle.Thin
         cellStyleTitle.BorderTop = NPOI.SS.UserModel.BorderStyle.Thin
@@ -219,7 +219,7 @@ Partial Public Class ExportExcelNPOI
             indexColumn = 0
             cell = Srow.CreateCell(indexColumn)
             cell.SetCellValue(rows(I)("AWB").ToString())
-            cell.CellStyle = cellStylePostotak
+            cell.CellStyle = cellStyleContentNoBorder
             indexColumn = indexColumn + 1
             For Each KolonaTmp In (From k In bPredlozakOtpremnica.RedosljedKolona Where k.Vidljiva Order By k.RedniBroj Select k).ToList
 
@@ -229,18 +229,18 @@ Partial Public Class ExportExcelNPOI
                 ' leaves the cell empty but still advances the column, so alignment holds.
                 Select Case KolonaTmp.NazivKolone
                     Case "Sifra"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Sifra").ToString)
                     Case "Naziv"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Naziv").ToString)
                     Case "KataloskiBroj"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         ' The column name and the table field differ here, as with NabCijena,
                         ' RabCijena and PorezNaziv below.
                         cell.SetCellValue(rows(I)("Kataloski").ToString)
                     Case "Mjera"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Mjera").ToString)
                     Case "Kolicina"
                         cell.SetCellType(NPOI.SS.UserModel.CellType.Numeric)
@@ -284,35 +284,35 @@ Partial Public Class ExportExcelNPOI
                         cell.CellStyle = cellStyleBroj
                         cell.SetCellValue(CDec(rows(I)("Popust")))
                     Case "PoreznaStopa"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("PorezNaziv").ToString)
                     Case "Iznos"
                         cell.SetCellType(NPOI.SS.UserModel.CellType.Numeric)
                         cell.CellStyle = cellStyleBroj
                         cell.SetCellValue(CDec(rows(I)("Iznos")))
                     Case "Dodatno1"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno1").ToString)
                     Case "Dodatno2"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno2").ToString)
                     Case "Dodatno3"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno3").ToString)
                     Case "Dodatno4"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno4").ToString)
                     Case "Dodatno5"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno5").ToString)
                     Case "Dodatno6"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno6").ToString)
                     Case "Dodatno7"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno7").ToString)
                     Case "Dodatno8"
-                        cell.CellStyle = cellStylePostotak
+                        cell.CellStyle = cellStyleContentNoBorder
                         cell.SetCellValue(rows(I)("Dodatno8").ToString)
                     Case "Dodatno9"
                         cell.SetCellType(NPOI.SS.UserModel.CellType.Numeric)
@@ -334,12 +334,12 @@ Partial Public Class ExportExcelNPOI
             Next
 
             cell = Srow.CreateCell(indexColumn)
-            cell.CellStyle = cellStylePostotak
+            cell.CellStyle = cellStyleContentNoBorder
             cell.SetCellValue(rows(I)("Dostavljac").ToString)
             indexColumn = indexColumn + 1
 
             cell = Srow.CreateCell(indexColumn)
-            cell.CellStyle = cellStylePostotak
+            cell.CellStyle = cellStyleContentNoBorder
             cell.SetCellValue(rows(I)("Vozilo").ToString)
             indexColumn = indexColumn + 1
 
