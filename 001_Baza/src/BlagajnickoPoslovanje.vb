@@ -514,7 +514,7 @@ Public Class BlagajnickoPoslovanje
         Dim blagajneRow() As DataRow = Me._TablaBlagajne.Select(strFilter, "Naziv")
         blagWork.SummaryInformation = si
 
-        Dim valute() As DataRow
+        Dim prometi() As DataRow
 
         Dim df As IDataFormat = blagWork.CreateDataFormat()
         Dim rowSheet As ISheet
@@ -641,7 +641,7 @@ Public Class BlagajnickoPoslovanje
 
             ' Rows come from the loaded UplateIsplate table, limited to DatumOd..DatumDo and
             ' sorted by strPrometiSort.
-            valute = Me.TablicaUplate.Select("Datum >= " & Vratidatum(_DatumOd, False, True) & " AND Datum <= " & Vratidatum(DatumDo, True, True), strPrometiSort)
+            prometi = Me.TablicaUplate.Select("Datum >= " & Vratidatum(_DatumOd, False, True) & " AND Datum <= " & Vratidatum(DatumDo, True, True), strPrometiSort)
 
 
             rowDataBlagajni = rowSheet.GetRow(7)
@@ -654,66 +654,66 @@ Public Class BlagajnickoPoslovanje
                 cell.CellStyle = headerStil
             Next
 
-            For t As Integer = 0 To valute.Length - 1
+            For t As Integer = 0 To prometi.Length - 1
                 ' Data rows start directly below the header row 7.
                 rowDataBlagajni = rowSheet.CreateRow(8 + t)
                 tb = 0
                 cell = rowDataBlagajni.CreateCell(tb)
                 cell.SetCellType(CellType.STRING)
-                cell.SetCellValue(valute(t)("Broj").ToString)
+                cell.SetCellValue(prometi(t)("Broj").ToString)
                 tb += 1
                 cell = rowDataBlagajni.CreateCell(tb)
 
-                cell.SetCellValue(CDate(valute(t)("Datum")))
+                cell.SetCellValue(CDate(prometi(t)("Datum")))
                 cell.CellStyle = myStilDate
 
                 tb += 1
                 cell = rowDataBlagajni.CreateCell(tb)
                 cell.SetCellType(CellType.STRING)
-                cell.SetCellValue(valute(t)("Blagajnik").ToString)
+                cell.SetCellValue(prometi(t)("Blagajnik").ToString)
                 tb += 1
 
 
                 cell = rowDataBlagajni.CreateCell(tb)
                 cell.SetCellType(CellType.STRING)
-                cell.SetCellValue(valute(t)("Subjekt").ToString)
+                cell.SetCellValue(prometi(t)("Subjekt").ToString)
                 tb += 1
 
                 cell = rowDataBlagajni.CreateCell(tb)
 
                 ' An empty value (the row belongs to the other transaction type) becomes a blank
                 ' text cell. Amounts go through Double because NPOI numeric cells hold doubles.
-                If valute(t)("Zaduzenje").ToString.Length = 0 Then
+                If prometi(t)("Zaduzenje").ToString.Length = 0 Then
                     cell.SetCellType(CellType.STRING)
-                    cell.SetCellValue(valute(t)("Zaduzenje").ToString)
+                    cell.SetCellValue(prometi(t)("Zaduzenje").ToString)
                 Else
                     cell.SetCellType(CellType.NUMERIC)
-                    cell.SetCellValue(CDbl(CDec(valute(t)("Zaduzenje"))))
+                    cell.SetCellValue(CDbl(CDec(prometi(t)("Zaduzenje"))))
                     cell.CellStyle = nStil
                 End If
 
                 tb += 1
 
                 cell = rowDataBlagajni.CreateCell(tb)
-                If valute(t)("Razduzenje").ToString.Length = 0 Then
+                If prometi(t)("Razduzenje").ToString.Length = 0 Then
                     cell.SetCellType(CellType.STRING)
-                    cell.SetCellValue(valute(t)("Razduzenje").ToString)
+                    cell.SetCellValue(prometi(t)("Razduzenje").ToString)
                 Else
                     cell.SetCellType(CellType.NUMERIC)
-                    cell.SetCellValue(CDbl(CDec(valute(t)("Razduzenje"))))
+                    cell.SetCellValue(CDbl(CDec(prometi(t)("Razduzenje"))))
                     cell.CellStyle = nStil
                 End If
                 tb += 1
 
                 cell = rowDataBlagajni.CreateCell(tb)
                 cell.SetCellType(CellType.STRING)
-                cell.SetCellValue(valute(t)("Konto").ToString)
+                cell.SetCellValue(prometi(t)("Konto").ToString)
                 tb += 1
 
                 cell = rowDataBlagajni.CreateCell(tb)
                 cell.SetCellType(CellType.STRING)
                 cell.CellStyle = descriptionStil
-                cell.SetCellValue(valute(t)("Opis").ToString)
+                cell.SetCellValue(prometi(t)("Opis").ToString)
 
             Next
             ' CellRangeAddress takes (firstRow, lastRow, firstCol, lastCol), so the title spans
