@@ -146,9 +146,9 @@ Public Class ArtikalDnevnik
                     If KorisniDatum Then
                         ' The opening balance is the count plus the later movements. For example,
                         ' a count of 50 followed by +10 and -4 gives a DONOS of 56.
-                        red("Kolicina") = CDec(brojacIzvora + CDec(vrijednost))
+                        red("Kolicina") = brojacIzvora + CDec(vrijednost)
                     Else
-                        red("Kolicina") = CDec(brojacIzvora + CDec(vrijednost))
+                        red("Kolicina") = brojacIzvora + CDec(vrijednost)
                     End If
                     red("ABSKolicina") = red("Kolicina")
                     red("Broji") = 1

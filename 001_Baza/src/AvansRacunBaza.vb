@@ -1608,9 +1608,9 @@ Public Class AvansRacunBaza
                     ' The divided amounts are always computed but are used only when
                     ' KonvertiranoIzKuneUEUR is set. Header amounts are not rounded here. With a
                     ' converter of 4 and Sveukupno 250, the copy stores -62.5.
-                    Ukupno = CDec(CDec(dbRed.Item("Ukupno")) / kGlavna.PretvaracValuta)
-                    Porez = CDec(CDec(dbRed.Item("Porez")) / kGlavna.PretvaracValuta)
-                    Sveukupno = CDec(CDec(dbRed.Item("Sveukupno")) / kGlavna.PretvaracValuta)
+                    Ukupno = CDec(dbRed.Item("Ukupno")) / kGlavna.PretvaracValuta
+                    Porez = CDec(dbRed.Item("Porez")) / kGlavna.PretvaracValuta
+                    Sveukupno = CDec(dbRed.Item("Sveukupno")) / kGlavna.PretvaracValuta
                     ' Conversion applies only when the original is dated before 2023, the
                     ' cancellation is dated 2023 or later, and the UcitajEuroIzKune option is on.
                     ' Otherwise the copy repeats the stored amounts.

@@ -477,7 +477,7 @@ Partial Public Class ExportExcelNPOI
                 eventOwner1Fim.CellStyle = styleBrojkeFim
                 If sviPodaci(br)("Cijena").ToString.Length > 0 AndAlso sviPodaci(br)("Kolicina").ToString.Length > 0 Then
                     ' Purchase line total is Cijena × Kolicina, e.g. 12.50 × 4 = 50.00.
-                    eventOwner1Fim.SetCellValue(CDec(CDec(sviPodaci(br)("Cijena")) * CDec(sviPodaci(br)("Kolicina"))))
+                    eventOwner1Fim.SetCellValue(CDec(sviPodaci(br)("Cijena")) * CDec(sviPodaci(br)("Kolicina")))
                 End If
                 vrijednostNaslova = vrijednostNaslova + 1
 
@@ -487,7 +487,7 @@ Partial Public Class ExportExcelNPOI
                 If sviPodaci(br)("Rabat").ToString.Length > 0 AndAlso sviPodaci(br)("Kolicina").ToString.Length > 0 Then
                     ' Rabat is per unit, so the line discount is Rabat × Kolicina, e.g. 1.25 × 4 =
                     ' 5.00.
-                    eventOwner1Fim.SetCellValue(CDec(CDec(sviPodaci(br)("Rabat")) * CDec(sviPodaci(br)("Kolicina"))))
+                    eventOwner1Fim.SetCellValue(CDec(sviPodaci(br)("Rabat")) * CDec(sviPodaci(br)("Kolicina")))
                 End If
                 vrijednostNaslova = vrijednostNaslova + 1
 
@@ -497,7 +497,7 @@ Partial Public Class ExportExcelNPOI
                 If sviPodaci(br)("Cijena").ToString.Length > 0 AndAlso sviPodaci(br)("Kolicina").ToString.Length > 0 AndAlso sviPodaci(br)("Rabat").ToString.Length > 0 AndAlso sviPodaci(br)("Kolicina").ToString.Length > 0 Then
                     ' Net line amount is purchase total minus discount, e.g. 50.00 − 5.00 = 45.00.
                     ' It is written only when price, quantity and discount are all present.
-                    eventOwner1Fim.SetCellValue(CDec(CDec(sviPodaci(br)("Cijena")) * CDec(sviPodaci(br)("Kolicina")) - CDec(sviPodaci(br)("Rabat")) * CDec(sviPodaci(br)("Kolicina"))))
+                    eventOwner1Fim.SetCellValue(CDec(sviPodaci(br)("Cijena")) * CDec(sviPodaci(br)("Kolicina")) - CDec(sviPodaci(br)("Rabat")) * CDec(sviPodaci(br)("Kolicina")))
                 End If
                 vrijednostNaslova = vrijednostNaslova + 1
 
