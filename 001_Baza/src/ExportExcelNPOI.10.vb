@@ -214,7 +214,7 @@ Partial Public Class ExportExcelNPOI
 
         indexRow = indexRow + 1
         ' An empty table produces only the heading row.
-        For I = 0 To CInt(rows.Length - 1)
+        For I = 0 To rows.Length - 1
             Srow = _Sheet.CreateRow(indexRow)
             indexColumn = 0
             cell = Srow.CreateCell(indexColumn)

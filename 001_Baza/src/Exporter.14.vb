@@ -149,7 +149,7 @@ Partial Public Class Exporter : Implements IDisposable
 
     ' An empty _Filter selects every row of the table. With no rows the document gets no sections.
     Dim artikli() As DataRow = kPrintanje.Tablica.Select(_Filter)
-    For kk As Integer = 0 To CInt(artikli.Length - 1)
+    For kk As Integer = 0 To artikli.Length - 1
 
       _mjerac.Font = _font7.Clone
 
@@ -365,7 +365,7 @@ Partial Public Class Exporter : Implements IDisposable
       ' This customer's invoices, in date order, oldest first.
       Dim Artikli_Racunu() As DataRow = kPrintanje.TablicaArtikli.Select(String.Format("IDPartner = {0}", _RedKnjige("ID").ToString), "Datum ASC")
 
-      For j As Integer = 0 To CInt(Artikli_Racunu.Length - 1)
+      For j As Integer = 0 To Artikli_Racunu.Length - 1
 
         Dim _RedArtikla As System.Data.DataRow = Artikli_Racunu(j)
 
@@ -394,7 +394,7 @@ Partial Public Class Exporter : Implements IDisposable
 
         If UplatePrijePredracuna.Length > 0 Then
 
-          For up As Integer = 0 To CInt(UplatePrijePredracuna.Length - 1)
+          For up As Integer = 0 To UplatePrijePredracuna.Length - 1
 
             Dim _UplataPredracunu As System.Data.DataRow = UplatePrijePredracuna(up)
 

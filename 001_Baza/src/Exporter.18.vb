@@ -518,7 +518,7 @@ Partial Public Class Exporter
         _cell0 = _row.Cells(7)
         ' The difference between the in and out values summed over all rows, using whichever price
         ' basis _NabCijenaAVG selected.
-        paragraph2 = _cell0.AddParagraph(FormatNumber(CDec(sum_nab_ulazi - sum_nab_izlazi), 2))
+        paragraph2 = _cell0.AddParagraph(FormatNumber(sum_nab_ulazi - sum_nab_izlazi, 2))
         paragraph2.Format.Font = fontMali_Norm.Clone()
         paragraph2.Format.Alignment = ParagraphAlignment.Right
         _cell0.MergeRight = 1
