@@ -50,7 +50,7 @@ Partial Public Class ExportExcelNPOI
         For Each rw As DataRow In _Tablica.Select("", "Broj")
             ' Kept for the amount-in-words call further down, which takes the base-currency
             ' parameter valid on the invoice date.
-            Dim xTecaj As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(rw("Datum")))
+            Dim IDValute As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(rw("Datum")))
 
             ' Merge ranges belong to one sheet, so the list is emptied before each invoice and
             ' applied at the end of that invoice.
@@ -1055,7 +1055,7 @@ Partial Public Class ExportExcelNPOI
                 xCell = curRow.CreateCell(xColumnIndex)
                 xCell.CellStyle = styleArtikalContentBezBorder
                 ' KunekString prevodi iznos u slovima
-                xCell.SetCellValue("slovima : " & KuneString(CDec(rw("Ukupno")), xTecaj))
+                xCell.SetCellValue("slovima : " & KuneString(CDec(rw("Ukupno")), IDValute))
                 Mergedlist.Add(New CellRangeAddress(xRowIndex, xRowIndex, 0, xColumnCount - 1))
 
                 ' Advancing two rows leaves a blank row before the tax summary.
