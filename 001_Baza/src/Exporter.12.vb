@@ -500,14 +500,14 @@ Partial Public Class Exporter
 
 
         'retci
-        Dim wer() As DataRow
+        Dim rows() As DataRow
         ' Each bound is moved one second outward because the filter compares with strict > and <.
         ' This takes in every entry from 00:00:00 on _DatumOd through 23:59:59 on _datumDo.
         ' Example: 1 Mar to 31 Mar gives bounds of 28 Feb 23:59:59 and 1 Apr 00:00:00. Rows come
         ' back sorted by Datum, which sets the order of Rbr and of the voucher numbers.
-        wer = kPrintanje.Tablica.Select("Datum > " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0).AddSeconds(-1), True, True) & " AND Datum < " & Vratidatum(New Date(_datumDo.Year, _datumDo.Month, _datumDo.Day, 23, 59, 59).AddSeconds(1), True, True), "Datum")
+        rows = kPrintanje.Tablica.Select("Datum > " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0).AddSeconds(-1), True, True) & " AND Datum < " & Vratidatum(New Date(_datumDo.Year, _datumDo.Month, _datumDo.Day, 23, 59, 59).AddSeconds(1), True, True), "Datum")
 
-        For i As Integer = 0 To wer.Length - 1
+        For i As Integer = 0 To rows.Length - 1
             _red = _tabela.AddRow
             _red.Format.Font = ffStavke.Clone
             _red.VerticalAlignment = VerticalAlignment.Center
@@ -543,7 +543,7 @@ Partial Public Class Exporter
 
                 'spajanje prva 4 stupca
                 _red.Cells(0).MergeRight = 3
-                If wer.Length > 0 Then
+                If rows.Length > 0 Then
                     _red = _tabela.AddRow
                     _red.Format.Font = ffStavke.Clone
                 Else
@@ -558,7 +558,7 @@ Partial Public Class Exporter
             _par.Format.Alignment = ParagraphAlignment.Right
             'datum
             _cell = _red.Cells(1)
-            _par = _cell.AddParagraph(Format(wer(i).Item("Datum"), "dd.MM.yyyy"))
+            _par = _cell.AddParagraph(Format(rows(i).Item("Datum"), "dd.MM.yyyy"))
             'broj
             _cell = _red.Cells(2)
             ' The number is printed before the increment, so consecutive rows get consecutive
@@ -567,21 +567,21 @@ Partial Public Class Exporter
             _max += 1
             'tekst
             _cell = _red.Cells(3)
-            _par = _cell.AddParagraph(wer(i).Item("Broj").ToString)
+            _par = _cell.AddParagraph(rows(i).Item("Broj").ToString)
             'primici u gotovini, primici na žiro račun, ranije bio primici u naravi
             _cell = _red.Cells(4)
             ' Vrsta above 0 is treated as a receipt and Vrsta 0 as an expense. A negative Vrsta
             ' prints "---" in both groups and adds to no total. CInt on a null Vrsta or
             ' NacinPlacanja throws, and since only the saving step sits inside a Try, that ends
             ' the export with an exception.
-            If CInt(wer(i).Item("Vrsta")) > 0 Then
-                If CInt(wer(i).Item("NacinPlacanja")) = _max_pozicija Then
+            If CInt(rows(i).Item("Vrsta")) > 0 Then
+                If CInt(rows(i).Item("NacinPlacanja")) = _max_pozicija Then
                     ' A null Iznos prints "---" and adds nothing to the totals. In that case the
                     ' bank cell of a cash receipt is left blank rather than getting "---".
-                    If Not wer(i).Item("Iznos").Equals(DBNull.Value) Then
-                        _cell.AddParagraph(FormatNumber(wer(i).Item("Iznos"), 2))
-                        PrimiciUGotovini_Razdoblje = PrimiciUGotovini_Razdoblje + CDec(wer(i).Item("Iznos"))
-                        PrimiciUGotovini_PrethodnoRazdoblje = PrimiciUGotovini_PrethodnoRazdoblje + CDec(wer(i).Item("Iznos"))
+                    If Not rows(i).Item("Iznos").Equals(DBNull.Value) Then
+                        _cell.AddParagraph(FormatNumber(rows(i).Item("Iznos"), 2))
+                        PrimiciUGotovini_Razdoblje = PrimiciUGotovini_Razdoblje + CDec(rows(i).Item("Iznos"))
+                        PrimiciUGotovini_PrethodnoRazdoblje = PrimiciUGotovini_PrethodnoRazdoblje + CDec(rows(i).Item("Iznos"))
                         _cell = _red.Cells(5)
                         _cell.AddParagraph("---")
                     Else
@@ -590,10 +590,10 @@ Partial Public Class Exporter
                 Else
                     _cell.AddParagraph("---")
                     _cell = _red.Cells(5)
-                    If Not wer(i).Item("Iznos").Equals(DBNull.Value) Then
-                        _cell.AddParagraph(FormatNumber(wer(i).Item("Iznos"), 2))
-                        PrimiciUGotovini_zr_Razdoblje = PrimiciUGotovini_zr_Razdoblje + CDec(wer(i).Item("Iznos"))
-                        PrimiciUGotovini_zr_PrethodnoRazdoblje = PrimiciUGotovini_zr_PrethodnoRazdoblje + CDec(wer(i).Item("Iznos"))
+                    If Not rows(i).Item("Iznos").Equals(DBNull.Value) Then
+                        _cell.AddParagraph(FormatNumber(rows(i).Item("Iznos"), 2))
+                        PrimiciUGotovini_zr_Razdoblje = PrimiciUGotovini_zr_Razdoblje + CDec(rows(i).Item("Iznos"))
+                        PrimiciUGotovini_zr_PrethodnoRazdoblje = PrimiciUGotovini_zr_PrethodnoRazdoblje + CDec(rows(i).Item("Iznos"))
                     Else
                         _cell.AddParagraph("---")
                     End If
@@ -609,11 +609,11 @@ Partial Public Class Exporter
             _par = _cell.AddParagraph("---")
             'pdv u primicima
             _cell = _red.Cells(7)
-            If CInt(wer(i).Item("Vrsta")) > 0 Then
-                If Not wer(i).Item("Porez").Equals(DBNull.Value) Then
-                    _par = _cell.AddParagraph(FormatNumber(wer(i).Item("Porez"), 2))
-                    PDVPrimici_Razdoblje = PDVPrimici_Razdoblje + CDec(wer(i).Item("Porez"))
-                    PDVPrimici_PrethodnoRazdoblje = PDVPrimici_PrethodnoRazdoblje + CDec(wer(i).Item("Porez"))
+            If CInt(rows(i).Item("Vrsta")) > 0 Then
+                If Not rows(i).Item("Porez").Equals(DBNull.Value) Then
+                    _par = _cell.AddParagraph(FormatNumber(rows(i).Item("Porez"), 2))
+                    PDVPrimici_Razdoblje = PDVPrimici_Razdoblje + CDec(rows(i).Item("Porez"))
+                    PDVPrimici_PrethodnoRazdoblje = PDVPrimici_PrethodnoRazdoblje + CDec(rows(i).Item("Porez"))
                 Else
                     _par = _cell.AddParagraph("---")
                 End If
@@ -622,11 +622,11 @@ Partial Public Class Exporter
             End If
             'UKUPNO PRIMICI
             _cell = _red.Cells(8)
-            If CInt(wer(i).Item("Vrsta")) > 0 Then
-                If Not wer(i).Item("Ukupno").Equals(DBNull.Value) Then
+            If CInt(rows(i).Item("Vrsta")) > 0 Then
+                If Not rows(i).Item("Ukupno").Equals(DBNull.Value) Then
                     ' The per-row total is read from the stored Ukupno field, not summed from the
                     ' cells of this row.
-                    _par = _cell.AddParagraph(FormatNumber(wer(i).Item("Ukupno"), 2))
+                    _par = _cell.AddParagraph(FormatNumber(rows(i).Item("Ukupno"), 2))
                 Else
                     _par = _cell.AddParagraph("---")
                 End If
@@ -636,22 +636,22 @@ Partial Public Class Exporter
 
             'IZDACI U GOTOVINI 
             _cell = _red.Cells(9)
-            If CInt(wer(i).Item("Vrsta")) = 0 Then
-                If CInt(wer(i).Item("NacinPlacanja")) = _max_pozicija Then
-                    If Not wer(i).Item("Iznos").Equals(DBNull.Value) Then
-                        _par = _cell.AddParagraph(FormatNumber(wer(i).Item("Iznos"), 2))
-                        IzdaciUGotovini_Razdoblje = IzdaciUGotovini_Razdoblje + CDec(wer(i).Item("Iznos"))
-                        IzdaciUGotovini_PrethodnoRazdoblje = IzdaciUGotovini_PrethodnoRazdoblje + CDec(wer(i).Item("Iznos"))
+            If CInt(rows(i).Item("Vrsta")) = 0 Then
+                If CInt(rows(i).Item("NacinPlacanja")) = _max_pozicija Then
+                    If Not rows(i).Item("Iznos").Equals(DBNull.Value) Then
+                        _par = _cell.AddParagraph(FormatNumber(rows(i).Item("Iznos"), 2))
+                        IzdaciUGotovini_Razdoblje = IzdaciUGotovini_Razdoblje + CDec(rows(i).Item("Iznos"))
+                        IzdaciUGotovini_PrethodnoRazdoblje = IzdaciUGotovini_PrethodnoRazdoblje + CDec(rows(i).Item("Iznos"))
                     Else
                         _par = _cell.AddParagraph("---")
                     End If
                 Else
                     _par = _cell.AddParagraph("---")
                     _cell = _red.Cells(10)
-                    If Not wer(i).Item("Iznos").Equals(DBNull.Value) Then
-                        _par = _cell.AddParagraph(FormatNumber(wer(i).Item("Iznos"), 2))
-                        IzdaciUGotovini_zr_Razdoblje = IzdaciUGotovini_zr_Razdoblje + CDec(wer(i).Item("Iznos"))
-                        IzdaciUGotovini_zr_PrethodnoRazdoblje = IzdaciUGotovini_zr_PrethodnoRazdoblje + CDec(wer(i).Item("Iznos"))
+                    If Not rows(i).Item("Iznos").Equals(DBNull.Value) Then
+                        _par = _cell.AddParagraph(FormatNumber(rows(i).Item("Iznos"), 2))
+                        IzdaciUGotovini_zr_Razdoblje = IzdaciUGotovini_zr_Razdoblje + CDec(rows(i).Item("Iznos"))
+                        IzdaciUGotovini_zr_PrethodnoRazdoblje = IzdaciUGotovini_zr_PrethodnoRazdoblje + CDec(rows(i).Item("Iznos"))
                     Else
                         _par = _cell.AddParagraph("---")
                     End If
@@ -665,11 +665,11 @@ Partial Public Class Exporter
             _par = _cell.AddParagraph("---")
             'PDV u izdacima
             _cell = _red.Cells(12)
-            If CInt(wer(i).Item("Vrsta")) = 0 Then
-                If Not wer(i).Item("Porez").Equals(DBNull.Value) Then
-                    _par = _cell.AddParagraph(FormatNumber(wer(i).Item("Porez"), 2))
-                    PDVIzdaci_Razdoblje = PDVIzdaci_Razdoblje + CDec(wer(i).Item("Porez"))
-                    PDVIzdaci_PrethodnoRazdoblje = PDVIzdaci_PrethodnoRazdoblje + CDec(wer(i).Item("Porez"))
+            If CInt(rows(i).Item("Vrsta")) = 0 Then
+                If Not rows(i).Item("Porez").Equals(DBNull.Value) Then
+                    _par = _cell.AddParagraph(FormatNumber(rows(i).Item("Porez"), 2))
+                    PDVIzdaci_Razdoblje = PDVIzdaci_Razdoblje + CDec(rows(i).Item("Porez"))
+                    PDVIzdaci_PrethodnoRazdoblje = PDVIzdaci_PrethodnoRazdoblje + CDec(rows(i).Item("Porez"))
                 Else
                     _par = _cell.AddParagraph("---")
                 End If
@@ -682,9 +682,9 @@ Partial Public Class Exporter
 
             'Ukupno dopušteni izdaci
             _cell = _red.Cells(14)
-            If CInt(wer(i).Item("Vrsta")) = 0 Then
-                If Not wer(i).Item("Ukupno").Equals(DBNull.Value) Then
-                    _par = _cell.AddParagraph(FormatNumber(wer(i).Item("Ukupno"), 2))
+            If CInt(rows(i).Item("Vrsta")) = 0 Then
+                If Not rows(i).Item("Ukupno").Equals(DBNull.Value) Then
+                    _par = _cell.AddParagraph(FormatNumber(rows(i).Item("Ukupno"), 2))
                 Else
                     _par = _cell.AddParagraph("---")
                 End If
