@@ -1608,9 +1608,9 @@ Public Class AvansRacunBaza
                     ' The divided amounts are always computed but are used only when
                     ' KonvertiranoIzKuneUEUR is set. Header amounts are not rounded here. With a
                     ' converter of 4 and Sveukupno 250, the copy stores -62.5.
-                    Ukupno = CDec(CDec(dbRed.Item("Ukupno")) / kGlavna.PretvaracValuta)
-                    Porez = CDec(CDec(dbRed.Item("Porez")) / kGlavna.PretvaracValuta)
-                    Sveukupno = CDec(CDec(dbRed.Item("Sveukupno")) / kGlavna.PretvaracValuta)
+                    Ukupno = CDec(dbRed.Item("Ukupno")) / kGlavna.PretvaracValuta
+                    Porez = CDec(dbRed.Item("Porez")) / kGlavna.PretvaracValuta
+                    Sveukupno = CDec(dbRed.Item("Sveukupno")) / kGlavna.PretvaracValuta
                     ' Conversion applies only when the original is dated before 2023, the
                     ' cancellation is dated 2023 or later, and the UcitajEuroIzKune option is on.
                     ' Otherwise the copy repeats the stored amounts.
@@ -1769,12 +1769,12 @@ Public Class AvansRacunBaza
                 Dim Enume As IDictionaryEnumerator = HashTable.GetEnumerator
                 Dim RowAvansRacun() As DataRow
                 Do While Enume.MoveNext = True
-                    Dim Kvar As DictionaryEntry = CType(Enume.Current, DictionaryEntry)
-                    dbKomanda.CommandText = "UPDATE AvansRacun SET Broj = " & Kvar.Value.ToString & " WHERE ID = " & Kvar.Key.ToString
+                    Dim Novi_Broj As DictionaryEntry = CType(Enume.Current, DictionaryEntry)
+                    dbKomanda.CommandText = "UPDATE AvansRacun SET Broj = " & Novi_Broj.Value.ToString & " WHERE ID = " & Novi_Broj.Key.ToString
                     If dbKomanda.ExecuteNonQuery > 0 Then
-                        RowAvansRacun = m_Tablica.Select("ID=" & Kvar.Key.ToString)
+                        RowAvansRacun = m_Tablica.Select("ID=" & Novi_Broj.Key.ToString)
                         If RowAvansRacun.Length = 1 Then
-                            RowAvansRacun(0).Item("BrojInt") = Kvar.Value
+                            RowAvansRacun(0).Item("BrojInt") = Novi_Broj.Value
                             Select Case bOpcijeTvrtka.NumeriranjeRacuna
                                 Case 0
                                     RowAvansRacun(0).Item("Broj") = Format(RowAvansRacun(0).Item("BrojInt"), "00#") & "/" & Format(RowAvansRacun(0).Item("Datum"), "yyyy")
