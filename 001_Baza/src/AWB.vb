@@ -165,7 +165,7 @@ Public Class AWB
                 trans.Commit()
                 _result = True
             Catch ex As Exception
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
                 _DBerror = ex.Message
                 _result = False
             Finally
@@ -288,11 +288,11 @@ Public Class AWB
                 _result = True
                 _trans.Commit()
             Catch ex As Exception
-                _trans.Rollback()
+                If _trans IsNot Nothing Then _trans.Rollback()
                 _DBerror = ex.Message
                 _result = False
             Finally
-                _trans.Dispose()
+                If _trans IsNot Nothing Then _trans.Dispose()
                 _trans = Nothing
                 veza.Close()
             End Try
