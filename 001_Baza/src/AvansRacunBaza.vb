@@ -440,6 +440,7 @@ Public Class AvansRacunBaza
                 Dim dbKomanda As SQLiteCommand
                 For i As Integer = 0 To indexi.Length - 1
                     Dim row As DataRow = Me.Tablica.Select("ID = " & indexi(i).ToString)(0)
+                    Ispis = 0
                     If CInt(row.Item("MailCheckBOOL")) = 0 Then
                         Ispis = 1
                     End If
@@ -458,6 +459,7 @@ Public Class AvansRacunBaza
                     row.Item("MailCheck") = dbKomanda.Parameters(0).Value
                     row.Item("MailCheckBOOL") = Ispis
                 Next
+                MailCheck = True
             Catch ex As Exception
                 MailCheck = False
                 MsgBox(ex.Message)
@@ -485,7 +487,7 @@ Public Class AvansRacunBaza
                 Dim dbKomanda As SQLiteCommand
                 Dim dbRead As SQLiteDataReader
                 Dim StrSql As String = String.Empty
-                If strArtikli.Length > 0 Then StrSql &= "SELECT AvansRacun.ID FROM PonudaArtikliProlazni LEFT JOIN (Ponude inner join AvansRacun ON Ponude.ID = AvansRacun.ID) ON PonudaArtikliProlazni.IDPonuda = Ponude.ID WHERE " & strArtikli
+                If strArtikli.Length > 0 Then StrSql &= "SELECT AvansRacun.ID FROM PonudaArtikliProlazni LEFT JOIN (Ponude inner join AvansRacun ON Ponude.ID = AvansRacun.IDPonuda) ON PonudaArtikliProlazni.IDPonuda = Ponude.ID WHERE " & strArtikli
                 StrSql &= " GROUP BY AvansRacun.ID"
                 dbKomanda = New SQLiteCommand(StrSql, dbkonekcija)
                 dbRead = dbKomanda.ExecuteReader(CommandBehavior.CloseConnection)
@@ -515,7 +517,7 @@ Public Class AvansRacunBaza
             glString &= " AND Partner = " & m_Partner.ToString
         End If
         If MyFiltriraj.Length > 0 Then
-            glString &= " AND " & MyFiltriraj
+            glString &= " AND (" & MyFiltriraj & ")"
         Else
             ' With no matching ID, this clause stands for an empty result. Without it, the filter
             ' would fall back to every invoice in the date range.
@@ -542,11 +544,11 @@ Public Class AvansRacunBaza
                 Dim dbKomanda As SQLiteCommand
                 Dim dbRead As SQLiteDataReader
                 Dim StrSql As String = String.Empty
-                If strArtikli.Length > 0 Then StrSql &= "SELECT AvansRacun.ID FROM PonudaArtikli LEFT JOIN (Ponude inner join AvansRacun ON Ponude.ID = AvansRacun.ID) ON PonudaArtikli.IDPonuda = Ponude.ID WHERE artikal = 1 AND " & strArtikli
+                If strArtikli.Length > 0 Then StrSql &= "SELECT AvansRacun.ID FROM PonudaArtikli LEFT JOIN (Ponude inner join AvansRacun ON Ponude.ID = AvansRacun.IDPonuda) ON PonudaArtikli.IDPonuda = Ponude.ID WHERE artikal = 1 AND " & strArtikli
                 ' UNION already removes IDs found by both queries, so an invoice matching both
                 ' goods and services appears once in the filter.
                 If strUsluge.Length > 0 And strArtikli.Length > 0 Then StrSql &= " UNION "
-                If strUsluge.Length > 0 Then StrSql &= "SELECT AvansRacun.ID FROM PonudaArtikli LEFT JOIN (Ponude inner join AvansRacun ON Ponude.ID = AvansRacun.ID) ON PonudaArtikli.IDPonuda = Ponude.ID WHERE artikal = 0 AND " & strUsluge
+                If strUsluge.Length > 0 Then StrSql &= "SELECT AvansRacun.ID FROM PonudaArtikli LEFT JOIN (Ponude inner join AvansRacun ON Ponude.ID = AvansRacun.IDPonuda) ON PonudaArtikli.IDPonuda = Ponude.ID WHERE artikal = 0 AND " & strUsluge
                 If strUsluge.Length > 0 Or strArtikli.Length > 0 Then StrSql &= " GROUP BY AvansRacun.ID"
                 dbKomanda = New SQLiteCommand(StrSql, dbkonekcija)
                 dbRead = dbKomanda.ExecuteReader(CommandBehavior.CloseConnection)
@@ -572,7 +574,7 @@ Public Class AvansRacunBaza
             glString &= " AND Partner = " & m_Partner.ToString
         End If
         If MyFiltriraj.Length > 0 Then
-            glString &= " AND " & MyFiltriraj
+            glString &= " AND (" & MyFiltriraj & ")"
         Else
             glString &= " AND ID = -1"
         End If
@@ -843,8 +845,8 @@ Public Class AvansRacunBaza
                 RemoveHandler Tablica.RowChanged, New DataRowChangeEventHandler(AddressOf Tabla_RowChanged)
                 ' The range is widened to whole days, from midnight to 23:59:59. The query
                 ' compares with > and <, so times exactly on those bounds are outside.
-                Dim DatumOd = New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-                Dim DatumDo = New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+                Dim DatumOd = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim DatumDo = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
 
                 If _id_racun = -1 AndAlso StrIDPopuniFilter.Length = 0 Then
                     m_Tablica.Rows.Clear()
@@ -1013,22 +1015,21 @@ Public Class AvansRacunBaza
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim PrilagodjeniTekst As String = bOpcijeTvrtka.NumeriranjeCustomString
                                         ' Format passes these strings to DateTime.ToString. A
-                                        ' single-letter string there is a .NET standard format, so
-                                        ' "y", "M" and "d" give the year-month, month-day and
-                                        ' short-date patterns of the current culture, not
-                                        ' one-digit parts. The two- to four-letter forms are
+                                        ' single letter there would be a .NET standard format, so
+                                        ' "%y", "%M" and "%d" mark it as a custom specifier that
+                                        ' gives one part. The two- to four-letter forms are
                                         ' custom specifiers.
-                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("Datum"), "y"))
+                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("Datum"), "%y"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GG>", Format(dbRead.Item("Datum"), "yy"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGG>", Format(dbRead.Item("Datum"), "yyy"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGGG>", Format(dbRead.Item("Datum"), "yyyy"))
 
-                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("Datum"), "M"))
+                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("Datum"), "%M"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MM>", Format(dbRead.Item("Datum"), "MM"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMM>", Format(dbRead.Item("Datum"), "MMM"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMMM>", Format(dbRead.Item("Datum"), "MMMM"))
 
-                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("Datum"), "d"))
+                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("Datum"), "%d"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DD>", Format(dbRead.Item("Datum"), "dd"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDD>", Format(dbRead.Item("Datum"), "ddd"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDDD>", Format(dbRead.Item("Datum"), "dddd"))
@@ -1038,11 +1039,11 @@ Public Class AvansRacunBaza
 
                                         ' Replaces padded number tokens. Pass i looks for "<" plus
                                         ' i+1 letters B plus ">" and pads the number to i+1
-                                        ' digits: i = 2 turns "<BBB>" into "007" for 7, and i = 3
-                                        ' turns "<BBBB>" into "0007". The upper bound is the
+                                        ' digits: i = 1 turns "<BB>" into "07" for 7, and i = 2
+                                        ' turns "<BBB>" into "007". The upper bound is the
                                         ' template length, so every token that fits inside the
                                         ' template is reached.
-                                        For i As Integer = 2 To PrilagodjeniTekst.Length - 1
+                                        For i As Integer = 1 To PrilagodjeniTekst.Length - 1
                                             Dim Tekst As String = "<"
                                             For j As Integer = 0 To i
                                                 Tekst &= "B"
@@ -1084,24 +1085,24 @@ Public Class AvansRacunBaza
                             Case 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim PrilagodjeniTekst As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("FaktureDatum"), "y"))
+                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("FaktureDatum"), "%y"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GG>", Format(dbRead.Item("FaktureDatum"), "yy"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGG>", Format(dbRead.Item("FaktureDatum"), "yyy"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGGG>", Format(dbRead.Item("FaktureDatum"), "yyyy"))
 
-                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("FaktureDatum"), "M"))
+                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("FaktureDatum"), "%M"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MM>", Format(dbRead.Item("FaktureDatum"), "MM"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMM>", Format(dbRead.Item("FaktureDatum"), "MMM"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMMM>", Format(dbRead.Item("FaktureDatum"), "MMMM"))
 
-                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("FaktureDatum"), "d"))
+                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("FaktureDatum"), "%d"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DD>", Format(dbRead.Item("FaktureDatum"), "dd"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDD>", Format(dbRead.Item("FaktureDatum"), "ddd"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDDD>", Format(dbRead.Item("FaktureDatum"), "dddd"))
 
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<B>", dbRead.Item("FaktureBroj").ToString)
 
-                                    For i As Integer = 2 To PrilagodjeniTekst.Length - 1
+                                    For i As Integer = 1 To PrilagodjeniTekst.Length - 1
                                         Dim Tekst As String = "<"
                                         For j As Integer = 0 To i
                                             Tekst &= "B"
@@ -1148,17 +1149,17 @@ Public Class AvansRacunBaza
                             Case 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim PrilagodjeniTekst As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("FaktureMaloDatum"), "y"))
+                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("FaktureMaloDatum"), "%y"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GG>", Format(dbRead.Item("FaktureMaloDatum"), "yy"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGG>", Format(dbRead.Item("FaktureMaloDatum"), "yyy"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGGG>", Format(dbRead.Item("FaktureMaloDatum"), "yyyy"))
 
-                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("FaktureMaloDatum"), "M"))
+                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("FaktureMaloDatum"), "%M"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MM>", Format(dbRead.Item("FaktureMaloDatum"), "MM"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMM>", Format(dbRead.Item("FaktureMaloDatum"), "MMM"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMMM>", Format(dbRead.Item("FaktureMaloDatum"), "MMMM"))
 
-                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("FaktureMaloDatum"), "d"))
+                                    PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("FaktureMaloDatum"), "%d"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DD>", Format(dbRead.Item("FaktureMaloDatum"), "dd"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDD>", Format(dbRead.Item("FaktureMaloDatum"), "ddd"))
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDDD>", Format(dbRead.Item("FaktureMaloDatum"), "dddd"))
@@ -1166,7 +1167,7 @@ Public Class AvansRacunBaza
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<B>", dbRead.Item("FaktureMaloBroj").ToString)
 
 
-                                    For i As Integer = 2 To PrilagodjeniTekst.Length - 1
+                                    For i As Integer = 1 To PrilagodjeniTekst.Length - 1
                                         Dim Tekst As String = "<"
                                         For j As Integer = 0 To i
                                             Tekst &= "B"
@@ -1232,24 +1233,24 @@ Public Class AvansRacunBaza
                         Case 2
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim PrilagodjeniTekst As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("DatumPonuda"), "y"))
+                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(dbRead.Item("DatumPonuda"), "%y"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GG>", Format(dbRead.Item("DatumPonuda"), "yy"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGG>", Format(dbRead.Item("DatumPonuda"), "yyy"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGGG>", Format(dbRead.Item("DatumPonuda"), "yyyy"))
 
-                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("DatumPonuda"), "M"))
+                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(dbRead.Item("DatumPonuda"), "%M"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MM>", Format(dbRead.Item("DatumPonuda"), "MM"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMM>", Format(dbRead.Item("DatumPonuda"), "MMM"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMMM>", Format(dbRead.Item("DatumPonuda"), "MMMM"))
 
-                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("DatumPonuda"), "d"))
+                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(dbRead.Item("DatumPonuda"), "%d"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DD>", Format(dbRead.Item("DatumPonuda"), "dd"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDD>", Format(dbRead.Item("DatumPonuda"), "ddd"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDDD>", Format(dbRead.Item("DatumPonuda"), "dddd"))
 
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<B>", dbRead.Item("BrojPonuda").ToString)
 
-                                For i As Integer = 2 To PrilagodjeniTekst.Length - 1
+                                For i As Integer = 1 To PrilagodjeniTekst.Length - 1
                                     Dim Tekst As String = "<"
                                     For j As Integer = 0 To i
                                         Tekst &= "B"
@@ -1295,6 +1296,7 @@ Public Class AvansRacunBaza
                 dbKonekcija.Close()
                 _Popunjavam = False
                 m_Tablica.EndLoadData()
+                AddHandler Tablica.RowChanged, New DataRowChangeEventHandler(AddressOf Tabla_RowChanged)
             End Try
             ' This recomputes all totals once, after _Popunjavam has been cleared in Finally.
             Tabla_RowChanged(Nothing, Nothing)
@@ -1660,7 +1662,7 @@ Public Class AvansRacunBaza
 
                             dbKomanda.CommandText = "INSERT INTO ERacuniDodatno (RefNarudzbenica, RefOtpremnica, RefPonuda, RefUgovor, RefPrimka, RefProjekt, RefKupac, RefDatum, SifraFina, IDDokument, VrstaDokument, DeliveryID, DeliveryCity, DeliveryAdress, ProfileID, InvoiceTypeCode, HRObracunPDVPoNaplati)
                               SELECT RefNarudzbenica, RefOtpremnica, RefPonuda, RefUgovor, RefPrimka, RefProjekt, RefKupac, RefDatum, SifraFina, " & IDFiskalizacija.ToString & ", VrstaDokument, DeliveryID, DeliveryCity, DeliveryAdress, ProfileID, InvoiceTypeCode, HRObracunPDVPoNaplati
-                              FROM ERacuniDodatno WHERE VrstaDokument = 3 AND ID = " & m_IDFakture.ToString
+                              FROM ERacuniDodatno WHERE VrstaDokument = 3 AND IDDokument = " & m_IDFakture.ToString
                             dbKomanda.ExecuteNonQuery()
                         End If
                     End If
@@ -1783,17 +1785,17 @@ Public Class AvansRacunBaza
                                 Case 2
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim PrilagodjeniTekst As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(RowAvansRacun(0).Item("Datum"), "y"))
+                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(RowAvansRacun(0).Item("Datum"), "%y"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GG>", Format(RowAvansRacun(0).Item("Datum"), "yy"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGG>", Format(RowAvansRacun(0).Item("Datum"), "yyy"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGGG>", Format(RowAvansRacun(0).Item("Datum"), "yyyy"))
 
-                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(RowAvansRacun(0).Item("Datum"), "M"))
+                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(RowAvansRacun(0).Item("Datum"), "%M"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MM>", Format(RowAvansRacun(0).Item("Datum"), "MM"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMM>", Format(RowAvansRacun(0).Item("Datum"), "MMM"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMMM>", Format(RowAvansRacun(0).Item("Datum"), "MMMM"))
 
-                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(RowAvansRacun(0).Item("Datum"), "d"))
+                                        PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(RowAvansRacun(0).Item("Datum"), "%d"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DD>", Format(RowAvansRacun(0).Item("Datum"), "dd"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDD>", Format(RowAvansRacun(0).Item("Datum"), "ddd"))
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDDD>", Format(RowAvansRacun(0).Item("Datum"), "dddd"))
@@ -1801,7 +1803,7 @@ Public Class AvansRacunBaza
                                         PrilagodjeniTekst = PrilagodjeniTekst.Replace("<B>", RowAvansRacun(0).Item("BrojInt").ToString)
 
 
-                                        For i As Integer = 2 To PrilagodjeniTekst.Length - 1
+                                        For i As Integer = 1 To PrilagodjeniTekst.Length - 1
                                             Dim Tekst As String = "<"
                                             For j As Integer = 0 To i
                                                 Tekst &= "B"
@@ -1814,7 +1816,7 @@ Public Class AvansRacunBaza
                                             Brojke &= "#"
                                             PrilagodjeniTekst = PrilagodjeniTekst.Replace(Tekst, Format(RowAvansRacun(0).Item("BrojInt"), Brojke))
                                         Next
-                                        If IsDBNull(RowAvansRacun(0).Item("BrojDodatno")) = False Then
+                                        If m_Tablica.Columns.Contains("BrojDodatno") AndAlso IsDBNull(RowAvansRacun(0).Item("BrojDodatno")) = False Then
                                             PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DODATNO>", RowAvansRacun(0).Item("BrojDodatno").ToString)
                                         Else
                                             PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DODATNO>", String.Empty)
@@ -1873,17 +1875,17 @@ Public Class AvansRacunBaza
                         Case 2
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim PrilagodjeniTekst As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(Tablica.Rows(i).Item("Datum"), "y"))
+                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<G>", Format(Tablica.Rows(i).Item("Datum"), "%y"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GG>", Format(Tablica.Rows(i).Item("Datum"), "yy"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGG>", Format(Tablica.Rows(i).Item("Datum"), "yyy"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<GGGG>", Format(Tablica.Rows(i).Item("Datum"), "yyyy"))
 
-                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(Tablica.Rows(i).Item("Datum"), "M"))
+                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<M>", Format(Tablica.Rows(i).Item("Datum"), "%M"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MM>", Format(Tablica.Rows(i).Item("Datum"), "MM"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMM>", Format(Tablica.Rows(i).Item("Datum"), "MMM"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<MMMM>", Format(Tablica.Rows(i).Item("Datum"), "MMMM"))
 
-                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(Tablica.Rows(i).Item("Datum"), "d"))
+                                PrilagodjeniTekst = PrilagodjeniTekst.Replace("<D>", Format(Tablica.Rows(i).Item("Datum"), "%d"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DD>", Format(Tablica.Rows(i).Item("Datum"), "dd"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDD>", Format(Tablica.Rows(i).Item("Datum"), "ddd"))
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DDDD>", Format(Tablica.Rows(i).Item("Datum"), "dddd"))
@@ -1891,7 +1893,7 @@ Public Class AvansRacunBaza
                                 PrilagodjeniTekst = PrilagodjeniTekst.Replace("<B>", Tablica.Rows(i).Item("BrojInt").ToString)
 
 
-                                For j As Integer = 2 To PrilagodjeniTekst.Length - 1
+                                For j As Integer = 1 To PrilagodjeniTekst.Length - 1
                                     Dim Tekst As String = "<"
                                     For k As Integer = 0 To j
                                         Tekst &= "B"
@@ -1904,7 +1906,7 @@ Public Class AvansRacunBaza
                                     Brojke &= "#"
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace(Tekst, Format(Tablica.Rows(i).Item("BrojInt"), Brojke))
                                 Next
-                                If IsDBNull(Tablica.Rows(i).Item("BrojDodatno")) = False Then
+                                If Tablica.Columns.Contains("BrojDodatno") AndAlso IsDBNull(Tablica.Rows(i).Item("BrojDodatno")) = False Then
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DODATNO>", Tablica.Rows(i).Item("BrojDodatno").ToString)
                                 Else
                                     PrilagodjeniTekst = PrilagodjeniTekst.Replace("<DODATNO>", String.Empty)
@@ -1944,7 +1946,6 @@ Public Class AvansRacunBaza
         FilterString()
         InicijalizirajTablice()
         Popuni()
-        AddHandler m_Tablica.RowChanged, New DataRowChangeEventHandler(AddressOf Tabla_RowChanged)
     End Sub
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private Sub NotifyPropertyChanged(ByVal info As [String])
