@@ -245,15 +245,15 @@ Public Class BankaIzvodiOdabirRacuna
                                         ' form.
                                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                             x = bOpcijeTvrtka.NumeriranjeCustomString
-                                            x = x.Replace("<G>", Format(novired("Datum"), "y"))
+                                            x = x.Replace("<G>", Format(novired("Datum"), "%y"))
                                             x = x.Replace("<GG>", Format(novired("Datum"), "yy"))
                                             x = x.Replace("<GGG>", Format(novired("Datum"), "yyy"))
                                             x = x.Replace("<GGGG>", Format(novired("Datum"), "yyyy"))
-                                            x = x.Replace("<M>", Format(novired("Datum"), "M"))
+                                            x = x.Replace("<M>", Format(novired("Datum"), "%M"))
                                             x = x.Replace("<MM>", Format(novired("Datum"), "MM"))
                                             x = x.Replace("<MMM>", Format(novired("Datum"), "MMM"))
                                             x = x.Replace("<MMMM>", Format(novired("Datum"), "MMMM"))
-                                            x = x.Replace("<D>", Format(novired("Datum"), "d"))
+                                            x = x.Replace("<D>", Format(novired("Datum"), "%d"))
                                             x = x.Replace("<DD>", Format(novired("Datum"), "dd"))
                                             x = x.Replace("<DDD>", Format(novired("Datum"), "ddd"))
                                             x = x.Replace("<DDDD>", Format(novired("Datum"), "dddd"))
@@ -262,9 +262,9 @@ Public Class BankaIzvodiOdabirRacuna
                                             ' Handles padded number tags, where n letters B pad
                                             ' Broj to n digits. For example, <BBB> becomes format
                                             ' "00#", so Broj 7 gives 007, and <BBBBB> gives 00007.
-                                            ' Tags start at three Bs. A tag longer than the
+                                            ' Tags start at two Bs. A tag longer than the
                                             ' template cannot occur, which bounds the loop.
-                                            For ii As Integer = 2 To x.Length - 1
+                                            For ii As Integer = 1 To x.Length - 1
                                                 Dim zamjena As String = "<"
                                                 For jj As Integer = 0 To ii
                                                     zamjena &= "B"
@@ -443,7 +443,7 @@ Public Class BankaIzvodiOdabirRacuna
                                        "FROM DostavniceDobavljacaArtikli WHERE IDDostavnica  =" & Me._SelektiraniID.ToString & " ORDER BY rbr"
 
                         Case 7
-                            SQLString = "SELECT Sifra, Naziv, Kolicina, NabCijena, NULL, NabCijena*Kolicina,NULL, NULL  " & _
+                            SQLString = "SELECT Sifra, Naziv, Kolicina, NabCijena, NULL, NabCijena, NabCijena*Kolicina, NULL, NabCijena*Kolicina  " & _
                                       "FROM NarudzbenicaArtikli WHERE IDNarudzbenica =" & Me._SelektiraniID.ToString & " ORDER BY rbr"
 
                     End Select
