@@ -78,7 +78,8 @@ Public Class BarcodePredlozak
             Else
                 _PDFBarcodeNEHR = 0
             End If
-            NotifyPropertyChanged("PDFBarcodeHRBool")
+            NotifyPropertyChanged("PDFBarcodeNEHRBool")
+            NotifyPropertyChanged("PDFBarcodeNEHR")
         End Set
     End Property
 
