@@ -516,7 +516,7 @@ Public Class EuroPrebacivanje
                 objData = Nothing
 
             Catch ex As Exception
-
+                Throw
             End Try
 
         End Using
