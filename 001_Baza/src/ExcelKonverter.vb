@@ -27,9 +27,10 @@ Public Class ExcelKonverter
         Dim hssfworkbook As HSSFWorkbook = KonvertirajUHSSF(in_dokument, in_styles, doc_title)
         Try
             ' FileMode.Create overwrites an existing file.
-            Dim file As New IO.FileStream(file_name, IO.FileMode.Create)
-            hssfworkbook.Write(file)
-            file.Close()
+            Using file As New IO.FileStream(file_name, IO.FileMode.Create)
+                hssfworkbook.Write(file)
+                file.Close()
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -52,6 +53,8 @@ Public Class ExcelKonverter
 
         si.Author = "InFarkturiranje"
         si.Title = doc_title
+
+        hssfworkbook.SummaryInformation = si
 
         ' Styles must be registered before the cell pass, because the cells look them up in
         ' HashStilovi by name.
@@ -87,9 +90,9 @@ Public Class ExcelKonverter
                             ' IsNumeric is tested before IsDate, so text that passes both is
                             ' stored as a number. Both tests follow the current culture, so "1,5"
                             ' and "1.5" can parse differently on different machines.
-                            If IsNumeric(default_cell.text) Then
+                            If default_cell.type <> eCellType.Text AndAlso IsNumeric(default_cell.text) Then
                                 default_npoi_cell.SetCellValue(CDec(default_cell.text))
-                            ElseIf IsDate(default_cell.text) Then
+                            ElseIf default_cell.type <> eCellType.Text AndAlso IsDate(default_cell.text) Then
                                 default_npoi_cell.SetCellValue(CDate(default_cell.text))
                             Else
                                 default_npoi_cell.SetCellValue(default_cell.text)
@@ -169,7 +172,7 @@ Public Class ExcelKonverter
             ' A Document link points to a location inside a workbook.
             Dim link_new As New HSSFHyperlink(NPOI.SS.UserModel.HyperlinkType.Document)
             link_new.Address = lista_linkova(link_ind).link_adresa
-            hssfworkbook.GetSheet(lista_linkova(link_ind).SheetName).GetRow(lista_linkova(link_ind).IndRow).Cells(lista_linkova(link_ind).IndKolona).Hyperlink = link_new
+            hssfworkbook.GetSheet(lista_linkova(link_ind).SheetName).GetRow(lista_linkova(link_ind).IndRow).GetCell(lista_linkova(link_ind).IndKolona).Hyperlink = link_new
         Next
 
         Return hssfworkbook
@@ -246,6 +249,8 @@ Public Class ExcelKonverter
 
                 If kvp.Value.BacgroundColor.HasValue Then
                     novi_stil.FillBackgroundColor = DajBoju(RadnaKnjiga, kvp.Value.BacgroundColor.Value)
+                    novi_stil.FillForegroundColor = DajBoju(RadnaKnjiga, kvp.Value.BacgroundColor.Value)
+                    novi_stil.FillPattern = NPOI.SS.UserModel.FillPattern.SolidForeground
                 End If
 
                 ' A font is built only when family, bold or colour is set. Underline or size alone
