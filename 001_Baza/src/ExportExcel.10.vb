@@ -61,16 +61,26 @@ Partial Public Class ExportExcel
       Dim stil_datum = ExcelExportLib.ExcelCellStyle.AddCellStyle("Datum")
       stil_datum.numberFormat = "dd.MM.yyyy"
 
+      Dim nazivi As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
       For j = 0 To kPrintanje.Tablica.Rows.Count - 1
         dr = kPrintanje.Tablica.Rows(j)
         ' Strips or replaces characters that Excel does not accept in sheet names. Partners whose
-        ' names are equal after cleaning and cutting to 30 characters get the same sheet name.
-        strNazivPartnera = dr.Item("Naziv").ToString.Trim().Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty)
+        ' names are equal after cleaning and cutting to 30 characters get a numbered suffix.
+        strNazivPartnera = dr.Item("Naziv").ToString.Trim().Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty).Replace(":", String.Empty)
 
         ' Keeps the name within Excel's 31-character limit for sheet names.
         If strNazivPartnera.Length > 30 Then
           strNazivPartnera = strNazivPartnera.Substring(0, 30)
         End If
+
+        Dim osnovniNaziv As String = strNazivPartnera
+        Dim brojNaziva As Integer = 1
+        While Not nazivi.Add(strNazivPartnera)
+          brojNaziva += 1
+          Dim sufiks As String = "_" & brojNaziva.ToString()
+          strNazivPartnera = osnovniNaziv.Substring(0, Math.Min(osnovniNaziv.Length, 31 - sufiks.Length)) & sufiks
+        End While
 
         Dim table = exDokument.AddTable(strNazivPartnera)
 
@@ -378,18 +388,28 @@ Partial Public Class ExportExcel
       stil_datum.numberFormat = "dd.MM.yyyy"
       stil_datum.AddBorder(ExcelExportLib.eBorderPosition.left, ExcelExportLib.eBorderStyle.Continuous, ExcelExportLib.eBorderWeight.thin, System.Drawing.Color.Black)
 
+      Dim nazivi As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+
       For j = 0 To kPrintanje.Tablica.Rows.Count - 1
         dr = kPrintanje.Tablica.Rows(j)
         ' ukupno and uplaceno are declared outside the loop, so they must be reset for each
         ' partner.
         uplaceno = 0
         ukupno = 0
-        ' Same sheet-name cleaning and 30-character cut as in KarticePartneraExportExcelMultiPage.
-        strNazivPartnera = dr.Item("Naziv").ToString.Trim().Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty)
+        ' Same sheet-name cleaning, 30-character cut and numbered suffix as in KarticePartneraExportExcelMultiPage.
+        strNazivPartnera = dr.Item("Naziv").ToString.Trim().Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty).Replace(":", String.Empty)
 
         If strNazivPartnera.Length > 30 Then
           strNazivPartnera = strNazivPartnera.Substring(0, 30)
         End If
+
+        Dim osnovniNaziv As String = strNazivPartnera
+        Dim brojNaziva As Integer = 1
+        While Not nazivi.Add(strNazivPartnera)
+          brojNaziva += 1
+          Dim sufiks As String = "_" & brojNaziva.ToString()
+          strNazivPartnera = osnovniNaziv.Substring(0, Math.Min(osnovniNaziv.Length, 31 - sufiks.Length)) & sufiks
+        End While
 
         Dim table = exDokument.AddTable(strNazivPartnera)
 
