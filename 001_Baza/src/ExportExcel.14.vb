@@ -238,7 +238,7 @@ Partial Public Class ExportExcel
 
 
             'ispis računa od tog datuma do tog datuma
-            Dim drSPR As DataRow() = kPrintanje.Tablica.Select("Datum > " & Vratidatum(_DatumOd.AddDays(-1),, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1),, True), "Datum")
+            Dim drSPR As DataRow() = kPrintanje.Tablica.Select("Datum >= " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0),, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1),, True), "Datum")
             ' If the period has no invoices, the carry-over and both total rows are omitted. The
             ' sheet then holds only the headings.
             If drSPR.Length > 0 Then
