@@ -86,17 +86,17 @@ Partial Public Class ExportExcel
                         If (bOpcijeTvrtka.NumeriranjeCustomString.Length > 0) Then
                             sOznaka = bOpcijeTvrtka.NumeriranjeCustomString
 
-                            sOznaka = sOznaka.Replace("<G>", Format(DRow("Datum"), "y"))
+                            sOznaka = sOznaka.Replace("<G>", Format(DRow("Datum"), "%y"))
                             sOznaka = sOznaka.Replace("<GG>", Format(DRow("Datum"), "yy"))
                             sOznaka = sOznaka.Replace("<GGG>", Format(DRow("Datum"), "yyy"))
                             sOznaka = sOznaka.Replace("<GGGG>", Format(DRow("Datum"), "yyyy"))
 
-                            sOznaka = sOznaka.Replace("<M>", Format(DRow("Datum"), "M"))
+                            sOznaka = sOznaka.Replace("<M>", Format(DRow("Datum"), "%M"))
                             sOznaka = sOznaka.Replace("<MM>", Format(DRow("Datum"), "MM"))
                             sOznaka = sOznaka.Replace("<MMM>", Format(DRow("Datum"), "MMM"))
                             sOznaka = sOznaka.Replace("<MMMM>", Format(DRow("Datum"), "MMMM"))
 
-                            sOznaka = sOznaka.Replace("<D>", Format(DRow("Datum"), "d"))
+                            sOznaka = sOznaka.Replace("<D>", Format(DRow("Datum"), "%d"))
                             sOznaka = sOznaka.Replace("<DD>", Format(DRow("Datum"), "dd"))
                             sOznaka = sOznaka.Replace("<DDD>", Format(DRow("Datum"), "ddd"))
                             sOznaka = sOznaka.Replace("<DDDD>", Format(DRow("Datum"), "dddd"))
@@ -141,9 +141,12 @@ Partial Public Class ExportExcel
                 End If
 
                 ' Excel does not accept "/" in sheet names. The id suffix tells apart quotes that
-                ' share a label. The cut to 30 characters keeps the name within Excel's sheet-name
-                ' limit, but it can remove part of that suffix.
-                Dim sTblName As String = sNaziv_tbl.Replace("/", "_") & " (id" & DRow("ID").ToString() & ")"
+                ' share a label. The label part is cut so the whole name keeps to 30 characters,
+                ' within Excel's sheet-name limit, and the suffix stays whole.
+                Dim sSufiks As String = " (id" & DRow("ID").ToString() & ")"
+                Dim sTblName As String = sNaziv_tbl.Replace("/", "_")
+                If (sTblName.Length + sSufiks.Length > 30) Then sTblName = sTblName.Substring(0, Math.Max(0, 30 - sSufiks.Length))
+                sTblName &= sSufiks
                 If (sTblName.Length > 30) Then sTblName = sTblName.Substring(0, 30)
                 t_xls = doc.AddTable(sTblName)
                 With t_xls
