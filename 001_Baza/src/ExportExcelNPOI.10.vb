@@ -47,16 +47,18 @@ Partial Public Class ExportExcelNPOI
 
         Next
 
-        ' Write errors are only shown in a message box. Both branches return True. The HTML branch
+        ' A write error is shown in a message box and the function returns False. The HTML branch
         ' has no Try, so its errors reach the caller.
         If JeHtml = False Then
             Try
                 ' FileMode.Create overwrites an existing file of that name.
-                Dim FileStream As IO.FileStream = New IO.FileStream(strFileName, IO.FileMode.Create)
-                _WorkBook.Write(FileStream)
-                FileStream.Close()
+                Using FileStream As IO.FileStream = New IO.FileStream(strFileName, IO.FileMode.Create)
+                    _WorkBook.Write(FileStream)
+                    FileStream.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             'Convert the data to Html
@@ -350,12 +352,14 @@ Partial Public Class ExportExcelNPOI
         If JeHtml = False Then
             Try
 
-                Dim FileStream As IO.FileStream = New IO.FileStream(strFileName, IO.FileMode.Create)
-                _WorkBook.Write(FileStream)
+                Using FileStream As IO.FileStream = New IO.FileStream(strFileName, IO.FileMode.Create)
+                    _WorkBook.Write(FileStream)
 
-                FileStream.Close()
+                    FileStream.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
 
