@@ -7,8 +7,8 @@ Partial Public Class ExportExcelNPOI
 
     ''' <summary>
     ''' Builds one sheet per row of _Tablica, taking its items from _TablicaArtikli. It then writes
-    ''' either an .xls file or, when JeHtml is set, an HTML page, both to strFileName. The only
-    ''' return value is True. The only failure that reaches the caller is an exception.
+    ''' either an .xls file or, when JeHtml is set, an HTML page, both to strFileName. Returns True,
+    ''' or False when the .xls write fails. Other failures reach the caller as an exception.
     ''' </summary>
     Public Function ExcelIzvozOtrpemnica(ByVal strFileName As String, ByVal _Tablica As DataTable, ByVal _TablicaArtikli As DataTable, Optional ByVal JeHtml As Boolean = False) As Boolean
         'https://github.com/nissl-lab/npoi/blob/master/testcases/main/SS/Util/TestCellRangeAddress.cs
@@ -39,107 +39,6 @@ Partial Public Class ExportExcelNPOI
         ' An empty filter selects every row. The notes are processed, and their sheets created, in
         ' ascending Broj order.
         Dim aRowsFak() As DataRow = _Tablica.Select(String.Empty, "Broj")
-        For iFak As Int32 = 0 To aRowsFak.Length - 1
-            Dim dRow As DataRow = aRowsFak(iFak)
-            ' CDate throws when Datum is null, so every note needs a date. idJezik is looked up
-            ' separately for each note and is used only for the amount in words.
-            Dim idJezik As Integer = CInt(kGlavna.DajParametarOsnovneValute("Id", CDate(dRow("Datum"))))
-
-            ' Merge regions belong to a single sheet, so the list is emptied for each note.
-            ListaZaMerge.Clear()
-
-            Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                Case 0
-                    '000022/2008 
-                    strBrojDokumenta = Format(dRow("Broj"), "00#") + "/" + Format(dRow("Datum"), "yyyy")
-                Case 1
-                    '200801000022
-                    strBrojDokumenta = Format(dRow("Datum"), "yyyy") + "-" + Format(dRow("Datum"), "MM") + Format(dRow("Broj"), "00#")
-                Case 2
-                    ' An empty custom pattern falls back to the same layout as case 0.
-                    If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
-                        Dim sCustomString As String = bOpcijeTvrtka.NumeriranjeCustomString
-                        ' Every token includes both angle brackets, so "<G>" cannot match inside
-                        ' "<GG>". The order of these replacements therefore does not change the
-                        ' result.
-                        sCustomString = sCustomString.Replace("<G>", Format(dRow("Datum"), "y"))
-                        sCustomString = sCustomString.Replace("<GG>", Format(dRow("Datum"), "yy"))
-                        sCustomString = sCustomString.Replace("<GGG>", Format(dRow("Datum"), "yyy"))
-                        sCustomString = sCustomString.Replace("<GGGG>", Format(dRow("Datum"), "yyyy"))
-                        sCustomString = sCustomString.Replace("<M>", Format(dRow("Datum"), "M"))
-                        sCustomString = sCustomString.Replace("<MM>", Format(dRow("Datum"), "MM"))
-                        sCustomString = sCustomString.Replace("<MMM>", Format(dRow("Datum"), "MMM"))
-                        sCustomString = sCustomString.Replace("<MMMM>", Format(dRow("Datum"), "MMMM"))
-                        sCustomString = sCustomString.Replace("<D>", Format(dRow("Datum"), "d"))
-                        sCustomString = sCustomString.Replace("<DD>", Format(dRow("Datum"), "dd"))
-                        sCustomString = sCustomString.Replace("<DDD>", Format(dRow("Datum"), "ddd"))
-                        sCustomString = sCustomString.Replace("<DDDD>", Format(dRow("Datum"), "dddd"))
-                        ' "<B>" is the unpadded number. Padded forms are handled by the loop
-                        ' below.
-                        sCustomString = sCustomString.Replace("<B>", dRow("Broj").ToString)
-
-                        ' Pads the number to a fixed width for placeholders of three or more B's.
-                        ' With i = 2, "<BBB>" becomes Format(Broj, "00#"), so Broj 22 gives "022".
-                        ' With i = 3, "<BBBB>" uses "000#" and gives "0022". "<BB>" is never
-                        ' matched, because i starts at 2. The upper bound is evaluated once, from
-                        ' the string length after the earlier replacements.
-                        For i As Integer = 2 To sCustomString.Length - 1
-                            Dim strUsporedi As String = "<"
-                            For j As Integer = 0 To i
-                                strUsporedi = strUsporedi & "B"
-                            Next
-                            strUsporedi = strUsporedi & ">"
-
-                            Dim strZamjeni As String = String.Empty
-                            For j As Integer = 0 To i - 1
-                                strZamjeni = strZamjeni & "0"
-                            Next
-                            strZamjeni = strZamjeni & "#"
-
-                            sCustomString = sCustomString.Replace(strUsporedi, Format(dRow("Broj"), strZamjeni))
-                        Next
-
-                        ' A null BrojDodatno removes the "<DODATNO>" token instead of leaving it
-                        ' in the text.
-                        If Not dRow("BrojDodatno").Equals(DBNull.Value) Then
-                            sCustomString = sCustomString.Replace("<DODATNO>", dRow("BrojDodatno").ToString)
-                        Else
-                            sCustomString = sCustomString.Replace("<DODATNO>", String.Empty)
-                        End If
-
-                        strBrojDokumenta = sCustomString
-                    Else
-                        strBrojDokumenta = Format(dRow("Broj"), "00#") + "/" + Format(dRow("Datum"), "yyyy")
-                    End If
-            End Select
-            Dim sNaslov As String = String.Empty
-            ' Sustav 0 uses the NaslovDostavnica template and any other value uses
-            ' NaslovOtpremnicaMalo. The number is appended with no separator, so the template text
-            ' must supply its own trailing space or punctuation.
-            If kDostavnice.Sustav = 0 Then
-                If Not bPredlozakOtpremnica.NaslovDostavnica.Length = 0 Then
-                    sNaslov = bPredlozakOtpremnica.NaslovDostavnica & strBrojDokumenta
-                Else
-                    sNaslov = "OTPREMNICA" & " br. " & strBrojDokumenta
-                End If
-            Else
-                If Not bPredlozakOtpremnica.NaslovOtpremnicaMalo.Length = 0 Then
-                    sNaslov = bPredlozakOtpremnica.NaslovOtpremnicaMalo & strBrojDokumenta
-                Else
-                    sNaslov = "OTPREMNICA" & " br. " & strBrojDokumenta
-                End If
-            End If
-
-            ' Sheet names may not contain "/" or "\", so both become "_". The "(id…)" suffix keeps
-            ' sheets apart when two notes format to the same number. Example: "022/2008" with ID
-            ' 15 gives "022_2008 (id15)".
-            Dim strNazivSheeta As String = strBrojDokumenta.Replace("/", "_").Replace("\", "_") & " (id" & dRow("ID").ToString & ")"
-            'iscita samo 30 znakova pa ako je dulje od toga ne reagira ispravno
-            If strNazivSheeta.Length > 30 Then
-                ' The cut is taken from the end, so a long number loses its id suffix first.
-                strNazivSheeta = strNazivSheeta.Substring(0, 30)
-            End If
-            Dim sheet1 As ISheet = hssfworkbook.CreateSheet(strNazivSheeta)
             Dim df As IDataFormat = hssfworkbook.CreateDataFormat
             Dim cellStyleContent As ICellStyle = hssfworkbook.CreateCellStyle
             cellStyleContent.SetFont(KreirajFont(hssfworkbook, bPredlozakOtpremnica.OtpremnicaFontM, bPredlozakOtpremnica.OtpremnicaBojaContent))
@@ -280,6 +179,107 @@ Partial Public Class ExportExcelNPOI
             Dim cellStyleTitleDostavnicaBlok As ICellStyle = hssfworkbook.CreateCellStyle
             cellStyleTitleDostavnicaBlok.CloneStyleFrom(cellStyleTitleDostavnica)
             cellStyleTitleDostavnicaBlok.Alignment = HorizontalAlignment.Left
+        For iFak As Int32 = 0 To aRowsFak.Length - 1
+            Dim dRow As DataRow = aRowsFak(iFak)
+            ' CDate throws when Datum is null, so every note needs a date. idJezik is looked up
+            ' separately for each note and is used only for the amount in words.
+            Dim idJezik As Integer = CInt(kGlavna.DajParametarOsnovneValute("Id", CDate(dRow("Datum"))))
+
+            ' Merge regions belong to a single sheet, so the list is emptied for each note.
+            ListaZaMerge.Clear()
+
+            Select Case bOpcijeTvrtka.NumeriranjeRacuna
+                Case 0
+                    '000022/2008 
+                    strBrojDokumenta = Format(dRow("Broj"), "00#") + "/" + Format(dRow("Datum"), "yyyy")
+                Case 1
+                    '200801000022
+                    strBrojDokumenta = Format(dRow("Datum"), "yyyy") + "-" + Format(dRow("Datum"), "MM") + Format(dRow("Broj"), "00#")
+                Case 2
+                    ' An empty custom pattern falls back to the same layout as case 0.
+                    If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
+                        Dim sCustomString As String = bOpcijeTvrtka.NumeriranjeCustomString
+                        ' Every token includes both angle brackets, so "<G>" cannot match inside
+                        ' "<GG>". The order of these replacements therefore does not change the
+                        ' result.
+                        sCustomString = sCustomString.Replace("<G>", Format(dRow("Datum"), "%y"))
+                        sCustomString = sCustomString.Replace("<GG>", Format(dRow("Datum"), "yy"))
+                        sCustomString = sCustomString.Replace("<GGG>", Format(dRow("Datum"), "yyy"))
+                        sCustomString = sCustomString.Replace("<GGGG>", Format(dRow("Datum"), "yyyy"))
+                        sCustomString = sCustomString.Replace("<M>", Format(dRow("Datum"), "%M"))
+                        sCustomString = sCustomString.Replace("<MM>", Format(dRow("Datum"), "MM"))
+                        sCustomString = sCustomString.Replace("<MMM>", Format(dRow("Datum"), "MMM"))
+                        sCustomString = sCustomString.Replace("<MMMM>", Format(dRow("Datum"), "MMMM"))
+                        sCustomString = sCustomString.Replace("<D>", Format(dRow("Datum"), "%d"))
+                        sCustomString = sCustomString.Replace("<DD>", Format(dRow("Datum"), "dd"))
+                        sCustomString = sCustomString.Replace("<DDD>", Format(dRow("Datum"), "ddd"))
+                        sCustomString = sCustomString.Replace("<DDDD>", Format(dRow("Datum"), "dddd"))
+                        ' "<B>" is the unpadded number. Padded forms are handled by the loop
+                        ' below.
+                        sCustomString = sCustomString.Replace("<B>", dRow("Broj").ToString)
+
+                        ' Pads the number to a fixed width for placeholders of two or more B's.
+                        ' With i = 2, "<BBB>" becomes Format(Broj, "00#"), so Broj 22 gives "022".
+                        ' With i = 3, "<BBBB>" uses "000#" and gives "0022". The upper bound is
+                        ' evaluated once, from the string length after the earlier replacements.
+                        For i As Integer = 1 To sCustomString.Length - 1
+                            Dim strUsporedi As String = "<"
+                            For j As Integer = 0 To i
+                                strUsporedi = strUsporedi & "B"
+                            Next
+                            strUsporedi = strUsporedi & ">"
+
+                            Dim strZamjeni As String = String.Empty
+                            For j As Integer = 0 To i - 1
+                                strZamjeni = strZamjeni & "0"
+                            Next
+                            strZamjeni = strZamjeni & "#"
+
+                            sCustomString = sCustomString.Replace(strUsporedi, Format(dRow("Broj"), strZamjeni))
+                        Next
+
+                        ' A null BrojDodatno removes the "<DODATNO>" token instead of leaving it
+                        ' in the text.
+                        If Not dRow("BrojDodatno").Equals(DBNull.Value) Then
+                            sCustomString = sCustomString.Replace("<DODATNO>", dRow("BrojDodatno").ToString)
+                        Else
+                            sCustomString = sCustomString.Replace("<DODATNO>", String.Empty)
+                        End If
+
+                        strBrojDokumenta = sCustomString
+                    Else
+                        strBrojDokumenta = Format(dRow("Broj"), "00#") + "/" + Format(dRow("Datum"), "yyyy")
+                    End If
+            End Select
+            Dim sNaslov As String = String.Empty
+            ' Sustav 0 uses the NaslovDostavnica template and any other value uses
+            ' NaslovOtpremnicaMalo. The number is appended with no separator, so the template text
+            ' must supply its own trailing space or punctuation.
+            If kDostavnice.Sustav = 0 Then
+                If Not bPredlozakOtpremnica.NaslovDostavnica.Length = 0 Then
+                    sNaslov = bPredlozakOtpremnica.NaslovDostavnica & strBrojDokumenta
+                Else
+                    sNaslov = "OTPREMNICA" & " br. " & strBrojDokumenta
+                End If
+            Else
+                If Not bPredlozakOtpremnica.NaslovOtpremnicaMalo.Length = 0 Then
+                    sNaslov = bPredlozakOtpremnica.NaslovOtpremnicaMalo & strBrojDokumenta
+                Else
+                    sNaslov = "OTPREMNICA" & " br. " & strBrojDokumenta
+                End If
+            End If
+
+            ' Sheet names may not contain "/" or "\", so both become "_". The "(id…)" suffix keeps
+            ' sheets apart when two notes format to the same number. Example: "022/2008" with ID
+            ' 15 gives "022_2008 (id15)".
+            Dim strNazivSheeta As String = strBrojDokumenta.Replace("/", "_").Replace("\", "_") & " (id" & dRow("ID").ToString & ")"
+            'iscita samo 30 znakova pa ako je dulje od toga ne reagira ispravno
+            If strNazivSheeta.Length > 30 Then
+                ' The cut is taken from the number, so the id suffix is kept.
+                Dim strSufiks As String = " (id" & dRow("ID").ToString & ")"
+                strNazivSheeta = strNazivSheeta.Substring(0, Math.Max(0, 30 - strSufiks.Length)) & strSufiks
+            End If
+            Dim sheet1 As ISheet = hssfworkbook.CreateSheet(strNazivSheeta)
 
             'System -> Maloprodaja/Veleprodaja
             Dim rowSustav As IRow = sheet1.CreateRow(1)
@@ -469,7 +469,7 @@ Partial Public Class ExportExcelNPOI
                 cellGradMjestoKupac.SetCellType(CellType.String)
                 cellGradMjestoKupac.SetCellValue(strTekstPrijeArtikala)
                 cellGradMjestoKupac.CellStyle = cellStyleContent
-                ListaZaMerge.Add(New CellRangeAddress(iRow, iRow, 0, brKolona))
+                ListaZaMerge.Add(New CellRangeAddress(iRow, iRow, 0, brKolona - 1))
                 iRow = iRow + 1
             End If
 
@@ -742,15 +742,17 @@ Partial Public Class ExportExcelNPOI
             iColumn = 0
         Next iFak
 
-        ' FileMode.Create overwrites an existing file. A write error is only shown in a message
-        ' box, and the method still returns True.
+        ' FileMode.Create overwrites an existing file. A write error is shown in a message box,
+        ' and the method returns False.
         If Not JeHtml Then
             Try
-                Dim file As New FileStream(strFileName, FileMode.Create)
-                hssfworkbook.Write(file)
-                file.Close()
+                Using file As New FileStream(strFileName, FileMode.Create)
+                    hssfworkbook.Write(file)
+                    file.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             ' In the HTML path, the whole workbook, every note's sheet, is converted and saved to
