@@ -45,96 +45,6 @@ Partial Public Class ExportExcelNPOI
 
         ' An empty filter takes every offer row. Sheets are created in ascending Broj order.
         Dim drovi() As DataRow = _Tablica.Select(String.Empty, "Broj")
-        For Each dr As DataRow In drovi
-            ' The base currency is looked up for each offer's own date. It is used only by the
-            ' amount in words.
-            Dim _OsnovnaValuta As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(dr("Datum")))
-            ' Merge ranges belong to one sheet, so the list starts empty for each offer.
-            mergeLista.Clear()
-            'lista naziva mergiranih kolona za svaki artikl.
-            Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                Case NumColNum.Broj_Godina
-                    ' Format "00#" pads Broj to at least three digits, so 7 becomes "007".
-                    DokumentBroj = Format(dr("Broj"), "00#") + "/" + Format(dr("Datum"), "yyyy")
-                Case NumColNum.Godina_Mjesec_Broj
-                    DokumentBroj = Format(dr("Datum"), "yyyy") + "-" + Format(dr("Datum"), "MM") + Format(dr("Broj"), "00#")
-                Case NumColNum.CustomString
-                    If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
-                        Dim CustomBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
-                        CustomBroj = CustomBroj.Replace("<G>", Format(dr("Datum"), "y"))
-                        CustomBroj = CustomBroj.Replace("<GG>", Format(dr("Datum"), "yy"))
-                        CustomBroj = CustomBroj.Replace("<GGG>", Format(dr("Datum"), "yyy"))
-                        CustomBroj = CustomBroj.Replace("<GGGG>", Format(dr("Datum"), "yyyy"))
-
-                        CustomBroj = CustomBroj.Replace("<M>", Format(dr("Datum"), "M"))
-                        CustomBroj = CustomBroj.Replace("<MM>", Format(dr("Datum"), "MM"))
-                        CustomBroj = CustomBroj.Replace("<MMM>", Format(dr("Datum"), "MMM"))
-                        CustomBroj = CustomBroj.Replace("<MMMM>", Format(dr("Datum"), "MMMM"))
-
-                        CustomBroj = CustomBroj.Replace("<D>", Format(dr("Datum"), "d"))
-                        CustomBroj = CustomBroj.Replace("<DD>", Format(dr("Datum"), "dd"))
-                        CustomBroj = CustomBroj.Replace("<DDD>", Format(dr("Datum"), "ddd"))
-                        CustomBroj = CustomBroj.Replace("<DDDD>", Format(dr("Datum"), "dddd"))
-
-                        CustomBroj = CustomBroj.Replace("<B>", dr("Broj").ToString)
-
-                        ' This handles placeholders of three or more B's, padded to that many
-                        ' digits. For example, i = 2 gives "<BBB>" with format "00#", and i = 3
-                        ' gives "<BBBB>" with "000#", so Broj 7 becomes "007" or "0007". "<B>" was
-                        ' already replaced above with the plain number. "<BB>" is not matched by
-                        ' this loop.
-                        For i As Integer = 2 To CustomBroj.Length - 1
-                            Dim zamjenski As String = "<"
-                            For j As Integer = 0 To i
-                                zamjenski += "B"
-                            Next
-                            zamjenski += ">"
-                            Dim formatBroja As String = String.Empty
-                            For j As Integer = 0 To i - 1
-                                formatBroja += "0"
-                            Next
-                            formatBroja += "#"
-                            CustomBroj = CustomBroj.Replace(zamjenski, Format(dr("Broj"), formatBroja))
-                        Next
-
-                        ' When BrojDodatno is null, its placeholder is removed rather than left in
-                        ' the number.
-                        If Not dr("BrojDodatno").Equals(DBNull.Value) Then
-                            CustomBroj = CustomBroj.Replace("<DODATNO>", dr("BrojDodatno").ToString)
-                        Else
-                            CustomBroj = CustomBroj.Replace("<DODATNO>", String.Empty)
-                        End If
-
-                        DokumentBroj = CustomBroj
-                    Else
-                        ' An empty custom pattern falls back to the Broj_Godina form.
-                        DokumentBroj = Format(dr("Broj"), "00#") + "/" + Format(dr("Datum"), "yyyy")
-                    End If
-            End Select
-
-            'dodano jer se naslov ne prenosi preko stranog jezika
-            txtPonuda = String.Empty
-            ' In the base language, the template title is used, or "PONUDA br. " when the template
-            ' title is empty. Otherwise the title comes from the current language's BrojPonude.
-            If _PrintajOsnovniJezik Then
-                If bPredlozakPonuda.NaslovPonuda.Length = 0 Then
-                    txtPonuda = "PONUDA br. " + DokumentBroj
-                Else
-                    txtPonuda = bPredlozakPonuda.NaslovPonuda + DokumentBroj
-                End If
-            Else
-                txtPonuda = bTrenutniJezik.BrojPonude + DokumentBroj
-            End If
-
-
-            ' Slashes and backslashes are swapped for underscores because Excel sheet names may
-            ' not contain them. The id is appended so that two offers with the same number still
-            ' get distinct sheet names. The name is then cut to 30 characters, so a long number
-            ' can push the id out.
-            Dim strime As String = DokumentBroj.Replace("/", "_").Replace("\", "_") + " (id" + dr("ID").ToString + ")"
-            If strime.Length > 30 Then strime = strime.Substring(0, 30)
-            Dim _sheet = _work.CreateSheet(strime)
-
             'FORMATI
             Dim df = _work.CreateDataFormat()
 
@@ -262,6 +172,96 @@ Partial Public Class ExportExcelNPOI
             Dim cellStyleCurrencyBigThinLeftBotRiNaslovCenter As ICellStyle = _work.CreateCellStyle
             cellStyleCurrencyBigThinLeftBotRiNaslovCenter.CloneStyleFrom(cellStyleCurrencyBigThinLeftBotRiNaslov)
             cellStyleCurrencyBigThinLeftBotRiNaslovCenter.Alignment = HorizontalAlignment.Left
+        For Each dr As DataRow In drovi
+            ' The base currency is looked up for each offer's own date. It is used only by the
+            ' amount in words.
+            Dim _OsnovnaValuta As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(dr("Datum")))
+            ' Merge ranges belong to one sheet, so the list starts empty for each offer.
+            mergeLista.Clear()
+            'lista naziva mergiranih kolona za svaki artikl.
+            Select Case bOpcijeTvrtka.NumeriranjeRacuna
+                Case NumColNum.Broj_Godina
+                    ' Format "00#" pads Broj to at least three digits, so 7 becomes "007".
+                    DokumentBroj = Format(dr("Broj"), "00#") + "/" + Format(dr("Datum"), "yyyy")
+                Case NumColNum.Godina_Mjesec_Broj
+                    DokumentBroj = Format(dr("Datum"), "yyyy") + "-" + Format(dr("Datum"), "MM") + Format(dr("Broj"), "00#")
+                Case NumColNum.CustomString
+                    If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
+                        Dim CustomBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
+                        CustomBroj = CustomBroj.Replace("<G>", Format(dr("Datum"), "%y"))
+                        CustomBroj = CustomBroj.Replace("<GG>", Format(dr("Datum"), "yy"))
+                        CustomBroj = CustomBroj.Replace("<GGG>", Format(dr("Datum"), "yyy"))
+                        CustomBroj = CustomBroj.Replace("<GGGG>", Format(dr("Datum"), "yyyy"))
+
+                        CustomBroj = CustomBroj.Replace("<M>", Format(dr("Datum"), "%M"))
+                        CustomBroj = CustomBroj.Replace("<MM>", Format(dr("Datum"), "MM"))
+                        CustomBroj = CustomBroj.Replace("<MMM>", Format(dr("Datum"), "MMM"))
+                        CustomBroj = CustomBroj.Replace("<MMMM>", Format(dr("Datum"), "MMMM"))
+
+                        CustomBroj = CustomBroj.Replace("<D>", Format(dr("Datum"), "%d"))
+                        CustomBroj = CustomBroj.Replace("<DD>", Format(dr("Datum"), "dd"))
+                        CustomBroj = CustomBroj.Replace("<DDD>", Format(dr("Datum"), "ddd"))
+                        CustomBroj = CustomBroj.Replace("<DDDD>", Format(dr("Datum"), "dddd"))
+
+                        CustomBroj = CustomBroj.Replace("<B>", dr("Broj").ToString)
+
+                        ' This handles placeholders of two or more B's, padded to that many
+                        ' digits. For example, i = 2 gives "<BBB>" with format "00#", and i = 3
+                        ' gives "<BBBB>" with "000#", so Broj 7 becomes "007" or "0007". "<B>" was
+                        ' already replaced above with the plain number.
+                        For i As Integer = 1 To CustomBroj.Length - 1
+                            Dim zamjenski As String = "<"
+                            For j As Integer = 0 To i
+                                zamjenski += "B"
+                            Next
+                            zamjenski += ">"
+                            Dim formatBroja As String = String.Empty
+                            For j As Integer = 0 To i - 1
+                                formatBroja += "0"
+                            Next
+                            formatBroja += "#"
+                            CustomBroj = CustomBroj.Replace(zamjenski, Format(dr("Broj"), formatBroja))
+                        Next
+
+                        ' When BrojDodatno is null, its placeholder is removed rather than left in
+                        ' the number.
+                        If Not dr("BrojDodatno").Equals(DBNull.Value) Then
+                            CustomBroj = CustomBroj.Replace("<DODATNO>", dr("BrojDodatno").ToString)
+                        Else
+                            CustomBroj = CustomBroj.Replace("<DODATNO>", String.Empty)
+                        End If
+
+                        DokumentBroj = CustomBroj
+                    Else
+                        ' An empty custom pattern falls back to the Broj_Godina form.
+                        DokumentBroj = Format(dr("Broj"), "00#") + "/" + Format(dr("Datum"), "yyyy")
+                    End If
+            End Select
+
+            'dodano jer se naslov ne prenosi preko stranog jezika
+            txtPonuda = String.Empty
+            ' In the base language, the template title is used, or "PONUDA br. " when the template
+            ' title is empty. Otherwise the title comes from the current language's BrojPonude.
+            If _PrintajOsnovniJezik Then
+                If bPredlozakPonuda.NaslovPonuda.Length = 0 Then
+                    txtPonuda = "PONUDA br. " + DokumentBroj
+                Else
+                    txtPonuda = bPredlozakPonuda.NaslovPonuda + DokumentBroj
+                End If
+            Else
+                txtPonuda = bTrenutniJezik.BrojPonude + DokumentBroj
+            End If
+
+
+            ' Slashes and backslashes are swapped for underscores because Excel sheet names may
+            ' not contain them. The id is appended so that two offers with the same number still
+            ' get distinct sheet names. The name is then cut to 30 characters, taken from the
+            ' number, so the id is kept.
+            Dim strime As String = DokumentBroj.Replace("/", "_").Replace("\", "_") + " (id" + dr("ID").ToString + ")"
+            Dim strSufiks As String = " (id" + dr("ID").ToString + ")"
+            If strime.Length > 30 Then strime = strime.Substring(0, Math.Max(0, 30 - strSufiks.Length)) + strSufiks
+            Dim _sheet = _work.CreateSheet(strime)
+
 
             Dim _bR, _col As Integer
             ' Rows 0 and 1 are left empty above the partner block.
@@ -409,7 +409,7 @@ Partial Public Class ExportExcelNPOI
                 _cell.SetCellValue(txtt)
 
                 _cell.CellStyle = cellStyleCurrency
-                mergeLista.Add(New NPOI.SS.Util.CellRangeAddress(_bR, _bR, 0, brojVidljivihKolona))
+                mergeLista.Add(New NPOI.SS.Util.CellRangeAddress(_bR, _bR, 0, brojVidljivihKolona - 1))
                 _bR += 1
             End If
 
@@ -792,17 +792,19 @@ Partial Public Class ExportExcelNPOI
             _col = 0
         Next
 
-        Dim nekiStream As System.IO.FileStream
+        Dim nekiStream As System.IO.FileStream = Nothing
         ' The workbook is HSSF, so the output is the binary .xls format whatever extension
         ' strFileName has. FileMode.Create overwrites an existing file. A write error is shown in
-        ' a message box and the method still returns True.
+        ' a message box and the method returns False.
         If Not JeHtml Then
             Try
                 nekiStream = New System.IO.FileStream(strFileName, IO.FileMode.Create)
                 _work.Write(nekiStream)
-                nekiStream.Close()
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
+            Finally
+                If nekiStream IsNot Nothing Then nekiStream.Close()
             End Try
         Else
 
