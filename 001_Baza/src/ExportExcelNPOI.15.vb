@@ -38,30 +38,10 @@ Partial Public Class ExportExcelNPOI
 
         ' An empty filter selects every note, and sorting by Broj puts the sheets in number order.
         d = _Tablica.Select(String.Empty, "Broj")
-        For Each red As DataRow In d
-
-            Dim IdValuta As Integer = kGlavna.DajParametarOsnovneValute("Id", red("Datum"))
-
-            ' The list holds only this sheet's merges, and they are applied to the sheet after all
-            ' its rows are written.
-            listOfMergedRegions4.Clear()
-            ' Format "00#" pads to at least three digits, so number 7 gives "007/" followed by the
-            ' four-digit year. Larger numbers are not cut.
-            pr = Strings.Format(red("Broj"), "00#") + "/" + Strings.Format(red("Datum"), "yyyy")
-
-            Dim SheetTitle As String = $"POVRATNICA DOBAVLJAČU br.{pr}"
-            Dim nn As String = pr.Replace("/", "_").Replace("\", "_") + " (id" + red("ID").ToString + ")"
-            ' Sheet names may not contain "/" or "\" and may not exceed 31 characters, so the
-            ' slashes become underscores and the name is cut to 30. CreateSheet rejects a repeated
-            ' name, and the id suffix tells apart notes with the same number and year.
-            If nn.Length > 30 Then nn = (nn.Substring(0, 30))
-            Dim sheet1 As ISheet = workbook.CreateSheet(nn)
-
-
             Dim df As IDataFormat = workbook.CreateDataFormat()
 
-            ' Styles are created anew for every note, 16 per sheet. The .xls format caps a
-            ' workbook at about 4,000 cell styles, so roughly 250 notes fit in one file.
+            ' Styles are created once, 16 in all, and shared by every note's sheet: the .xls
+            ' format caps a workbook at about 4,000 cell styles.
             Dim styleCj As ICellStyle = workbook.CreateCellStyle()
             styleCj.SetFont(KreirajFont(workbook, bPredlozakFaktura.FakturaFontM, Module1.bPredlozakPonuda.PonudaBojaContent))
             If (Module1.bPredlozakPonuda.PonudaGraniceArtikli = True) Then
@@ -157,6 +137,26 @@ Partial Public Class ExportExcelNPOI
             Dim stylePartner As ICellStyle = workbook.CreateCellStyle()
             stylePartner.CloneStyleFrom(styleNaslov)
             stylePartner.Alignment = HorizontalAlignment.Left
+        For Each red As DataRow In d
+
+            Dim IdValuta As Integer = kGlavna.DajParametarOsnovneValute("Id", red("Datum"))
+
+            ' The list holds only this sheet's merges, and they are applied to the sheet after all
+            ' its rows are written.
+            listOfMergedRegions4.Clear()
+            ' Format "00#" pads to at least three digits, so number 7 gives "007/" followed by the
+            ' four-digit year. Larger numbers are not cut.
+            pr = Strings.Format(red("Broj"), "00#") + "/" + Strings.Format(red("Datum"), "yyyy")
+
+            Dim SheetTitle As String = $"POVRATNICA DOBAVLJAČU br.{pr}"
+            Dim nn As String = pr.Replace("/", "_").Replace("\", "_") + " (id" + red("ID").ToString + ")"
+            ' Sheet names may not contain "/" or "\" and may not exceed 31 characters, so the
+            ' slashes become underscores and the name is cut to 30. CreateSheet rejects a repeated
+            ' name, and the id suffix tells apart notes with the same number and year.
+            If nn.Length > 30 Then nn = (nn.Substring(0, 30))
+            Dim sheet1 As ISheet = workbook.CreateSheet(nn)
+
+
 
             Dim cellS As ICell
             ' The partner block starts in the third row, leaving rows 0 and 1 empty.
@@ -276,7 +276,7 @@ Partial Public Class ExportExcelNPOI
                 End If
             End If
 
-            cellS.CellStyle = stylePartner
+            If cellS.ColumnIndex = 0 Then cellS.CellStyle = stylePartner
             ' This leaves one empty row between the partner block and the title.
             ro += 2
             rowStage = sheet1.CreateRow(ro)
@@ -439,13 +439,15 @@ Partial Public Class ExportExcelNPOI
         If JeHtml = False Then
             Try
                 ' FileMode.Create overwrites an existing file. A write error is only shown in a
-                ' message box, and the function still returns True.
-                Dim exportData = New FileStream(strFileName, FileMode.Create)
-                workbook.Write(exportData)
-                exportData.Close()
+                ' message box, and the function then returns False.
+                Using exportData = New FileStream(strFileName, FileMode.Create)
+                    workbook.Write(exportData)
+                    exportData.Close()
+                End Using
 
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             ' In the HTML branch, converter and save errors are not caught here and reach the
