@@ -9,8 +9,8 @@ Partial Public Class ExportExcelNPOI
     ''' <summary>
     ''' Builds one sheet per count in _Tablica, ordered by Broj, and fills each sheet with that
     ''' count's items from _TablicaArtikli. It then writes the workbook to strFileName as .xls, or
-    ''' as HTML when JeHtml is True. Every path that finishes returns True, including when the .xls
-    ''' write fails and only a message box reports it.
+    ''' as HTML when JeHtml is True. Every path that finishes returns True, except when the .xls
+    ''' write fails: a message box reports it and the function returns False.
     ''' </summary>
     Public Function ExcelIzvozInventureVisakManjak(ByVal strFileName As String, ByVal _Tablica As DataTable, ByVal _TablicaArtikli As DataTable, Optional ByVal JeHtml As Boolean = False) As Boolean
         Dim Workbook As New NPOI.HSSF.UserModel.HSSFWorkbook
@@ -29,26 +29,8 @@ Partial Public Class ExportExcelNPOI
 
         Dim strId As String
         Dim drow As DataRow
-        For Each drow In _Tablica.Select(String.Empty, "Broj")
-            ' "00#" pads the number to at least three digits: 7 gives "007", and 1234 stays
-            ' "1234". "yyyy" appends the four-digit year of the count date.
-            strId = Format$(drow("Broj"), "00#") & "/" & Format$(drow("Datum"), "yyyy")
-
-            Dim StrId1 As String = "INVENTURA br." & strId
-            ' Excel does not allow / or \ in sheet names, so both become _. The "(id...)" suffix
-            ' keeps sheets apart when two counts share number and year. For Broj 7 and ID 15 the
-            ' name is "007_", the year, then " (id15)".
-            Dim StrId2 As String = strId.Replace("/", "_").Replace("\", "_") & " (id" & drow("ID").ToString & ")"
-            ' Excel caps sheet names at 31 characters; cutting to 30 stays under that limit.
-            If StrId2.Length > 30 Then
-                StrId2 = StrId2.Substring(0, 30)
-            End If
-
-            Dim MySheet As ISheet = Workbook.CreateSheet(StrId2)
-
-
-            ' All styles are created again for every count, so each sheet adds fifteen cell styles
-            ' to the workbook. The .xls format allows about 4000 styles in total.
+            ' All styles are created once and shared by every count's sheet: the .xls format
+            ' allows about 4000 styles in total.
             Dim dfor As IDataFormat
             dfor = Workbook.CreateDataFormat()
 
@@ -148,6 +130,24 @@ Partial Public Class ExportExcelNPOI
             FontNaslovLijevo1 = Workbook.CreateCellStyle
             FontNaslovLijevo1.CloneStyleFrom(FontNaslov)
             FontNaslovLijevo1.Alignment = HorizontalAlignment.Left
+        For Each drow In _Tablica.Select(String.Empty, "Broj")
+            ' "00#" pads the number to at least three digits: 7 gives "007", and 1234 stays
+            ' "1234". "yyyy" appends the four-digit year of the count date.
+            strId = Format$(drow("Broj"), "00#") & "/" & Format$(drow("Datum"), "yyyy")
+
+            Dim StrId1 As String = "INVENTURA br." & strId
+            ' Excel does not allow / or \ in sheet names, so both become _. The "(id...)" suffix
+            ' keeps sheets apart when two counts share number and year. For Broj 7 and ID 15 the
+            ' name is "007_", the year, then " (id15)".
+            Dim StrId2 As String = strId.Replace("/", "_").Replace("\", "_") & " (id" & drow("ID").ToString & ")"
+            ' Excel caps sheet names at 31 characters; cutting to 30 stays under that limit.
+            If StrId2.Length > 30 Then
+                StrId2 = StrId2.Substring(0, 30)
+            End If
+
+            Dim MySheet As ISheet = Workbook.CreateSheet(StrId2)
+
+
 
             ' Rows are zero-based and the title starts at row 2, so the first two rows stay empty.
             Dim Red As Integer = 2
@@ -619,13 +619,15 @@ Partial Public Class ExportExcelNPOI
         ' Write the workbook data to the file
         If JeHtml = False Then
             ' FileMode.Create overwrites an existing file. Any failure to open or write the file
-            ' is shown in a message box and is not passed on to the caller.
+            ' is shown in a message box and the function returns False.
             Try
-                Dim file As New FileStream(strFileName, FileMode.Create)
-                Workbook.Write(file)
-                file.Close()
+                Using file As New FileStream(strFileName, FileMode.Create)
+                    Workbook.Write(file)
+                    file.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
 
