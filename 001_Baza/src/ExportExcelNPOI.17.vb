@@ -34,22 +34,6 @@ Partial Public Class ExportExcelNPOI
 
         ' An empty filter keeps every row. Sorting by Broj puts the sheets in count-number order.
         aLista = _Tablica.Select(String.Empty, "Broj")
-        For Each R In aLista
-            ' "00#" pads the number to at least three digits: Broj 7 gives "007", and Broj 1234
-            ' stays "1234".
-            sBrojInventure = Format(R("Broj"), "00#") & "/" & Format(R("Datum"), "yyyy")
-            Dim m_ExcelNaziv As String = "INVENTURA br." & sBrojInventure
-
-            ' Sheet names may not contain slashes, so they become underscores. The "(id...)"
-            ' suffix keeps two counts with the same number and year from getting the same sheet
-            ' name.
-            Dim m_ExcelSheetime As String = sBrojInventure.Replace("/", "_").Replace("\", "_") & " (id" & R("ID").ToString & ")"
-            ' Excel allows at most 31 characters in a sheet name. Cutting at 30 stays under that
-            ' limit but can drop part of the id suffix.
-            If m_ExcelSheetime.Length > 30 Then m_ExcelSheetime = m_ExcelSheetime.Substring(0, 30)
-            Dim sheet1 = m_xlsBook.CreateSheet(m_ExcelSheetime)
-
-
             ' FONTOVI
 
             Dim m_dataFormat = m_xlsBook.CreateDataFormat()
@@ -126,6 +110,22 @@ Partial Public Class ExportExcelNPOI
             Dim cellStyleFakturaTekstic As ICellStyle = m_xlsBook.CreateCellStyle()
             cellStyleFakturaTekstic.CloneStyleFrom(cellStyleFaktura)
             cellStyleFakturaTekstic.Alignment = HorizontalAlignment.Left
+        For Each R In aLista
+            ' "00#" pads the number to at least three digits: Broj 7 gives "007", and Broj 1234
+            ' stays "1234".
+            sBrojInventure = Format(R("Broj"), "00#") & "/" & Format(R("Datum"), "yyyy")
+            Dim m_ExcelNaziv As String = "INVENTURA br." & sBrojInventure
+
+            ' Sheet names may not contain slashes, so they become underscores. The "(id...)"
+            ' suffix keeps two counts with the same number and year from getting the same sheet
+            ' name.
+            Dim m_ExcelSheetime As String = sBrojInventure.Replace("/", "_").Replace("\", "_") & " (id" & R("ID").ToString & ")"
+            ' Excel allows at most 31 characters in a sheet name. Cutting at 30 stays under that
+            ' limit but can drop part of the id suffix.
+            If m_ExcelSheetime.Length > 30 Then m_ExcelSheetime = m_ExcelSheetime.Substring(0, 30)
+            Dim sheet1 = m_xlsBook.CreateSheet(m_ExcelSheetime)
+
+
 
             Dim row As IRow
 
@@ -383,15 +383,17 @@ Partial Public Class ExportExcelNPOI
         Next
 
 
-        ' A write failure is shown in a message box and not rethrown, so the caller still gets
-        ' True. FileMode.Create overwrites an existing file.
+        ' A write failure is shown in a message box and not rethrown; the caller gets False.
+        ' FileMode.Create overwrites an existing file.
         If JeHtml = False Then
             Try
-                Dim file = New System.IO.FileStream(strFileName, System.IO.FileMode.Create)
-                m_xlsBook.Write(file)
-                file.Close()
+                Using file = New System.IO.FileStream(strFileName, System.IO.FileMode.Create)
+                    m_xlsBook.Write(file)
+                    file.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             ' This branch has no Try, so conversion or save errors reach the caller. Every sheet
