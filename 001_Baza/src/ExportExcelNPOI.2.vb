@@ -207,7 +207,7 @@ Partial Public Class ExportExcelNPOI
 
                 ' Labels on every later document sheet use this fresh style, not the one built
                 ' above. Item cells in columns 0 and 1 get no style of their own.
-                Bold_Default = WB.CreateCellStyle
+                If broj = 0 Then Bold_Default = WB.CreateCellStyle
 
                 For i = 0 To rowsArtikli.Length - 1
                     ' Headings are on row index 5, so items start at index 6 and row 4 is left
@@ -406,15 +406,17 @@ Partial Public Class ExportExcelNPOI
 
         Try
             ' FileMode.Create replaces an existing file of the same name.
-            Dim fs As New FileStream(strFileName, FileMode.Create)
-            WB.Write(fs)
-            fs.Close()
+            Using fs As New FileStream(strFileName, FileMode.Create)
+                WB.Write(fs)
+                fs.Close()
+            End Using
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            M = False
         End Try
 
-        ' A failed write only shows a message box and leaves this value as it was set above.
+        ' A failed write shows a message box and the result is False.
         Return M
     End Function
 
