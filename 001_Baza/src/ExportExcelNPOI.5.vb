@@ -367,27 +367,27 @@ Partial Public Class ExportExcelNPOI
                                 ' cannot touch "<GG>" and the order of these replacements does
                                 ' not matter. <B> is handled before the padded-number loop,
                                 ' and <DODATNO> after it.
-                                strBroj = strBroj.Replace("<G>", Format(rowRacuni("Datum"), "y"))
+                                strBroj = strBroj.Replace("<G>", Format(rowRacuni("Datum"), "%y"))
                                 strBroj = strBroj.Replace("<GG>", Format(rowRacuni("Datum"), "yy"))
                                 strBroj = strBroj.Replace("<GGG>", Format(rowRacuni("Datum"), "yyy"))
                                 strBroj = strBroj.Replace("<GGGG>", Format(rowRacuni("Datum"), "yyyy"))
-                                strBroj = strBroj.Replace("<M>", Format(rowRacuni("Datum"), "M"))
+                                strBroj = strBroj.Replace("<M>", Format(rowRacuni("Datum"), "%M"))
                                 strBroj = strBroj.Replace("<MM>", Format(rowRacuni("Datum"), "MM"))
                                 strBroj = strBroj.Replace("<MMM>", Format(rowRacuni("Datum"), "MMM"))
                                 strBroj = strBroj.Replace("<MMMM>", Format(rowRacuni("Datum"), "MMMM"))
-                                strBroj = strBroj.Replace("<D>", Format(rowRacuni("Datum"), "d"))
+                                strBroj = strBroj.Replace("<D>", Format(rowRacuni("Datum"), "%d"))
                                 strBroj = strBroj.Replace("<DD>", Format(rowRacuni("Datum"), "dd"))
                                 strBroj = strBroj.Replace("<DDD>", Format(rowRacuni("Datum"), "ddd"))
                                 strBroj = strBroj.Replace("<DDDD>", Format(rowRacuni("Datum"), "dddd"))
                                 strBroj = strBroj.Replace("<B>", rowRacuni("Broj").ToString)
-                                ' Replaces every <BBB…> token, from three B's up, with the
+                                ' Replaces every <BB…> token, from two B's up, with the
                                 ' number zero-padded to the count of B's. Pass xx looks for
                                 ' xx+1 B's and uses a format of xx zeros plus "#". For
                                 ' example, number 7 with <BBBB> gives "0007", and 12345 with
-                                ' <BBB> gives "12345". <BB> is never matched here. The bound
+                                ' <BBB> gives "12345". The bound
                                 ' is read once at loop entry and is always above any token
                                 ' length, since a token with n B's is n+2 characters long.
-                                For xx = 2 To strBroj.Length - 1
+                                For xx = 1 To strBroj.Length - 1
                                     Dim strTmp1 As String = "<"
                                     Dim strTmp2 As String
                                     'originalstring
@@ -551,13 +551,15 @@ Partial Public Class ExportExcelNPOI
 
         If Not JeHtml Then
             Try
-                ' FileMode.Create overwrites an existing file. A write error is only shown in
-                ' a message box.
-                Dim fstream As New FileStream(strFileName, FileMode.Create)
-                workbook.Write(fstream)
-                fstream.Close()
+                ' FileMode.Create overwrites an existing file. A write error is shown in
+                ' a message box and the function returns False.
+                Using fstream As New FileStream(strFileName, FileMode.Create)
+                    workbook.Write(fstream)
+                    fstream.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             ' The HTML is built from the same workbook, with row numbers on and column letters
