@@ -70,10 +70,11 @@ Partial Public Class ExportExcelNPOI
         ' Slashes and backslashes are replaced because Excel does not allow them in sheet names.
         ' The name is cut to 30 characters to stay under Excel's 31-character limit. For example,
         ' FiskalniBroj "12/P1/1" with ID 345 gives "12_P1_1 (id345)". Sheet names must be unique
-        ' within the workbook, and cutting can make two long names equal.
+        ' within the workbook, so the cut is taken from the number and the id suffix is kept.
         Dim RadniListImePomocna As String = FiskalniBroj.Replace("/", "_").Replace("\", "_") & " (id" & RedakRacun.Item("ID").ToString & ")"
         If RadniListImePomocna.Length > 30 Then
-            RadniListImePomocna = RadniListImePomocna.Substring(0, 30)
+            Dim strSufiks As String = " (id" & RedakRacun.Item("ID").ToString & ")"
+            RadniListImePomocna = RadniListImePomocna.Substring(0, Math.Max(0, 30 - strSufiks.Length)) & strSufiks
         End If
         Dim RadniList As NPOI.SS.UserModel.ISheet = RadnaKnjiga.CreateSheet(RadniListImePomocna)
 
@@ -279,7 +280,7 @@ Partial Public Class ExportExcelNPOI
             NovaCelija.SetCellType(NPOI.SS.UserModel.CellType.String)
             NovaCelija.SetCellValue(Pomocna)
             NovaCelija.CellStyle = stilCelijeFakturaFontM
-            _RangeAddresses.Add(New NPOI.SS.Util.CellRangeAddress(IzvozFakturaRedniBroj, IzvozFakturaRedniBroj, 0, ZadnjiStupac))
+            _RangeAddresses.Add(New NPOI.SS.Util.CellRangeAddress(IzvozFakturaRedniBroj, IzvozFakturaRedniBroj, 0, ZadnjiStupac - 1))
             IzvozFakturaRedniBroj += 1
         End If
 
@@ -749,10 +750,10 @@ Partial Public Class ExportExcelNPOI
                 JeIspisaoFiskalniZapis = True
             End If
 
-            ' The flag is set before the checks below, so in this block the net-amount row always
-            ' gets stilCelijeFontUkupno and stilCelijeFontUkupnoBroj, and the filler loop is
-            ' skipped.
-            JeIspisaoZadnju = True
+            ' The net-amount row takes the top-border styles and the filler cells only when no
+            ' discount or rebate row was written above it. Otherwise it gets stilCelijeFontUkupno
+            ' and stilCelijeFontUkupnoBroj. JeIspisaoZadnju is set once this row is
+            ' written.
             IzvozFakturaPrviStupac = ZadnjaVidljivaKolona
             NovaCelija = NoviRow.CreateCell(IzvozFakturaPrviStupac)
             NovaCelija.SetCellType(NPOI.SS.UserModel.CellType.String)
@@ -997,7 +998,7 @@ Partial Public Class ExportExcelNPOI
                     ' The cells under the three tax-summary columns are created with the bordered
                     ' style before the row is merged across the full width.
                     For I = ZadnjaVidljivaKolona - 1 To ZadnjaVidljivaKolona + 1 ' SE MERŽA
-                        NovaCelija = NoviRow.CreateCell(I)
+                        NovaCelija = If(NoviRow.GetCell(I), NoviRow.CreateCell(I))
                         NovaCelija.SetCellType(NPOI.SS.UserModel.CellType.String)
                         NovaCelija.CellStyle = stilCelijeFakturaFontM
                     Next
