@@ -143,9 +143,9 @@ Partial Public Class ExportExcelNPOI
                         celija.SetCellType(NPOI.SS.UserModel.CellType.Numeric)
                         celija.CellStyle = stilCelijeFakturaFontMDesno
                         ' Iznos 100 plus PorezIznos 25 gives 125, rounded to FakturaCijenaDecimala
-                        ' decimals. FormatNumber returns a string, and that string is what the
+                        ' decimals. The rounded number, not formatted text, is what the
                         ' cell receives.
-                        celija.SetCellValue(FormatNumber(CDec(redoviArtikli(i).Item("Iznos")) + CDec(redoviArtikli(i).Item("PorezIznos")), bOpcijeTvrtka.FakturaCijenaDecimala))
+                        celija.SetCellValue(Math.Round(CDec(redoviArtikli(i).Item("Iznos")) + CDec(redoviArtikli(i).Item("PorezIznos")), bOpcijeTvrtka.FakturaCijenaDecimala, MidpointRounding.AwayFromZero))
                     Case "Dodatno1"
                         celija.CellStyle = stilCelijeFontM
                         celija.SetCellValue(redoviArtikli(i).Item("Dodatno1").ToString)
