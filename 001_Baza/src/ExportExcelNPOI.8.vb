@@ -46,142 +46,6 @@ Partial Public Class ExportExcelNPOI
 
         Dim arrArtikli() As DataRow
 
-        ' Sheets are created in ascending invoice number order.
-        For Each rw As DataRow In _Tablica.Select("", "Broj")
-            ' Kept for the amount-in-words call further down, which takes the base-currency
-            ' parameter valid on the invoice date.
-            Dim IDValute As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(rw("Datum")))
-
-            ' Merge ranges belong to one sheet, so the list is emptied before each invoice and
-            ' applied at the end of that invoice.
-            Mergedlist.Clear()
-
-            ' A fiscal number, when the export runs with fiscalisation and the row has one, wins
-            ' over every configured numbering scheme.
-            If JeFiskalizacija AndAlso rw("FiskalniBroj").ToString.Length > 0 Then
-                xBrojFakture = rw("FiskalniBroj").ToString
-            Else
-                If bOpcijeTvrtka.FakturaIspisFiskal Then
-                    If kFakture.Sustav = 0 Then
-                        xBrojFakture = rw("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovneVeleprodaja & "/" & bOpcijeTvrtka.FakturaBrojUredjajaVeleprodaja
-                    Else
-                        xBrojFakture = rw("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovneMaloprodaja & "/" & bOpcijeTvrtka.FakturaBrojUredjajaMaloprodaja
-                    End If
-                Else
-                    Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                        Case 0              ' 001/2009
-                            ' "00#" pads to at least three digits: Broj 7 gives "007", and 1234
-                            ' stays "1234". The year comes from the invoice date, not the current
-                            ' date.
-                            xBrojFakture = Strings.Format(rw("Broj"), "00#") & "/" & Strings.Format(rw("Datum"), "yyyy")
-                        Case 1              ' GodinaMjesecBroj
-                            ' There is no separator between month and number. Broj 7 gives the
-                            ' year, "-", the two-digit month and then "007".
-                            xBrojFakture = Strings.Format(rw("Datum"), "yyyy") & "-" & Strings.Format(rw("Datum"), "MM") & Strings.Format(rw("Broj"), "00#")
-                        Case 2              ' po zadanom formatu
-                            If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
-                                Dim xBrojIzFormata As String = bOpcijeTvrtka.NumeriranjeCustomString
-
-                                ' String.Replace is ordinal, so these tokens are case-sensitive
-                                ' whatever Option Compare Text says. The closing ">" keeps "<G>"
-                                ' from matching inside "<GG>", so the order of these replacements
-                                ' does not matter.
-                                xBrojIzFormata = xBrojIzFormata.Replace("<G>", Strings.Format(rw("Datum"), "y"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<GG>", Strings.Format(rw("Datum"), "yy"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<GGG>", Strings.Format(rw("Datum"), "yyy"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<GGGG>", Strings.Format(rw("Datum"), "yyyy"))
-
-                                xBrojIzFormata = xBrojIzFormata.Replace("<M>", Strings.Format(rw("Datum"), "M"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<MM>", Strings.Format(rw("Datum"), "MM"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<MMM>", Strings.Format(rw("Datum"), "MMM"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<MMMM>", Strings.Format(rw("Datum"), "MMMM"))
-
-                                xBrojIzFormata = xBrojIzFormata.Replace("<D>", Strings.Format(rw("Datum"), "d"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<DD>", Strings.Format(rw("Datum"), "dd"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<DDD>", Strings.Format(rw("Datum"), "ddd"))
-                                xBrojIzFormata = xBrojIzFormata.Replace("<DDDD>", Strings.Format(rw("Datum"), "dddd"))
-
-                                ' Plain <B> inserts the number with no padding. Padded forms are
-                                ' handled by the loop below.
-                                xBrojIzFormata = xBrojIzFormata.Replace("<B>", rw("Broj").ToString)
-
-                                ' Expands padded number tokens. Pass i builds a token with i+1 B's
-                                ' and a format of i zeros plus "#", so the number gets at least
-                                ' i+1 digits. For example, i = 3 turns "<BBBB>" with Broj 7 into
-                                ' "0007". The loop bound is taken once, from the length after the
-                                ' <B> replacement, which is enough for any token that fits in the
-                                ' string.
-                                For i As Integer = 2 To xBrojIzFormata.Length - 1
-                                    Dim TekstHTML As String = "<"
-                                    Dim strBroj As String = String.Empty
-                                    For x As Integer = 0 To i
-                                        TekstHTML = TekstHTML & "B"
-                                    Next
-                                    TekstHTML = TekstHTML & ">"
-                                    For x As Integer = 0 To i - 1
-                                        strBroj = strBroj & "0"
-                                    Next
-                                    strBroj = strBroj & "#"
-
-                                    xBrojIzFormata = xBrojIzFormata.Replace(TekstHTML, Strings.Format(rw("Broj"), strBroj))
-                                Next
-
-                                ' A missing BrojDodatno removes the <DODATNO> token instead of
-                                ' leaving it in the number.
-                                If Not rw("BrojDodatno").Equals(DBNull.Value) Then
-                                    xBrojIzFormata = xBrojIzFormata.Replace("<DODATNO>", rw("BrojDodatno").ToString)
-                                Else
-                                    xBrojIzFormata = xBrojIzFormata.Replace("<DODATNO>", String.Empty)
-                                End If
-
-                                xBrojFakture = xBrojIzFormata
-                            Else
-                                ' An empty custom pattern falls back to the scheme 0 layout.
-                                xBrojFakture = Strings.Format(rw("Broj"), "00#") & "/" & Strings.Format(rw("Datum"), "yyyy")
-                            End If
-
-                    End Select
-                End If
-            End If
-
-            ' Kreirajte radni list
-            Dim strTekstFakture As String = String.Empty
-            ' jezična verzija samo ako je uključen osnovni jezik
-            If _PrintajOsnovniJezik Then
-                If kFakture.Sustav = 0 Then
-                    If bPredlozakFaktura.NaslovFaktura.Length = 0 Then
-                        strTekstFakture = "RAČUN br. " & xBrojFakture
-                    Else
-                        strTekstFakture = bPredlozakFaktura.NaslovFaktura & xBrojFakture
-                    End If
-                Else
-                    If bPredlozakFaktura.NaslovFakturaMalo.Length = 0 Then
-                        strTekstFakture = "RAČUN br. " & xBrojFakture
-                    Else
-                        strTekstFakture = bPredlozakFaktura.NaslovFakturaMalo & xBrojFakture
-                    End If
-                End If
-            Else
-                'pita za broj fakture
-                If bTrenutniJezik.BrojRacuna.Length > 0 Then
-                    strTekstFakture = bTrenutniJezik.BrojRacuna & xBrojFakture
-                Else
-                    strTekstFakture = bPredlozakFaktura.NaslovFakturaMalo & xBrojFakture
-                End If
-            End If
-
-
-            ' Excel rejects "/" and "\" in sheet names and caps them at 31 characters. The id
-            ' suffix keeps names distinct when invoice numbers repeat. It only does so while it
-            ' survives the cut to 30 characters.
-            Dim nazivWorksheeta As String = (xBrojFakture.Replace("/", "_").Replace("\", "_")) & " (id" & rw("ID").ToString & ")"
-
-            If nazivWorksheeta.Length > 30 Then
-                nazivWorksheeta = nazivWorksheeta.Substring(0, 30)
-            End If
-
-            Dim newSheet As ISheet = workbook.CreateSheet(nazivWorksheeta)
-
 
             Dim xCell As ICell
             Dim xColumnIndex As Integer
@@ -351,6 +215,143 @@ Partial Public Class ExportExcelNPOI
             styleTekstDesno.CloneStyleFrom(styleDateTimeCell)
             styleTekstDesno.Alignment = HorizontalAlignment.Left
 
+
+        ' Sheets are created in ascending invoice number order.
+        For Each rw As DataRow In _Tablica.Select("", "Broj")
+            ' Kept for the amount-in-words call further down, which takes the base-currency
+            ' parameter valid on the invoice date.
+            Dim IDValute As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(rw("Datum")))
+
+            ' Merge ranges belong to one sheet, so the list is emptied before each invoice and
+            ' applied at the end of that invoice.
+            Mergedlist.Clear()
+
+            ' A fiscal number, when the export runs with fiscalisation and the row has one, wins
+            ' over every configured numbering scheme.
+            If JeFiskalizacija AndAlso rw("FiskalniBroj").ToString.Length > 0 Then
+                xBrojFakture = rw("FiskalniBroj").ToString
+            Else
+                If bOpcijeTvrtka.FakturaIspisFiskal Then
+                    If kFakture.Sustav = 0 Then
+                        xBrojFakture = rw("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovneVeleprodaja & "/" & bOpcijeTvrtka.FakturaBrojUredjajaVeleprodaja
+                    Else
+                        xBrojFakture = rw("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovneMaloprodaja & "/" & bOpcijeTvrtka.FakturaBrojUredjajaMaloprodaja
+                    End If
+                Else
+                    Select Case bOpcijeTvrtka.NumeriranjeRacuna
+                        Case 0              ' 001/2009
+                            ' "00#" pads to at least three digits: Broj 7 gives "007", and 1234
+                            ' stays "1234". The year comes from the invoice date, not the current
+                            ' date.
+                            xBrojFakture = Strings.Format(rw("Broj"), "00#") & "/" & Strings.Format(rw("Datum"), "yyyy")
+                        Case 1              ' GodinaMjesecBroj
+                            ' There is no separator between month and number. Broj 7 gives the
+                            ' year, "-", the two-digit month and then "007".
+                            xBrojFakture = Strings.Format(rw("Datum"), "yyyy") & "-" & Strings.Format(rw("Datum"), "MM") & Strings.Format(rw("Broj"), "00#")
+                        Case 2              ' po zadanom formatu
+                            If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
+                                Dim xBrojIzFormata As String = bOpcijeTvrtka.NumeriranjeCustomString
+
+                                ' String.Replace is ordinal, so these tokens are case-sensitive
+                                ' whatever Option Compare Text says. The closing ">" keeps "<G>"
+                                ' from matching inside "<GG>", so the order of these replacements
+                                ' does not matter.
+                                xBrojIzFormata = xBrojIzFormata.Replace("<G>", Strings.Format(rw("Datum"), "%y"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<GG>", Strings.Format(rw("Datum"), "yy"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<GGG>", Strings.Format(rw("Datum"), "yyy"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<GGGG>", Strings.Format(rw("Datum"), "yyyy"))
+
+                                xBrojIzFormata = xBrojIzFormata.Replace("<M>", Strings.Format(rw("Datum"), "%M"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<MM>", Strings.Format(rw("Datum"), "MM"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<MMM>", Strings.Format(rw("Datum"), "MMM"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<MMMM>", Strings.Format(rw("Datum"), "MMMM"))
+
+                                xBrojIzFormata = xBrojIzFormata.Replace("<D>", Strings.Format(rw("Datum"), "%d"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<DD>", Strings.Format(rw("Datum"), "dd"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<DDD>", Strings.Format(rw("Datum"), "ddd"))
+                                xBrojIzFormata = xBrojIzFormata.Replace("<DDDD>", Strings.Format(rw("Datum"), "dddd"))
+
+                                ' Plain <B> inserts the number with no padding. Padded forms are
+                                ' handled by the loop below.
+                                xBrojIzFormata = xBrojIzFormata.Replace("<B>", rw("Broj").ToString)
+
+                                ' Expands padded number tokens. Pass i builds a token with i+1 B's
+                                ' and a format of i zeros plus "#", so the number gets at least
+                                ' i+1 digits. For example, i = 3 turns "<BBBB>" with Broj 7 into
+                                ' "0007". The loop bound is taken once, from the length after the
+                                ' <B> replacement, which is enough for any token that fits in the
+                                ' string.
+                                For i As Integer = 1 To xBrojIzFormata.Length - 1
+                                    Dim TekstHTML As String = "<"
+                                    Dim strBroj As String = String.Empty
+                                    For x As Integer = 0 To i
+                                        TekstHTML = TekstHTML & "B"
+                                    Next
+                                    TekstHTML = TekstHTML & ">"
+                                    For x As Integer = 0 To i - 1
+                                        strBroj = strBroj & "0"
+                                    Next
+                                    strBroj = strBroj & "#"
+
+                                    xBrojIzFormata = xBrojIzFormata.Replace(TekstHTML, Strings.Format(rw("Broj"), strBroj))
+                                Next
+
+                                ' A missing BrojDodatno removes the <DODATNO> token instead of
+                                ' leaving it in the number.
+                                If Not rw("BrojDodatno").Equals(DBNull.Value) Then
+                                    xBrojIzFormata = xBrojIzFormata.Replace("<DODATNO>", rw("BrojDodatno").ToString)
+                                Else
+                                    xBrojIzFormata = xBrojIzFormata.Replace("<DODATNO>", String.Empty)
+                                End If
+
+                                xBrojFakture = xBrojIzFormata
+                            Else
+                                ' An empty custom pattern falls back to the scheme 0 layout.
+                                xBrojFakture = Strings.Format(rw("Broj"), "00#") & "/" & Strings.Format(rw("Datum"), "yyyy")
+                            End If
+
+                    End Select
+                End If
+            End If
+
+            ' Kreirajte radni list
+            Dim strTekstFakture As String = String.Empty
+            ' jezična verzija samo ako je uključen osnovni jezik
+            If _PrintajOsnovniJezik Then
+                If kFakture.Sustav = 0 Then
+                    If bPredlozakFaktura.NaslovFaktura.Length = 0 Then
+                        strTekstFakture = "RAČUN br. " & xBrojFakture
+                    Else
+                        strTekstFakture = bPredlozakFaktura.NaslovFaktura & xBrojFakture
+                    End If
+                Else
+                    If bPredlozakFaktura.NaslovFakturaMalo.Length = 0 Then
+                        strTekstFakture = "RAČUN br. " & xBrojFakture
+                    Else
+                        strTekstFakture = bPredlozakFaktura.NaslovFakturaMalo & xBrojFakture
+                    End If
+                End If
+            Else
+                'pita za broj fakture
+                If bTrenutniJezik.BrojRacuna.Length > 0 Then
+                    strTekstFakture = bTrenutniJezik.BrojRacuna & xBrojFakture
+                Else
+                    strTekstFakture = bPredlozakFaktura.NaslovFakturaMalo & xBrojFakture
+                End If
+            End If
+
+
+            ' Excel rejects "/" and "\" in sheet names and caps them at 31 characters. The id
+            ' suffix keeps names distinct when invoice numbers repeat. The cut to 30 characters
+            ' is taken from the number, so the suffix is kept.
+            Dim nazivWorksheeta As String = (xBrojFakture.Replace("/", "_").Replace("\", "_")) & " (id" & rw("ID").ToString & ")"
+
+            If nazivWorksheeta.Length > 30 Then
+                Dim strSufiks As String = " (id" & rw("ID").ToString & ")"
+                nazivWorksheeta = nazivWorksheeta.Substring(0, Math.Max(0, 30 - strSufiks.Length)) & strSufiks
+            End If
+
+            Dim newSheet As ISheet = workbook.CreateSheet(nazivWorksheeta)
 
             ' Content starts on the second row; row 0 stays empty.
             xRowIndex = 1
@@ -572,7 +573,7 @@ Partial Public Class ExportExcelNPOI
                 xCell.SetCellType(CellType.String)
                 xCell.SetCellValue(TekstFakture)
                 xCell.CellStyle = styleArtikalContent
-                Mergedlist.Add(New CellRangeAddress(xRowIndex, xRowIndex, 0, xColumnCount))
+                Mergedlist.Add(New CellRangeAddress(xRowIndex, xRowIndex, 0, xColumnCount - 1))
                 xRowIndex = xRowIndex + 1
 
             End If
@@ -854,9 +855,8 @@ Partial Public Class ExportExcelNPOI
                     xPisiJIROdvojeno = True
 
                 End If
-                ' Set before the style choice below, so rows in this block always use the
-                ' border-less, non-bold styles.
-                xPisiPoreziUvijekUzPojedinacni = True
+                ' The flag is still False here only when no discount rows were written, and this
+                ' row then draws the top line and bold amount.
 
                 xColumnIndex = xNumberColumnSirina
                 xCell = curRow.CreateCell(xColumnIndex)
@@ -1129,7 +1129,7 @@ Partial Public Class ExportExcelNPOI
                     If (xNumberColumnSirina > 0) Then
                         xCell.CellStyle = styleArtikalContentBezBorder
                         For i As Integer = (xNumberColumnSirina) - 1 To (xNumberColumnSirina + 1)
-                            xCell = curRow.CreateCell(i)
+                            xCell = If(curRow.GetCell(i), curRow.CreateCell(i))
                             xCell.SetCellType(CellType.String)
                             xCell.CellStyle = styleArtikalContent
                         Next
@@ -1162,11 +1162,13 @@ Partial Public Class ExportExcelNPOI
         If Not JeHtml Then
             Try
                 ' FileMode.Create replaces an existing file at strFileName.
-                Dim newFile As New FileStream(strFileName, FileMode.Create)
-                workbook.Write(newFile)
-                newFile.Close()
+                Using newFile As New FileStream(strFileName, FileMode.Create)
+                    workbook.Write(newFile)
+                    newFile.Close()
+                End Using
             Catch ex As System.Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             ' The HTML output shows row numbers but no column letters, and it includes hidden rows
