@@ -39,27 +39,6 @@ Partial Public Class ExportExcelNPOI
         '
         Dim MergeCells As New List(Of CellRangeAddress)
         '
-        For Each dr As DataRow In _Tablica.Select("", "Broj")
-            '
-            Dim IDValute As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(dr("Datum")))
-            '
-            MergeCells.Clear()
-
-            ' "00#" pads to at least three digits: 5 gives "005", 42 gives "042", 1234 stays
-            ' "1234". The four-digit year of Datum follows the slash.
-            Broj = Format(dr("Broj"), "00#") & "/" & Format(dr("Datum"), "yyyy")
-            '   sheetname is invoice number (Invoice number is part of filename so with some luck invoice numbers are unique) [invoice number (id from db)]
-            Dim Naslov = "DOSTAVNICA DOBAVLJAČA br." & Broj
-            ' "/" and "\" are not allowed in Excel sheet names, so both become "_"; Broj 5 gives
-            ' "005_" followed by the year and " (id" & ID & ")".
-            Dim sheetname As String = Broj.Replace("/", "_").Replace("\", "_") & " (id" & dr("ID").ToString & ")"   'name of worksheet can be max 31 characters
-            ' Sheet names are kept to 30 characters. The "(id…)" suffix is what keeps names apart
-            ' when two notes share a number and year, so a longer Broj shortens or cuts that
-            ' suffix.
-            If sheetname.Length > 30 Then sheetname = sheetname.Substring(0, 30)
-            '-------------------------------------------------------------------
-            Dim sheet1 = document.CreateSheet(sheetname)
-            '
             Dim dataFormat As IDataFormat = document.CreateDataFormat()
             '
             Dim sNormalText As ICellStyle = document.CreateCellStyle()
@@ -153,6 +132,27 @@ Partial Public Class ExportExcelNPOI
             Dim sArtikliDatumBold As ICellStyle = document.CreateCellStyle()
             sArtikliDatumBold.CloneStyleFrom(sArtikliNaslov)
             sArtikliDatumBold.Alignment = HorizontalAlignment.Left
+            '
+        For Each dr As DataRow In _Tablica.Select("", "Broj")
+            '
+            Dim IDValute As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(dr("Datum")))
+            '
+            MergeCells.Clear()
+
+            ' "00#" pads to at least three digits: 5 gives "005", 42 gives "042", 1234 stays
+            ' "1234". The four-digit year of Datum follows the slash.
+            Broj = Format(dr("Broj"), "00#") & "/" & Format(dr("Datum"), "yyyy")
+            '   sheetname is invoice number (Invoice number is part of filename so with some luck invoice numbers are unique) [invoice number (id from db)]
+            Dim Naslov = "DOSTAVNICA DOBAVLJAČA br." & Broj
+            ' "/" and "\" are not allowed in Excel sheet names, so both become "_"; Broj 5 gives
+            ' "005_" followed by the year and " (id" & ID & ")".
+            Dim sheetname As String = Broj.Replace("/", "_").Replace("\", "_") & " (id" & dr("ID").ToString & ")"   'name of worksheet can be max 31 characters
+            ' Sheet names are kept to 30 characters. The "(id…)" suffix is what keeps names apart
+            ' when two notes share a number and year, so a longer Broj shortens or cuts that
+            ' suffix.
+            If sheetname.Length > 30 Then sheetname = sheetname.Substring(0, 30)
+            '-------------------------------------------------------------------
+            Dim sheet1 = document.CreateSheet(sheetname)
             '
             '------------------------------------------------------------------------------------------------
             'KUPAC
@@ -255,7 +255,7 @@ Partial Public Class ExportExcelNPOI
                 End If
             End If
             '--------------------------------------------------------------------------------------
-            cell.CellStyle = sArtikliDatumBold
+            If cell.ColumnIndex = 0 Then cell.CellStyle = sArtikliDatumBold
             '--------------------------------------------------------------------------------------
             ExcelRow += 2
             row = sheet1.CreateRow(ExcelRow)
@@ -278,7 +278,7 @@ Partial Public Class ExportExcelNPOI
                 cell.SetCellValue("DOBAVLJAČEV BROJ DOSTAVNICE : " & dr("PartnerBroj").ToString)
                 cell.CellStyle = sNormalText
 
-                MergeCells.Add(New CellRangeAddress(ExcelRow, ExcelRow, 0, BrojKol)) 'merge Naziv
+                MergeCells.Add(New CellRangeAddress(ExcelRow, ExcelRow, 0, BrojKol - 1)) 'merge Naziv
                 '
                 ExcelRow += 1
             End If
@@ -523,13 +523,14 @@ Partial Public Class ExportExcelNPOI
         '
         If JeHtml = False Then
             Try
-                ' FileMode.Create overwrites an existing file. A write error is only shown in a
-                ' message box, and the function still returns True.
-                Dim fs As FileStream = New FileStream(strFileName, FileMode.Create)
-                document.Write(fs)
-                fs.Close()
+                ' FileMode.Create overwrites an existing file. A write error is shown in a
+                ' message box, and the function returns False.
+                Using fs As FileStream = New FileStream(strFileName, FileMode.Create)
+                    document.Write(fs)
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             ' The HTML branch writes no .xls file. Row numbers are included and column headers are
