@@ -30,11 +30,12 @@ Partial Public Class ExportExcelNPOI
 
                 ' FileMode.Create replaces an existing file of the same name and creates a new one
                 ' otherwise.
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                ' Closing the stream before setting Rez means True is only reported after the
-                ' bytes have been flushed.
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    ' Closing the stream before setting Rez means True is only reported after the
+                    ' bytes have been flushed.
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -74,9 +75,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -113,9 +115,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -152,9 +155,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -191,9 +195,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -230,9 +235,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -268,9 +274,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -308,9 +315,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -347,9 +355,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -385,9 +394,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -423,9 +433,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -460,9 +471,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -497,9 +509,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
@@ -534,9 +547,10 @@ Partial Public Class ExportExcelNPOI
 
             Try
 
-                Dim fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
-                HSSF.Write(fs)
-                fs.Close()
+                Using fs As IO.FileStream = New IO.FileStream(file_name, IO.FileMode.Create)
+                    HSSF.Write(fs)
+                    fs.Close()
+                End Using
 
                 Rez = True
 
