@@ -107,16 +107,16 @@ Partial Public Class Exporter
         ' portrait size, where the long side is the height.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
             If _Margine = True Then
-                cw = _pageheight.Millimeter - (document.DefaultPageSetup.BottomMargin.Millimeter + document.DefaultPageSetup.TopMargin.Millimeter)
+                cw = _pageheight.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
             Else
                 ' The hard margin covers one edge, so it is doubled for both sides.
-                cw = _pageheight.Millimeter - (Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100)).Millimeter
+                cw = _pageheight.Millimeter - (Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100)).Millimeter
             End If
         Else
             If _Margine = True Then
                 cw = _pagewidth.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                cw = _pagewidth.Millimeter - (Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX * 2 / 100)).Millimeter
+                cw = _pagewidth.Millimeter - (Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX * 2 / 100)).Millimeter
             End If
         End If
         document.Info.Title = "Knjiga ulaznih računa"
@@ -294,10 +294,10 @@ Partial Public Class Exporter
         End If
         ' The bottom margin always follows the printer's hard margin. Left and right follow it
         ' only when _Margine is False; otherwise the default page setup margins stay.
-        SEC.PageSetup.BottomMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY / 100)
+        SEC.PageSetup.BottomMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY / 100)
         If _Margine = False Then
-            SEC.PageSetup.LeftMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
-            SEC.PageSetup.RightMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
+            SEC.PageSetup.LeftMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
+            SEC.PageSetup.RightMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
         End If
 
         If _Naziv = True Then
@@ -551,10 +551,9 @@ Partial Public Class Exporter
         ' This uses the row count at this moment, so the thick bottom edge falls under the four
         ' header rows only. It has to run before any data row is added.
         tbluRalevo.SetEdge(0, 0, tbluRalevo.Columns.Count, tbluRalevo.Rows.Count, Edge.Bottom, BorderStyle.Single, 1)
-        ' Both bounds are open and widened by a day. When _DatumOd and _datumDo carry no time of
-        ' day, this selects every row from the start day through the end day. Sorting by Datum
-        ' sets the printed order.
-        Dim _Uracuni() As DataRow = kPrintanje.Tablica.Select("Datum > " & Vratidatum(_DatumOd.AddDays(-1), False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
+        ' From midnight of the start day up to, not including, midnight after the end day, the
+        ' same bound the carry-over stops at. Sorting by Datum sets the printed order.
+        Dim _Uracuni() As DataRow = kPrintanje.Tablica.Select("Datum >= " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
         For i As Integer = 0 To _Uracuni.Length - 1
             tblrowluRalevo = tbluRalevo.AddRow
             tblrowluRalevo.Format.Font = FontMaliCrni.Clone
