@@ -121,15 +121,15 @@ Partial Public Class Exporter
         'čudan margine - margin=false
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
             If _Margine = True Then
-                sirina = h.Millimeter - (_faktura.DefaultPageSetup.BottomMargin.Millimeter + _faktura.DefaultPageSetup.TopMargin.Millimeter)
+                sirina = h.Millimeter - (_faktura.DefaultPageSetup.RightMargin.Millimeter + _faktura.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                sirina = h.Millimeter - Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100).Millimeter
+                sirina = h.Millimeter - Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100).Millimeter
             End If
         Else
             If _Margine = True Then
                 sirina = w.Millimeter - (_faktura.DefaultPageSetup.RightMargin.Millimeter + _faktura.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                sirina = w.Millimeter - Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX * 2 / 100).Millimeter
+                sirina = w.Millimeter - Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX * 2 / 100).Millimeter
             End If
         End If
 
@@ -164,9 +164,9 @@ Partial Public Class Exporter
         _max_pozicija = -1
         Try
             ' _max seeds the voucher numbers printed in column 2 and grows by one per row. It is
-            ' the count of entries dated after 1 Jan and before _DatumOd in that year. A count of
+            ' one more than the count of entries dated from 1 Jan and before _DatumOd in that year. A count of
             ' 0 or a failed Compute both start the numbering at 1.
-            _max = kPrintanje.Tablica.Compute("COUNT(Datum)", "Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), True, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), True, True))
+            _max = CInt(kPrintanje.Tablica.Compute("COUNT(Datum)", "Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), True, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), True, True))) + 1
             If _max = 0 Then
                 _max = 1
             End If
@@ -212,36 +212,36 @@ Partial Public Class Exporter
             ' equals _max_pozicija, so _max_pozicija must be resolved before these queries run.
             ' When no row matches, SUM yields DBNull, the conversion to Decimal throws, and the
             ' catch turns that into 0. A failing filter also ends up as 0.
-            IzdaciUGotovini_zr_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja <> " & _max_pozicija.ToString & " AND Iznos IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
+            IzdaciUGotovini_zr_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja <> " & _max_pozicija.ToString & " AND Iznos IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
         Catch ex As Exception
             IzdaciUGotovini_zr_Razdoblje = 0
         End Try
         'Iznos Gotovina
         Try
-            IzdaciUGotovini_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja = " & _max_pozicija.ToString & " AND Iznos IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
+            IzdaciUGotovini_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja = " & _max_pozicija.ToString & " AND Iznos IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
         Catch ex As Exception
             IzdaciUGotovini_Razdoblje = 0
         End Try
         'PDV Gotovina + Zr
         Try
-            PDVIzdaci_Razdoblje = kPrintanje.Tablica.Compute("SUM(Porez)", "Vrsta = 0 AND Porez IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
+            PDVIzdaci_Razdoblje = kPrintanje.Tablica.Compute("SUM(Porez)", "Vrsta = 0 AND Porez IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
         Catch ex As Exception
             PDVIzdaci_Razdoblje = 0
         End Try
 
 
         Try
-            PrimiciUGotovini_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja = " & _max_pozicija.ToString & " AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
+            PrimiciUGotovini_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja = " & _max_pozicija.ToString & " AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
         Catch ex As Exception
             PrimiciUGotovini_Razdoblje = 0
         End Try
         Try
-            PrimiciUGotovini_zr_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja <> " & _max_pozicija.ToString & " AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
+            PrimiciUGotovini_zr_Razdoblje = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja <> " & _max_pozicija.ToString & " AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
         Catch ex As Exception
             PrimiciUGotovini_zr_Razdoblje = 0
         End Try
         Try
-            PDVPrimici_Razdoblje = kPrintanje.Tablica.Compute("SUM(Porez)", "Porez IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta >0")
+            PDVPrimici_Razdoblje = kPrintanje.Tablica.Compute("SUM(Porez)", "Porez IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta >0")
         Catch ex As Exception
             PDVPrimici_Razdoblje = 0
         End Try
@@ -282,10 +282,10 @@ Partial Public Class Exporter
         End If
         ' The bottom margin comes from the printer hard margin whether or not _Margine is set;
         ' only the left and right margins depend on it.
-        _section.PageSetup.BottomMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY / 100)
+        _section.PageSetup.BottomMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY / 100)
         If _Margine = False Then
-            _section.PageSetup.LeftMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
-            _section.PageSetup.RightMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
+            _section.PageSetup.LeftMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
+            _section.PageSetup.RightMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
         End If
         If _Naziv = True Then
             With _section.AddParagraph(bOpcijeTvrtka.NazivTvrtke & "    MB:" & bOpcijeTvrtka.MB & vbNewLine & bOpcijeTvrtka.DajPunuAdresu & ", " & bOpcijeTvrtka.Sjediste)
