@@ -123,18 +123,18 @@ Partial Public Class Exporter
         ' with 20 mm margins on each side leaves 170 mm.
         If _PostavkePrintera.DefaultPageSettings.Landscape Then
             If _Margine Then
-                PrintableHeight = PageHeight.Millimeter - (Dokument.DefaultPageSetup.BottomMargin.Millimeter + Dokument.DefaultPageSetup.TopMargin.Millimeter)
+                PrintableHeight = PageHeight.Millimeter - (Dokument.DefaultPageSetup.RightMargin.Millimeter + Dokument.DefaultPageSetup.LeftMargin.Millimeter)
             Else
                 ' Without the user's margins, the printer's hard margin on both edges is
                 ' subtracted instead.
-                PrintableHeight = PageHeight.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100).Millimeter
+                PrintableHeight = PageHeight.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100).Millimeter
             End If
 
         Else
             If _Margine Then
                 PrintableHeight = PageWidth.Millimeter - (Dokument.DefaultPageSetup.RightMargin.Millimeter + Dokument.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                PrintableHeight = PageWidth.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX * 2 / 100).Millimeter
+                PrintableHeight = PageWidth.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX * 2 / 100).Millimeter
             End If
 
         End If
@@ -263,11 +263,11 @@ Partial Public Class Exporter
 
         End If
 
-        section.PageSetup.BottomMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY / 100)
+        section.PageSetup.BottomMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY / 100)
 
         If Not _Margine Then
-            section.PageSetup.LeftMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
-            section.PageSetup.RightMargin = Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
+            section.PageSetup.LeftMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
+            section.PageSetup.RightMargin = Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginX / 100)
         End If
 
 
@@ -560,7 +560,7 @@ Partial Public Class Exporter
 
         'end header
 
-        rows = kPrintanje.Tablica.Select("Datum > " & Vratidatum(_DatumOd, False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
+        rows = kPrintanje.Tablica.Select("Datum >= " & Vratidatum(New DateTime(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
 
         ' From here rows holds the period's invoices ordered by Datum, not rate rows, so
         ' rows.Length now counts invoices. The upper bound is the day after _datumDo, so invoices
@@ -761,9 +761,8 @@ Partial Public Class Exporter
                 ColIndex += 1
             Next
 
+            row.Cells(0).MergeRight = 4
         End If
-
-        row.Cells(0).MergeRight = 4
 
 
         table.SetEdge(0, 0, table.Columns.Count, table.Rows.Count, Edge.Box, BorderStyle.Single, 1)
