@@ -118,10 +118,10 @@ Partial Public Class Exporter : Implements IDisposable
     Dim v As Double = 0
 
     ' v is the usable line width in mm. In landscape the page's long side runs across, so the
-    ' height minus the top and bottom margins is used. In portrait it is the width minus the side
+    ' height minus the left and right margins is used. In portrait it is the width minus the side
     ' margins. For example, 210 − (25 + 25) = 160.
     If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-      v = hs.Millimeter - (document.DefaultPageSetup.BottomMargin.Millimeter + document.DefaultPageSetup.TopMargin.Millimeter)
+      v = hs.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
     Else
       v = bs.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
     End If
@@ -289,6 +289,8 @@ Partial Public Class Exporter : Implements IDisposable
             If tekstic.Contains("<KUPAC_FAX>") Then
               If Not red_partnera(0)("Telefon1").Equals(System.DBNull.Value) Then
                 tekstic = tekstic.Replace("<KUPAC_FAX>", red_partnera(0)("Telefon1").ToString)
+              Else
+                tekstic = tekstic.Replace("<KUPAC_FAX>", String.Empty)
               End If
             End If
             If tekstic.Contains("<KUPAC_MAIL>") Then
@@ -499,6 +501,8 @@ Partial Public Class Exporter : Implements IDisposable
             If tekstic.Contains("<KUPAC_FAX>") Then
               If Not red_partnera(0)("Telefon1").Equals(System.DBNull.Value) Then
                 tekstic = tekstic.Replace("<KUPAC_FAX>", red_partnera(0)("Telefon1").ToString)
+              Else
+                tekstic = tekstic.Replace("<KUPAC_FAX>", String.Empty)
               End If
             End If
             If tekstic.Contains("<KUPAC_MAIL>") Then
