@@ -127,9 +127,9 @@ Partial Public Class Exporter
 
 
         ' The page size stays in the portrait dimensions returned by GetPageSize, so in landscape
-        ' the usable width is the page height less the top and bottom margins.
+        ' the usable width is the page height less the left and right margins.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-            iWidth = _unit_h.Millimeter - (okvir.DefaultPageSetup.BottomMargin.Millimeter + okvir.DefaultPageSetup.TopMargin.Millimeter)
+            iWidth = _unit_h.Millimeter - (okvir.DefaultPageSetup.RightMargin.Millimeter + okvir.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             iWidth = _unit_w.Millimeter - (okvir.DefaultPageSetup.RightMargin.Millimeter + okvir.DefaultPageSetup.LeftMargin.Millimeter)
         End If
@@ -439,8 +439,10 @@ Partial Public Class Exporter
         T.SetEdge(0, 1, T.Columns.Count, 1,
          Edge.Bottom, BorderStyle.Single, 1)
 
-        T.SetEdge(0, 2, T.Columns.Count, 1,
-         Edge.Bottom, BorderStyle.Single, 1)
+        If T.Rows.Count > 2 Then
+            T.SetEdge(0, 2, T.Columns.Count, 1,
+             Edge.Bottom, BorderStyle.Single, 1)
+        End If
 
         ' Sada sumarni pregled
 
