@@ -134,13 +134,13 @@ Partial Public Class Exporter
         Dim _StranicaSirinaTekst As Double
 
         ' Page sizes come from GetPageSize in portrait terms, so in landscape the long side
-        ' (_StranicaDuzina) runs across the page and the top and bottom margins are subtracted.
+        ' (_StranicaDuzina) runs across the page and the left and right margins are subtracted.
         ' For example, A4 with 20 mm margins gives 210 - 40 = 170 mm in portrait and 297 - 40 =
         ' 257 mm in landscape.
         If _PostavkePrintera.DefaultPageSettings.Landscape Then
             ' This uses the margins as they stand at this point, so later margin changes are not
             ' reflected in the column or frame widths.
-            _StranicaSirinaTekst = _StranicaDuzina.Millimeter - (document.DefaultPageSetup.BottomMargin.Millimeter + document.DefaultPageSetup.TopMargin.Millimeter)
+            _StranicaSirinaTekst = _StranicaDuzina.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             _StranicaSirinaTekst = _StranicaSirina.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
         End If
@@ -389,7 +389,7 @@ Partial Public Class Exporter
 
             If bPredlozakFaktura.FakturaGraniceRubovi Then
                 'ljeva
-                Tabela.SetEdge(0, 0, 1, Tabela.Rows.Count - 3, Edge.Left, BorderStyle.Single, Unit.FromPoint(CDbl(bPredlozakFaktura.FakturaRuboviSirina / 2)),
+                Tabela.SetEdge(0, 0, 1, Tabela.Rows.Count - 1, Edge.Left, BorderStyle.Single, Unit.FromPoint(CDbl(bPredlozakFaktura.FakturaRuboviSirina / 2)),
                                New MigraDoc.DocumentObjectModel.Color(bPredlozakFaktura.IspisFakturaBojaRubovi.A, bPredlozakFaktura.IspisFakturaBojaRubovi.R, bPredlozakFaktura.IspisFakturaBojaRubovi.G, bPredlozakFaktura.IspisFakturaBojaRubovi.B))
                 'desna
                 Tabela.SetEdge(Tabela.Columns.Count - 1, 0, 1, Tabela.Rows.Count - 1, Edge.Right, BorderStyle.Single, Unit.FromPoint(CDbl(bPredlozakFaktura.FakturaRuboviSirina / 2)),
