@@ -115,11 +115,11 @@ Partial Public Class Exporter
         DefinirajStilove(Dokument, _PostavkePrintera, StandardFont, ReportFontBold, StandardFonBozicno)
 
         Dim sirinaMM As Double
-        ' In landscape the page height from GetPageSize becomes the span across the page, so top
-        ' and bottom margins are taken from the height instead of left and right from the width.
+        ' In landscape the page height from GetPageSize becomes the span across the page, so the
+        ' left and right margins are taken from the height instead of from the width.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
             ' ** tijelo TABLE
-            sirinaMM = velicinaHEIGHT.Millimeter - (Dokument.DefaultPageSetup.BottomMargin.Millimeter + Dokument.DefaultPageSetup.TopMargin.Millimeter)
+            sirinaMM = velicinaHEIGHT.Millimeter - (Dokument.DefaultPageSetup.RightMargin.Millimeter + Dokument.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             sirinaMM = velicinaWIDTH.Millimeter - (Dokument.DefaultPageSetup.RightMargin.Millimeter + Dokument.DefaultPageSetup.LeftMargin.Millimeter)
         End If
