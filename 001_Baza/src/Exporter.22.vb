@@ -99,7 +99,7 @@ Partial Public Class Exporter
 
                 .Append(grad)
                 brojRedova += 1
-                If mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
+                If mjerac.MeasureString(grad, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(grad, UnitType.Millimeter).Width
                 .Append(vbNewLine)
             End If
             If bPredlozakFaktura.FakturaHeaderOIB Then
@@ -190,7 +190,7 @@ Partial Public Class Exporter
                     .Append("Tel : " & bOpcijeTvrtka.Telefon)
                     .Append(vbNewLine)
                     brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
+                    If mjerac.MeasureString("Tel : " & bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString("Tel : " & bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
                 End If
             End If
             If bPredlozakFaktura.FakturaIspisMobitel Then
@@ -198,14 +198,14 @@ Partial Public Class Exporter
                     .Append("Mob : " & bOpcijeTvrtka.Mobitel)
                     .Append(vbNewLine)
                     brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
+                    If mjerac.MeasureString("Mob : " & bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString("Mob : " & bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
                 End If
             End If
             If bPredlozakFaktura.FakturaIspisFax Then
                 If bOpcijeTvrtka.Fax.Length > 0 Then
                     .Append("Fax : " & bOpcijeTvrtka.Fax)
                     brojRedova += 1
-                    If mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
+                    If mjerac.MeasureString("Fax : " & bOpcijeTvrtka.Fax, UnitType.Millimeter).Width > sirina Then sirina = mjerac.MeasureString("Fax : " & bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
                 End If
             End If
         End With
@@ -217,11 +217,11 @@ Partial Public Class Exporter
         Dim textHEader As String = stringHeader.ToString
 
         ' Two spaces keep the height measurement meaningful when no line was added. The checks on
-        ' length 2 further down rely on this value to mean "no company text".
+        ' length 2 further down rely on this value, with the company name off, to mean "no company text".
         If textHEader.Length = 0 Then textHEader = "  "
         ' This measures the height of all lines in the header font. The company name uses its own
         ' font, so its height is added separately below.
-        Dim headerVisina As Double = mjerac.MeasureString(textHEader, UnitType.Millimeter).Height
+        Dim headerVisina As Double = mjerac.MeasureString("A", UnitType.Millimeter).Height * Math.Max(brojRedova, 1)
         If bPredlozakFaktura.FakturaIspisNazivTvrtka Then
             mjerac.Font = tvrtkaFont.Clone
             headerVisina += mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Height
@@ -237,7 +237,7 @@ Partial Public Class Exporter
                 pozicijaTvrtka = 2
                 pozicijaLogo = 0
         End Select
-        If textHEader.Length > 2 Then
+        If textHEader.Length > 2 OrElse bPredlozakFaktura.FakturaIspisNazivTvrtka Then
             paragraf = red.Cells(pozicijaTvrtka).AddParagraph
             If bPredlozakFaktura.FakturaIspisNazivTvrtka Then
                 paragraf.AddFormattedText(bOpcijeTvrtka.NazivTvrtke & vbNewLine, tvrtkaFont.Clone)
@@ -253,7 +253,7 @@ Partial Public Class Exporter
         If bPredlozakFaktura.FakturaLOGO Then
             ' With no company text, the logo position comes from FakturaZaglavljeLogo instead: 0
             ' is the right column, 1 the middle and 2 the left.
-            If textHEader.Length = 2 Then
+            If textHEader.Length = 2 AndAlso Not bPredlozakFaktura.FakturaIspisNazivTvrtka Then
                 Select Case bPredlozakFaktura.FakturaZaglavljeLogo
                     Case 0
                         pozicijaLogo = 2
@@ -280,12 +280,13 @@ Partial Public Class Exporter
                     End If
                 Else
                     If _AutoImageWidth = 0 Then
-                        Dim xImage As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoPathString))
+                        Using xImage As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoPathString))
 
                         ' The image size comes from XImage in points and is converted to
                         ' millimetres for the column and row sizes.
                         _AutoImageWidth = XUnit.FromPoint(xImage.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(xImage.Size.Height).Millimeter
+                        End Using
                     End If
 
                     tablica.Columns(pozicijaLogo).Width = Unit.FromMillimeter(_AutoImageWidth)
@@ -312,7 +313,7 @@ Partial Public Class Exporter
         If red.Height.Millimeter < headerVisina Then
             red.Height = Unit.FromMillimeter(headerVisina)
         End If
-        If textHEader.Length > 2 Then
+        If textHEader.Length > 2 OrElse bPredlozakFaktura.FakturaIspisNazivTvrtka Then
             ' The middle column takes whatever width is left. For example, 180 mm minus a 40 mm
             ' logo and a 66 mm text column leaves 74 mm.
             tablica.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (tablica.Columns(pozicijaLogo).Width.Millimeter + tablica.Columns(pozicijaTvrtka).Width.Millimeter))
