@@ -100,7 +100,7 @@ Partial Public Class Exporter
 
                 .Append(posta)
                 vatl_broj += 1
-                If std_sirinaheadera < mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
+                If std_sirinaheadera < mjerac.MeasureString(posta, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString(posta, UnitType.Millimeter).Width
                 .Append(vbCrLf)
             End If
 
@@ -174,20 +174,20 @@ Partial Public Class Exporter
                 .Append("Tel : " & bOpcijeTvrtka.Telefon)
                 .Append(vbCrLf)
                 vatl_broj += 1
-                If std_sirinaheadera < mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
+                If std_sirinaheadera < mjerac.MeasureString("Tel : " & bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString("Tel : " & bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
             End If
 
             If bPredlozakOtpremnica.OtpremnicaIspisMobitel AndAlso bOpcijeTvrtka.Mobitel.Length > 0 Then
                 .Append("Mob : " & bOpcijeTvrtka.Mobitel)
                 .Append(vbCrLf)
                 vatl_broj += 1
-                If std_sirinaheadera < mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
+                If std_sirinaheadera < mjerac.MeasureString("Mob : " & bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString("Mob : " & bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
             End If
 
             If bPredlozakOtpremnica.OtpremnicaIspisFax AndAlso bOpcijeTvrtka.Fax.Length > 0 Then
                 .Append("Fax : " & bOpcijeTvrtka.Fax)
                 vatl_broj += 1
-                If std_sirinaheadera < mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
+                If std_sirinaheadera < mjerac.MeasureString("Fax : " & bOpcijeTvrtka.Fax, UnitType.Millimeter).Width Then std_sirinaheadera = mjerac.MeasureString("Fax : " & bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
             End If
         End With
         ' Pads the widest line by the width of two characters so text does not touch the column
@@ -202,7 +202,7 @@ Partial Public Class Exporter
         Dim VL_H As Double
         ' The block height is measured in FontV. The name line is added on top because it uses a
         ' different font.
-        VL_H = mjerac.MeasureString(VL_tekst1, UnitType.Millimeter).Height
+        VL_H = mjerac.MeasureString("A", UnitType.Millimeter).Height * Math.Max(vatl_broj, 1)
         If bPredlozakOtpremnica.OtpremnicaIspisNazivTvrtka Then
             mjerac.Font = FontVNaziv.Clone
             VL_H += mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Height
@@ -224,7 +224,7 @@ Partial Public Class Exporter
         End Select
 
 
-        If VL_tekst1.Length > 2 Then
+        If VL_tekst1.Length > 2 OrElse bPredlozakOtpremnica.OtpremnicaIspisNazivTvrtka Then
             Dim VL As Paragraph = red.Cells(ispis_lijevo).AddParagraph
             If bPredlozakOtpremnica.OtpremnicaIspisNazivTvrtka Then VL.AddFormattedText(bOpcijeTvrtka.NazivTvrtke & vbCrLf, FontVNaziv.Clone)
             VL.AddText(VL_tekst1)
@@ -241,7 +241,7 @@ Partial Public Class Exporter
         If bPredlozakOtpremnica.OtpremnicaLOGO Then
             ' Without text, the logo may go in any of the three cells according to
             ' OtpremnicaZaglavljeLogo.
-            If VL_tekst1.Length = 2 Then
+            If VL_tekst1.Length = 2 AndAlso Not bPredlozakOtpremnica.OtpremnicaIspisNazivTvrtka Then
                 Select Case bPredlozakOtpremnica.OtpremnicaZaglavljeLogo
                     Case 0
                         ispis_desno = 2
@@ -276,6 +276,7 @@ Partial Public Class Exporter
                         ' the table column.
                         _AutoImageWidth = XUnit.FromPoint(myImage.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(myImage.Size.Height).Millimeter
+                        myImage.Dispose()
                     End If
 
                     Tabela.Columns(ispis_desno).Width = Unit.FromMillimeter(_AutoImageWidth)
@@ -299,7 +300,7 @@ Partial Public Class Exporter
         ' The row is never shorter than the measured text, whatever the logo set.
         If red.Height.Millimeter < VL_H Then red.Height = Unit.FromMillimeter(VL_H)
 
-        If VL_tekst1.Length > 2 Then
+        If VL_tekst1.Length > 2 OrElse bPredlozakOtpremnica.OtpremnicaIspisNazivTvrtka Then
             ' The middle column takes what is left, so the three widths add up to sirinamargine,
             ' e.g. 180 - (66 + 40) = 74 mm.
             Tabela.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (Tabela.Columns(ispis_desno).Width.Millimeter + Tabela.Columns(ispis_lijevo).Width.Millimeter))
