@@ -60,7 +60,8 @@ Partial Public Class Exporter : Implements IDisposable
 
       Dim tekst As String = DajFooterStringOtpremnica()
       ' Two spaces stand in for an empty footer text so the measured height is still one line;
-      ' from here on, a length of exactly 2 means there is no footer text.
+      ' from here on, imaTekst tells whether there is footer text.
+      Dim imaTekst As Boolean = tekst.Length > 0
       If tekst.Length = 0 Then tekst = "  "
       Dim vis_hr_txt As Double
       vis_hr_txt = mjerac.MeasureString(tekst, UnitType.Millimeter).Height
@@ -75,7 +76,7 @@ Partial Public Class Exporter : Implements IDisposable
             desnikut = 0
       End Select
 
-      If tekst.Length > 2 Then
+      If imaTekst Then
          par = red_ft.Cells(ljevkut).AddParagraph(tekst)
          Select Case bPredlozakOtpremnica.OtpremnicaFooterAlajn
             Case 0
@@ -103,10 +104,10 @@ Partial Public Class Exporter : Implements IDisposable
 
       If bPredlozakOtpremnica.OtpremnicaLOGO_DOLE = True Then
 
-         ' With no footer text, the logo column follows OtpremnicaZaglavljeLogo: 0 gives column 2,
+         ' With no footer text, the logo column follows OtpremnicaFooterLogo: 0 gives column 2,
          ' 1 gives column 1, 2 gives column 0.
-         If tekst.Length = 2 Then
-            Select Case bPredlozakOtpremnica.OtpremnicaZaglavljeLogo
+         If Not imaTekst Then
+            Select Case bPredlozakOtpremnica.OtpremnicaFooterLogo
                Case 0
                   desnikut = 2
                Case 1
@@ -126,9 +127,10 @@ Partial Public Class Exporter : Implements IDisposable
                ' fields for every later footer this Exporter builds, even if the logo path
                ' changes.
                If _AutoImageWidth = 0 Then
-                  Dim image As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakOtpremnica.LogoDolePathString))
-                  _AutoImageWidth = XUnit.FromPoint(image.Size.Width).Millimeter
-                  _AutoImageHeight = XUnit.FromPoint(image.Size.Height).Millimeter
+                  Using image As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakOtpremnica.LogoDolePathString))
+                     _AutoImageWidth = XUnit.FromPoint(image.Size.Width).Millimeter
+                     _AutoImageHeight = XUnit.FromPoint(image.Size.Height).Millimeter
+                  End Using
                End If
 
                ' Without automatic sizing, the logo keeps its natural size, converted from points
@@ -171,7 +173,7 @@ Partial Public Class Exporter : Implements IDisposable
       tablica.Columns(ljevkut).Width = Unit.FromMillimeter(sirinamargine - tablica.Columns(desnikut).Width.Millimeter)
       If red_ft.Height.Millimeter < vis_hr_txt Then red_ft.Height = Unit.FromMillimeter(vis_hr_txt)
 
-      If tekst.Length > 2 OrElse bPredlozakOtpremnica.OtpremnicaFooterDodatniTekst.Length > 0 Then
+      If imaTekst OrElse bPredlozakOtpremnica.OtpremnicaFooterDodatniTekst.Length > 0 Then
          ' Column 1 gets what the two used columns leave, which is 0 when text and logo sit in
          ' columns 0 and 2.
          tablica.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (tablica.Columns(desnikut).Width.Millimeter + tablica.Columns(ljevkut).Width.Millimeter))
