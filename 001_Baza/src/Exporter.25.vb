@@ -187,9 +187,9 @@ Partial Public Class Exporter
         If Document.DefaultPageSetup.Orientation = MigraDoc.DocumentObjectModel.Orientation.Landscape Then
 
             If bPredlozakOtpremnica.OtpremnicaMargine Then
-                PageMargine = dyUnit.Millimeter - (Document.DefaultPageSetup.BottomMargin.Millimeter + Document.DefaultPageSetup.TopMargin.Millimeter)
+                PageMargine = dyUnit.Millimeter - (Document.DefaultPageSetup.RightMargin.Millimeter + Document.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                PageMargine = dyUnit.Millimeter - Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100).Millimeter
+                PageMargine = dyUnit.Millimeter - (Unit.FromCentimeter(bPredlozakOtpremnica.OtpremnicaMargineLijevo).Millimeter + Unit.FromCentimeter(bPredlozakOtpremnica.OtpremnicaMargineDesno).Millimeter)
             End If
 
         Else
@@ -248,7 +248,7 @@ Partial Public Class Exporter
         For Each redak In kPrintanje.Tablica.Rows
 
             ' tm.Font is left on the bold content font at the end of each note. It is reset here
-            ' so the header and recipient measurements use the item font. All frame widths below
+            ' so the header measurements use the item font. All frame widths below
             ' depend on whichever font tm holds at that moment.
             tm.Font = StyleArtikli.Clone
 
@@ -412,6 +412,8 @@ Partial Public Class Exporter
                 Section.PageSetup.RightMargin = Unit.FromCentimeter(bPredlozakOtpremnica.OtpremnicaMargineDesno)
 
             End If
+
+            tm.Font = StyleNaslov.Clone
 
             ' Height is one line of "A" per counted line. For example, 5 lines of 4.2 mm make 21
             ' mm.
@@ -636,17 +638,17 @@ Partial Public Class Exporter
                         ' Each token keeps its angle brackets, so "<G>" never matches inside
                         ' "<GG>". The order of these Replace calls therefore does not change the
                         ' result.
-                        subStr = subStr.Replace("<G>", Format(redak.Item("Datum"), "y"))
+                        subStr = subStr.Replace("<G>", Format(redak.Item("Datum"), "%y"))
                         subStr = subStr.Replace("<GG>", Format(redak.Item("Datum"), "yy"))
                         subStr = subStr.Replace("<GGG>", Format(redak.Item("Datum"), "yyy"))
                         subStr = subStr.Replace("<GGGG>", Format(redak.Item("Datum"), "yyyy"))
 
-                        subStr = subStr.Replace("<M>", Format(redak.Item("Datum"), "M"))
+                        subStr = subStr.Replace("<M>", Format(redak.Item("Datum"), "%M"))
                         subStr = subStr.Replace("<MM>", Format(redak.Item("Datum"), "MM"))
                         subStr = subStr.Replace("<MMM>", Format(redak.Item("Datum"), "MMM"))
                         subStr = subStr.Replace("<MMMM>", Format(redak.Item("Datum"), "MMMM"))
 
-                        subStr = subStr.Replace("<D>", Format(redak.Item("Datum"), "d"))
+                        subStr = subStr.Replace("<D>", Format(redak.Item("Datum"), "%d"))
                         subStr = subStr.Replace("<DD>", Format(redak.Item("Datum"), "dd"))
                         subStr = subStr.Replace("<DDD>", Format(redak.Item("Datum"), "ddd"))
                         subStr = subStr.Replace("<DDDD>", Format(redak.Item("Datum"), "dddd"))
@@ -659,7 +661,7 @@ Partial Public Class Exporter
                         ' digits. For example, i = 2 maps "<BBB>" to format "00#", and "<BBBBB>"
                         ' with Broj 42 gives "00042". A token of n B's is n + 2 characters long,
                         ' so every such token that fits in the template is reached.
-                        For i As Integer = 2 To subStr.Length - 1
+                        For i As Integer = 1 To subStr.Length - 1
 
                             Dim bStr As String = "<"
 
@@ -1159,8 +1161,8 @@ Partial Public Class Exporter
 
                 Else
 
-                    _table.SetEdge(0, 0, 1, _table.Rows.Count - 3, Edge.Left, MigraDoc.DocumentObjectModel.BorderStyle.Single, Unit.FromPoint(bPredlozakOtpremnica.OtpremnicaRuboviSirina / 2), New MigraDoc.DocumentObjectModel.Color(bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.A, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.R, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.G, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.B))
-                    _table.SetEdge(_table.Columns.Count - 1, 0, 1, _table.Rows.Count - 3, Edge.Right, MigraDoc.DocumentObjectModel.BorderStyle.Single, Unit.FromPoint(bPredlozakOtpremnica.OtpremnicaRuboviSirina / 2), New MigraDoc.DocumentObjectModel.Color(bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.A, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.R, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.G, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.B))
+                    _table.SetEdge(0, 0, 1, _table.Rows.Count, Edge.Left, MigraDoc.DocumentObjectModel.BorderStyle.Single, Unit.FromPoint(bPredlozakOtpremnica.OtpremnicaRuboviSirina / 2), New MigraDoc.DocumentObjectModel.Color(bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.A, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.R, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.G, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.B))
+                    _table.SetEdge(_table.Columns.Count - 1, 0, 1, _table.Rows.Count, Edge.Right, MigraDoc.DocumentObjectModel.BorderStyle.Single, Unit.FromPoint(bPredlozakOtpremnica.OtpremnicaRuboviSirina / 2), New MigraDoc.DocumentObjectModel.Color(bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.A, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.R, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.G, bPredlozakOtpremnica.IspisOtpremnicaBojaRubovi.B))
 
                 End If
 
@@ -1202,6 +1204,7 @@ Partial Public Class Exporter
                     Dim stampImg As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakOtpremnica.PecatPathString))
                     stampWidth = PdfSharp.Drawing.XUnit.FromPoint(stampImg.Size.Width).Centimeter
                     Dim stampHeight As Double = PdfSharp.Drawing.XUnit.FromPoint(stampImg.Size.Height).Centimeter
+                    stampImg.Dispose()
 
                 End If
 
