@@ -35,6 +35,7 @@ Partial Public Class Exporter
 
             Dim imagex As New MemoryStream(Convert.FromBase64String(redak("Slika").ToString()))
 
+            imagex1.Dispose()
             imagex1 = System.Drawing.Image.FromStream(imagex)
             Dim hight As Single
             Dim width As Single
@@ -60,12 +61,14 @@ Partial Public Class Exporter
                 Loop
             End If
 
-            ' The square canvas has the target side, and the picture is drawn unscaled from the
-            ' top-left corner, so anything outside the square is cut off.
+            ' The square canvas has the target side, and the picture is drawn at the scaled size
+            ' from the top-left corner, so it fits inside the square.
             Dim newImage1 = New Bitmap(CInt((bPredlozakFaktura.FakturaArtikliSlikaVisina * 10) * dpi), CInt((bPredlozakFaktura.FakturaArtikliSlikaVisina * 10) * dpi))
             Dim graph As Graphics = Graphics.FromImage(newImage1)
-            graph.DrawImage(imagex1, New PointF(0.0F, 0.0F))
+            graph.DrawImage(imagex1, 0.0F, 0.0F, width, hight)
             graph.Dispose()
+            imagex1.Dispose()
+            imagex.Dispose()
             imagex1 = newImage1
         End If
 
@@ -94,6 +97,8 @@ Partial Public Class Exporter
         image.RelativeVertical = RelativeVertical.Paragraph
         image.WrapFormat.Style = WrapStyle.Through
 
+        imagex1.Dispose()
+        MyMemStream.Dispose()
         Return i
     End Function
     Private Function RedosljedKolonaNapraviPDFKolone(inRedosljedKolona As SortableBindingList(Of Kolona), PDFTablica As MigraDoc.DocumentObjectModel.Tables.Table, PDFKolona As Column,
