@@ -52,7 +52,8 @@ Partial Public Class Exporter
 
         Dim FS As String = DajFooterStringFaktura()
         ' An empty footer becomes two spaces so the measurement still returns one line height;
-        ' later checks read a length of 2 as "no footer text".
+        ' imaTekst tells whether there is footer text.
+        Dim imaTekst As Boolean = FS.Length > 0
         If FS.Length = 0 Then
             FS = "  "
         End If
@@ -71,7 +72,7 @@ Partial Public Class Exporter
         End Select
 
 
-        If FS.Length > 2 Then
+        If imaTekst Then
             PF = R.Cells(TL).AddParagraph(FS)
             Select Case bPredlozakFaktura.FakturaFooterAlajn
                 Case 0
@@ -100,10 +101,10 @@ Partial Public Class Exporter
             End Select
         End If
         If bPredlozakFaktura.FakturaLOGO_DOLE Then
-            ' With no footer text, the logo column follows FakturaZaglavljeLogo instead of the
+            ' With no footer text, the logo column follows FakturaFooterLogo instead of the
             ' text alignment.
-            If FS.Length = 2 Then
-                Select Case bPredlozakFaktura.FakturaZaglavljeLogo
+            If Not imaTekst Then
+                Select Case bPredlozakFaktura.FakturaFooterLogo
                     Case 0
                         TLL = 2
                     Case 1
@@ -129,11 +130,12 @@ Partial Public Class Exporter
                     ' The natural size is read once and kept in fields for this Exporter; zero
                     ' means it has not been read yet.
                     If _AutoImageWidth = 0 Then
-                        SLI = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoPathString))
+                        SLI = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoDolePathString))
                         ' XImage reports points, converted here to millimetres, e.g. 72 pt gives
                         ' 25.4 mm.
                         _AutoImageWidth = XUnit.FromPoint(SLI.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(SLI.Size.Height).Millimeter
+                        SLI.Dispose()
                     End If
                     T.Columns(TLL).Width = Unit.FromMillimeter(_AutoImageWidth)
                     Select Case bPredlozakFaktura.FakturaFooterLogo
@@ -159,7 +161,7 @@ Partial Public Class Exporter
         If R.Height.Millimeter < iVisinaFootera Then
             R.Height = Unit.FromMillimeter(iVisinaFootera)
         End If
-        If FS.Length > 2 OrElse bPredlozakFaktura.FakturaFooterDodatniTekst.Length > 0 Then
+        If imaTekst OrElse bPredlozakFaktura.FakturaFooterDodatniTekst.Length > 0 Then
             ' The middle column gets what remains after the text and logo columns, usually zero.
             T.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (T.Columns(TLL).Width.Millimeter + T.Columns(TL).Width.Millimeter))
         ElseIf bPredlozakFaktura.FakturaLOGO_DOLE Then
