@@ -124,10 +124,10 @@ Partial Public Class Exporter
         Dim ipw As Double
 
         ' ipw is the usable line width in millimetres. In landscape the long side of the page
-        ' becomes the width, so the height minus the top and bottom margins is used. For example,
+        ' becomes the width, so the height minus the left and right margins is used. For example,
         ' a 210 mm wide page with 25 mm left and right margins gives 160 mm.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-            ipw = iPageHeight.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            ipw = iPageHeight.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             ipw = iPageWidth.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
@@ -419,7 +419,7 @@ Partial Public Class Exporter
             End If
 
             If bPredlozakFaktura.FakturaGraniceRubovi Then
-                tableArtikli.SetEdge(0, 0, 1, tableArtikli.Rows.Count - 3, Edge.Left, BorderStyle.Single, Unit.FromPoint(CDbl(bPredlozakFaktura.FakturaRuboviSirina / 2)), New Color(bPredlozakFaktura.IspisFakturaBojaRubovi.A, bPredlozakFaktura.IspisFakturaBojaRubovi.R, bPredlozakFaktura.IspisFakturaBojaRubovi.G, bPredlozakFaktura.IspisFakturaBojaRubovi.B))
+                tableArtikli.SetEdge(0, 0, 1, tableArtikli.Rows.Count - 1, Edge.Left, BorderStyle.Single, Unit.FromPoint(CDbl(bPredlozakFaktura.FakturaRuboviSirina / 2)), New Color(bPredlozakFaktura.IspisFakturaBojaRubovi.A, bPredlozakFaktura.IspisFakturaBojaRubovi.R, bPredlozakFaktura.IspisFakturaBojaRubovi.G, bPredlozakFaktura.IspisFakturaBojaRubovi.B))
 
                 tableArtikli.SetEdge(tableArtikli.Columns.Count - 1, 0, 1, tableArtikli.Rows.Count - 1, Edge.Right, BorderStyle.Single, Unit.FromPoint(CDbl(bPredlozakFaktura.FakturaRuboviSirina / 2)), New Color(bPredlozakFaktura.IspisFakturaBojaRubovi.A, bPredlozakFaktura.IspisFakturaBojaRubovi.R, bPredlozakFaktura.IspisFakturaBojaRubovi.G, bPredlozakFaktura.IspisFakturaBojaRubovi.B))
 
