@@ -310,6 +310,7 @@ Partial Public Class Exporter
 			KolkoRedova = KolkoRedova + 2
 
 		End If
+		Return KolkoRedova
 	End Function
 #End Region
 
