@@ -267,7 +267,7 @@ Partial Public Class Exporter
                         End If
                     Case 3
                         If KolkoRedova >= 5 Then
-                            If bReturn = False And
+                            If Not bPopustVecPrikazan And
                                 (bPredlozakFaktura.ArtikliKolonaVidljiva("Popust") OrElse bPredlozakFaktura.ArtikliKolonaVidljiva("PopustPosto")) Then
                                 If Not _ValutaJeManjaOdOsnovne Then
                                     rDecOdg = Math.Round(CDec(redak("Popust")) / (CDec(redak("Tecaj")) / CDec(redak("TecajJedinica"))), 2)
