@@ -178,6 +178,8 @@ Partial Public Class Exporter
                         ElseIf KolkoRedova > 3 Then
                             pdfRedak = tabla.AddRow
                             paragraf = pdfRedak.Cells(intLastColumn).AddParagraph(FormatNumber(redak("Ukupno"), 2) & " " & strValuta)
+                        Else
+                            Trenutka += 1
                         End If
                     Case 4
                         If KolkoRedova > 5 Then
@@ -217,9 +219,12 @@ Partial Public Class Exporter
                                 decCijena = Math.Round((CDec(redak("IznosPlusRabat")) * (CDec(redak("Tecaj")) / CDec(redak("TecajJedinica")))), 2)
                             End If
                         Else
-                            ' With fewer than five slots the total is divided by the rate whatever
-                            ' _ValutaJeManjaOdOsnovne says.
-                            decCijena = Math.Round((CDec(redak("Ukupno")) / (CDec(redak("Tecaj")) / CDec(redak("TecajJedinica")))), 2)
+                            ' With fewer than five slots the total is converted the same way.
+                            If _ValutaJeManjaOdOsnovne = False Then
+                                decCijena = Math.Round((CDec(redak("Ukupno")) / (CDec(redak("Tecaj")) / CDec(redak("TecajJedinica")))), 2)
+                            Else
+                                decCijena = Math.Round((CDec(redak("Ukupno")) * (CDec(redak("Tecaj")) / CDec(redak("TecajJedinica")))), 2)
+                            End If
                         End If
                     Case 2
                         If KolkoRedova >= 5 Then
@@ -362,10 +367,10 @@ Partial Public Class Exporter
                         End If
                     End If
                 Case 3
-                    If KolkoRedova >= 5 Then
+                    If KolkoRedova > 3 Then
                         ' Non-short-circuit And: both sides are always evaluated. That does not
                         ' change the result here, because the checks have no side effects.
-                        If Not boolJesteRabatKaoUkupno And (bPredlozakFaktura.ArtikliKolonaVidljiva("Popust") OrElse bPredlozakFaktura.ArtikliKolonaVidljiva("PopustPosto")) Then
+                        If KolkoRedova > 5 AndAlso (Not boolJesteRabatKaoUkupno And (bPredlozakFaktura.ArtikliKolonaVidljiva("Popust") OrElse bPredlozakFaktura.ArtikliKolonaVidljiva("PopustPosto"))) Then
                             paragraf = pdfRedak.Cells(intLastYear).AddParagraph(bTrenutniJezik.PopustUkupno)
                             boolJesteRabatKaoUkupno = True
                         ElseIf KolkoRedova > 3 Then
