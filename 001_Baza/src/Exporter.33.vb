@@ -303,7 +303,7 @@ Partial Public Class Exporter
 
                     Case 3
                         If KolkoRedova >= 5 Then
-                            If Not iRabatUkupnoIspisan And (bPredlozakPonuda.ArtikliKolonaVidljiva("Popust") OrElse bPredlozakPonuda.ArtikliKolonaVidljiva("PopustPosto")) Then
+                            If (bPredlozakPonuda.ArtikliKolonaVidljiva("CijenaRabat") OrElse bPredlozakPonuda.ArtikliKolonaVidljiva("Rabat") OrElse bPredlozakPonuda.ArtikliKolonaVidljiva("RabatPosto")) And (bPredlozakPonuda.ArtikliKolonaVidljiva("Popust") OrElse bPredlozakPonuda.ArtikliKolonaVidljiva("PopustPosto")) Then
                                 If _ValutaJeManjaOdOsnovne = False Then
                                     'multiplicator valuta je decimalni broj
                                     iIznosInoKombinirani = Math.Round(CDec(redak("Popust")) / (CDec(redak("Tecaj")) / CDec(redak("TecajJedinica"))), 2)
