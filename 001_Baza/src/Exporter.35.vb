@@ -193,18 +193,18 @@ Partial Public Class Exporter
 
 
         ' GetPageSize gives portrait dimensions. In landscape the horizontal extent is therefore
-        ' visina_papira, and the top and bottom margins are the ones that run across it.
+        ' visina_papira, less the left and right margins.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
             'LANDSCAPE
             If bPredlozakNarudzbenica.NarudzbenicaMargine = True Then
-                sirina_zaglavlja = visina_papira.Millimeter - (document.DefaultPageSetup.BottomMargin.Millimeter +
-                                                          document.DefaultPageSetup.TopMargin.Millimeter)
+                sirina_zaglavlja = visina_papira.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter +
+                                                          document.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                ' Without template margins, the printer's vertical hard margin is subtracted
-                ' twice, once for each side.
+                ' The template's left and right margins, which each section gets below, are
+                ' subtracted.
                 sirina_zaglavlja =
                     visina_papira.Millimeter -
-                    Unit.FromMillimeter(CDbl(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100)).Millimeter
+                    (Unit.FromCentimeter(Convert.ToDouble(bPredlozakNarudzbenica.NarudzbenicaMargineLijevo)).Millimeter + Unit.FromCentimeter(Convert.ToDouble(bPredlozakNarudzbenica.NarudzbenicaMargineDesno)).Millimeter)
             End If
 
         Else
@@ -445,7 +445,7 @@ Partial Public Class Exporter
 
                 ' This width is measured with the font set for the header (fontNaslov), not the
                 ' fontNaslovMali used by the paragraph.
-                tfDatum.Width = Unit.FromMillimeter(TextMeasurement.MeasureString(zaglavljeprimatelj2, UnitType.Point).Width + TextMeasurement.MeasureString("A", UnitType.Point).Width)
+                tfDatum.Width = Unit.FromPoint(TextMeasurement.MeasureString(zaglavljeprimatelj2, UnitType.Point).Width + TextMeasurement.MeasureString("A", UnitType.Point).Width)
                 ' With RelativeHorizontal set to Margin, Right aligns the frame to the right
                 ' margin.
                 tfDatum.Left = ShapePosition.Right
@@ -461,8 +461,8 @@ Partial Public Class Exporter
                 Else
                     tfDatumPrimatelj.Top = Unit.FromPoint(6)
                 End If
-                tfDatumPrimatelj.Height = Unit.FromMillimeter(Unit.FromMillimeter(headerHeight).Millimeter)
-                tfDatumPrimatelj.Width = Unit.FromMillimeter(TextMeasurement.MeasureString(zaglavljeprimatelj2, UnitType.Point).Width + TextMeasurement.MeasureString("A", UnitType.Point).Width)
+                tfDatumPrimatelj.Height = Unit.FromPoint(headerHeight)
+                tfDatumPrimatelj.Width = Unit.FromPoint(TextMeasurement.MeasureString(zaglavljeprimatelj2, UnitType.Point).Width + TextMeasurement.MeasureString("A", UnitType.Point).Width)
 
                 Dim tfPrimatelj As TextFrame = section.AddTextFrame()
                 Dim paraPrimatelj As Paragraph = tfPrimatelj.AddParagraph(sb_partner.ToString())
@@ -477,8 +477,8 @@ Partial Public Class Exporter
                 End If
                 tfPrimatelj.Left = ShapePosition.Right
 
-                tfPrimatelj.Width = Unit.FromMillimeter(headerWidth)
-                tfPrimatelj.Height = Unit.FromMillimeter(Unit.FromMillimeter(headerHeight).Millimeter)
+                tfPrimatelj.Width = Unit.FromPoint(headerWidth)
+                tfPrimatelj.Height = Unit.FromPoint(headerHeight)
 
             End If
 
@@ -541,7 +541,7 @@ Partial Public Class Exporter
                 If bPredlozakNarudzbenica.NarudzbenicaArtikliRbr = True Then
                     ' This column uses the unpadded measured width, not the padded width
                     ' subtracted when sirinaStupca was computed.
-                    column = tabela.AddColumn(Unit.FromMillimeter(TextMeasurement.MeasureString("Rbr.AA", UnitType.Point).Width))
+                    column = tabela.AddColumn(Unit.FromPoint(TextMeasurement.MeasureString("Rbr.AA", UnitType.Point).Width))
                     sirinaTabele = sirinaTabele + column.Width.Millimeter
                 End If
 
@@ -867,7 +867,7 @@ Partial Public Class Exporter
                     Else
                         pici = tabela.Columns.Count - 1
                     End If
-                    Dim row_last As Row = row_item.Clone()
+                    Dim row_last As Row = row_item
 
                     row = tabela.AddRow()
 
@@ -979,6 +979,7 @@ Partial Public Class Exporter
                         Dim ximage2 As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakNarudzbenica.PecatPathString))
                         SirinaPecata = XUnit.FromPoint(ximage2.Size.Width).Centimeter
                         Dim VisinaPecata As Double = XUnit.FromPoint(ximage2.Size.Height).Centimeter
+                        ximage2.Dispose()
 
                     End If
 
