@@ -44,8 +44,9 @@ Partial Public Class Exporter
         Dim row = tab.AddRow
         row.HeightRule = RowHeightRule.Exactly
         msgFooterValjaNe = DajFooterStringNarudzbenica()
-        ' An empty footer becomes two spaces so it still measures one line of height. The Length >
-        ' 2 and Length = 2 checks below tell real text from this placeholder.
+        ' An empty footer becomes two spaces so it still measures one line of height. imaTekst
+        ' tells real text from this placeholder.
+        Dim imaTekst As Boolean = msgFooterValjaNe.Length > 0
         If msgFooterValjaNe.Length = 0 Then
             msgFooterValjaNe = "  "
         End If
@@ -63,7 +64,7 @@ Partial Public Class Exporter
         End Select
 
 
-        If msgFooterValjaNe.Length > 2 Then
+        If imaTekst Then
             pp = row.Cells(liV).AddParagraph(msgFooterValjaNe)
             Select Case bPredlozakNarudzbenica.NarudzbenicaFooterAlajn
                 Case 0
@@ -90,8 +91,8 @@ Partial Public Class Exporter
         tab.Columns(liV).Width = Unit.FromMillimeter(FontHeightMM2 + FontHeightMM2 * 0.1)
         If bPredlozakNarudzbenica.NarudzbenicaLOGO_DOLE Then
             'Logo footer na narudzbenici
-            If msgFooterValjaNe.Length = 2 Then
-                Select Case bPredlozakNarudzbenica.NarudzbenicaZaglavljeLogo
+            If Not imaTekst Then
+                Select Case bPredlozakNarudzbenica.NarudzbenicaFooterLogo
                     Case 0
                         liL = 2
                     Case 1
@@ -115,9 +116,10 @@ Partial Public Class Exporter
                 Else
 
                     If _AutoImageWidth = 0 Then
-                        Dim img = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakOtpremnica.LogoDolePathString))
+                        Dim img = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakNarudzbenica.LogoDolePathString))
                         _AutoImageWidth = XUnit.FromPoint(img.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(img.Size.Height).Millimeter
+                        img.Dispose()
                     End If
                     tab.Columns(liL).Width = Unit.FromMillimeter(_AutoImageWidth)
                     Select Case bPredlozakNarudzbenica.NarudzbenicaFooterLogo
@@ -145,7 +147,7 @@ Partial Public Class Exporter
         If row.Height.Millimeter < FontHeightMM Then
             row.Height = Unit.FromMillimeter(FontHeightMM)
         End If
-        If msgFooterValjaNe.Length > 2 Then
+        If imaTekst Then
             ' Columns liV and liL already fill the margin width, so the middle column gets what
             ' remains, which is normally 0.
             tab.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (tab.Columns(liL).Width.Millimeter + tab.Columns(liV).Width.Millimeter))
@@ -212,6 +214,7 @@ Partial Public Class Exporter
             End If
         End If
         If bPredlozakPonuda.PonudaArtikliSlikaAutoSize = 0 Then
+            slik.Dispose()
             slik = System.Drawing.Image.FromStream(New IO.MemoryStream(Convert.FromBase64String(redak("Slika").ToString)))
 
             'NOVI SMALL
@@ -235,14 +238,15 @@ Partial Public Class Exporter
 
             ' Square canvas whose side is PonudaArtikliSlikaVisina × 10 × odnos pixels. For
             ' example, 3 cm with an odnos of 3.94 gives 118 px. The picture is drawn at the
-            ' top-left corner, and anything past the edge is cut off.
+            ' top-left corner, scaled to the computed width and height.
             Dim bm As New Bitmap(CInt(bPredlozakPonuda.PonudaArtikliSlikaVisina * 10 * odnos), CInt(bPredlozakPonuda.PonudaArtikliSlikaVisina * 10 * odnos))
 
             Dim g As Graphics = Graphics.FromImage(bm)
 
-            g.DrawImage(slik, New Drawing.PointF(0, 0))
+            g.DrawImage(slik, 0.0F, 0.0F, imageWidthInPix, imageheightInPixel)
             g.Dispose()
 
+            slik.Dispose()
             slik = bm
             'NOVI SMALL
         End If
@@ -278,6 +282,7 @@ Partial Public Class Exporter
         ' it.
         slikica.WrapFormat.Style = MigraDoc.DocumentObjectModel.Shapes.WrapStyle.Through
 
+        slik.Dispose()
         ' Always returns 0, because the function's return value is never assigned.
         Return DodajSlikuUCelijuPonuda
     End Function
