@@ -16,6 +16,7 @@ Partial Public Class Exporter
 
     Public Function ExportPonude(ByVal _filename As String, file_format As Integer, _IspisUOsnovnomJeziku As Boolean, _IspisUOsnovnojValuti As Byte, _IspisPDF417 As Boolean, ByVal _PostavkePrintera As PrinterSettings, ByVal kPrintanje As Printanje, Optional pokreni As Boolean = True) As Boolean
         Dim RowFaktura As DataRow = Nothing
+        Dim barkodPutanje As New System.Collections.Generic.List(Of String)
         Dim _Dokument As New Document()
         _Dokument.Info.Author = "inFarkturiranje"
         _Dokument.Info.Comment = "inFarkturiranje 1.0" & ControlChars.NewLine & "http://www.quotes-app.example"
@@ -133,12 +134,12 @@ Partial Public Class Exporter
         If _Dokument.DefaultPageSetup.Orientation = MigraDoc.DocumentObjectModel.Orientation.Landscape Then
             If bPredlozakPonuda.PonudaMargine Then
                 ' GetPageSize returns the format's portrait width and height, so in landscape the
-                ' usable width is taken along the height, less the top and bottom margins.
-                PageWidth = height.Millimeter - (_Dokument.DefaultPageSetup.BottomMargin.Millimeter + _Dokument.DefaultPageSetup.TopMargin.Millimeter)
+                ' usable width is taken along the height, less the left and right margins.
+                PageWidth = height.Millimeter - (_Dokument.DefaultPageSetup.RightMargin.Millimeter + _Dokument.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                ' Without template margins, the printer's hard vertical margin is taken off both
-                ' ends.
-                PageWidth = (height.Millimeter - Unit.FromMillimeter((_PostavkePrintera.DefaultPageSettings.HardMarginY * 2) / 100).Millimeter)
+                ' The template's left and right margins, which each section gets below, are taken
+                ' off.
+                PageWidth = (height.Millimeter - (Unit.FromCentimeter(bPredlozakPonuda.PonudaMargineLijevo).Millimeter + Unit.FromCentimeter(bPredlozakPonuda.PonudaMargineDesno).Millimeter))
             End If
         Else
             If bPredlozakPonuda.PonudaMargine Then
@@ -403,6 +404,7 @@ Partial Public Class Exporter
 
             ' From here PartnerLine is at least HeaderLine. It sets the minimum height of the
             ' floating block below.
+            Dim PartnerLineAdresa As Integer = PartnerLine
             If PartnerLine < HeaderLine Then
                 PartnerLine = HeaderLine
             End If
@@ -428,8 +430,8 @@ Partial Public Class Exporter
                 ' frame that does not push the flow down. Blank lines are therefore appended to
                 ' the in-flow text so the title starts below the taller of the two. The loop runs
                 ' from 0, so a difference of 2 adds 3 line breaks.
-                If HeaderLine > PartnerLine Then
-                    For i As Integer = 0 To HeaderLine - PartnerLine
+                If HeaderLine > PartnerLineAdresa Then
+                    For i As Integer = 0 To HeaderLine - PartnerLineAdresa
                         PrimateiString &= ControlChars.NewLine
                     Next
                     PartnerLine = HeaderLine
@@ -507,17 +509,17 @@ Partial Public Class Exporter
                         Dim strNumber As String = bOpcijeTvrtka.NumeriranjeCustomString
                         ' Every token is closed by angle brackets, so <G> cannot match inside
                         ' <GG>, and the order of these replacements does not matter.
-                        strNumber = strNumber.Replace("<G>", Format(RowFaktura("Datum"), "y"))
+                        strNumber = strNumber.Replace("<G>", Format(RowFaktura("Datum"), "%y"))
                         strNumber = strNumber.Replace("<GG>", Format(RowFaktura("Datum"), "yy"))
                         strNumber = strNumber.Replace("<GGG>", Format(RowFaktura("Datum"), "yyy"))
                         strNumber = strNumber.Replace("<GGGG>", Format(RowFaktura("Datum"), "yyyy"))
 
-                        strNumber = strNumber.Replace("<M>", Format(RowFaktura("Datum"), "M"))
+                        strNumber = strNumber.Replace("<M>", Format(RowFaktura("Datum"), "%M"))
                         strNumber = strNumber.Replace("<MM>", Format(RowFaktura("Datum"), "MM"))
                         strNumber = strNumber.Replace("<MMM>", Format(RowFaktura("Datum"), "MMM"))
                         strNumber = strNumber.Replace("<MMMM>", Format(RowFaktura("Datum"), "MMMM"))
 
-                        strNumber = strNumber.Replace("<D>", Format(RowFaktura("Datum"), "d"))
+                        strNumber = strNumber.Replace("<D>", Format(RowFaktura("Datum"), "%d"))
                         strNumber = strNumber.Replace("<DD>", Format(RowFaktura("Datum"), "dd"))
                         strNumber = strNumber.Replace("<DDD>", Format(RowFaktura("Datum"), "ddd"))
                         strNumber = strNumber.Replace("<DDDD>", Format(RowFaktura("Datum"), "dddd"))
@@ -529,7 +531,7 @@ Partial Public Class Exporter
                         ' <BBB> with mask 00#, so number 7 becomes 007. The loop bound is the
                         ' string's current length, so a token longer than the string cannot exist
                         ' and is not searched.
-                        For i As Integer = 2 To strNumber.Length - 1
+                        For i As Integer = 1 To strNumber.Length - 1
                             Dim strTest As String = "<"
                             For j As Integer = 0 To i
                                 strTest &= "B"
@@ -581,7 +583,10 @@ Partial Public Class Exporter
             ' chosen by PDFBarcodePozicija: 0 or 1 before the title, 2 or 3 after it, and 4 or 5
             ' after the totals. The odd value of each pair aligns it right.
             If _IspisPDF417 AndAlso bPredlozakPonuda.PDFBarcode Then
-                DajPDF417(RowFaktura("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, CDec(RowFaktura("Ukupno")), RowFaktura("Model").ToString, RowFaktura("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, FileName, RowFaktura("Mjesto").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), RowFaktura("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", CDate(RowFaktura("Datum"))), bPredlozakPonuda.PDFBarcodeNEHRBool).Save(String.Concat(System.IO.Path.GetTempPath, barcodeGuid), Imaging.ImageFormat.Bmp)
+                Using barkod As System.Drawing.Image = DajPDF417(RowFaktura("Adresa").ToString, bOpcijeTvrtka.Adresa, bOpcijeTvrtka.IBAN, CDec(RowFaktura("Ukupno")), RowFaktura("Model").ToString, RowFaktura("Partner").ToString, bOpcijeTvrtka.NazivTvrtke, FileName, RowFaktura("Mjesto").ToString, bOpcijeTvrtka.Posta & IIf(String.IsNullOrEmpty(bOpcijeTvrtka.Sjediste), "", " " & bOpcijeTvrtka.Sjediste), RowFaktura("PozivBroj").ToString, kGlavna.DajParametarOsnovneValute("Sifra", CDate(RowFaktura("Datum"))), bPredlozakPonuda.PDFBarcodeNEHRBool)
+                    barkod.Save(String.Concat(System.IO.Path.GetTempPath, barcodeGuid), Imaging.ImageFormat.Bmp)
+                End Using
+                barkodPutanje.Add(String.Concat(System.IO.Path.GetTempPath, barcodeGuid))
             End If
 
             If _IspisPDF417 AndAlso bPredlozakPonuda.PDFBarcode AndAlso bPredlozakPonuda.PDFBarcodePozicija < 2 Then
@@ -850,7 +855,7 @@ Partial Public Class Exporter
                                 End If
                             Else
                                 If Not ValutaJeManjaOd Then
-                                    dblCijena = Math.Round(CDec((CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina"))) / (CDec(RowFaktura("Tecaj"))) / CDec(RowFaktura("TecajJedinica"))), bOpcijeTvrtka.PonudaCijenaDecimala)
+                                    dblCijena = Math.Round(CDec((CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina"))) / (CDec(RowFaktura("Tecaj")) / CDec(RowFaktura("TecajJedinica")))), bOpcijeTvrtka.PonudaCijenaDecimala)
                                 Else
                                     dblCijena = Math.Round((CDec(CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina"))) * CDec(RowFaktura("Tecaj")) / CDec(RowFaktura("TecajJedinica"))), bOpcijeTvrtka.PonudaCijenaDecimala)
                                 End If
@@ -1189,9 +1194,10 @@ Partial Public Class Exporter
                     imagePecat.SetValue("Height", Unit.FromCentimeter(bPredlozakPonuda.PonudaPecatVisina))
                     imagePecat.SetValue("Width", Unit.FromCentimeter(bPredlozakPonuda.PonudaPecatSirina))
                 Else
-                    Dim img As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.PecatPathString))
-                    BarWidth = XUnit.FromPoint(img.Size.Width).Centimeter
-                    BarHeight = XUnit.FromPoint(img.Size.Height).Centimeter
+                    Using img As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.PecatPathString))
+                        BarWidth = XUnit.FromPoint(img.Size.Width).Centimeter
+                        BarHeight = XUnit.FromPoint(img.Size.Height).Centimeter
+                    End Using
                 End If
                 ' Position 0 puts the stamp against the right margin, 1 centres it, and 2 puts it
                 ' at the left. For example, a 170 mm width and a 4 cm stamp give a left offset of
@@ -1256,6 +1262,13 @@ Partial Public Class Exporter
             ' function returns False.
             MsgBox(ex.Message)
             Return False
+        Finally
+            For Each barkodPutanja As String In barkodPutanje
+                Try
+                    File.Delete(barkodPutanja)
+                Catch
+                End Try
+            Next
         End Try
 
     End Function
