@@ -107,7 +107,7 @@ Partial Public Class Exporter
                 End If
                 .Append(grad)
                 duzinaTekstaHeadera += 1
-                If maxsirinateksta < mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
+                If maxsirinateksta < mjerac.MeasureString(grad, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString(grad, UnitType.Millimeter).Width
                 .Append(Environment.NewLine)
             End If
 
@@ -195,7 +195,7 @@ Partial Public Class Exporter
                     .Append("Tel : " & bOpcijeTvrtka.Telefon)
                     .Append(Environment.NewLine)
                     duzinaTekstaHeadera += 1
-                    If maxsirinateksta < mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString(bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
+                    If maxsirinateksta < mjerac.MeasureString("Tel : " & bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString("Tel : " & bOpcijeTvrtka.Telefon, UnitType.Millimeter).Width
                 End If
             End If
 
@@ -204,7 +204,7 @@ Partial Public Class Exporter
                     .Append("Mob : " & bOpcijeTvrtka.Mobitel)
                     .Append(Environment.NewLine)
                     duzinaTekstaHeadera += 1
-                    If maxsirinateksta < mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString(bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
+                    If maxsirinateksta < mjerac.MeasureString("Mob : " & bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString("Mob : " & bOpcijeTvrtka.Mobitel, UnitType.Millimeter).Width
                 End If
             End If
 
@@ -212,7 +212,7 @@ Partial Public Class Exporter
                 If bOpcijeTvrtka.Fax.Length > 0 Then
                     .Append("Fax : " & bOpcijeTvrtka.Fax)
                     duzinaTekstaHeadera += 1
-                    If maxsirinateksta < mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString(bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
+                    If maxsirinateksta < mjerac.MeasureString("Fax : " & bOpcijeTvrtka.Fax, UnitType.Millimeter).Width Then maxsirinateksta = mjerac.MeasureString("Fax : " & bOpcijeTvrtka.Fax, UnitType.Millimeter).Width
                 End If
             End If
         End With
@@ -223,13 +223,14 @@ Partial Public Class Exporter
 
 
         Dim tekstheadera As String = textHeader.ToString
-        ' Two spaces stand for "no text". The checks on length 2 further down rely on this, so any
-        ' real header text of two characters or fewer is handled as if there were none.
+        ' Two spaces stand for "no text". The checks on length 2 further down rely on this, with the
+        ' company name off, so any real header text of two characters or fewer is handled as if
+        ' there were none.
         If tekstheadera.Length = 0 Then tekstheadera = "  "
 
         ' Text height uses the body font. The name line is measured with its own font and added on
         ' top.
-        Dim visinaNazivaTvrtke As Double = mjerac.MeasureString(tekstheadera, UnitType.Millimeter).Height
+        Dim visinaNazivaTvrtke As Double = mjerac.MeasureString("A", UnitType.Millimeter).Height * Math.Max(duzinaTekstaHeadera, 1)
         If bPredlozakNarudzbenica.NarudzbenicaIspisNazivTvrtka = True Then
             mjerac.Font = tblFontNaziv.Clone
             visinaNazivaTvrtke += mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Height
@@ -250,7 +251,7 @@ Partial Public Class Exporter
                 logokolona = 0
         End Select
 
-        If tekstheadera.Length > 2 Then
+        If tekstheadera.Length > 2 OrElse bPredlozakNarudzbenica.NarudzbenicaIspisNazivTvrtka Then
             cell = row.Cells(kolona)
             Dim par As Paragraph = cell.AddParagraph
             If bPredlozakNarudzbenica.NarudzbenicaIspisNazivTvrtka = True Then
@@ -269,7 +270,7 @@ Partial Public Class Exporter
             ' The logo position setting counts only when there is no text: 0 uses the right
             ' column, 1 the middle and 2 the left. Otherwise the logo takes the column opposite
             ' the text.
-            If tekstheadera.Length = 2 Then
+            If tekstheadera.Length = 2 AndAlso Not bPredlozakNarudzbenica.NarudzbenicaIspisNazivTvrtka Then
                 Select Case bPredlozakNarudzbenica.NarudzbenicaZaglavljeLogo
                     Case 0
                         logokolona = 2
@@ -305,6 +306,7 @@ Partial Public Class Exporter
 
                         _AutoImageWidth = XUnit.FromPoint(imdw.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(imdw.Size.Height).Millimeter
+                        imdw.Dispose()
                     End If
 
                     tabela.Columns(logokolona).Width = Unit.FromMillimeter(_AutoImageWidth)
@@ -322,7 +324,7 @@ Partial Public Class Exporter
         End If
         ' The row is never left shorter than the text it holds.
         If row.Height.Millimeter < visinaNazivaTvrtke Then row.Height = Unit.FromMillimeter(visinaNazivaTvrtke)
-        If tekstheadera.Length > 2 Then
+        If tekstheadera.Length > 2 OrElse bPredlozakNarudzbenica.NarudzbenicaIspisNazivTvrtka Then
             ' The middle column takes what is left, for example 180 − (55 + 40) = 85 mm.
             tabela.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (tabela.Columns(logokolona).Width.Millimeter + tabela.Columns(kolona).Width.Millimeter))
         Else
