@@ -133,10 +133,10 @@ Partial Public Class Exporter
 
         Dim kPageWidth As Double
 
-        ' In landscape the long side of the format, kHeight, becomes the line width, less the top
-        ' and bottom margins. For example, a 210 mm width with 20 mm on each side leaves 170 mm.
+        ' In landscape the long side of the format, kHeight, becomes the line width, less the left
+        ' and right margins. For example, a 210 mm width with 20 mm on each side leaves 170 mm.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-            kPageWidth = kHeight.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            kPageWidth = kHeight.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             kPageWidth = kWidth.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
