@@ -76,8 +76,8 @@ Partial Public Class Exporter
         Dim uk_sirina As Double
         If _PostavkePrintera.DefaultPageSettings.Landscape Then
             ' In landscape the long side, the page height, runs across, so the usable width is
-            ' that side minus the top and bottom margins.
-            uk_sirina = poz_y.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            ' that side minus the left and right margins.
+            uk_sirina = poz_y.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             uk_sirina = poz_x.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
@@ -211,11 +211,11 @@ Partial Public Class Exporter
                 straddkon += "Mail : " + rAdd(n)("Mail").ToString + vbCrLf
             End If
             ' The phone line is written when either number is present; the second number follows a
-            ' comma.
+            ' comma when the first number is present.
             If (IsDBNull(rAdd(n)("Telefon")) = False Or (IsDBNull(rAdd(n)("Telefon1")) = False)) Then
                 straddkon += "Telefon : "
                 If (IsDBNull(rAdd(n)("Telefon")) = False) Then straddkon += rAdd(n)("Telefon").ToString
-                If (IsDBNull(rAdd(n)("Telefon1")) = False) Then straddkon += ", " + rAdd(n)("Telefon1").ToString
+                If (IsDBNull(rAdd(n)("Telefon1")) = False) Then straddkon += If(IsDBNull(rAdd(n)("Telefon")), "", ", ") + rAdd(n)("Telefon1").ToString
             End If
 
 
