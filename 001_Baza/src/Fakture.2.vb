@@ -25,7 +25,7 @@ Partial Public Class Fakture
                     End If
                     If strArtikli.Length > 0 And strUsluge.Length > 0 Then strSQL &= " UNION "
                     If strUsluge.Length > 0 Then
-                        strSQL &= "SELECT Fakture.ID FROM FakturaArtikli LEFT JOIN Fakture ON FakturaArtikli.IDFaktura = Fakture.ID WHERE artikal = 0 AND" & strUsluge
+                        strSQL &= "SELECT Fakture.ID FROM FakturaArtikli LEFT JOIN Fakture ON FakturaArtikli.IDFaktura = Fakture.ID WHERE artikal = 0 AND " & strUsluge
                     End If
                     If _Sustav = 1 Then
                         strSQL = strSQL.Replace("Fakture", "FaktureMalo")
@@ -56,7 +56,7 @@ Partial Public Class Fakture
             End If
 
             If strFilterFakture.Length > 0 Then
-                strFilter = strFilter & " AND " & strFilterFakture
+                strFilter = strFilter & " AND (" & strFilterFakture & ")"
             Else
                 strFilter = strFilter & " AND ID = -1"
             End If
@@ -92,8 +92,8 @@ Partial Public Class Fakture
 
         Using lokalnaBaza As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
 
-            Dim datumod As New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-            Dim datumdo As New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+            Dim datumod As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+            Dim datumdo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
 
             If _id_racun = -1 AndAlso StrIDPopuniFilter.Length = 0 Then
                 _Popunjavam = True
@@ -219,7 +219,7 @@ Partial Public Class Fakture
             ElseIf StrIDPopuniFilter.Length > 0 Then
                 strSQL &= " WHERE Fakture.ID IN " & StrIDPopuniFilter
             Else
-                strSQL &= " WHERE Fakture.Datum > @DatumOd AND Fakture.Datum < @DatumDo "
+                strSQL &= " WHERE Fakture.Datum >= @DatumOd AND Fakture.Datum < @DatumDo "
             End If
 
             strSQL &= " ORDER BY Fakture.Datum"
@@ -272,20 +272,20 @@ Partial Public Class Fakture
                             Case 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim strTemp As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    strTemp = strTemp.Replace("<G>", Format(RacunFakture.Item("Datum"), "y"))
+                                    strTemp = strTemp.Replace("<G>", Format(RacunFakture.Item("Datum"), "%y"))
                                     strTemp = strTemp.Replace("<GG>", Format(RacunFakture.Item("Datum"), "yy"))
                                     strTemp = strTemp.Replace("<GGG>", Format(RacunFakture.Item("Datum"), "yyy"))
                                     strTemp = strTemp.Replace("<GGGG>", Format(RacunFakture.Item("Datum"), "yyyy"))
-                                    strTemp = strTemp.Replace("<M>", Format(RacunFakture.Item("Datum"), "M"))
+                                    strTemp = strTemp.Replace("<M>", Format(RacunFakture.Item("Datum"), "%M"))
                                     strTemp = strTemp.Replace("<MM>", Format(RacunFakture.Item("Datum"), "MM"))
                                     strTemp = strTemp.Replace("<MMM>", Format(RacunFakture.Item("Datum"), "MMM"))
                                     strTemp = strTemp.Replace("<MMMM>", Format(RacunFakture.Item("Datum"), "MMMM"))
-                                    strTemp = strTemp.Replace("<D>", Format(RacunFakture.Item("Datum"), "d"))
+                                    strTemp = strTemp.Replace("<D>", Format(RacunFakture.Item("Datum"), "%d"))
                                     strTemp = strTemp.Replace("<DD>", Format(RacunFakture.Item("Datum"), "dd"))
                                     strTemp = strTemp.Replace("<DDD>", Format(RacunFakture.Item("Datum"), "ddd"))
                                     strTemp = strTemp.Replace("<DDDD>", Format(RacunFakture.Item("Datum"), "dddd"))
                                     strTemp = strTemp.Replace("<B>", RacunFakture.Item("Broj").ToString)
-                                    For n = 2 To (strTemp.Length - 1)
+                                    For n = 1 To (strTemp.Length - 1)
                                         Dim strBrojFind As String = "<"
                                         For j = 0 To n
                                             strBrojFind &= "B"
