@@ -24,7 +24,7 @@ Partial Public Class Fakture
         Using Conn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 Conn.Open()
-                Dim Komanda As String = "SELECT ID, Broj, Datum, Broj || (SELECT '/' || PoslovnaJedinica || '/' || NaplatniUredjaj FROM FiskalizacijaRacuni WHERE VrstaRacun = 0 AND IDRacun= Fakture.ID) AS FiskalniBroj FROM Fakture WHERE ID IN " & DajIndexiSqlIn(FaktureID)
+                Dim Komanda As String = "SELECT ID, Broj, Datum, Broj || (SELECT '/' || PoslovnaJedinica || '/' || NaplatniUredjaj FROM FiskalizacijaRacuni WHERE VrstaRacun = 0 AND IDRacun= F.ID) AS FiskalniBroj FROM Fakture AS F WHERE ID IN " & DajIndexiSqlIn(FaktureID)
 
                 Dim Cmd As New SQLite.SQLiteCommand(Komanda, Conn)
 
