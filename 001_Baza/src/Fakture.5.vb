@@ -60,7 +60,6 @@ Partial Public Class Fakture
                         dbKom.CommandText = Komanda
                         dbKom.ExecuteNonQuery()
                     End If
-                    redak.Item("Placeno") = oznaka
                     If oznaka = 1 Then
                         If IDZiro > -1 Then
                             Dim IDFakturePlacanje As Integer
@@ -108,12 +107,13 @@ Partial Public Class Fakture
                     End If
                     RijesiFondove(dbKom, oznaka = 1, CInt(redak.Item("ID")), TablicaFondRefresh)
                     dbTrans.Commit()
+                    redak.Item("Placeno") = oznaka
                     CheckFakture = True
                 Else
                     Throw New Exception("Promjena nije uspijela !!!")
                 End If
             Catch ex As Exception
-                dbTrans.Rollback()
+                If dbTrans IsNot Nothing Then dbTrans.Rollback()
                 CheckFakture = False
                 MsgBox(ex.Message)
             Finally
@@ -121,7 +121,7 @@ Partial Public Class Fakture
                 kGlavna.Popunjavam = False
             End Try
         End Using
-        If kGlavna.kZiroUplateIsplate IsNot Nothing Then
+        If CheckFakture AndAlso kGlavna.kZiroUplateIsplate IsNot Nothing Then
             If kGlavna.kZiroUplateIsplate.IDOdabraniZiro = IDZiro Then
                 kGlavna.kZiroUplateIsplate.IDOdabraniZiro = IDZiro
                 ' Mirrors the bank entry on the in-memory balance so an open account view shows it
@@ -317,7 +317,7 @@ Partial Public Class Fakture
                         If CDec(Porez.Value) > 0 Then
                             Dim rNoviPrijenos As DataRow = TablicaPrometi.NewRow
                             ' Each tax total goes to the fund whose IDPorez matches. If none
-                            ' exists, the Catch below ends the method before any insert.
+                            ' exists, the Catch below passes the error to the caller before any insert.
                             rNoviPrijenos.Item("IDFond") = kGlavna.TablicaFondovi.Select("IDPorez = " & Porez.Key.ToString)(0).Item("ID")
                             _TablicaFondRefresh.Add(CInt(rNoviPrijenos.Item("IDFond")))
                             rNoviPrijenos.Item("Iznos") = CDec(Porez.Value)
@@ -389,6 +389,7 @@ Partial Public Class Fakture
                 RijesiFondove = True
             End If
         Catch ex As Exception
+            Throw
         End Try
     End Function
     ''' <summary>
@@ -486,15 +487,15 @@ Partial Public Class Fakture
                             ' An empty template falls back to the mode 0 format.
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim tString As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                tString = tString.Replace("<G>", Format(dbCitac.Item("Datum"), "y"))
+                                tString = tString.Replace("<G>", Format(dbCitac.Item("Datum"), "%y"))
                                 tString = tString.Replace("<GG>", Format(dbCitac.Item("Datum"), "yy"))
                                 tString = tString.Replace("<GGG>", Format(dbCitac.Item("Datum"), "yyy"))
                                 tString = tString.Replace("<GGGG>", Format(dbCitac.Item("Datum"), "yyyy"))
-                                tString = tString.Replace("<M>", Format(dbCitac.Item("Datum"), "M"))
+                                tString = tString.Replace("<M>", Format(dbCitac.Item("Datum"), "%M"))
                                 tString = tString.Replace("<MM>", Format(dbCitac.Item("Datum"), "MM"))
                                 tString = tString.Replace("<MMM>", Format(dbCitac.Item("Datum"), "MMM"))
                                 tString = tString.Replace("<MMMM>", Format(dbCitac.Item("Datum"), "MMMM"))
-                                tString = tString.Replace("<D>", Format(dbCitac.Item("Datum"), "d"))
+                                tString = tString.Replace("<D>", Format(dbCitac.Item("Datum"), "%d"))
                                 tString = tString.Replace("<DD>", Format(dbCitac.Item("Datum"), "dd"))
                                 tString = tString.Replace("<DDD>", Format(dbCitac.Item("Datum"), "ddd"))
                                 tString = tString.Replace("<DDDD>", Format(dbCitac.Item("Datum"), "dddd"))
@@ -502,7 +503,7 @@ Partial Public Class Fakture
                                 ' <BBB> pads Broj to three digits, <BBBB> to four, and so on; Broj
                                 ' 7 with <BBBB> gives 0007. The bound is fixed once at loop start,
                                 ' and no token can be longer than the template.
-                                For i = 2 To tString.Length - 1
+                                For i = 1 To tString.Length - 1
                                     Dim Zamjena As String = "<"
                                     For a = 0 To i
                                         Zamjena += "B"
