@@ -47,25 +47,25 @@ Partial Public Class Fakture : Implements IDisposable, INotifyPropertyChanged
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 'Serburgacija za custom numeriranje racuna
                                 Dim bStr As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                bStr = bStr.Replace("<G>", Format(mReader("Datum"), "y"))
+                                bStr = bStr.Replace("<G>", Format(mReader("Datum"), "%y"))
                                 bStr = bStr.Replace("<GG>", Format(mReader("Datum"), "yy"))
                                 bStr = bStr.Replace("<GGG>", Format(mReader("Datum"), "yyy"))
                                 bStr = bStr.Replace("<GGGG>", Format(mReader("Datum"), "yyyy"))
-                                bStr = bStr.Replace("<M>", Format(mReader("Datum"), "M"))
+                                bStr = bStr.Replace("<M>", Format(mReader("Datum"), "%M"))
                                 bStr = bStr.Replace("<MM>", Format(mReader("Datum"), "MM"))
                                 bStr = bStr.Replace("<MMM>", Format(mReader("Datum"), "MMM"))
                                 bStr = bStr.Replace("<MMMM>", Format(mReader("Datum"), "MMMM"))
-                                bStr = bStr.Replace("<D>", Format(mReader("Datum"), "d"))
+                                bStr = bStr.Replace("<D>", Format(mReader("Datum"), "%d"))
                                 bStr = bStr.Replace("<DD>", Format(mReader("Datum"), "dd"))
                                 bStr = bStr.Replace("<DDD>", Format(mReader("Datum"), "ddd"))
                                 bStr = bStr.Replace("<DDDD>", Format(mReader("Datum"), "dddd"))
                                 bStr = bStr.Replace("<B>", mReader("Broj").ToString)
 
-                                ' This loop handles tokens of three or more B's. The token "<" +
+                                ' This loop handles tokens of two or more B's. The token "<" +
                                 ' (v+1) B's + ">" is formatted with v zeros and "#", so "<BBB>"
                                 ' gives "00#" and Broj 7 prints as "007". The upper bound is fixed
                                 ' at loop start and covers any token that fits in the string.
-                                For v = 2 To bStr.Length - 1
+                                For v = 1 To bStr.Length - 1
                                     Dim bString As String = "<"
                                     For z = 0 To v
                                         bString = bString & "B"
