@@ -438,17 +438,17 @@ Partial Public Class Fakture
                             ' Else branch.
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim novoNumeriranje As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                novoNumeriranje = novoNumeriranje.Replace("<G>", Format(Tablica.Rows(i)("Datum"), "y"))
+                                novoNumeriranje = novoNumeriranje.Replace("<G>", Format(Tablica.Rows(i)("Datum"), "%y"))
                                 novoNumeriranje = novoNumeriranje.Replace("<GG>", Format(Tablica.Rows(i)("Datum"), "yy"))
                                 novoNumeriranje = novoNumeriranje.Replace("<GGG>", Format(Tablica.Rows(i)("Datum"), "yyy"))
                                 novoNumeriranje = novoNumeriranje.Replace("<GGGG>", Format(Tablica.Rows(i)("Datum"), "yyyy"))
 
-                                novoNumeriranje = novoNumeriranje.Replace("<M>", Format(Tablica.Rows(i)("Datum"), "M"))
+                                novoNumeriranje = novoNumeriranje.Replace("<M>", Format(Tablica.Rows(i)("Datum"), "%M"))
                                 novoNumeriranje = novoNumeriranje.Replace("<MM>", Format(Tablica.Rows(i)("Datum"), "MM"))
                                 novoNumeriranje = novoNumeriranje.Replace("<MMM>", Format(Tablica.Rows(i)("Datum"), "MMM"))
                                 novoNumeriranje = novoNumeriranje.Replace("<MMMM>", Format(Tablica.Rows(i)("Datum"), "MMMM"))
 
-                                novoNumeriranje = novoNumeriranje.Replace("<D>", Format(Tablica.Rows(i)("Datum"), "d"))
+                                novoNumeriranje = novoNumeriranje.Replace("<D>", Format(Tablica.Rows(i)("Datum"), "%d"))
                                 novoNumeriranje = novoNumeriranje.Replace("<DD>", Format(Tablica.Rows(i)("Datum"), "dd"))
                                 novoNumeriranje = novoNumeriranje.Replace("<DDD>", Format(Tablica.Rows(i)("Datum"), "ddd"))
                                 novoNumeriranje = novoNumeriranje.Replace("<DDDD>", Format(Tablica.Rows(i)("Datum"), "dddd"))
@@ -458,7 +458,7 @@ Partial Public Class Fakture
                                 ' Each pass replaces a token of j + 1 B's with BrojInt padded to j
                                 ' + 1 digits. Example: j = 3 turns <BBBB> into format 000#, so 42
                                 ' becomes 0042.
-                                For j As Integer = 2 To novoNumeriranje.Length - 1
+                                For j As Integer = 1 To novoNumeriranje.Length - 1
                                     Dim OvakoTrazim As String = "<"
                                     For u As Integer = 0 To j
                                         OvakoTrazim = OvakoTrazim & "B"
