@@ -23,6 +23,7 @@ Implements IDisposable
         Dim dr As SQLiteDataReader
         Dim Trans As SQLiteTransaction = Nothing
         Dim sTemp As String
+        Dim stareVrijednosti As New System.Collections.Generic.Dictionary(Of DataRow, Object())
 
         Using cn As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
 
@@ -67,6 +68,7 @@ Implements IDisposable
                         ' filtered out of it change in the database only.
                         dr1 = m_Tablica.Select("ID=" & Entry.Key.ToString)
                         If dr1.Length = 1 Then
+                            If Not stareVrijednosti.ContainsKey(dr1(0)) Then stareVrijednosti.Add(dr1(0), New Object() {dr1(0).Item("BrojInt"), dr1(0).Item("Broj")})
                             dr1(0).Item("BrojInt") = Entry.Value
                             Select Case bOpcijeTvrtka.NumeriranjeRacuna
                                 Case NumColNum.Broj_Godina
@@ -80,15 +82,15 @@ Implements IDisposable
                                 Case NumColNum.CustomString
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         sTemp = bOpcijeTvrtka.NumeriranjeCustomString
-                                        sTemp = sTemp.Replace("<G>", Format(dr1(0).Item("Datum"), "y"))
+                                        sTemp = sTemp.Replace("<G>", Format(dr1(0).Item("Datum"), "%y"))
                                         sTemp = sTemp.Replace("<GG>", Format(dr1(0).Item("Datum"), "yy"))
                                         sTemp = sTemp.Replace("<GGG>", Format(dr1(0).Item("Datum"), "yyy"))
                                         sTemp = sTemp.Replace("<GGGG>", Format(dr1(0).Item("Datum"), "yyyy"))
-                                        sTemp = sTemp.Replace("<M>", Format(dr1(0).Item("Datum"), "M"))
+                                        sTemp = sTemp.Replace("<M>", Format(dr1(0).Item("Datum"), "%M"))
                                         sTemp = sTemp.Replace("<MM>", Format(dr1(0).Item("Datum"), "MM"))
                                         sTemp = sTemp.Replace("<MMM>", Format(dr1(0).Item("Datum"), "MMM"))
                                         sTemp = sTemp.Replace("<MMMM>", Format(dr1(0).Item("Datum"), "MMMM"))
-                                        sTemp = sTemp.Replace("<D>", Format(dr1(0).Item("Datum"), "d"))
+                                        sTemp = sTemp.Replace("<D>", Format(dr1(0).Item("Datum"), "%d"))
                                         sTemp = sTemp.Replace("<DD>", Format(dr1(0).Item("Datum"), "dd"))
                                         sTemp = sTemp.Replace("<DDD>", Format(dr1(0).Item("Datum"), "ddd"))
                                         sTemp = sTemp.Replace("<DDDD>", Format(dr1(0).Item("Datum"), "dddd"))
@@ -96,7 +98,7 @@ Implements IDisposable
                                         ' The upper bound is fixed when the loop starts. A token
                                         ' with n+1 B's is n+3 characters long, so every token that
                                         ' can fit is tried.
-                                        For n = 2 To sTemp.Length - 1
+                                        For n = 1 To sTemp.Length - 1
                                             ' For n = 2, "<BBB>" is formatted with "00#", which
                                             ' turns 7 into "007".
                                             Dim sEx As String = "<"
@@ -133,6 +135,10 @@ Implements IDisposable
                 Renumeriraj = False
                 ' Trans is still Nothing if the failure happened before BeginTransaction.
                 If Trans IsNot Nothing Then Trans.Rollback()
+                For Each par In stareVrijednosti
+                    par.Key.Item("BrojInt") = par.Value(0)
+                    par.Key.Item("Broj") = par.Value(1)
+                Next
                 MsgBox(ex.Message)
             Finally
                 cn.Close()
