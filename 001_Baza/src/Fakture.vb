@@ -161,7 +161,7 @@ Partial Public Class Fakture
                     Return True
                 End If
             Catch ex As Exception
-
+                Throw
             Finally
                 n.Close()
                 n.Dispose()
@@ -177,7 +177,7 @@ Partial Public Class Fakture
                 Using n As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
                     Try
                         n.Open()
-                        Dim strSQL As String = "SELECT Broj, Datum, (SELECT BrojRacun || '/' || PoslovnaJedinica || '/' || NaplatniUredjaj FROM FiskalizacijaRacuni WHERE IDRacun = Fakture.ID AND VrstaRacun = " & _Sustav.ToString & ") AS FiskalniBroj FROM Fakture WHERE ID = " & RowsDajSR(0)("StornoREF").ToString
+                        Dim strSQL As String = "SELECT Broj, BrojDodatno, Datum, (SELECT BrojRacun || '/' || PoslovnaJedinica || '/' || NaplatniUredjaj FROM FiskalizacijaRacuni WHERE IDRacun = Fakture.ID AND VrstaRacun = " & _Sustav.ToString & ") AS FiskalniBroj FROM Fakture WHERE ID = " & RowsDajSR(0)("StornoREF").ToString
                         If _Sustav = 1 Then
                             strSQL = strSQL.Replace(" Fakture", " FaktureMalo")
                         End If
@@ -201,20 +201,20 @@ Partial Public Class Fakture
                                         Case 2 'custom
                                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                                 Dim strC As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                                strC = strC.Replace("<G>", Format(nReader("Datum"), "y"))
+                                                strC = strC.Replace("<G>", Format(nReader("Datum"), "%y"))
                                                 strC = strC.Replace("<GG>", Format(nReader("Datum"), "yy"))
                                                 strC = strC.Replace("<GGG>", Format(nReader("Datum"), "yyy"))
                                                 strC = strC.Replace("<GGGG>", Format(nReader("Datum"), "yyyy"))
-                                                strC = strC.Replace("<M>", Format(nReader("Datum"), "M"))
+                                                strC = strC.Replace("<M>", Format(nReader("Datum"), "%M"))
                                                 strC = strC.Replace("<MM>", Format(nReader("Datum"), "MM"))
                                                 strC = strC.Replace("<MMM>", Format(nReader("Datum"), "MMM"))
                                                 strC = strC.Replace("<MMMM>", Format(nReader("Datum"), "MMMM"))
-                                                strC = strC.Replace("<D>", Format(nReader("Datum"), "d"))
+                                                strC = strC.Replace("<D>", Format(nReader("Datum"), "%d"))
                                                 strC = strC.Replace("<DD>", Format(nReader("Datum"), "dd"))
                                                 strC = strC.Replace("<DDD>", Format(nReader("Datum"), "ddd"))
                                                 strC = strC.Replace("<DDDD>", Format(nReader("Datum"), "dddd"))
                                                 strC = strC.Replace("<B>", nReader("Broj").ToString)
-                                                For i As Integer = 2 To strC.Length - 1
+                                                For i As Integer = 1 To strC.Length - 1
                                                     Dim brojke As String = "<"
                                                     For ii As Integer = 0 To i
                                                         brojke = brojke & "B"
@@ -740,7 +740,7 @@ Partial Public Class Fakture
                 PopuniFilterProlazni = PopuniFilterProlazni & " AND Partner = " & m_Partner.ToString
             End If
             If idfaktura.Length > 0 Then
-                PopuniFilterProlazni = PopuniFilterProlazni & " AND " & idfaktura
+                PopuniFilterProlazni = PopuniFilterProlazni & " AND (" & idfaktura & ")"
             Else
                 PopuniFilterProlazni = PopuniFilterProlazni & " AND ID = -1"
             End If
