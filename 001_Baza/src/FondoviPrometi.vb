@@ -186,13 +186,13 @@ Public Class FondoviPrometi
                     m_FilterString &= " VrstaDokument = -1"
                     m_FilterStringUplata &= " VrstaDokument = -1"
                 Case 1  'isplate
-                    m_FilterString &= " VrstaDokument = -2 OR VrstaDokument = -1"
+                    m_FilterString &= " VrstaDokument = -2"
                     m_FilterStringIsplata &= " VrstaDokument = -2"
             End Select
 
 
         End If
-        m_FilterString &= ")"
+        If MaloVelikoPREDZAPOCETO Then m_FilterString &= ")" Else m_FilterString &= " AND 1 = 0"
         ' Donos=0 keeps the carried-over row out of the statistics.
         m_FilterStringUplata &= " AND Donos=0)"
         m_FilterStringIsplata &= " AND Donos=0)"
@@ -693,6 +693,7 @@ Public Class FondoviPrometi
     Private Function PopuniSelektirani() As Byte
         Dim Rekord As DataRow = Nothing
         Using cn As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
+            Dim dbReader As SQLiteDataReader = Nothing
             Try
                 ' Blocks the per-row statistics in Tabla_RowChanged while loading.
                 _Popunjavam = True
@@ -714,7 +715,7 @@ Public Class FondoviPrometi
                                                    "FROM FondoviPrometi " &
                                                    "WHERE IDFond = @ID", cn)
                 dbKomanda.Parameters.AddWithValue("@ID", _SelektiraniFond)
-                Dim dbReader As SQLiteDataReader = dbKomanda.ExecuteReader
+                dbReader = dbKomanda.ExecuteReader
                 Dim MojString As String
                 Do While dbReader.Read
                     Rekord = _TablicaPrometi.NewRow
@@ -775,12 +776,13 @@ Public Class FondoviPrometi
                     Next
                     _TablicaFondArtikli.Rows.Add(Rekord)
                 Loop
-                dbReader = Nothing
+                dbReader.Close() : dbReader = Nothing
 
             Catch Ex As Exception
 
 
             Finally
+                If dbReader IsNot Nothing Then dbReader.Close()
                 _Popunjavam = False
                 Dim iznos As Decimal
                 Try
