@@ -60,8 +60,9 @@ Partial Public Class Glavna
                 End If
                 End Using
 
-                ' The reference/IBAN search runs only when no already-linked invoice was found.
-                If rezultat.DocumentId = -1 Then
+                ' The reference/IBAN search runs only when no already-linked invoice was found
+                ' and a reference or IBAN is given.
+                If rezultat.DocumentId = -1 AndAlso (String.IsNullOrEmpty(inParametar.remittanceInformationStructured) = False OrElse String.IsNullOrEmpty(inParametar.Iban) = False) Then
                     sql = "SELECT UFakture.ID, Broj, Datum, IFNULL(Model || ' ','') || IFNULL(PozivBroj,'') AS PozivNaBroj," _
                     & " DobavljacBroj, Sveukupno," _
                     & " (SELECT IFNULL(SUM(Iznos), 0) FROM UFakturePlacanje WHERE IDUFakture = UFakture.ID) AS PlacenoIznos, Placeno" _
