@@ -186,9 +186,6 @@ Partial Public Class Glavna
             .Add("Banka", GetType(String))
 
             .Add("Datum", GetType(Date))
-            ' This index is a position in add order, not a name. Inserting or moving a column
-            ' above it changes which column loses its nulls.
-            .Item(3).AllowDBNull = False
 
             .Add("Pocetno", GetType(Decimal))
 
