@@ -113,7 +113,7 @@ Partial Public Class Glavna
         Red = Nothing
         ' The placeholder row with ID -1 is added before the data rows, so it comes first in the
         ' table.
-        If _id_partner = -1 Then
+        If _id_partner = -1 AndAlso StrPopuniFilter.Length = 0 Then
             Red = _TablaPartneri.NewRow
             Red.Item("ID") = -1
             Red.Item("Naziv") = " Svi partneri "
@@ -126,9 +126,9 @@ Partial Public Class Glavna
                 If _id_partner = -1 AndAlso StrPopuniFilter.Length = 0 Then
 
                     Red = _TablaPartneri.NewRow
-                ElseIf _TablaPartneri.Select("ID = " + _id_partner.ToString).Length = 1 Then
+                ElseIf _TablaPartneri.Select("ID = " + .Item(0).ToString).Length = 1 Then
                     Update = True
-                    Red = _TablaPartneri.Select("ID = " + _id_partner.ToString)(0)
+                    Red = _TablaPartneri.Select("ID = " + .Item(0).ToString)(0)
                     Red.BeginEdit()
                 Else
                     Update = False
@@ -239,7 +239,7 @@ Partial Public Class Glavna
                 PopuniOperatere(dbKomanda, citac, _id_operater)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             Finally
 
                 db.Close()
@@ -418,7 +418,7 @@ Partial Public Class Glavna
                 PopuniGrupePartnera(dbKomanda, citac, _id_grupa)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
 
@@ -497,7 +497,7 @@ Partial Public Class Glavna
                 PopuniVozila(dbKomanda, citac, _id_vozilo)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
 
@@ -572,7 +572,7 @@ Partial Public Class Glavna
                 PopuniMjere(dbKomanda, citac, _id_mjera)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
 
@@ -649,7 +649,7 @@ Partial Public Class Glavna
                 PopuniZiro(dbKomanda, citac, _id_ziro)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
 
@@ -744,7 +744,7 @@ Partial Public Class Glavna
                 PopuniSkladista(dbKomanda, citac, _id_skladiste)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
 
@@ -821,7 +821,7 @@ Partial Public Class Glavna
                 PopuniSkladisteGotoviProizvodi(dbKomanda, citac, _id_proizvod, _id_nalog)
 
             Catch ex As Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
 
