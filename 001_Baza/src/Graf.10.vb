@@ -116,9 +116,9 @@ Partial Public Class Graf
 
         Dim printableWidth As Double
         If _postavkePrintera.DefaultPageSettings.Landscape = True Then
-            ' In landscape the long side (paperHeight) is the usable width, so the top and bottom
+            ' In landscape the long side (paperHeight) is the usable width, so the left and right
             ' margins are subtracted from it.
-            printableWidth = paperHeight.Millimeter - (Dokument.DefaultPageSetup.BottomMargin.Millimeter + Dokument.DefaultPageSetup.TopMargin.Millimeter)
+            printableWidth = paperHeight.Millimeter - (Dokument.DefaultPageSetup.RightMargin.Millimeter + Dokument.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             ' For example, 210 mm wide paper with 20 mm left and right margins leaves 170 mm, so
             ' each of the two columns gets 85 mm.
@@ -236,7 +236,7 @@ Partial Public Class Graf
 
         Dim stSort As String = String.Empty
 
-        ' With SortAsc set, dates run oldest first but amounts run largest first. If Sortiranje is
+        ' With SortAsc set, dates run oldest first and amounts run smallest first. If Sortiranje is
         ' off, or IndexSortiranja is any other value, stSort stays empty and rows keep the table's
         ' own order.
         If Sortiranje = True Then
@@ -250,9 +250,9 @@ Partial Public Class Graf
 
                 Case 1
                     If SortAsc = True Then
-                        stSort = "nabava DESC"
-                    Else
                         stSort = "nabava"
+                    Else
+                        stSort = "nabava DESC"
                     End If
             End Select
         End If
@@ -276,7 +276,7 @@ Partial Public Class Graf
             i += 1
 
             ' FormatNumber follows the current regional settings for decimals and grouping.
-            row.Cells(i).AddParagraph(FormatNumber(tblProdaja(numtrd)("nabava")))
+            row.Cells(i).AddParagraph(FormatNumber(If(tblProdaja(numtrd).IsNull("nabava"), 0, tblProdaja(numtrd)("nabava"))))
             i += 1
 
 
