@@ -124,9 +124,9 @@ Partial Public Class Graf
 
             If _postavkePrintera.DefaultPageSettings.Landscape = True Then
                 ' In landscape the long side runs across the page, so the usable width is the long
-                ' side minus the top and bottom margins. For A4 that is 297 mm minus those two
+                ' side minus the left and right margins. For A4 that is 297 mm minus those two
                 ' margins, against 210 mm minus left and right in portrait.
-                _sirinaTablice = _veilikaStranica.Millimeter - (.DefaultPageSetup.BottomMargin.Millimeter + .DefaultPageSetup.TopMargin.Millimeter)
+                _sirinaTablice = _veilikaStranica.Millimeter - (.DefaultPageSetup.RightMargin.Millimeter + .DefaultPageSetup.LeftMargin.Millimeter)
             Else
                 _sirinaTablice = _malaStranica.Millimeter - (.DefaultPageSetup.RightMargin.Millimeter + .DefaultPageSetup.LeftMargin.Millimeter)
             End If
