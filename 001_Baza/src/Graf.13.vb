@@ -127,11 +127,11 @@ Partial Public Class Graf
         DefinirajStilove(doc, fontHeader, fontContent, fontFooter, _postavkePrintera)
 
 
-        ' In landscape the usable width comes from the page height minus the top and bottom
+        ' In landscape the usable width comes from the page height minus the left and right
         ' margins. The page size is set from the format alone, and Orientation turns it. For
-        ' example, a 297 mm height with 20 mm top and bottom margins gives 257 mm.
+        ' example, a 297 mm height with 20 mm left and right margins gives 257 mm.
         If _postavkePrintera.DefaultPageSettings.Landscape = True Then
-            cjelina = HeightUnit.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            cjelina = HeightUnit.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             cjelina = WidthUnit.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
