@@ -162,11 +162,11 @@ Partial Public Class Graf
         Dim _sirinaStranice As Double
 
         If _postavkePrintera.DefaultPageSettings.Landscape = True Then
-            ' In landscape the long side (visina) becomes the usable width, so the top and bottom
+            ' In landscape the long side (visina) becomes the usable width, so the left and right
             ' margins are taken off it. This uses the margins in doc.DefaultPageSetup after
             ' DefinirajStilove has run. For example, A4 at 210 x 297 mm with 20 mm margins gives
             ' 297 - 40 = 257 mm.
-            _sirinaStranice = visina.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            _sirinaStranice = visina.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             _sirinaStranice = sirina.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
