@@ -148,7 +148,7 @@ Partial Public Class Graf
         ' A4 portrait page with 20 mm left and right margins gives 210 - 40 = 170 mm.
         Dim iPrintHeight As Double
         If _postavkePrintera.DefaultPageSettings.Landscape Then
-            iPrintHeight = print_height.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            iPrintHeight = print_height.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             iPrintHeight = print_width.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
