@@ -149,12 +149,12 @@ Partial Public Class Graf
         ' later from the header does not change it.
         Dim _contentW As Double
         ' Page width and height come from the paper format in portrait terms. In landscape the
-        ' usable width therefore runs along the page height, less the top and bottom margins. For
-        ' example, A4 landscape with 20 mm top and bottom margins gives 297 - 40 = 257 mm, so each
+        ' usable width therefore runs along the page height, less the left and right margins. For
+        ' example, A4 landscape with 20 mm left and right margins gives 297 - 40 = 257 mm, so each
         ' column is 128.5 mm wide.
         If _postavkePrintera.DefaultPageSettings.Landscape Then
-            _contentW = _pageHeight.Millimeter - (oc_PdfExport.DefaultPageSetup.BottomMargin.Millimeter +
-                                                  oc_PdfExport.DefaultPageSetup.TopMargin.Millimeter)
+            _contentW = _pageHeight.Millimeter - (oc_PdfExport.DefaultPageSetup.RightMargin.Millimeter +
+                                                  oc_PdfExport.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             _contentW = _pageWidth.Millimeter - (oc_PdfExport.DefaultPageSetup.RightMargin.Millimeter +
                                                  oc_PdfExport.DefaultPageSetup.LeftMargin.Millimeter)
@@ -270,7 +270,7 @@ Partial Public Class Graf
 
         _sqlSortiranje = String.Empty
         If Sortiranje = True Then
-            ' With index 1, SortAsc lists the largest purchases first. Any other index leaves the
+            ' With index 1, SortAsc lists the smallest purchases first. Any other index leaves the
             ' rows unsorted.
             Select Case IndexSortiranja
                 Case 0
@@ -281,9 +281,9 @@ Partial Public Class Graf
                     End If
                 Case 1
                     If SortAsc Then
-                        _sqlSortiranje = "nabava DESC"
-                    Else
                         _sqlSortiranje = "nabava"
+                    Else
+                        _sqlSortiranje = "nabava DESC"
                     End If
             End Select
         End If
