@@ -229,7 +229,7 @@ Partial Public Class Graf
                                                    "WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), " &
                                                    "(SELECT SUM(Kolicina) FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID " &
                                                    "WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), " &
-                                                   "(SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1), " &
+                                                   "(SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli ON IDUFaktura = UFakture.ID WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1), " &
                                                    "Dodatno " &
                                                    "FROM Artikli WHERE " &
                                                    "(SELECT SUM(Kolicina) FROM FakturaArtikli LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID " &
@@ -314,7 +314,7 @@ Partial Public Class Graf
                 ' these into one row per date.
                 naredba = New SQLite.SQLiteCommand("SELECT DATE(Datum), SUM(Sveukupno) AS PRODAJA FROM Fakture " &
                                                    "WHERE  storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) " &
-                                                   "UNION " &
+                                                   "UNION ALL " &
                                                    "SELECT DATE(Datum), SUM(Sveukupno) AS PRODAJA FROM FaktureMalo " &
                                                    " WHERE  storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) " &
                                                    "ORDER BY DATE(Datum)", veza)
