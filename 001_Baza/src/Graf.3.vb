@@ -75,7 +75,7 @@ Partial Public Class Graf
                 ' 0. IDDobavljaca takes Partner from the newest row by Datum.
                 Veza.Open()
                 'Učitavanje podataka iz tabela
-                Dim Naredba As New SQLiteCommand("SELECT Sifra, Naziv, (SELECT SUM(Kolicina * NabCijena) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1) FROM Artikli WHERE (SELECT SUM(Kolicina * NabCijena) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL", Veza)
+                Dim Naredba As New SQLiteCommand("SELECT Sifra, Naziv, (SELECT SUM(Kolicina * NabCijena) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli ON IDUFaktura = UFakture.ID WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1) FROM Artikli WHERE (SELECT SUM(Kolicina * NabCijena) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL", Veza)
                 With Naredba.Parameters
                     .Clear()
                     ' The start is set to 00:00:00 and the end to 23:59:59 so that BETWEEN covers
@@ -158,7 +158,7 @@ Partial Public Class Graf
             Try
                 Veza.Open()
                 'Učitavanje podataka iz tabela
-                Dim Naredba As New SQLiteCommand("SELECT Sifra, Naziv, (SELECT SUM(Kolicina) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1) FROM Artikli WHERE (SELECT SUM(Kolicina) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL", Veza)
+                Dim Naredba As New SQLiteCommand("SELECT Sifra, Naziv, (SELECT SUM(Kolicina) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli ON IDUFaktura = UFakture.ID WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1) FROM Artikli WHERE (SELECT SUM(Kolicina) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL", Veza)
                 With Naredba.Parameters
                     .Clear()
                     .AddWithValue("@DatumOd", New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0))
@@ -242,7 +242,7 @@ Partial Public Class Graf
                                                        " (SELECT SUM(Kolicina * Cijena)" &
                                                        " FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID" &
                                                        " WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo)," &
-                                                       " (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1)" &
+                                                       " (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli ON IDUFaktura = UFakture.ID WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1)" &
                                                        " FROM Artikli WHERE (SELECT SUM(Kolicina * Cijena)" &
                                                                          " FROM FakturaArtikli LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID" &
                                                                          " WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL" &
@@ -355,7 +355,7 @@ Partial Public Class Graf
                                                        " (SELECT SUM(Kolicina * NabCijena)" &
                                                        " FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID" &
                                                        " WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo)," &
-                                                       " (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli WHERE sifra = Artikli.Sifra AND artikal = 1 AND IDArtikal = Artikli.ID AND storno = 0 ORDER BY Datum DESC LIMIT 1)" &
+                                                       " (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli ON IDUFaktura = UFakture.ID WHERE sifra = Artikli.Sifra AND artikal = 1 AND IDArtikal = Artikli.ID AND storno = 0 ORDER BY Datum DESC LIMIT 1)" &
                                                        " FROM Artikli WHERE (SELECT SUM(Kolicina * Cijena)" &
                                                                          " FROM FakturaArtikli LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID" &
                                                                          " WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL" &
@@ -456,7 +456,7 @@ Partial Public Class Graf
                 ' sales sum or a negated purchase sum, with NULL in the other column.
                 Veza.Open()
                 'Učitavanje podataka iz tabela
-                Dim Naredba As New SQLiteCommand("SELECT DATE(Datum), SUM(Sveukupno) AS PRODAJA, NULL AS NABAVA FROM Fakture WHERE storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) UNION SELECT DATE(Datum), SUM(Sveukupno) AS PRODAJA, NULL AS NABAVA FROM FaktureMalo  WHERE storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) UNION SELECT DATE(Datum), NULL AS PRODAJA, SUM(0-Sveukupno) AS NABAVA FROM UFakture WHERE  storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) ORDER BY DATE(Datum)", Veza)
+                Dim Naredba As New SQLiteCommand("SELECT DATE(Datum), SUM(Sveukupno) AS PRODAJA, NULL AS NABAVA FROM Fakture WHERE storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) UNION ALL SELECT DATE(Datum), SUM(Sveukupno) AS PRODAJA, NULL AS NABAVA FROM FaktureMalo  WHERE storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) UNION ALL SELECT DATE(Datum), NULL AS PRODAJA, SUM(0-Sveukupno) AS NABAVA FROM UFakture WHERE  storno = 0 AND Datum BETWEEN @DatumOd AND @DatumDo GROUP BY DATE(Datum) ORDER BY DATE(Datum)", Veza)
                 With Naredba.Parameters
                     .Clear()
                     .AddWithValue("@DatumOd", New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0))
