@@ -152,9 +152,9 @@ Partial Public Class Graf
 
                     Case 1 'ukupno
                         If SortAsc = True Then
-                            sort = "nabava DESC"
-                        Else
                             sort = "nabava"
+                        Else
+                            sort = "nabava DESC"
                         End If
 
                 End Select
@@ -173,9 +173,8 @@ Partial Public Class Graf
                     ' The value is written as a typed DateTime so the "dd.MM.yyyy" format of the
                     ' Datum style applies to it.
                     row.AddCell(ExcelExportLib.eDateType.DateTime, CDate(.Item("datum"))).cellStyle = "Datum"
-                    ' A null nabava makes CDec throw here. That aborts the whole export before
-                    ' Save, so no file is written and the result is False.
-                    row.AddCell(CDec(.Item("nabava"))).cellStyle = "Broj2"
+                    ' A null nabava is written as 0.
+                    row.AddCell(If(IsDBNull(.Item("nabava")), 0D, CDec(.Item("nabava")))).cellStyle = "Broj2"
 
                 End With
 
@@ -417,14 +416,14 @@ Partial Public Class Graf
         Dim style As MigraDoc.DocumentObjectModel.Style = document.Styles("Header")
         Dim tab_na_kraju As String = String.Empty
 
-        ' When the printer is landscape, the page height minus the bottom margin is used as the
-        ' line length. For a 21 x 29.7 cm page with a 2 cm bottom margin, that is 27.7 cm.
+        ' When the printer is landscape, the page height minus the left and right margins is used
+        ' as the line length, since the long side runs across the page.
         If _postavkePrintera.DefaultPageSettings.Landscape = True Then
-            tab_na_kraju = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.BottomMargin.Centimeter) & "cm"
+            tab_na_kraju = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
         Else
-            ' In portrait it is the page width minus the right margin, so the same page gives 19
-            ' cm.
-            tab_na_kraju = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
+            ' In portrait it is the page width minus the left and right margins, since tab
+            ' positions are measured from the left margin.
+            tab_na_kraju = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
         End If
 
         ' A right-aligned tab at the line end lets header text after a tab sit flush against the
