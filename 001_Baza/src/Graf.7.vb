@@ -100,7 +100,7 @@ Partial Public Class Graf
                 End If
                 SB.Append(ostalo2)
                 BrojLinija += 1
-                If MAXSirinaKolone2 < mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width Then MAXSirinaKolone2 = mjerac.MeasureString(bOpcijeTvrtka.Sjediste, UnitType.Millimeter).Width
+                If MAXSirinaKolone2 < mjerac.MeasureString(ostalo2, UnitType.Millimeter).Width Then MAXSirinaKolone2 = mjerac.MeasureString(ostalo2, UnitType.Millimeter).Width
                 SB.Append(vbNewLine)
             End If
             If bPredlozakFaktura.FakturaIspisMBTvrtke = True Then
@@ -165,7 +165,7 @@ Partial Public Class Graf
         If bPredlozakFaktura.FakturaLOGO = True Then
             Dim slika As MigraDoc.DocumentObjectModel.Shapes.Image
             If File.Exists(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoPathString)) Then
-                slika = rredhead.Cells(krajnji).AddImage(bPredlozakFaktura.LogoPathString)
+                slika = rredhead.Cells(krajnji).AddImage(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoPathString))
                 ' With this flag set, the logo uses the configured width and height in
                 ' centimetres, and the column is made as wide as the image.
                 If bPredlozakFaktura.FakturaAutoLogoSize = True Then
@@ -179,6 +179,7 @@ Partial Public Class Graf
                         Dim xImage1 As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.LogoPathString))
                         fw = PdfSharp.Drawing.XUnit.FromPoint(xImage1.Size.Width).Millimeter
                         fh = PdfSharp.Drawing.XUnit.FromPoint(xImage1.Size.Height).Millimeter
+                        xImage1.Dispose()
                     End If
 
                     tablicaheader.Columns(krajnji).Width = Unit.FromMillimeter(fw)
