@@ -144,10 +144,10 @@ Partial Public Class Graf
         DefinirajStilove(oDoc, FontNormalDodatno, FontNormal, FontFuter, _postavkePrintera)
         Dim SirinaTable As Double
         ' In landscape the printed width runs along Height_page, so the width comes from the
-        ' height minus the top and bottom margins. For example, a 210 mm portrait width with 25 mm
+        ' height minus the left and right margins. For example, a 210 mm portrait width with 25 mm
         ' margins leaves 160 mm, giving two 80 mm columns.
         If _postavkePrintera.DefaultPageSettings.Landscape Then
-            SirinaTable = Height_page.Millimeter - (oDoc.DefaultPageSetup.BottomMargin.Millimeter + oDoc.DefaultPageSetup.TopMargin.Millimeter)
+            SirinaTable = Height_page.Millimeter - (oDoc.DefaultPageSetup.RightMargin.Millimeter + oDoc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             SirinaTable = Width_page.Millimeter - (oDoc.DefaultPageSetup.RightMargin.Millimeter + oDoc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
@@ -288,7 +288,7 @@ Partial Public Class Graf
                 oRowDetail.Cells(index_red).AddParagraph(Format(_row_tabele(_b).Item("datum"), "dd.MM.yyyy"))
                 index_red += 1
 
-                oRowDetail.Cells(index_red).AddParagraph(FormatNumber(_row_tabele(_b).Item("prodaja"), 2))
+                oRowDetail.Cells(index_red).AddParagraph(If(IsDBNull(_row_tabele(_b).Item("prodaja")), String.Empty, FormatNumber(_row_tabele(_b).Item("prodaja"), 2)))
                 oRowDetail.Borders.Bottom.Visible = True
             Next
 
