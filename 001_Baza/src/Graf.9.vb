@@ -121,10 +121,10 @@ Partial Public Class Graf
 
         Dim _TableYSize As Double
         ' The table width is the printable width across the page. In landscape the paper height
-        ' runs across it, so the height is used minus the top and bottom margins. For example, 210
+        ' runs across it, so the height is used minus the left and right margins. For example, 210
         ' mm paper with 20 mm margins on each side gives a width of 170 mm.
         If _postavkePrintera.DefaultPageSettings.Landscape = True Then
-            _TableYSize = paperHeight.Millimeter - (document.DefaultPageSetup.BottomMargin.Millimeter + document.DefaultPageSetup.TopMargin.Millimeter)
+            _TableYSize = paperHeight.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             _TableYSize = paperWidth.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
         End If
