@@ -643,13 +643,13 @@ Partial Public Class Graf
         Dim Row As DataRow = Nothing
         For i As Integer = 0 To aData.Length - 1 Step 1
             Row = _TablaProdajaTemp.NewRow
-            ' The last column is not copied. It receives the row's position in the new order,
-            ' starting at 0.
-            For p As Integer = 0 To _TablaProdaja.Columns.Count - 2 Step 1
-                Row(p) = aData(i).Item(p)
+            ' Neither rbr nor a computed column is copied. rbr receives the row's position in the
+            ' new order, starting at 0.
+            For p As Integer = 0 To _TablaProdaja.Columns.Count - 1 Step 1
+                If _TablaProdaja.Columns(p).ColumnName <> "rbr" AndAlso _TablaProdaja.Columns(p).Expression.Length = 0 Then Row(p) = aData(i).Item(p)
             Next
             ''OLD/NOVO mapping... posebno polje
-            Row(_TablaProdaja.Columns.Count - 1) = i
+            Row("rbr") = i
             _TablaProdajaTemp.Rows.Add(Row)
         Next
 
@@ -740,11 +740,11 @@ Partial Public Class Graf
         Dim RowTemp As DataRow = Nothing
         For i As Integer = 0 To aDataTemp.Length - 1 Step 1
             RowTemp = _TablaProdajaTemp.NewRow
-            For p As Integer = 0 To _TablaProdaja.Columns.Count - 2 Step 1
-                RowTemp(p) = aDataTemp(i).Item(p)
+            For p As Integer = 0 To _TablaProdaja.Columns.Count - 1 Step 1
+                If _TablaProdaja.Columns(p).ColumnName <> "rbr" AndAlso _TablaProdaja.Columns(p).Expression.Length = 0 Then RowTemp(p) = aDataTemp(i).Item(p)
             Next
             ''OLD/NOVO mapping... posebno polje
-            RowTemp(_TablaProdaja.Columns.Count - 1) = i
+            RowTemp("rbr") = i
             _TablaProdajaTemp.Rows.Add(RowTemp)
         Next
 
