@@ -134,6 +134,7 @@ Public Class KlasaKontakti
                 "Opis greške :" & vbNewLine & ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Greška")
             Finally
                 _TablicaZabiljeske.EndLoadData()
+                _TablicaZabiljeske.AcceptChanges()
                 _Mjenjam = False
                 c.Dispose()
             End Try
@@ -144,7 +145,7 @@ Public Class KlasaKontakti
     ''' Vraca TRUE ako je dao uspješno obrisati zabilješku
     ''' </summary>
     ''' <returns></returns>
-    Private Function BrisiZabiljesku(ByVal redak As DataRow) As Boolean
+    Private Function BrisiZabiljesku(ByVal redak As DataRow, Optional ByRef greska As Boolean = False) As Boolean
         Using c As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 c.Open()
@@ -160,6 +161,7 @@ Public Class KlasaKontakti
                     Return False
                 End If
             Catch ex As Exception
+                greska = True
                 MsgBox("Brisanje zabilješke nije uspjelo !!!" & vbNewLine & _
                 "Opis greške : " & ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Greška")
                 Return False
@@ -255,9 +257,10 @@ Public Class KlasaKontakti
     ''' </summary>
     Private Sub TablaZabiljeske_RowDeleting(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
         If _Mjenjam Then Exit Sub
+        Dim greska As Boolean = False
         Try
             _Mjenjam = True
-            If BrisiZabiljesku(e.Row) Then
+            If BrisiZabiljesku(e.Row, greska) Then
                 _TablicaZabiljeske.AcceptChanges()
             Else
                 _TablicaZabiljeske.RejectChanges()
@@ -267,6 +270,7 @@ Public Class KlasaKontakti
         Finally
             _Mjenjam = False
         End Try
+        If greska Then Throw New DataException("Brisanje zabilješke nije uspjelo.")
     End Sub
     ''' <summary>
     ''' Služi za spremanje izmjena koje se događaju na formi
@@ -354,7 +358,7 @@ Public Class KlasaKontakti
     ''' Vraca TRUE ako je dao uspješno obrisati kontakt
     ''' </summary>
     ''' <returns></returns>
-    Private Function BrisiKontakt(ByVal redak As DataRow) As Boolean
+    Private Function BrisiKontakt(ByVal redak As DataRow, Optional ByRef greska As Boolean = False) As Boolean
         Using c As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 c.Open()
@@ -368,6 +372,7 @@ Public Class KlasaKontakti
                     Return False
                 End If
             Catch ex As Exception
+                greska = True
                 MsgBox("Brisanje kontakta nije uspjelo !!!" & vbNewLine & _
                 "Opis greške : " & ex.Message, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical, "Greška")
                 Return False
@@ -455,14 +460,16 @@ Public Class KlasaKontakti
 
     Private Sub TablaPartneri_RowDeleting(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)
         If _Mjenjam Then Exit Sub
+        Dim greska As Boolean = False
         Try
             _Mjenjam = True
-            BrisiKontakt(e.Row)
+            BrisiKontakt(e.Row, greska)
         Catch ex As Exception
             MsgBox("Greška kod brisanja kontakta !!!", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Greška")
         Finally
             _Mjenjam = False
         End Try
+        If greska Then Throw New DataException("Brisanje kontakta nije uspjelo.")
     End Sub
     ''' <summary>
     ''' Služi za spremanje izmjena koje se događaju na formi
@@ -471,12 +478,13 @@ Public Class KlasaKontakti
     ''' <param name="e"></param>
     ''' <remarks></remarks>
     Private Sub TablaPartneri_RowChanged(ByVal sender As Object, ByVal e As System.Data.DataRowChangeEventArgs)
-        ' Unlike the note handler, this one ignores the write result. The in-memory row keeps its
-        ' new values and row state whether or not the database took them.
+        ' Unlike the note handler, this one ignores the write result of a change. The in-memory row
+        ' keeps its new values and row state whether or not the database took them. A new row whose
+        ' insert fails is removed from the table.
         If e.Action = DataRowAction.Add Then
             If _Mjenjam = True Then Exit Sub
             _Mjenjam = True
-            DodajKontakt(e.Row)
+            If Not DodajKontakt(e.Row) Then e.Row.RejectChanges()
             _Mjenjam = False
         ElseIf e.Action = DataRowAction.Delete Then
             If _Mjenjam = True Then Exit Sub
