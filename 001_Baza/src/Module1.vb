@@ -272,21 +272,21 @@ Module Module1
                         Dim numeriranjeInfo As String = bOpcijeTvrtka.NumeriranjeCustomString
                         ' Each token includes its closing ">", so "<G>" cannot match inside "<GG>"
                         ' and the order of these replacements does not change the result.
-                        numeriranjeInfo = numeriranjeInfo.Replace("<G>", Format(DokumentDatum, "y"))
+                        numeriranjeInfo = numeriranjeInfo.Replace("<G>", Format(DokumentDatum, "%y"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<GG>", Format(DokumentDatum, "yy"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<GGG>", Format(DokumentDatum, "yyy"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<GGGG>", Format(DokumentDatum, "yyyy"))
-                        numeriranjeInfo = numeriranjeInfo.Replace("<M>", Format(DokumentDatum, "M"))
+                        numeriranjeInfo = numeriranjeInfo.Replace("<M>", Format(DokumentDatum, "%M"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<MM>", Format(DokumentDatum, "MM"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<MMM>", Format(DokumentDatum, "MMM"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<MMMM>", Format(DokumentDatum, "MMMM"))
-                        numeriranjeInfo = numeriranjeInfo.Replace("<D>", Format(DokumentDatum, "d"))
+                        numeriranjeInfo = numeriranjeInfo.Replace("<D>", Format(DokumentDatum, "%d"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<DD>", Format(DokumentDatum, "dd"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<DDD>", Format(DokumentDatum, "ddd"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<DDDD>", Format(DokumentDatum, "dddd"))
                         numeriranjeInfo = numeriranjeInfo.Replace("<B>", DokumentBroj.ToString)
                         'custom numeriranje
-                        For InfoNumeriranjeBroj As Integer = 2 To numeriranjeInfo.Length - 1
+                        For InfoNumeriranjeBroj As Integer = 1 To numeriranjeInfo.Length - 1
                             Dim trazi As String = "<"
                             For i As Integer = 0 To InfoNumeriranjeBroj
                                 trazi &= "B"
@@ -417,7 +417,7 @@ Module Module1
         If CInt(Vrijednost) > 0 Then
             Select Case Vrijednost
                 Case Is < 21
-                    Select Case Vrijednost
+                    Select Case kuna
                         Case 2, 3, 4
                             strVrati &= " " & kGlavna.DajNazivIspisValuta(IDValuta, True)
                         Case Else
