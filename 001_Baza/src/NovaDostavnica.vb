@@ -262,8 +262,8 @@ Public Class NovaDostavnica
             If _StariDatum.Date <> _Datum.Date And Uredi = 0 Then
                 NoviBroj()
                 Dim mID As String = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
-                If MojID Is Nothing Then
-                    While kGlavna.IntegeriDostavnice.Contains(mID) = True
+                If mID <> _MojID Then
+                    While mID <> _MojID AndAlso kGlavna.IntegeriDostavnice.Contains(mID) = True
                         Broj += 1
                         While BrojPostoji()
                             Broj += 1
@@ -549,9 +549,10 @@ Public Class NovaDostavnica
             Return _PopustPosto
         End Get
         Set(ByVal newValue As Decimal)
+            Dim mStariPopustPosto As Decimal = _PopustPosto
             _PopustPosto = newValue
             If m_RucnoMjenjamRabatPosto = True Then
-                If newValue <> m_RabatPosto Then
+                If newValue <> mStariPopustPosto Then
                     _PopustPosto = newValue
                     Racunaj_RabatPosto()
                     If ChengamTablicu = False Then
@@ -747,20 +748,20 @@ Public Class NovaDostavnica
                 Select Case _Numeriranje
                     Case 0
                         'po Godinama
-                        mPocetak = New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                        mPocetak = New Date(_Datum.Year, 1, 1, 0, 0, 0)
                         mKraj = New Date(_Datum.Year, 12, 31, 23, 59, 59)
                     Case 1
                         'po Mjesecima
-                        mPocetak = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
+                        mPocetak = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
                         mKraj = New Date(_Datum.Year, _Datum.Month, Date.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
 
                     Case 2
                         'po Danima
-                        mPocetak = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                        mPocetak = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         mKraj = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
 
                 End Select
-                Dim upit As String = "SELECT COUNT(*) FROM Dostavnice WHERE Datum > " & Vratidatum(mPocetak, True, False) & " AND datum < " & Vratidatum(mKraj, True, False) & " AND Broj = " & m_Broj.ToString
+                Dim upit As String = "SELECT COUNT(*) FROM Dostavnice WHERE Datum >= " & Vratidatum(mPocetak, True, False) & " AND datum < " & Vratidatum(mKraj, True, False) & " AND Broj = " & m_Broj.ToString
                 If Uredi = 1 Then
                     upit &= " AND ID <> " & _IDOtpremnica.ToString
                 End If
@@ -1341,6 +1342,7 @@ Public Class NovaDostavnica
                             sqlString = sqlString.Replace(" DostavnicaNormativ", " DostavnicaMaloNormativ")
                         End If
                         cmd2.CommandText = sqlString
+                        cmd2.ExecuteNonQuery()
 
                     End If
 
@@ -1563,6 +1565,11 @@ Public Class NovaDostavnica
                 Catch ex As Exception
                     _Popust = 0
                 End Try
+                If _Popust = 0 Then
+                    _PopustPosto = 0
+                Else
+                    _PopustPosto = _Popust / (Iznos / 100)
+                End If
 
                 Try
                     Ukupno = CDec(Me.Tablica.Compute("SUM(IznosMinusPopust)", "IznosMinusPopust IS NOT NULL"))
@@ -1694,7 +1701,7 @@ Public Class NovaDostavnica
                             mRow.Item("Popust") = Math.Round(CDec(r.Item("Skonto")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             mRow.Item("DodatniTekst") = r.Item("DodatniTekst")
                             mRow.Item("Iznos") = Math.Round(CDec(mRow.Item("IznosMinusPopust")) + CDec(mRow.Item("Popust")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
-                            mRow.Item("Cijena") = Math.Round(CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                            mRow.Item("Cijena") = Math.Round(If(CDec(r.Item("Kolicina")) = 0D, CDec(r.Item("Cijena")), CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina"))), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             mRow.Item("Rabat") = Math.Round(CDec(r.Item("Rabat")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             mRow.Item("NabCijena") = Math.Round(CDec(mRow.Item("Cijena")) + CDec(mRow.Item("Rabat")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             mRow.Item("rbr") = .Item("rbr")
@@ -1708,7 +1715,7 @@ Public Class NovaDostavnica
                             mRow.Item("PopustPosto") = r.Item("SkontoPosto")
                             mRow.Item("Popust") = r.Item("Skonto")
                             mRow.Item("Iznos") = CDec(mRow.Item("IznosMinusPopust")) + CDec(mRow.Item("Popust"))
-                            mRow.Item("Cijena") = CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina"))
+                            mRow.Item("Cijena") = If(CDec(r.Item("Kolicina")) = 0D, CDec(r.Item("Cijena")), CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina")))
                             mRow.Item("Rabat") = CDec(r.Item("Rabat"))
                             mRow.Item("NabCijena") = CDec(mRow.Item("Cijena")) + CDec(mRow.Item("Rabat"))
                             mRow.Item("DodatniTekst") = r.Item("DodatniTekst")
@@ -1895,20 +1902,20 @@ Public Class NovaDostavnica
                 Select Case _Numeriranje
                     Case 0
                         'po Godinama
-                        mPocetak = New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                        mPocetak = New Date(_Datum.Year, 1, 1, 0, 0, 0)
                         mKraj = New Date(_Datum.Year, 12, 31, 23, 59, 59)
                     Case 1
                         'po Mjesecima
-                        mPocetak = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
+                        mPocetak = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
                         mKraj = New Date(_Datum.Year, _Datum.Month, Date.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
 
                     Case 2
                         'po Danima
-                        mPocetak = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                        mPocetak = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         mKraj = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
 
                 End Select
-                Dim upit As String = "SELECT MAX(Broj) FROM Dostavnice WHERE Datum > " & Vratidatum(mPocetak, True, False) & " AND datum < " & Vratidatum(mKraj, True, False)
+                Dim upit As String = "SELECT MAX(Broj) FROM Dostavnice WHERE Datum >= " & Vratidatum(mPocetak, True, False) & " AND datum < " & Vratidatum(mKraj, True, False)
                 If _Sustav = 1 Then upit = upit.Replace("Dostavnice", "DostavniceMalo")
                 Dim Cmd As New SQLiteCommand(upit, cn)
                 Dim strMax As Object = Cmd.ExecuteScalar()
@@ -2068,7 +2075,7 @@ Public Class NovaDostavnica
     ''' Adds the lines of one or more supplier delivery notes as stock articles with no rabat or
     ''' popust. ProdCijena becomes the line price and NabCijena becomes the cost. The first ID's
     ''' date alone decides the conversion for all the given notes. Lines are numbered 1..n, ordered
-    ''' by source note and then by rbr. Any error ends the load silently.
+    ''' by source note and then by rbr. Any error is shown and ends the load.
     ''' </summary>
     Public Function UcitajRobuIzDostavnicaDObavljaca(mIndexi() As Integer) As Byte
 
@@ -2127,6 +2134,7 @@ Public Class NovaDostavnica
                             mRow.Item("Iznos") = CDec(mRow.Item("Cijena")) * CDec(mRow.Item("Kolicina"))
                         End If
                         mRow.Item("IznosMinusPopust") = mRow.Item("Iznos")
+                        mRow.Item("Ukupno") = CDec(mRow.Item("IznosMinusPopust")) + CDec(mRow.Item("PorezIznos"))
                         mRow.Item("rbr") = mBrojac
                         mBrojac += 1
                         mRow.Item("artikal") = 1
@@ -2140,6 +2148,7 @@ Public Class NovaDostavnica
                 r.Close()
                 r = Nothing
             Catch ex As Exception
+                MsgBox(ex.Message)
             Finally
                 cn.Close()
 
@@ -2208,6 +2217,7 @@ Public Class NovaDostavnica
 
                         End If
                         mRow.Item("IznosMinusPopust") = mRow.Item("Iznos")
+                        mRow.Item("Ukupno") = CDec(mRow.Item("IznosMinusPopust")) + CDec(mRow.Item("PorezIznos"))
                         mRow.Item("artikal") = 1
                         mRow.Item("rbr") = mBrojac
                         For ii As Integer = 1 To 8
@@ -2220,6 +2230,7 @@ Public Class NovaDostavnica
                 r.Close()
                 r = Nothing
             Catch ex As Exception
+                MsgBox(ex.Message)
             Finally
                 cn.Close()
             End Try
@@ -2253,8 +2264,8 @@ Public Class NovaDostavnica
                                         Dodatni6,
                                         Rbr  
                                     FROM RadniNalogProizvodi  
-                                    WHERE IDRadniNalog IN (" & mString & ");"
-                sqlString &= vbCrLf & "SELECT IDPartner FROM RadniNalog WHERE ID IN (" & mString & ") AND IDPartner IS NOT NULL LIMIT 1"
+                                    WHERE IDRadniNalog IN " & mString & ";"
+                sqlString &= vbCrLf & "SELECT IDPartner FROM RadniNalog WHERE ID IN " & mString & " AND IDPartner IS NOT NULL LIMIT 1"
                 cn.Open()
                 Dim cmd As New SQLiteCommand(sqlString, cn)
                 Dim mr As SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
@@ -2314,6 +2325,7 @@ Public Class NovaDostavnica
 
 
             Catch ex As Exception
+                MsgBox(ex.Message)
 
             Finally
                 cn.Close()
@@ -2387,7 +2399,7 @@ Public Class NovaDostavnica
                         mRow.Item("Popust") = Math.Round(CDec(r.Item("Skonto")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         mRow.Item("DodatniTekst") = r.Item("DodatniTekst")
                         mRow.Item("Iznos") = Math.Round(CDec(mRow.Item("IznosMinusPopust")) + CDec(mRow.Item("Popust")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
-                        mRow.Item("Cijena") = Math.Round(CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                        mRow.Item("Cijena") = Math.Round(If(CDec(r.Item("Kolicina")) = 0D, CDec(r.Item("Cijena")), CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina"))), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         mRow.Item("Rabat") = Math.Round(CDec(r.Item("Rabat")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         mRow.Item("NabCijena") = Math.Round(CDec(mRow.Item("Cijena")) + CDec(mRow.Item("Rabat")), bOpcijeTvrtka.OtpremnicaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         mRow.Item("rbr") = r.Item("rbr")
@@ -2401,7 +2413,7 @@ Public Class NovaDostavnica
                         mRow.Item("PopustPosto") = r.Item("SkontoPosto")
                         mRow.Item("Popust") = r.Item("Skonto")
                         mRow.Item("Iznos") = CDec(mRow.Item("IznosMinusPopust")) + CDec(mRow.Item("Popust"))
-                        mRow.Item("Cijena") = CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina"))
+                        mRow.Item("Cijena") = If(CDec(r.Item("Kolicina")) = 0D, CDec(r.Item("Cijena")), CDec(mRow.Item("Iznos")) / CDec(r.Item("Kolicina")))
                         mRow.Item("Rabat") = CDec(r.Item("Rabat"))
                         mRow.Item("NabCijena") = CDec(mRow.Item("Cijena")) + CDec(mRow.Item("Rabat"))
                         mRow.Item("DodatniTekst") = r.Item("DodatniTekst")
