@@ -125,10 +125,10 @@ Public Class NovaDostavnicaDobavljaca
                 ' The key is the number followed by the year. The constructors use the same form
                 ' when they reserve a number in kGlavna.IntegeriDostavniceDobavljaca.
                 Dim validanID As String = m_Broj.ToString & m_Datum.Year.ToString
-                If MojID Is Nothing Then
+                If MojID IsNot Nothing Then
                     ' Skip numbers reserved by other open notes and numbers already saved for the
                     ' year.
-                    While kGlavna.IntegeriDostavniceDobavljaca.Contains(validanID)
+                    While validanID <> _MojID AndAlso kGlavna.IntegeriDostavniceDobavljaca.Contains(validanID)
                         Broj = Broj + 1
                         While BrojPostoji()
                             Broj = Broj + 1
@@ -238,9 +238,10 @@ Public Class NovaDostavnicaDobavljaca
         ' Each row gets an even share rounded to 2 decimals, and the last row takes whatever
         ' remains so the rows sum exactly to _Ovisni. For example, 10.00 over 3 rows gives 3.33,
         ' 3.33 and 3.34.
-        Dim ovisniZaRedak As Decimal = Math.Round((_Ovisni / CDec(broj)), 2)
+        Dim ovisniZaRedak As Decimal
 
         Try
+            ovisniZaRedak = Math.Round((_Ovisni / CDec(broj)), 2)
 
             ' This holds off the RowChanged handler while rows are written. Otherwise each write
             ' would recompute the totals and reassign Ovisni in the middle of the spread.
@@ -479,10 +480,10 @@ Public Class NovaDostavnicaDobavljaca
                 Else
                     m_Broj = 1
                 End If
-                ' If the year already holds a note numbered at or above the new one, the date
-                ' moves one second past the latest of those so numbers stay in date order. m_Datum
+                ' If the year already holds a note numbered at or above the previous highest, the
+                ' date moves one second past the latest of those so numbers stay in date order. m_Datum
                 ' is written directly so the Datum setter is not re-entered.
-                MyCommand.CommandText = "SELECT MAX(Datum) FROM DostavniceDobavljaca WHERE strftime('%Y',Datum) = '" & m_Datum.Year.ToString & "' AND Broj >= " & m_Broj.ToString
+                MyCommand.CommandText = "SELECT MAX(Datum) FROM DostavniceDobavljaca WHERE strftime('%Y',Datum) = '" & m_Datum.Year.ToString & "' AND Broj >= " & (m_Broj - 1).ToString
                 iznos = MyCommand.ExecuteScalar()
                 If (IsNothing(iznos) = False AndAlso iznos.Equals(DBNull.Value) = False) Then
                     If (m_Datum < CDate(iznos)) Then
@@ -509,9 +510,9 @@ Public Class NovaDostavnicaDobavljaca
 
 
                 ' The range comes from the clock's year, not from m_Datum.
-                Dim datumPocetak As New DateTime((Now()).Year, 1, 1, 0, 0, 1)
+                Dim datumPocetak As New DateTime((Now()).Year, 1, 1, 0, 0, 0)
                 Dim datumKraj As New DateTime((Now()).Year, 12, 31, 23, 59, 59)
-                Dim myCommand = New SQLiteCommand("SELECT COUNT(*) FROM DostavniceDobavljaca WHERE Datum > " & Vratidatum(datumPocetak, True, False) & " AND datum < " & Vratidatum(datumKraj, True, False) & " AND Broj = " & m_Broj.ToString, VezaLokalna)
+                Dim myCommand = New SQLiteCommand("SELECT COUNT(*) FROM DostavniceDobavljaca WHERE Datum >= " & Vratidatum(datumPocetak, True, False) & " AND datum < " & Vratidatum(datumKraj, True, False) & " AND Broj = " & m_Broj.ToString, VezaLokalna)
 
                 ' When editing, the note's own row always matches its number, so it is excluded.
                 If Uredi = 1 Then
