@@ -241,8 +241,8 @@ Partial Public Class NovaFaktura
 
                     'Provjera postoje li artikli... 
                     'Ako je uredi računa onda provjera vraća li smo artikle u skladište... ako postoji stara faktura
-                    If Uredi = 1 And Not _JeProdajaRate Then
-                        If Not _JeDostavnica Then
+                    If Uredi = 1 Then
+                        If Not _JeDostavnica And Not _JeProdajaRate Then
                             'Ako se radi update
                             'prvo pošalji artikle nazad na skladište
                             strSQL = "SELECT IDArtikal FROM FakturaArtikli WHERE IDFaktura =  " & m_IDFakture.ToString & "  AND artikal = 1 UNION SELECT FakturaNormativ.IDArtikal FROM FakturaNormativ LEFT OUTER JOIN FakturaArtikli ON FakturaNormativ.IDFakturaArtikli = FakturaArtikli.ID  WHERE FakturaNormativ.IDFaktura = " & m_IDFakture.ToString & " AND FakturaNormativ.Artikal = 1"
@@ -631,6 +631,7 @@ Partial Public Class NovaFaktura
                             If System.IO.File.Exists(nizDRporez(i).Item("FilePath").ToString) Then
 
                                 sdf = String.Empty
+                                Stream = Nothing
                                 ' A missing file is skipped. A failed read or insert of one
                                 ' attachment is ignored, and the invoice is still committed.
                                 Try
@@ -650,6 +651,10 @@ Partial Public Class NovaFaktura
                                     cmd.ExecuteNonQuery()
                                 Catch ex As Exception
 
+                                Finally
+                                    If Stream IsNot Nothing Then
+                                        Stream.Close()
+                                    End If
                                 End Try
 
                             End If
