@@ -106,9 +106,8 @@ Partial Public Class NovaFaktura : Implements IDisposable, INotifyPropertyChange
                             artikl.Item("Iznos") = Math.Round(CDec(artikl.Item("IznosMinusPopust")) + CDec(artikl.Item("Popust")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             ' This divides by the stored Kolicina, while RabatIznos and
                             ' NabavaIznos multiply by the rounded copy from above. A stored
-                            ' Kolicina of zero throws here, and the load ends in the Catch with
-                            ' the rows already added kept.
-                            artikl.Item("Cijena") = Math.Round(CDec(artikl.Item("Iznos")) / CDec(.Item("Kolicina")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                            ' Kolicina of zero takes the stored Cijena instead.
+                            artikl.Item("Cijena") = Math.Round(If(CDec(.Item("Kolicina")) = 0D, CDec(.Item("Cijena")), CDec(artikl.Item("Iznos")) / CDec(.Item("Kolicina"))), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             artikl.Item("Rabat") = Math.Round(CDec(.Item("Rabat")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             artikl.Item("NabCijena") = Math.Round(CDec(artikl.Item("Cijena")) + CDec(artikl.Item("Rabat")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             artikl.Item("rbr") = .Item("rbr")
@@ -123,7 +122,7 @@ Partial Public Class NovaFaktura : Implements IDisposable, INotifyPropertyChange
                             artikl.Item("PopustPosto") = .Item("SkontoPosto")
                             artikl.Item("Popust") = .Item("Skonto")
                             artikl.Item("Iznos") = CDec(artikl.Item("IznosMinusPopust")) + CDec(artikl.Item("Popust"))
-                            artikl.Item("Cijena") = CDec(artikl.Item("Iznos")) / CDec(.Item("Kolicina"))
+                            artikl.Item("Cijena") = If(CDec(.Item("Kolicina")) = 0D, CDec(.Item("Cijena")), CDec(artikl.Item("Iznos")) / CDec(.Item("Kolicina")))
                             artikl.Item("Rabat") = CDec(.Item("Rabat"))
                             artikl.Item("NabCijena") = CDec(artikl.Item("Cijena")) + CDec(artikl.Item("Rabat"))
                             artikl.Item("DodatniTekst") = .Item("DodatniTekst")
