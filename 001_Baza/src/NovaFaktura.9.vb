@@ -198,6 +198,7 @@ Partial Public Class NovaFaktura
 
 
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 Finally
                     sqlCon.Close()
                 End Try
@@ -331,6 +332,7 @@ Partial Public Class NovaFaktura
 
                     End Using
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 Finally
                     sqlCon.Close()
                 End Try
@@ -374,12 +376,12 @@ Partial Public Class NovaFaktura
                                         Dodatni6,
                                         Rbr  
                                     FROM RadniNalogProizvodi  
-                                    WHERE IDRadniNalog IN (" & mIndexi & ");"
+                                    WHERE IDRadniNalog IN " & mIndexi & ";"
 
 
                     ' The partner comes from the first listed work order that has one. If none has
                     ' a partner, Partner is left unchanged.
-                    mSql &= vbNewLine & "SELECT IDPartner FROM RadniNalog WHERE ID IN (" & mIndexi & ") AND IDPartner IS NOT NULL LIMIT 1"
+                    mSql &= vbNewLine & "SELECT IDPartner FROM RadniNalog WHERE ID IN " & mIndexi & " AND IDPartner IS NOT NULL LIMIT 1"
 
                     sqlCon.Open()
                     Dim sqlCmd As New SQLiteCommand(mSql, sqlCon)
@@ -447,7 +449,7 @@ Partial Public Class NovaFaktura
                     End Using
 
                 Catch ex As Exception
-
+                    MsgBox(ex.Message)
                 Finally
 
                     sqlCon.Close()
