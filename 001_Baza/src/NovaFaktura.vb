@@ -383,7 +383,7 @@ Partial Public Class NovaFaktura
                     Dim p_posto As Decimal = ((CDec(rn.Item("PorezStopa")) * 100) / (CDec(rn.Item("PorezStopa")) + 100)) / 100
                     rn.Item("PorezIznos") = Math.Round(n_Ukupno * p_posto, bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                     rn.Item("IznosMinusPopust") = Math.Round(n_Ukupno - CDec(rn.Item("PorezIznos")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
-                    rn.Item("Iznos") = Math.Round(CDec(rn.Item("IznosMinusPopust")) - CDec(rn.Item("Popust")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                    rn.Item("Iznos") = Math.Round(CDec(rn.Item("IznosMinusPopust")) + CDec(rn.Item("Popust")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                     ' Kolicina on the last row must be non-zero, or this division throws.
                     rn.Item("Cijena") = Math.Round(CDec(rn.Item("Iznos")) / CDec(rn.Item("Kolicina")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
 
@@ -446,7 +446,7 @@ Partial Public Class NovaFaktura
                     Dim p_posto As Decimal = ((CDec(rn.Item("PorezStopa")) * 100) / (CDec(rn.Item("PorezStopa")) + 100)) / 100
                     rn.Item("PorezIznos") = n_Ukupno * p_posto
                     rn.Item("IznosMinusPopust") = n_Ukupno - CDec(rn.Item("PorezIznos"))
-                    rn.Item("Iznos") = CDec(rn.Item("IznosMinusPopust")) - CDec(rn.Item("Popust"))
+                    rn.Item("Iznos") = CDec(rn.Item("IznosMinusPopust")) + CDec(rn.Item("Popust"))
                     rn.Item("Cijena") = CDec(rn.Item("Iznos")) / CDec(rn.Item("Kolicina"))
 
                     rn.Item("NabCijena") = CDec(rn.Item("Cijena")) + CDec(rn.Item("Rabat"))
