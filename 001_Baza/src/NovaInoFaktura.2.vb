@@ -73,12 +73,12 @@ Partial Public Class NovaInoFaktura
                         ' separator. For example, Broj 12 and Sustav 1 give "12", then the
                         ' four-digit year, then "1".
                         Dim newMyID As String = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
-                        If MojID Is Nothing Then
+                        If MojID IsNot Nothing Then
                             ' Broj is raised until the built ID is not in IntegeriFakture, and it
                             ' also skips numbers that BrojPostoji reports. Every step goes through
                             ' the Broj setter, so PozivNaBroj follows each increment. This search
-                            ' runs only while MojID is Nothing.
-                            Do While kGlavna.IntegeriFakture.Contains(newMyID)
+                            ' stops at this document's own ID.
+                            Do While newMyID <> _MojID AndAlso kGlavna.IntegeriFakture.Contains(newMyID)
                                 Broj += 1
                                 Do While BrojPostoji()
                                     Broj += 1
@@ -120,10 +120,11 @@ Partial Public Class NovaInoFaktura
             _Sustav = value
             If _StariSustav <> _Sustav And Uredi = 0 Then
                 NoviBroj()
+                _StariSustav = _Sustav
                 If Not kGlavna.Fiskalizacija Then
                     If kFiskalizacija Is Nothing OrElse kFiskalizacija.JePoslovnaJedinicaPostavljena = False Then
                         Dim newMyID As String = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
-                        ' Unlike the Datum setter, this search runs whether or not MojID is set.
+                        ' Unlike the Datum setter, this search does not stop at this invoice's own ID.
                         Do While kGlavna.IntegeriFakture.Contains(newMyID)
                             Broj += 1
                             Do While BrojPostoji()
@@ -135,9 +136,9 @@ Partial Public Class NovaInoFaktura
                         If kGlavna.IntegeriFakture.IndexOf(_MojID) > -1 Then
                             kGlavna.IntegeriFakture(kGlavna.IntegeriFakture.IndexOf(_MojID)) = newMyID 'ne diraj
                             _StariBroj = m_Broj
-                            ' _StariSustav is updated only inside this branch. If the old ID was
-                            ' not listed, a later set to the same system is still treated as a
-                            ' change.
+                            ' _StariSustav is also recorded when renumbering starts, so a later
+                            ' set to the same system is not treated as a change, whether or not
+                            ' the old ID was listed.
                             _StariSustav = _Sustav
                             _MojID = newMyID
                         End If
@@ -648,7 +649,7 @@ Partial Public Class NovaInoFaktura
             Try
                 cn.Open()
 
-                Dim cm As New SQLiteCommand("SELECT BoolArtikliTekst, DodatniTekstArtikli, ProdajaRate.VrstaDokumenta, Rate.Iznos, IDPartner, Odgoda, RateOsnovni.Sveukupno, RateOsnovni.ID, BrojRata FROM ProdajaRate INNER JOIN  Rate ON ProdajaRate.ID = Rate.IDProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate WHERE ProdajaRate.ID = @IDProdajaRate AND Rata = @Rata", cn)
+                Using cm As New SQLiteCommand("SELECT BoolArtikliTekst, DodatniTekstArtikli, ProdajaRate.VrstaDokumenta, Rate.Iznos, IDPartner, Odgoda, RateOsnovni.Sveukupno, RateOsnovni.ID, BrojRata FROM ProdajaRate INNER JOIN  Rate ON ProdajaRate.ID = Rate.IDProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate WHERE ProdajaRate.ID = @IDProdajaRate AND Rata = @Rata", cn)
 
                 With cm.Parameters
                     .Clear()
@@ -658,7 +659,7 @@ Partial Public Class NovaInoFaktura
 
                 Dim idRate As Integer
                 ' SingleRow reads only the first matching row of the joined tables.
-                Dim rdr As SQLiteDataReader = cm.ExecuteReader(CommandBehavior.SingleRow)
+                Using rdr As SQLiteDataReader = cm.ExecuteReader(CommandBehavior.SingleRow)
                 If rdr.Read Then
                     If rdr.IsDBNull(0) = False Then
                         If IsNumeric(rdr(0)) Then
@@ -683,7 +684,7 @@ Partial Public Class NovaInoFaktura
 
                 End If
                 rdr.Close()
-                rdr = Nothing
+                End Using
 
                 ' Column artikal selects the source table: 0 reads Usluge, 1 reads Artikli and 2
                 ' reads NormativPravi. The code, name and unit of measure come from that table.
@@ -750,6 +751,7 @@ Partial Public Class NovaInoFaktura
                 Loop
                 rdr1.Close()
                 rdr1 = Nothing
+                End Using
 
             Catch ex As Exception
                 MsgBox("Greška kod učitavanja rate !!!" & vbNewLine &
