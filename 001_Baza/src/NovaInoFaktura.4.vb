@@ -51,6 +51,7 @@ Partial Public Class NovaInoFaktura
             Try
                 dbKomanda.ExecuteNonQuery()
             Catch ex As Exception
+                Throw
             End Try
 
             ' last_insert_rowid is per connection and must run right after the insert. If nothing
@@ -88,6 +89,7 @@ Partial Public Class NovaInoFaktura
                     ' return False.
                     If (i = 0) Then _RataIznos = CDec(_UnosProdajeRate.TablaRate.Rows(i)("Iznos"))
                 Catch ex As Exception
+                    Throw
                 End Try
             Next
 
