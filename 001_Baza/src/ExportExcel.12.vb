@@ -9,10 +9,10 @@ Partial Public Class ExportExcel
             ' row checks then compare NacinPlacanja against -1.
             gotovina = -1
             Try
-                ' The year's running ledger number starts from the count of entries dated after 1
+                ' The year's running ledger number starts one after the count of entries dated from 1
                 ' January and before the start date. A zero count or a failed Compute starts it at
                 ' 1.
-                redbrojPocetni = kPrintanje.Tablica.Compute("COUNT(Datum)", "Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), True, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), True, True))
+                redbrojPocetni = CInt(kPrintanje.Tablica.Compute("COUNT(Datum)", "Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), True, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), True, True))) + 1
                 If redbrojPocetni = 0 Then
                     redbrojPocetni = 1
                 End If
@@ -45,23 +45,23 @@ Partial Public Class ExportExcel
             Try
                 ' When no row matches, SUM returns DBNull. Converting that to Decimal throws, so
                 ' every catch in this series turns "nothing earlier this year" into 0. The range
-                ' runs from after 1 January to before midnight of the start date, so it cannot
+                ' runs from 1 January to before midnight of the start date, so it cannot
                 ' overlap the period rows.
-                iznosStDingPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja <> " & gotovina.ToString & " AND Iznos IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
+                iznosStDingPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja <> " & gotovina.ToString & " AND Iznos IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
             Catch e As Exception
                 iznosStDingPredhodni = 0
             End Try
 
             Dim neDingIstPredhodni As Decimal
             Try
-                neDingIstPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja = " & gotovina.ToString & " AND Iznos IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
+                neDingIstPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Vrsta = 0 AND NacinPlacanja = " & gotovina.ToString & " AND Iznos IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
             Catch e As Exception
                 neDingIstPredhodni = 0
             End Try
 
             Dim porezPredhodni As Decimal
             Try
-                porezPredhodni = kPrintanje.Tablica.Compute("SUM(Porez)", "Vrsta = 0 AND Porez IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
+                porezPredhodni = kPrintanje.Tablica.Compute("SUM(Porez)", "Vrsta = 0 AND Porez IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True))
             Catch e As Exception
                 porezPredhodni = 0
             End Try
@@ -71,21 +71,21 @@ Partial Public Class ExportExcel
                 ' The Vrsta > 0 sums below split Iznos by cash versus any other payment method,
                 ' and the Porez sum covers every method. Entries with negative Vrsta fall outside
                 ' both the Vrsta = 0 and Vrsta > 0 groups.
-                istPovPorezPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja = " & gotovina.ToString & " AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
+                istPovPorezPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja = " & gotovina.ToString & " AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
             Catch e As Exception
                 istPovPorezPredhodni = 0
             End Try
 
             Dim neDingPovPorezPredhodni As Decimal
             Try
-                neDingPovPorezPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja <> " & gotovina.ToString & " AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
+                neDingPovPorezPredhodni = kPrintanje.Tablica.Compute("SUM(Iznos)", "Iznos IS NOT NULL AND NacinPlacanja <> " & gotovina.ToString & " AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta > 0")
             Catch e As Exception
                 neDingPovPorezPredhodni = 0
             End Try
 
             Dim porezPovPorezPredhodni As Decimal
             Try
-                porezPovPorezPredhodni = kPrintanje.Tablica.Compute("SUM(Porez)", "Porez IS NOT NULL AND Datum > " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta >0")
+                porezPovPorezPredhodni = kPrintanje.Tablica.Compute("SUM(Porez)", "Porez IS NOT NULL AND Datum >= " & Vratidatum(New Date(_DatumOd.Year, 1, 1, 0, 0, 0), False, True) & " AND Datum < " & Vratidatum(New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0), False, True) & " AND Vrsta >0")
             Catch e As Exception
                 porezPovPorezPredhodni = 0
             End Try
