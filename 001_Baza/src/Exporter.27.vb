@@ -181,11 +181,11 @@ Partial Public Class Exporter
         Dim _visina_dokumenta As Double
         If Document.DefaultPageSetup.Orientation = Orientation.Landscape Then
             If bPredlozakFaktura.FakturaMargine = True Then
-                _visina_dokumenta = h.Millimeter - (Document.DefaultPageSetup.BottomMargin.Millimeter + Document.DefaultPageSetup.TopMargin.Millimeter)
+                _visina_dokumenta = h.Millimeter - (Document.DefaultPageSetup.RightMargin.Millimeter + Document.DefaultPageSetup.LeftMargin.Millimeter)
             Else
                 'hard printer margine
                 'visina - top in bottom
-                _visina_dokumenta = h.Millimeter - Unit.FromMillimeter(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2.0F / 100).Millimeter
+                _visina_dokumenta = h.Millimeter - Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2.0F / 100).Millimeter
             End If
         Else
             If bPredlozakFaktura.FakturaMargine = True Then
