@@ -155,9 +155,9 @@ Partial Public Class Exporter : Implements IDisposable
         ' size was taken for the format before orientation applies.
         If Doc.DefaultPageSetup.Orientation = Orientation.Landscape Then
             If bPredlozakAvans.FakturaMargine Then
-                sirina = Height.Millimeter - (Doc.DefaultPageSetup.BottomMargin.Millimeter + Doc.DefaultPageSetup.TopMargin.Millimeter)
+                sirina = Height.Millimeter - (Doc.DefaultPageSetup.RightMargin.Millimeter + Doc.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                sirina = Height.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromMillimeter(CSng(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100)).Millimeter
+                sirina = Height.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromInch(CSng(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100)).Millimeter
             End If
         Else
             If bPredlozakAvans.FakturaMargine Then
