@@ -108,7 +108,7 @@ Partial Public Class Exporter
         ' called below.
         Dim masterW As Double
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-            masterW = visina.Millimeter - (dokument.DefaultPageSetup.BottomMargin.Millimeter + dokument.DefaultPageSetup.TopMargin.Millimeter)
+            masterW = visina.Millimeter - (dokument.DefaultPageSetup.RightMargin.Millimeter + dokument.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             masterW = sirina.Millimeter - (dokument.DefaultPageSetup.RightMargin.Millimeter + dokument.DefaultPageSetup.LeftMargin.Millimeter)
         End If
