@@ -143,9 +143,9 @@ Partial Public Class Exporter : Implements IDisposable
 
         'kako bi se izbjegla greška nekompatibilnosti formata papira i orijentacije
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-            ' In landscape the long side of the sheet becomes the table width, with the top and
-            ' bottom margins taken off it.
-            Wi = PapVeci.Millimeter - (mDocument.DefaultPageSetup.BottomMargin.Millimeter + mDocument.DefaultPageSetup.TopMargin.Millimeter)
+            ' In landscape the long side of the sheet becomes the table width, with the left and
+            ' right margins taken off it.
+            Wi = PapVeci.Millimeter - (mDocument.DefaultPageSetup.RightMargin.Millimeter + mDocument.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             Wi = PapManji.Millimeter - (mDocument.DefaultPageSetup.RightMargin.Millimeter + mDocument.DefaultPageSetup.LeftMargin.Millimeter)
         End If
