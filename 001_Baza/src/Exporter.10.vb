@@ -91,9 +91,9 @@ Partial Public Class Exporter : Implements IDisposable
 
     Dim fsirina_papira_mm As Double
     If _PostavkePrintera.DefaultPageSettings.Landscape Then
-      ' In landscape the printable width is taken from the page height minus the top and bottom
+      ' In landscape the printable width is taken from the page height minus the left and right
       ' margins, because the size read above is used as the portrait size.
-      fsirina_papira_mm = fvelicina_A4_h.Millimeter - (oDocument.DefaultPageSetup.BottomMargin.Millimeter + oDocument.DefaultPageSetup.TopMargin.Millimeter)
+      fsirina_papira_mm = fvelicina_A4_h.Millimeter - (oDocument.DefaultPageSetup.RightMargin.Millimeter + oDocument.DefaultPageSetup.LeftMargin.Millimeter)
     Else
       fsirina_papira_mm = fvelicina_A4_w.Millimeter - (oDocument.DefaultPageSetup.RightMargin.Millimeter + oDocument.DefaultPageSetup.LeftMargin.Millimeter)
     End If
