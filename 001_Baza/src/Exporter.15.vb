@@ -95,8 +95,8 @@ Partial Public Class Exporter
         '-----------------------------------------------------------------------------------------------
         Dim _SirinaTabele As Double     'ukupna širina stranice za tablu
         ' GetPageSize gives the format's portrait size, so in landscape the long side is
-        ' _VisinaPapira. For example, A4 landscape gives 297 mm minus the top and bottom margins.
-        If _PostavkePrintera.DefaultPageSettings.Landscape = True Then _SirinaTabele = _VisinaPapira.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter) Else _SirinaTabele = _SirinaPapira.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
+        ' _VisinaPapira. For example, A4 landscape gives 297 mm minus the left and right margins.
+        If _PostavkePrintera.DefaultPageSettings.Landscape = True Then _SirinaTabele = _VisinaPapira.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter) Else _SirinaTabele = _SirinaPapira.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
 
         doc.Info.Title = "Izvodi"
         doc.Info.Subject = "Izvodi"
