@@ -96,10 +96,10 @@ Partial Public Class Exporter
         Dim y_Visina As Double
 
         ' GetPageSize returns portrait dimensions, so in landscape the printed width runs along
-        ' the page height and is reduced by the top and bottom margins. For example, an A4 height
+        ' the page height and is reduced by the left and right margins. For example, an A4 height
         ' of 297 mm with 20 mm margins on each side gives 257 mm.
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
-            y_Visina = page_height_unit.Millimeter - (dok.DefaultPageSetup.BottomMargin.Millimeter + dok.DefaultPageSetup.TopMargin.Millimeter)
+            y_Visina = page_height_unit.Millimeter - (dok.DefaultPageSetup.RightMargin.Millimeter + dok.DefaultPageSetup.LeftMargin.Millimeter)
             x_Sirina = y_Visina
         Else
             x_Sirina = page_width_unit.Millimeter - (dok.DefaultPageSetup.RightMargin.Millimeter + dok.DefaultPageSetup.LeftMargin.Millimeter)
