@@ -99,10 +99,10 @@ Partial Public Class Exporter
 
         Dim TotalWidth As Double
 
-        ' In landscape the long side (PageHeight) becomes the line width, and the top and bottom
+        ' In landscape the long side (PageHeight) becomes the line width, and the left and right
         ' margins are subtracted from it.
         If _PostavkePrintera.DefaultPageSettings.Landscape Then
-            TotalWidth = PageHeight.Millimeter - (document.DefaultPageSetup.BottomMargin.Millimeter + document.DefaultPageSetup.TopMargin.Millimeter)
+            TotalWidth = PageHeight.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             TotalWidth = PageWidth.Millimeter - (document.DefaultPageSetup.RightMargin.Millimeter + document.DefaultPageSetup.LeftMargin.Millimeter)
         End If
