@@ -109,8 +109,8 @@ Partial Public Class Exporter
         Dim SirinaPapira As Double
         If _PostavkePrintera.DefaultPageSettings.Landscape Then
             ' In landscape the page size keeps its portrait values, so the width across the sheet
-            ' is the long side minus the top and bottom margins.
-            SirinaPapira = Visina.Millimeter - (fajlIzlaz.DefaultPageSetup.BottomMargin.Millimeter + fajlIzlaz.DefaultPageSetup.TopMargin.Millimeter)
+            ' is the long side minus the left and right margins.
+            SirinaPapira = Visina.Millimeter - (fajlIzlaz.DefaultPageSetup.RightMargin.Millimeter + fajlIzlaz.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             SirinaPapira = Sirina.Millimeter - (fajlIzlaz.DefaultPageSetup.RightMargin.Millimeter + fajlIzlaz.DefaultPageSetup.LeftMargin.Millimeter)
         End If
