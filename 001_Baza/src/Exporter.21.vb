@@ -120,8 +120,8 @@ Partial Public Class Exporter
         Dim duzinaRadna As Double
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
             ' In landscape the long side runs across the page, so the usable width is taken from
-            ' the page height minus the top and bottom margins.
-            duzinaRadna = visina.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            ' the page height minus the left and right margins.
+            duzinaRadna = visina.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             duzinaRadna = sirina.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
