@@ -42,7 +42,7 @@ Partial Public Class Exporter : Implements IDisposable
             If document.DefaultPageSetup.Orientation = MigraDoc.DocumentObjectModel.Orientation.Landscape Then
                 ' In landscape the long side kept in PageHeight runs across the page, so the right
                 ' edge is measured from it.
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.BottomMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
                 ' Example: A4 is 21 cm wide; with a 2.5 cm right margin this gives "18.5cm", the
                 ' printable right edge.
@@ -64,7 +64,7 @@ Partial Public Class Exporter : Implements IDisposable
         With document.Styles("Footer")
             PostaviVialKe = String.Empty
             If document.DefaultPageSetup.Orientation = MigraDoc.DocumentObjectModel.Orientation.Landscape Then
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.BottomMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
                 PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
@@ -83,7 +83,7 @@ Partial Public Class Exporter : Implements IDisposable
             ' Orientation is taken from the printer settings, not the document, so the page setup
             ' must match the printer's landscape flag or the stop lands off the edge.
             If _PostavkePrintera.DefaultPageSettings.Landscape Then
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.BottomMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
                 PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
@@ -107,7 +107,7 @@ Partial Public Class Exporter : Implements IDisposable
         With document.Styles("Header")
             Dim PostaviVialKe As String = String.Empty
             If _PostavkePrintera.DefaultPageSettings.Landscape Then
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.BottomMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
                 PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
