@@ -100,7 +100,7 @@ Partial Public Class Exporter
         Dim tvrtkaFontNaziv As New Font(bPredlozakPonuda.PonudaFontVNaziv.Name, bPredlozakPonuda.PonudaFontVNaziv.Size) With {.Bold = bPredlozakPonuda.PonudaFontVNaziv.Bold, .Underline = bPredlozakPonuda.PonudaFontVNaziv.Underline, .Italic = bPredlozakPonuda.PonudaFontVNaziv.Italic, .Color = New Color(bPredlozakPonuda.PonudaBojaHeader.A, bPredlozakPonuda.PonudaBojaHeader.R, bPredlozakPonuda.PonudaBojaHeader.G, bPredlozakPonuda.PonudaBojaHeader.B)}
         tvrtkaFont = tvrtkaFontNaziv
         ' One header line: its text (with a line break unless noviRed is False), and the widest
-        ' measured width so far; as in FakturaHeader, a line may be measured without its label.
+        ' measured width so far.
         Dim redak = Sub(tekst As String, mjera As String, noviRed As Boolean)
                         stringHeader.Append(tekst)
                         If noviRed Then stringHeader.Append(vbNewLine)
@@ -118,7 +118,7 @@ Partial Public Class Exporter
         If bPredlozakPonuda.PonudaIspisSjedisteTvrtka Then
             Dim grad As String = If(t.Posta.Length > 0, t.Posta & " " & t.Sjediste, t.Sjediste)
             If bPredlozakPonuda.PonudaIspisSjedisteDrzava AndAlso t.Drzava.Length > 0 Then grad = grad & ", " & t.Drzava
-            redak(grad, t.Sjediste, True)
+            redak(grad, grad, True)
         End If
         If bPredlozakPonuda.PonudaHeaderOIB AndAlso t.OIB.Length > 0 Then redak(bTrenutniJezik.OIB_TEXT & t.OIB, bTrenutniJezik.OIB_TEXT & t.OIB, True)
         If bPredlozakPonuda.PonudaIspisMBTvrtke And t.MB.Length > 0 Then redak(bTrenutniJezik.MB & t.MB, bTrenutniJezik.MB & t.MB, True)
@@ -130,16 +130,16 @@ Partial Public Class Exporter
         If bPredlozakPonuda.PonudaIspisBanka AndAlso t.Banka1.Length > 0 Then redak(t.Banka1, t.Banka1, True)
         If bPredlozakPonuda.PonudaIspisKontaktTvrtka AndAlso t.Kontakt.Length > 0 Then redak(t.Kontakt, t.Kontakt, True)
         If bPredlozakPonuda.PonudaIspisMail AndAlso t.Mail.Length > 0 Then redak(t.Mail, t.Mail, True)
-        If bPredlozakPonuda.PonudaIspisTelefon AndAlso t.Telefon.Length > 0 Then redak("Tel : " & t.Telefon, t.Telefon, True)
-        If bPredlozakPonuda.PonudaIspisMobitel AndAlso t.Mobitel.Length > 0 Then redak("Mob : " & t.Mobitel, t.Mobitel, True)
-        If bPredlozakPonuda.PonudaIspisFax AndAlso t.Fax.Length > 0 Then redak("Fax : " & t.Fax, t.Fax, False)
+        If bPredlozakPonuda.PonudaIspisTelefon AndAlso t.Telefon.Length > 0 Then redak("Tel : " & t.Telefon, "Tel : " & t.Telefon, True)
+        If bPredlozakPonuda.PonudaIspisMobitel AndAlso t.Mobitel.Length > 0 Then redak("Mob : " & t.Mobitel, "Mob : " & t.Mobitel, True)
+        If bPredlozakPonuda.PonudaIspisFax AndAlso t.Fax.Length > 0 Then redak("Fax : " & t.Fax, "Fax : " & t.Fax, False)
 
         sirina += mjerac.MeasureString("AA", UnitType.Millimeter).Width
 
         Dim textHEader As String = stringHeader.ToString
 
         If textHEader.Length = 0 Then textHEader = "  "
-        Dim headerVisina As Double = mjerac.MeasureString(textHEader, UnitType.Millimeter).Height
+        Dim headerVisina As Double = mjerac.MeasureString("A", UnitType.Millimeter).Height * Math.Max(textHEader.Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries).Length, 1)
         If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
             mjerac.Font = tvrtkaFont.Clone
             headerVisina += mjerac.MeasureString(bOpcijeTvrtka.NazivTvrtke, UnitType.Millimeter).Height
@@ -153,7 +153,7 @@ Partial Public Class Exporter
                 pozicijaTvrtka = 2
                 pozicijaLogo = 0
         End Select
-        If textHEader.Length > 2 Then
+        If textHEader.Length > 2 OrElse bPredlozakPonuda.PonudaIspisNazivTvrtka Then
             paragraf = red.Cells(pozicijaTvrtka).AddParagraph
             If bPredlozakPonuda.PonudaIspisNazivTvrtka Then
                 paragraf.AddFormattedText(bOpcijeTvrtka.NazivTvrtke & vbNewLine, tvrtkaFont.Clone)
@@ -165,7 +165,7 @@ Partial Public Class Exporter
         tablica.Columns(pozicijaTvrtka).Width = Unit.FromMillimeter(sirina + (sirina * 0.1))
 
         If bPredlozakPonuda.PonudaLOGO Then
-            If textHEader.Length = 2 Then
+            If textHEader.Length = 2 AndAlso Not bPredlozakPonuda.PonudaIspisNazivTvrtka Then
                 Select Case bPredlozakPonuda.PonudaZaglavljeLogo
                     Case 0
                         pozicijaLogo = 2
@@ -192,6 +192,7 @@ Partial Public Class Exporter
 
                         _AutoImageWidth = XUnit.FromPoint(xImage.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(xImage.Size.Height).Millimeter
+                        xImage.Dispose()
                     End If
 
                     tablica.Columns(pozicijaLogo).Width = Unit.FromMillimeter(_AutoImageWidth)
@@ -214,7 +215,7 @@ Partial Public Class Exporter
         If red.Height.Millimeter < headerVisina Then
             red.Height = Unit.FromMillimeter(headerVisina)
         End If
-        If textHEader.Length > 2 Then
+        If textHEader.Length > 2 OrElse bPredlozakPonuda.PonudaIspisNazivTvrtka Then
             tablica.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (tablica.Columns(pozicijaLogo).Width.Millimeter + tablica.Columns(pozicijaTvrtka).Width.Millimeter))
         Else
             red.Cells(pozicijaLogo).VerticalAlignment = VerticalAlignment.Center
@@ -279,6 +280,7 @@ Partial Public Class Exporter
         R.HeightRule = RowHeightRule.Exactly
 
         Dim FS As String = DajFooterStringPonuda()
+        Dim imaTekst As Boolean = FS.Length > 0
         If FS.Length = 0 Then
             FS = "  "
         End If
@@ -295,7 +297,7 @@ Partial Public Class Exporter
         End Select
 
 
-        If FS.Length > 2 Then
+        If imaTekst Then
             PF = R.Cells(TL).AddParagraph(FS)
             Select Case bPredlozakPonuda.PonudaFooterAlajn
                 Case 0
@@ -324,8 +326,8 @@ Partial Public Class Exporter
             End Select
         End If
         If bPredlozakPonuda.PonudaLOGO_DOLE Then
-            If FS.Length = 2 Then
-                Select Case bPredlozakPonuda.PonudaZaglavljeLogo
+            If Not imaTekst Then
+                Select Case bPredlozakPonuda.PonudaFooterLogo
                     Case 0
                         TLL = 2
                     Case 1
@@ -350,6 +352,7 @@ Partial Public Class Exporter
                         SLI = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoPathString))
                         _AutoImageWidth = XUnit.FromPoint(SLI.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(SLI.Size.Height).Millimeter
+                        SLI.Dispose()
                     End If
                     T.Columns(TLL).Width = Unit.FromMillimeter(_AutoImageWidth)
                     Select Case bPredlozakPonuda.PonudaFooterLogo
@@ -373,7 +376,7 @@ Partial Public Class Exporter
         If R.Height.Millimeter < iVisinaFootera Then
             R.Height = Unit.FromMillimeter(iVisinaFootera)
         End If
-        If FS.Length > 2 OrElse bPredlozakPonuda.PonudaFooterDodatniTekst.Length > 0 Then
+        If imaTekst OrElse bPredlozakPonuda.PonudaFooterDodatniTekst.Length > 0 Then
             T.Columns(1).Width = Unit.FromMillimeter(sirinamargine - (T.Columns(TLL).Width.Millimeter + T.Columns(TL).Width.Millimeter))
         ElseIf bPredlozakPonuda.PonudaLOGO_DOLE Then
             R(TLL).VerticalAlignment = VerticalAlignment.Center
