@@ -203,4 +203,48 @@ Public Class IspisTests
         Assert.DoesNotContain(Iznos(125D), tekst)
     End Sub
 
+    <Fact>
+    Public Sub KnjigaIRA_RacunNaPrviDanRazdobljaUIspisu()
+        ' Invoice no. 7 is dated 10 March at midnight, the period's first day.
+        Dim ispis As New Printanje
+        ispis.IRA(New Date(2026, 3, 10), New Date(2026, 3, 31), True, True, False, 0, String.Empty)
+        Dim pdf As String = Path.Combine(baza.Folder, "ira.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportIRA(pdf, 0, New Date(2026, 3, 10), New Date(2026, 3, 31), Enumi.iSustav.Veleprodaja, True, True, True, Pisac(), ispis, False))
+        End Using
+        Dim tekst As String = PdfTekst(pdf)
+        Assert.Contains("Kupac Jedan", tekst)
+        Assert.Contains(Iznos(125D), tekst)
+    End Sub
+
+    <Fact>
+    Public Sub KnjigaKPI_DonosUkljucujeRacunOdPrvogSijecnja()
+        ' An invoice of 1 January (100 + 25) is carried forward into March's book: the year's
+        ' total of receipts with tax is 125 + 125 = 250.
+        UpisiRacun(baza, 2, 1, New Date(2026, 1, 1), 1, 1, 2D, 50D)
+        Dim ispis As New Printanje
+        ispis.KPI(New Date(2026, 3, 1), New Date(2026, 3, 31), True)
+        Dim pdf As String = Path.Combine(baza.Folder, "kpi.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportKPI(pdf, 0, New Date(2026, 3, 1), New Date(2026, 3, 31), True, True, True, Pisac(), ispis))
+        End Using
+        Assert.Contains(Iznos(250D), PdfTekst(pdf))
+    End Sub
+
+    <Fact>
+    Public Sub RobnoStanje_BezArtikala_UPdf()
+        ' A company with no articles yet: the start loads its empty article list.
+        baza.Izvrsi("DELETE FROM Artikli")
+        kGlavna.Dispose()
+        baza.UcitajGlavnu()
+        Dim ispis As New Printanje
+        ispis.IzvjestajiRobnoStanje(New Date(2026, 3, 1), New Date(2026, 3, 31))
+        Assert.Equal(0, ispis.Tablica.Rows.Count)
+        Dim pdf As String = Path.Combine(baza.Folder, "stanje.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportRobnoStanje(pdf, 0, New Date(2026, 3, 1), New Date(2026, 3, 31), False, Pisac(), ispis))
+        End Using
+        Assert.True(File.Exists(pdf))
+    End Sub
+
 End Class
