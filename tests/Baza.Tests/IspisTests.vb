@@ -247,4 +247,30 @@ Public Class IspisTests
         Assert.True(File.Exists(pdf))
     End Sub
 
+    <Fact>
+    Public Sub Otpremnica_UPdf_BrojPoPrilagodjenojNumeraciji()
+        baza.Izvrsi("INSERT INTO Dostavnice (ID, Broj, Datum, Partner, Iznos, Rabat, Ukupno, Porez, Sveukupno, storno) VALUES (1, 4, @p0, 1, 100, 0, 100, 25, 125, 0)", New Date(2026, 3, 6))
+        bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.CustomString
+        bOpcijeTvrtka.NumeriranjeCustomString = "<BB>-<M>-<D>"
+        Dim ispis As New Printanje
+        ispis.OtpremniceKupcu({1}, Enumi.iSustav.Veleprodaja)
+        Dim pdf As String = Path.Combine(baza.Folder, "otpremnica.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportDostavnice(pdf, 0, Enumi.iSustav.Veleprodaja, Pisac(), ispis, False))
+        End Using
+        ' Two B's pad the number to two digits; one-letter month and day give their plain numbers.
+        Assert.Contains("04-3-6", PdfTekst(pdf))
+    End Sub
+
+    <Fact>
+    Public Sub PopisPartnera_UPdf_DrugiTelefonBezPrvogBezZareza()
+        baza.Izvrsi("UPDATE Partneri SET Tel1 = '01 555 666' WHERE ID = 1")
+        kGlavna.MrezaPopuniPartnere()
+        Dim pdf As String = Path.Combine(baza.Folder, "partneri.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportPartneri(pdf, 0, "Naziv", Pisac()))
+        End Using
+        Assert.Contains("Telefon : 01 555 666", PdfTekst(pdf))
+    End Sub
+
 End Class
