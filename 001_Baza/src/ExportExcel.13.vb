@@ -186,9 +186,9 @@ Partial Public Class ExportExcel
                 br += 1
             Next
 
-            ' The bounds lie one day outside the period on each side, so invoices dated _DatumOd
-            ' through _datumDo are included, sorted by date.
-            rows = kPrintanje.Tablica.Select("Datum > " & Module1.Vratidatum(_DatumOd.AddDays(-1), False, True) & " AND Datum < " & Module1.Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
+            ' The period starts at 00:00 of _DatumOd, where the carry-over ends, and ends before the
+            ' day after _datumDo, so invoices dated _DatumOd through _datumDo are included, sorted by date.
+            rows = kPrintanje.Tablica.Select("Datum >= " & Module1.Vratidatum(_DatumOd, False, True) & " AND Datum < " & Module1.Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
             'ispis
             If rows.Length > 0 Then
 
