@@ -82,17 +82,17 @@ Partial Public Class ExportExcel
                             ' The angle brackets delimit each tag, so replacing "<G>" cannot touch
                             ' "<GG>" or "<GGGG>", and the order of these replacements does not
                             ' matter.
-                            tmp_str = tmp_str.Replace("<G>", Format(dRow.Item("Datum"), "y"))
+                            tmp_str = tmp_str.Replace("<G>", Format(dRow.Item("Datum"), "%y"))
                             tmp_str = tmp_str.Replace("<GG>", Format(dRow.Item("Datum"), "yy"))
                             tmp_str = tmp_str.Replace("<GGG>", Format(dRow.Item("Datum"), "yyy"))
                             tmp_str = tmp_str.Replace("<GGGG>", Format(dRow.Item("Datum"), "yyyy"))
 
-                            tmp_str = tmp_str.Replace("<M>", Format(dRow.Item("Datum"), "M"))
+                            tmp_str = tmp_str.Replace("<M>", Format(dRow.Item("Datum"), "%M"))
                             tmp_str = tmp_str.Replace("<MM>", Format(dRow.Item("Datum"), "MM"))
                             tmp_str = tmp_str.Replace("<MMM>", Format(dRow.Item("Datum"), "MMM"))
                             tmp_str = tmp_str.Replace("<MMMM>", Format(dRow.Item("Datum"), "MMMM"))
 
-                            tmp_str = tmp_str.Replace("<D>", Format(dRow.Item("Datum"), "d"))
+                            tmp_str = tmp_str.Replace("<D>", Format(dRow.Item("Datum"), "%d"))
                             tmp_str = tmp_str.Replace("<DD>", Format(dRow.Item("Datum"), "dd"))
                             tmp_str = tmp_str.Replace("<DDD>", Format(dRow.Item("Datum"), "ddd"))
                             tmp_str = tmp_str.Replace("<DDDD>", Format(dRow.Item("Datum"), "dddd"))
