@@ -79,15 +79,15 @@ Partial Public Class ExportExcel
                             ' Placeholders are whole bracketed tokens, so "<G>" never matches
                             ' inside "<GG>", and the order of these replacements does not change
                             ' the result. Month and day names come from the current culture.
-                            BrojDokumenta = BrojDokumenta.Replace("<G>", Format(kRowOtprema("Datum"), "y"))
+                            BrojDokumenta = BrojDokumenta.Replace("<G>", Format(kRowOtprema("Datum"), "%y"))
                             BrojDokumenta = BrojDokumenta.Replace("<GG>", Format(kRowOtprema("Datum"), "yy"))
                             BrojDokumenta = BrojDokumenta.Replace("<GGG>", Format(kRowOtprema("Datum"), "yyy"))
                             BrojDokumenta = BrojDokumenta.Replace("<GGGG>", Format(kRowOtprema("Datum"), "yyyy"))
-                            BrojDokumenta = BrojDokumenta.Replace("<M>", Format(kRowOtprema("Datum"), "M"))
+                            BrojDokumenta = BrojDokumenta.Replace("<M>", Format(kRowOtprema("Datum"), "%M"))
                             BrojDokumenta = BrojDokumenta.Replace("<MM>", Format(kRowOtprema("Datum"), "MM"))
                             BrojDokumenta = BrojDokumenta.Replace("<MMM>", Format(kRowOtprema("Datum"), "MMM"))
                             BrojDokumenta = BrojDokumenta.Replace("<MMMM>", Format(kRowOtprema("Datum"), "MMMM"))
-                            BrojDokumenta = BrojDokumenta.Replace("<D>", Format(kRowOtprema("Datum"), "d"))
+                            BrojDokumenta = BrojDokumenta.Replace("<D>", Format(kRowOtprema("Datum"), "%d"))
                             BrojDokumenta = BrojDokumenta.Replace("<DD>", Format(kRowOtprema("Datum"), "dd"))
                             BrojDokumenta = BrojDokumenta.Replace("<DDD>", Format(kRowOtprema("Datum"), "ddd"))
                             BrojDokumenta = BrojDokumenta.Replace("<DDDD>", Format(kRowOtprema("Datum"), "dddd"))
