@@ -34,10 +34,16 @@ Partial Public Class ExportExcelNPOI
                 ' Strips characters Excel does not allow in sheet names, and turns "/" into "_" so
                 ' names like "A/B" stay readable as "A_B".
                 Dim strNazivSheeta As String = partner("Naziv").ToString.Trim().Replace("'", String.Empty).Replace(".", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty) _
-                .Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty)
+                .Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty).Replace(":", String.Empty)
                 ' Excel allows at most 31 characters per sheet name, and this keeps 30. For
                 ' example, a 45-character name becomes its first 30 characters.
                 If strNazivSheeta.Length > 30 Then strNazivSheeta = strNazivSheeta.Substring(0, 30) 'max duzina naziva lista je 31 znak
+                ' Suppliers whose names are equal after the cleaning and the cut get a numbered suffix.
+                Dim osnovniNaziv As String = strNazivSheeta, brojNaziva As Integer = 1
+                While workBook.GetSheet(strNazivSheeta) IsNot Nothing
+                    brojNaziva += 1
+                    strNazivSheeta = osnovniNaziv.Substring(0, Math.Min(osnovniNaziv.Length, 31 - ("_" & brojNaziva).Length)) & "_" & brojNaziva
+                End While
                 Dim sheet As ISheet = workBook.CreateSheet(strNazivSheeta)
                 ' Number formats for the quantity and price columns are looked up through this
                 ' workbook-wide format table.
@@ -384,14 +390,16 @@ Partial Public Class ExportExcelNPOI
         End If
         Try
             ' FileMode.Create overwrites an existing file at strFileName.
-            Dim fs As New FileStream(strFileName, FileMode.Create)
-            workBook.Write(fs)
-            fs.Close()
+            Using fs As New FileStream(strFileName, FileMode.Create)
+                workBook.Write(fs)
+                fs.Close()
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return False
         End Try
 
-        ' Every path reaches this line, so the result is True whether or not the file was written.
+        ' A failed write has returned False above, so the file was written.
         Return True
     End Function
 #End Region
