@@ -75,16 +75,16 @@ Partial Public Class ExportExcelNPOI
                         ' Every token is closed by angle brackets, so a shorter token such as
                         ' "<G>" or "<D>" never matches inside "<GG>", "<DD>" or "<DODATNO>".
                         ' The order of the replacements therefore does not matter.
-                        strBroj = strBroj.Replace("<G>", Format(kRow.Item("Datum"), "y"))
+                        strBroj = strBroj.Replace("<G>", Format(kRow.Item("Datum"), "%y"))
                         strBroj = strBroj.Replace("<GG>", Format(kRow.Item("Datum"), "yy"))
                         strBroj = strBroj.Replace("<GGG>", Format(kRow.Item("Datum"), "yyy"))
                         strBroj = strBroj.Replace("<GGGG>", Format(kRow.Item("Datum"), "yyyy"))
-                        strBroj = strBroj.Replace("<M>", Format(kRow.Item("Datum"), "M"))
+                        strBroj = strBroj.Replace("<M>", Format(kRow.Item("Datum"), "%M"))
                         strBroj = strBroj.Replace("<MM>", Format(kRow.Item("Datum"), "MM"))
                         strBroj = strBroj.Replace("<MMM>", Format(kRow.Item("Datum"), "MMM"))
                         strBroj = strBroj.Replace("<MMMM>", Format(kRow.Item("Datum"), "MMMM"))
 
-                        strBroj = strBroj.Replace("<D>", Format(kRow.Item("Datum"), "d"))
+                        strBroj = strBroj.Replace("<D>", Format(kRow.Item("Datum"), "%d"))
                         strBroj = strBroj.Replace("<DD>", Format(kRow.Item("Datum"), "dd"))
                         strBroj = strBroj.Replace("<DDD>", Format(kRow.Item("Datum"), "ddd"))
                         strBroj = strBroj.Replace("<DDDD>", Format(kRow.Item("Datum"), "dddd"))
@@ -418,7 +418,7 @@ Partial Public Class ExportExcelNPOI
                 cell.SetCellType(CellType.String)
                 cell.SetCellValue(strKomentarPrije)
                 cell.CellStyle = cellStyleDodatnoLijevo
-                arrMerge.Add(New NPOI.SS.Util.CellRangeAddress(iRed, iRed, 0, iBrojKolona))
+                arrMerge.Add(New NPOI.SS.Util.CellRangeAddress(iRed, iRed, 0, iBrojKolona - 1))
                 iRed += 1
             End If
 
@@ -677,19 +677,21 @@ Partial Public Class ExportExcelNPOI
 
         Next
 
-        ' FileMode.Create overwrites an existing file. Write errors are only shown in a
-        ' message box; they are not rethrown.
+        ' FileMode.Create overwrites an existing file. Write errors are shown in a message box
+        ' and the function returns False; they are not rethrown.
         If JeHtml = False Then
 
             Try
 
-                Dim file2 As New FileStream(strFileName, FileMode.Create)
-                workbook.Write(file2)
-                file2.Close()
+                Using file2 As New FileStream(strFileName, FileMode.Create)
+                    workbook.Write(file2)
+                    file2.Close()
+                End Using
 
             Catch ex As Exception
 
                 MsgBox(ex.Message)
+                Return False
 
             End Try
 
