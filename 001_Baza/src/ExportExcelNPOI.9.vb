@@ -93,15 +93,15 @@ Partial Public Class ExportExcelNPOI
                                 ' Each placeholder includes its closing ">", so "<G>" cannot match
                                 ' inside "<GG>", and the order of these replacements does not
                                 ' change the result.
-                                Pom = Pom.Replace("<G>", Strings.Format(row.Item("Datum"), "y"))
+                                Pom = Pom.Replace("<G>", Strings.Format(row.Item("Datum"), "%y"))
                                 Pom = Pom.Replace("<GG>", Strings.Format(row.Item("Datum"), "yy"))
                                 Pom = Pom.Replace("<GGG>", Strings.Format(row.Item("Datum"), "yyy"))
                                 Pom = Pom.Replace("<GGGG>", Strings.Format(row.Item("Datum"), "yyyy"))
-                                Pom = Pom.Replace("<M>", Strings.Format(row.Item("Datum"), "M"))
+                                Pom = Pom.Replace("<M>", Strings.Format(row.Item("Datum"), "%M"))
                                 Pom = Pom.Replace("<MM>", Strings.Format(row.Item("Datum"), "MM"))
                                 Pom = Pom.Replace("<MMM>", Strings.Format(row.Item("Datum"), "MMM"))
                                 Pom = Pom.Replace("<MMMM>", Strings.Format(row.Item("Datum"), "MMMM"))
-                                Pom = Pom.Replace("<D>", Strings.Format(row.Item("Datum"), "d"))
+                                Pom = Pom.Replace("<D>", Strings.Format(row.Item("Datum"), "%d"))
                                 Pom = Pom.Replace("<DD>", Strings.Format(row.Item("Datum"), "dd"))
                                 Pom = Pom.Replace("<DDD>", Strings.Format(row.Item("Datum"), "ddd"))
                                 Pom = Pom.Replace("<DDDD>", Strings.Format(row.Item("Datum"), "dddd"))
@@ -525,7 +525,7 @@ Partial Public Class ExportExcelNPOI
                 Cell.SetCellType(CellType.String)
                 Cell.SetCellValue(TekstPrije)
                 Cell.CellStyle = cs
-                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, 0, BrojKolona))
+                MergeCell.Add(New CellRangeAddress(RedniBroj, RedniBroj, 0, BrojKolona - 1))
                 RedniBroj += 1
             End If
 
@@ -811,17 +811,19 @@ Partial Public Class ExportExcelNPOI
 
         Next
 
-        ' FileMode.Create overwrites any existing file with the same name. A write error is only
-        ' shown in a message box.
+        ' FileMode.Create overwrites any existing file with the same name. A write error is shown
+        ' in a message box and the function returns False.
         If JeHtml = False Then
             Try
                 ' write the workbook to the output stream
                 ' close our file
-                Dim datoteka As New FileStream(strFileName, FileMode.Create)
-                hwb.Write(datoteka)
-                datoteka.Close()
+                Using datoteka As New FileStream(strFileName, FileMode.Create)
+                    hwb.Write(datoteka)
+                    datoteka.Close()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
 
@@ -844,7 +846,7 @@ Partial Public Class ExportExcelNPOI
 
         End If
 
-        ' Every path that reaches this line returns True.
+        ' Every path that reaches this line has written the file and returns True.
         Return True
     End Function
 
