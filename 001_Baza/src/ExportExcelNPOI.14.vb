@@ -681,12 +681,14 @@ Partial Public Class ExportExcelNPOI
         ' has. FileMode.Create overwrites an existing file.
         If JeHtml = False Then
             Try
-                Dim fs As New FileStream(strFileName, FileMode.Create)
-                hssfworkbook.Write(fs)
-                fs.Close()
+                Using fs As New FileStream(strFileName, FileMode.Create)
+                    hssfworkbook.Write(fs)
+                    fs.Close()
+                End Using
 
             Catch ex As Exception
                 MsgBox(ex.Message)
+                Return False
             End Try
         Else
             'create the ExcelToHtmlConverter and set the hssfworkbook 
