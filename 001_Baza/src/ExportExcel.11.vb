@@ -111,9 +111,9 @@ Partial Public Class ExportExcel
             If _SviZapisi = True Then
                 arrSelectult = kPrintanje.TablicaArtikli.Select(String.Empty, "Datum")
             Else
-                ' Both comparisons are strict, so each bound is moved one day outward to keep the
-                ' start and end days.
-                arrSelectult = kPrintanje.TablicaArtikli.Select("Datum > " & Vratidatum(_DatumOd.AddDays(-1), False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
+                ' The period starts at 00:00 of the start day, where the carry-over ends; the end
+                ' bound is moved one day outward to keep the end day.
+                arrSelectult = kPrintanje.TablicaArtikli.Select("Datum >= " & Vratidatum(_DatumOd, False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
             End If
 
             row = t.AddRow
