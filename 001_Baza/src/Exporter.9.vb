@@ -253,9 +253,10 @@ Partial Public Class Exporter : Implements IDisposable
         If _SviZapisi = True Then
             Zapisi = kPrintanje.TablicaArtikli.Select("", "Datum")
         Else
-            ' Both limits are pushed out by one day, so the chosen days themselves are included.
-            ' For example, 01.03 to 31.03 selects Datum after 28.02 and before 01.04.
-            Zapisi = kPrintanje.TablicaArtikli.Select("Datum > " & Vratidatum(_DatumOd.AddDays(-1), False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
+            ' The period starts at 00:00 of the start day, where the carry-over ends, and the end
+            ' limit is pushed out by one day. For example, 01.03 to 31.03 selects Datum from 01.03
+            ' 00:00 and before 01.04.
+            Zapisi = kPrintanje.TablicaArtikli.Select("Datum >= " & Vratidatum(_DatumOd, False, True) & " AND Datum < " & Vratidatum(_datumDo.AddDays(1), False, True), "Datum")
 
             Try
                 ' Carried-over amount is the sum of every row dated before the start day. Compute
