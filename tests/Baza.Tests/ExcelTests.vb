@@ -208,4 +208,49 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub KarticeIKnjigaDugovanja_UXls_ListPoPartneruIstogNaziva()
+        ' Partner 2's name differs from partner 1's only by a colon, which a sheet name may not hold.
+        UpisiPartnera(baza, 2, "Kupac: Jedan d.o.o.")
+        UpisiRacun(baza, 2, 8, New Date(2026, 3, 11), 2, 1, 1D, 50D)
+        Dim kartice As New Printanje, knjiga As New Printanje
+        kartice.KarticePartnera({1, 2}, od, [do], True, 0, String.Empty)
+        knjiga.KnjigaDugovanja(True, String.Empty, True, True, od, [do], False)
+        Dim datoteke() As String = {Path.Combine(baza.Folder, "kartice.xls"), Path.Combine(baza.Folder, "knjiga.xls")}
+        Assert.True(New ExportExcelNPOI().KarticePartneraExportExcelMultiPage(datoteke(0), od, [do], True, 0, kartice))
+        Assert.True(New ExportExcelNPOI().KnjigeDugovanja(datoteke(1), knjiga))
+        For Each datoteka As String In datoteke
+            Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+                Assert.Equal(2, New HSSFWorkbook(f).NumberOfSheets)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub KnjigaURA_UExcelXml_RacunDanPrijeRazdobljaSamoUDonosu()
+        ' Entered at 10:00 on the day before the period: 350 carried over, and 75 in the period.
+        UpisiUlazniRacun(baza, 1, New Date(2026, 2, 28, 10, 0, 0), 1, 4D, 70D)
+        UpisiUlazniRacun(baza, 2, New Date(2026, 3, 12), 1, 1D, 60D)
+        Dim ispis As New Printanje
+        ispis.URA(od, [do])
+        Dim datoteka As String = Path.Combine(baza.Folder, "ura.xml")
+        Assert.True(New ExportExcel().ObrazacURA(datoteka, od, [do], ispis))
+        ' The UKUPNO row's fifth cell is the gross total.
+        Assert.Equal(425D, Decimal.Parse(Procitaj(datoteka, "//ss:Row[ss:Cell/ss:Data='UKUPNO']/ss:Cell[5]/ss:Data"), Globalization.CultureInfo.InvariantCulture))
+    End Sub
+
+    <Fact>
+    Public Sub Ponuda_UExcelXml_VlastitaNumeracija()
+        ' <D>, <M> and <G>: the day, the month and the year's last digits, unpadded.
+        bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.CustomString
+        bOpcijeTvrtka.NumeriranjeCustomString = "<B>-<D>.<M>.<G>"
+        UpisiPonudu(baza, 1, 1, New Date(2026, 3, 12), 1, 1, 2D, 50D)
+        Call New PredlozakPonuda().UcitajOpcije("<root><Opcije/></root>", False)
+        Dim ponuda As New Printanje
+        ponuda.Ponude(False, True, {1}, 0, True)
+        Dim datoteka As String = Path.Combine(baza.Folder, "ponuda.xml")
+        Assert.True(New ExportExcel().PonudaExportExcel(datoteka, ponuda))
+        Assert.Equal("PONUDA br.1-12.3.26 (id1)", Procitaj(datoteka, "/ss:Workbook/ss:Worksheet/@ss:Name"))
+    End Sub
+
 End Class
