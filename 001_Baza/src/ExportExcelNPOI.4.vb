@@ -91,11 +91,11 @@ Partial Public Class ExportExcelNPOI
 
                         strBroj = strBroj.Replace("<B>", kRow.Item("Broj").ToString)
 
-                        ' Tokens of three or more B characters pad the number with zeros: a
+                        ' Tokens of two or more B characters pad the number with zeros: a
                         ' token with n Bs uses n-1 zeros plus "#", so "<BBB>" with Broj 7
                         ' gives "007" and "<BBBB>" gives "0007". No token can be longer than
                         ' the string, so its length bounds the loop.
-                        For i As Integer = 2 To strBroj.Length - 1
+                        For i As Integer = 1 To strBroj.Length - 1
                             Dim strTrazeno As String = "<"
                             For j As Integer = 0 To i
                                 strTrazeno += "B"
@@ -717,7 +717,7 @@ Partial Public Class ExportExcelNPOI
 
 
 
-        ' True is returned on both paths, including after a write error caught above.
+        ' True is returned on both paths, unless a write error was caught above.
         Return True
 
     End Function
