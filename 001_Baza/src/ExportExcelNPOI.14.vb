@@ -709,7 +709,7 @@ Partial Public Class ExportExcelNPOI
         End If
 
         ' Returns True on every path that reaches this point. Write errors in the .xls branch are
-        ' shown in a message box, not reported through the return value.
+        ' shown in a message box and return False above.
         Return True
 
     End Function
