@@ -102,7 +102,7 @@ Partial Public Class ExportExcel
                             ' padded to n+1 digits. For example, "<BBBB>" with Broj 42 gives
                             ' "0042". The loop runs up to the string length, so every tag long
                             ' enough to fit in the template is reached.
-                            For bBrojac As Integer = 2 To tmp_str.Length - 1
+                            For bBrojac As Integer = 1 To tmp_str.Length - 1
                                 Dim bTxt As String = "<"
                                 For bTmp As Integer = 0 To bBrojac
                                     bTxt &= "B"
