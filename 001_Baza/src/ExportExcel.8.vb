@@ -95,11 +95,11 @@ Partial Public Class ExportExcel
 
                             ' Expands padded number tokens. "<" plus n B's plus ">" becomes Broj
                             ' padded to n digits. For example, "<BBBB>" uses format "000#", so
-                            ' Broj 7 gives "0007" and 12345 stays "12345". j starts at 2, so the
-                            ' shortest token handled here is "<BBB>". The loop bound is read once,
+                            ' Broj 7 gives "0007" and 12345 stays "12345". j starts at 1, so the
+                            ' shortest token handled here is "<BB>". The loop bound is read once,
                             ' from the string length at this point. A token of n B's is n+2
                             ' characters long, so every token in the template gets its pass.
-                            For j = 2 To BrojDokumenta.Length - 1
+                            For j = 1 To BrojDokumenta.Length - 1
                                 Dim Pattern As String = "<"
                                 For k = 0 To j
                                     Pattern = Pattern & "B"
