@@ -253,4 +253,55 @@ Public Class ExcelTests
         Assert.Equal("PONUDA br.1-12.3.26 (id1)", Procitaj(datoteka, "/ss:Workbook/ss:Worksheet/@ss:Name"))
     End Sub
 
+    <Fact>
+    Public Sub Racun_UXls_BrojStupciIDodatniTekst()
+        ' A custom number with the two-digit token, the total with tax shown, no ordinal and no code column, and an extra text under the tax summary.
+        bOpcijeTvrtka.FakturaIspisFiskal = False
+        bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.CustomString
+        bOpcijeTvrtka.NumeriranjeCustomString = "<BB>-<GGGG>"
+        For Each k As Kolona In bPredlozakFaktura.RedosljedKolona
+            If k.NazivKolone = "PorezPlusIznos" Then k.Vidljiva = True
+            If k.NazivKolone = "RedniBroj" OrElse k.NazivKolone = "Sifra" Then k.Vidljiva = False
+        Next
+        bPredlozakFaktura.RacunTXTDodatni = "Hvala na povjerenju"
+        Try
+            kFakture = New Fakture(Enumi.iSustav.Veleprodaja)
+            Dim ispis As New Printanje
+            ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja, True)
+            Dim datoteka As String = Path.Combine(baza.Folder, "racun.xls")
+            Assert.True(New ExportExcelNPOI().ExcelIzvozRacun(datoteka, ispis.Tablica, ispis.TablicaArtikli, ispis.TablicaArtikli1, True, True, False))
+            Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+                Dim list = New HSSFWorkbook(f).GetSheetAt(0)
+                Assert.Equal("07-2026 (id1)", list.SheetName)
+                Dim celije = list.Cast(Of NPOI.SS.UserModel.IRow).SelectMany(Function(r) r.Cells).ToList
+                Dim red = (From r As NPOI.SS.UserModel.IRow In list Where r.Cells.Any(Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Vijak M8")).Single
+                ' 100 net and 25 tax: the total with tax is a number.
+                Assert.Contains(red.Cells, Function(c) c.CellType = NPOI.SS.UserModel.CellType.Numeric AndAlso c.NumericCellValue = 125.0)
+                Assert.Contains(celije, Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Hvala na povjerenju")
+                ' With no discount rows, the net amount is the first totals row and draws the line above the totals.
+                Dim neto = celije.Single(Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = bTrenutniJezik.IznosUkupno)
+                Assert.Equal(NPOI.SS.UserModel.BorderStyle.Thin, neto.CellStyle.BorderTop)
+            End Using
+        Finally
+            Pokretanje.UcitajPredloske()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DostavnicaDobavljaca_UXls_DatumBezAdresePartnera()
+        ' A supplier known by name only: the date is the last cell of the partner block.
+        baza.Izvrsi("INSERT INTO Partneri (ID, Naziv) VALUES (2, 'Dobavljac Dva')")
+        baza.Izvrsi("INSERT INTO DostavniceDobavljaca (ID, Broj, Datum, Partner, storno, Ukupno, Porez, Sveukupno) VALUES (1, 1, @p0, 2, 0, 280, 70, 350)", New Date(2026, 3, 12))
+        baza.Izvrsi("INSERT INTO DostavniceDobavljacaArtikli (IDDostavnica, IDArtikal, Sifra, Naziv, Kolicina, Kupovna, Rabat, NabCijena, PorezNabava, rbr, Mjera) VALUES (1, 1, 'A-001', 'Vijak M8', 4, 70, 0, 70, 70, 1, 0)")
+        Dim ispis As New Printanje
+        ispis.DostavniceDobavljaca({1})
+        Dim datoteka As String = Path.Combine(baza.Folder, "dostavnica.xls")
+        Assert.True(New ExportExcelNPOI().ExcelIzvozDostavniceDobavljaca(datoteka, ispis.Tablica, ispis.TablicaArtikli))
+        Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+            Dim datum = New HSSFWorkbook(f).GetSheetAt(0).GetRow(2).GetCell(4)
+            Assert.Equal(New Date(2026, 3, 12).ToOADate(), datum.NumericCellValue)
+            Assert.Equal("dd.mm.yyyy", datum.CellStyle.GetDataFormatString())
+        End Using
+    End Sub
+
 End Class
