@@ -138,9 +138,9 @@ Partial Public Class Graf
 
         If _postavkePrintera.DefaultPageSettings.Landscape Then
             ' In landscape the long side runs across the page, so the usable width is taken from
-            ' the page height minus the top and bottom margins. For example, a 297 mm side with 25
+            ' the page height minus the left and right margins. For example, a 297 mm side with 25
             ' mm margins leaves 247 mm.
-            pageContentWidth = pageHeight.Millimeter - (builder.DefaultPageSetup.BottomMargin.Millimeter + builder.DefaultPageSetup.TopMargin.Millimeter)
+            pageContentWidth = pageHeight.Millimeter - (builder.DefaultPageSetup.RightMargin.Millimeter + builder.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             pageContentWidth = pageWidth.Millimeter - (builder.DefaultPageSetup.RightMargin.Millimeter + builder.DefaultPageSetup.LeftMargin.Millimeter)
         End If
