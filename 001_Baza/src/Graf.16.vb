@@ -128,7 +128,7 @@ Partial Public Class Graf
 		' In landscape the long edge (visina) runs across the page, so the content width is taken
 		' from it.
 		If _postavkePrintera.DefaultPageSettings.Landscape Then
-			sirinaSadrzaja = visina.Millimeter - (dokument.DefaultPageSetup.BottomMargin.Millimeter + dokument.DefaultPageSetup.TopMargin.Millimeter)
+			sirinaSadrzaja = visina.Millimeter - (dokument.DefaultPageSetup.RightMargin.Millimeter + dokument.DefaultPageSetup.LeftMargin.Millimeter)
 		Else
 			sirinaSadrzaja = sirina.Millimeter - (dokument.DefaultPageSetup.RightMargin.Millimeter + dokument.DefaultPageSetup.LeftMargin.Millimeter)
 		End If
