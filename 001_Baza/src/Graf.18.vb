@@ -172,7 +172,7 @@ Partial Public Class Graf
         ' GetPageSize gives the dimensions for portrait orientation. In landscape the long side
         ' runs across the page, so the usable width comes from the height.
         If _postavkePrintera.DefaultPageSettings.Landscape Then
-            pageWidth = height.Millimeter - (doc.DefaultPageSetup.BottomMargin.Millimeter + doc.DefaultPageSetup.TopMargin.Millimeter)
+            pageWidth = height.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             pageWidth = width.Millimeter - (doc.DefaultPageSetup.RightMargin.Millimeter + doc.DefaultPageSetup.LeftMargin.Millimeter)
         End If
