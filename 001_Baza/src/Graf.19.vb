@@ -137,8 +137,8 @@ Partial Public Class Graf
         ' from it.
         If _postavkePrintera.DefaultPageSettings.Landscape = True Then
             _pgWidth = _height.Millimeter _
-                                - (_document.DefaultPageSetup.BottomMargin.Millimeter +
-                                    _document.DefaultPageSetup.TopMargin.Millimeter)
+                                - (_document.DefaultPageSetup.RightMargin.Millimeter +
+                                    _document.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             _pgWidth = _width.Millimeter _
                                 - (_document.DefaultPageSetup.RightMargin.Millimeter +
