@@ -168,7 +168,7 @@ Partial Public Class Graf
         'uvjerava se da li je printer u portrait ili landscape modu, te ovisno o tome kalkuilira dostupne vertikalne dimenzije
         If _postavkePrintera.DefaultPageSettings.Landscape Then
             'namjestam sirinu zauzetog prostora
-            sirinaPolja = _sirinaStranice.Millimeter - (oDocument.DefaultPageSetup.BottomMargin.Millimeter + oDocument.DefaultPageSetup.TopMargin.Millimeter)
+            sirinaPolja = _sirinaStranice.Millimeter - (oDocument.DefaultPageSetup.RightMargin.Millimeter + oDocument.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             'namjestam sirinu zauzetog prostora
             sirinaPolja = _visinaStranice.Millimeter - (oDocument.DefaultPageSetup.RightMargin.Millimeter + oDocument.DefaultPageSetup.LeftMargin.Millimeter)
