@@ -139,11 +139,9 @@ Partial Public Class Graf
                         End If
                     Case 1
                         If SortAsc = True Then
-                            ' Ascending on this column maps to "nabava DESC", the same mapping
-                            ' used for the purchase column in ExportOdnosDobavljaci.
-                            sortt = "nabava DESC"
-                        Else
                             sortt = "nabava"
+                        Else
+                            sortt = "nabava DESC"
                         End If
                 End Select
 
