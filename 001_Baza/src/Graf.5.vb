@@ -449,7 +449,7 @@ Partial Public Class Graf
 
                 With row_prodaje_real
                     .AddCell(ExcelExportLib.eDateType.Date, CDate(row_prodaje("datum"))).cellStyle = "Datum"
-                    .AddCell(CDec(row_prodaje("prodaja"))).cellStyle = "Broj2"
+                    .AddCell(If(IsDBNull(row_prodaje("prodaja")), 0D, CDec(row_prodaje("prodaja")))).cellStyle = "Broj2"
                 End With
 
             Next
