@@ -42,11 +42,11 @@ Partial Public Class Exporter : Implements IDisposable
             If document.DefaultPageSetup.Orientation = MigraDoc.DocumentObjectModel.Orientation.Landscape Then
                 ' In landscape the long side kept in PageHeight runs across the page, so the right
                 ' edge is measured from it.
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
-                ' Example: A4 is 21 cm wide; with a 2.5 cm right margin this gives "18.5cm", the
-                ' printable right edge.
-                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
+                ' Example: A4 is 21 cm wide; with 2.5 cm left and right margins this gives "16cm", the
+                ' printable right edge, as tab stops are measured from the left margin.
+                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
             ' Right-aligned, so header text after a tab ends flush at the printable edge.
             .ParagraphFormat.AddTabStop(PostaviVialKe, MigraDoc.DocumentObjectModel.TabAlignment.Right)
@@ -64,9 +64,9 @@ Partial Public Class Exporter : Implements IDisposable
         With document.Styles("Footer")
             PostaviVialKe = String.Empty
             If document.DefaultPageSetup.Orientation = MigraDoc.DocumentObjectModel.Orientation.Landscape Then
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
-                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
+                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
             .ParagraphFormat.AddTabStop(PostaviVialKe, MigraDoc.DocumentObjectModel.TabAlignment.Right)
             .Font = fontF.Clone
@@ -83,9 +83,9 @@ Partial Public Class Exporter : Implements IDisposable
             ' Orientation is taken from the printer settings, not the document, so the page setup
             ' must match the printer's landscape flag or the stop lands off the edge.
             If _PostavkePrintera.DefaultPageSettings.Landscape Then
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
-                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
+                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
             .ParagraphFormat.AddTabStop(PostaviVialKe, MigraDoc.DocumentObjectModel.TabAlignment.Right)
             .Font = fontV.Clone
@@ -107,9 +107,9 @@ Partial Public Class Exporter : Implements IDisposable
         With document.Styles("Header")
             Dim PostaviVialKe As String = String.Empty
             If _PostavkePrintera.DefaultPageSettings.Landscape Then
-                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
+                PostaviVialKe = CStr(document.DefaultPageSetup.PageHeight.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter) & "cm"
             Else
-                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
+                PostaviVialKe = (document.DefaultPageSetup.PageWidth.Centimeter - document.DefaultPageSetup.LeftMargin.Centimeter - document.DefaultPageSetup.RightMargin.Centimeter).ToString & "cm"
             End If
             .ParagraphFormat.AddTabStop(PostaviVialKe, MigraDoc.DocumentObjectModel.TabAlignment.Right)
         End With
