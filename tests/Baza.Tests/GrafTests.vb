@@ -117,4 +117,71 @@ Public Class GrafTests
         Assert.Matches("Dobavljač\s+Nabava", PdfTekst(pdf))
     End Sub
 
+    <Fact>
+    Public Sub OdnosDobavljaci_SortiranjeSRazlikom()
+        UpisiPartnera(baza, 2, "Kupac Dva d.o.o.")
+        UpisiRacun(baza, 6, 11, New Date(2026, 3, 15), 2, 1, 1D, 400D)
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 5), 1, 1D, 40D)
+        graf.OdnosDobavljaci()
+        graf.Sortiraj("prodaja DESC")
+        Dim redovi = graf.TablaProdaja.Select("", "rbr")
+        Assert.Equal(2, redovi.Length)
+        Assert.Equal("Kupac Dva d.o.o.", redovi(0)("naziv"))
+        Assert.Equal(500D, CDec(redovi(0)("razlika")))
+        Assert.Equal(187.5D, CDec(redovi(1)("razlika")))
+    End Sub
+
+    <Fact>
+    Public Sub ProdajaPoDanima_JednakiIznosiObjeTabliceSeZbrajaju()
+        ' 12 March: 62.50 retail beside the 62.50 wholesale.
+        UpisiRacun(baza, 6, 11, New Date(2026, 3, 12), 1, 1, 1D, 50D, malo:=True)
+        graf.ProdajaDaniIznos()
+        Assert.Equal(125D, CDec(graf.TablaProdaja.Select("", "datum")(1)("prodaja")))
+        graf.ProdajaOsnovno()
+        Assert.Equal(125D, CDec(graf.TablaProdaja.Select("", "datum")(1)("prodaja")))
+    End Sub
+
+    <Fact>
+    Public Sub NabavaPoArtiklima_DobavljacSRacunaArtikla()
+        UpisiPartnera(baza, 2, "Dobavljač Dva d.o.o.")
+        UpisiArtikal(baza, 2, "B-002", "Matica M8", 10D, 20D)
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 5), 1, 4D, 30D)
+        UpisiUlazniRacun(baza, 2, New Date(2026, 3, 6), 2, 1D, 10D)
+        baza.Izvrsi("UPDATE UFakture SET Partner = 2 WHERE ID = 2")
+        graf.NabavaArtikliIznos()
+        Assert.Equal(1, CInt(graf.TablaProdaja.Select("sifra = 'A-001'")(0)("IDDobavljaca")))
+        Assert.Equal(2, CInt(graf.TablaProdaja.Select("sifra = 'B-002'")(0)("IDDobavljaca")))
+        graf.ProdajaArtikliKolicina()
+        Assert.Equal(1, CInt(graf.TablaProdaja.Select("sifra = 'A-001'")(0)("IDDobavljaca")))
+    End Sub
+
+    <Fact>
+    Public Sub NabavaPoDanima_UExcelXmlRastuciPoIznosu()
+        UpisiUlazniRacun(baza, 1, New Date(2026, 3, 5), 1, 4D, 56D)
+        UpisiUlazniRacun(baza, 2, New Date(2026, 3, 6), 1, 1D, 60D)
+        graf.NabavaDaniIznos()
+        graf.Sortiranje = True
+        graf.IndexSortiranja = 1
+        graf.SortAsc = True
+        Dim datoteka As String = Path.Combine(baza.Folder, "nabava.xml")
+        Assert.True(graf.ExportNabavaDani(datoteka))
+        Dim xml As New XmlDocument
+        xml.Load(datoteka)
+        Dim ns As New XmlNamespaceManager(xml.NameTable)
+        ns.AddNamespace("ss", "urn:schemas-microsoft-com:office:spreadsheet")
+        Dim datumi = xml.SelectNodes("//ss:Data[@ss:Type='DateTime']", ns)
+        Assert.StartsWith("2026-03-06", datumi(0).InnerText)
+        Assert.StartsWith("2026-03-05", datumi(1).InnerText)
+    End Sub
+
+    <Fact>
+    Public Sub ProdajaPoDanima_DanBezIznosaUPdfIExcel()
+        baza.Izvrsi("UPDATE Fakture SET Sveukupno = NULL WHERE ID = 3")
+        graf.ProdajaDaniIznos()
+        Dim pdf As String = Path.Combine(baza.Folder, "bez-iznosa.pdf")
+        graf.ExportProdajaDaniPDF(pdf, 0, Pisac(), Nothing)
+        Assert.Contains("12.03.2026", PdfTekst(pdf))
+        Assert.True(graf.ExportProdajaDani(Path.Combine(baza.Folder, "bez-iznosa.xml")))
+    End Sub
+
 End Class
