@@ -219,11 +219,11 @@ Partial Public Class NovaPonuda
                                         Dodatni6,
                                         Rbr  
                                     FROM RadniNalogProizvodi  
-                                    WHERE IDRadniNalog IN (" & indexi & ");"
+                                    WHERE IDRadniNalog IN " & indexi & ";"
 
                     ' LIMIT 1 has no ORDER BY, so when several orders have partners, any one of
                     ' them may be returned.
-                    upit = upit & vbNewLine & "SELECT IDPartner FROM RadniNalog WHERE ID IN (" & indexi & ") AND IDPartner IS NOT NULL LIMIT 1"
+                    upit = upit & vbNewLine & "SELECT IDPartner FROM RadniNalog WHERE ID IN " & indexi & " AND IDPartner IS NOT NULL LIMIT 1"
 
                     Dim komanda As New SQLite.SQLiteCommand(upit, veza)
 
@@ -300,6 +300,7 @@ Partial Public Class NovaPonuda
                     End With
 
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 Finally
                     veza.Close()
                 End Try
