@@ -138,6 +138,11 @@ Partial Public Class NovaPonuda
                             End If
                             red("Cijena") = CDec(red("NabCijena")) - CDec(red("Rabat"))
                             red("Iznos") = CDec(red("Cijena")) * CDec(red("Kolicina"))
+                            If CDec(red("PopustPosto")) > 0 Then
+                                red("Popust") = CDec(red("Iznos")) / 100 * CDec(red("PopustPosto"))
+                            Else
+                                red("Popust") = 0
+                            End If
                             red("IznosMinusPopust") = CDec(red("Iznos")) - CDec(red("Popust"))
                             If CDec(red("PorezStopa")) > 0 Then
                                 red("PorezIznos") = CDec(red("IznosMinusPopust")) / 100 * CDec(red("PorezStopa"))
