@@ -48,6 +48,7 @@ Partial Public Class NovaFaktura
             Try
                 dbKomanda.ExecuteNonQuery()
             Catch ex As Exception
+                Throw
             End Try
 
             ' last_insert_rowid is per connection and must run right after the insert. If nothing
@@ -85,6 +86,7 @@ Partial Public Class NovaFaktura
                     ' return False.
                     If (i = 0) Then _RataIznos = CDec(_UnosProdajeRate.TablaRate.Rows(i)("Iznos"))
                 Catch ex As Exception
+                    Throw
                 End Try
             Next
 
