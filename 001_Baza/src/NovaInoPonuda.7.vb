@@ -51,6 +51,7 @@ Partial Public Class NovaInoPonuda : Implements IDisposable, System.ComponentMod
             Try
                 dbKomanda.ExecuteNonQuery()
             Catch ex As Exception
+                Throw
             End Try
             ' last_insert_rowid is per connection, so it must run on this command straight after
             ' the insert. It returns the rowid of the most recent successful insert on that
@@ -84,6 +85,7 @@ Partial Public Class NovaInoPonuda : Implements IDisposable, System.ComponentMod
                     ' succeeds. It is the value compared with m_SveUkupno at the end.
                     If i = 0 Then _RataIznos = CDec(_UnosProdajeRate.TablaRate.Rows(i).Item("Iznos"))
                 Catch ex As Exception
+                    Throw
                 End Try
             Next
 
