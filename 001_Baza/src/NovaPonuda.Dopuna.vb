@@ -176,7 +176,7 @@ Partial Public Class NovaPonuda
                 r("Popust") = Math.Round(CDec(rdr("Skonto")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 r("IznosMinusPopust") = Math.Round(CDec(rdr("Ukupno")) - CDec(rdr("PorezIznos")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 r("Iznos") = Math.Round(CDec(r("IznosMinusPopust")) + CDec(r("Popust")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
-                r("Cijena") = Math.Round(CDec(r("Iznos")) / CDec(rdr("Kolicina")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                r("Cijena") = Math.Round(If(CDec(rdr("Kolicina")) = 0D, CDec(rdr("Cijena")), CDec(r("Iznos")) / CDec(rdr("Kolicina"))), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 r("Rabat") = Math.Round(CDec(rdr("Rabat")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 r("NabCijena") = Math.Round(CDec(r("Cijena")) + CDec(r("Rabat")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 r("RabatIznos") = Math.Round(CDec(r("Rabat")) * CDec(r("Kolicina")), decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
