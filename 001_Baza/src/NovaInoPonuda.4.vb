@@ -134,7 +134,7 @@ Partial Public Class NovaInoPonuda
                             ' is 27.5. The divisor is the unrounded stored quantity. A zero
                             ' quantity throws DivideByZeroException, which ends the loop in the
                             ' Catch.
-                            red.Item("Cijena") = Math.Round(CDec(red.Item("Iznos")) / CDec(.Item("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                            red.Item("Cijena") = Math.Round(If(CDec(.Item("Kolicina")) = 0D, CDec(.Item("Cijena")), CDec(red.Item("Iznos")) / CDec(.Item("Kolicina"))), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             red.Item("Rabat") = Math.Round(CDec(.Item("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             red.Item("NabCijena") = Math.Round(CDec(red.Item("Cijena")) + CDec(red.Item("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             red.Item("rbr") = .Item("rbr")
@@ -152,7 +152,7 @@ Partial Public Class NovaInoPonuda
                             red.Item("Iznos") = CDec(red.Item("IznosMinusPopust")) + CDec(red.Item("Popust"))
                             ' Without strict rounding the quotient keeps full Decimal precision.
                             ' For example, 100 / 3 gives 33.3333333333333333333333333333.
-                            red.Item("Cijena") = CDec(red.Item("Iznos")) / CDec(.Item("Kolicina"))
+                            red.Item("Cijena") = If(CDec(.Item("Kolicina")) = 0D, CDec(.Item("Cijena")), CDec(red.Item("Iznos")) / CDec(.Item("Kolicina")))
                             red.Item("Rabat") = CDec(.Item("Rabat"))
                             red.Item("NabCijena") = CDec(red.Item("Cijena")) + CDec(red.Item("Rabat"))
                             red.Item("DodatniTekst") = .Item("DodatniTekst")
