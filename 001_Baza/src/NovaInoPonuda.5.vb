@@ -109,7 +109,7 @@ Partial Public Class NovaInoPonuda
                         ' Divides by the unrounded quantity from the reader, not the rounded one
                         ' stored above. A zero quantity throws; the Catch shows the message, and
                         ' rows added so far stay in the table.
-                        NoviRed("Cijena") = Math.Round(CDec(NoviRed("Iznos")) / CDec(rdr.Item("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                        NoviRed("Cijena") = Math.Round(If(CDec(rdr.Item("Kolicina")) = 0D, CDec(rdr.Item("Cijena")), CDec(NoviRed("Iznos")) / CDec(rdr.Item("Kolicina"))), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         NoviRed("Rabat") = Math.Round(CDec(rdr.Item("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         NoviRed("NabCijena") = Math.Round(CDec(NoviRed("Cijena")) + CDec(NoviRed("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         NoviRed("rbr") = rdr.Item("rbr")
@@ -123,7 +123,7 @@ Partial Public Class NovaInoPonuda
                         NoviRed("PopustPosto") = rdr.Item("SkontoPosto")
                         NoviRed("Popust") = rdr.Item("Skonto")
                         NoviRed("Iznos") = CDec(NoviRed("IznosMinusPopust")) + CDec(NoviRed("Popust"))
-                        NoviRed("Cijena") = CDec(NoviRed("Iznos")) / CDec(rdr.Item("Kolicina"))
+                        NoviRed("Cijena") = If(CDec(rdr.Item("Kolicina")) = 0D, CDec(rdr.Item("Cijena")), CDec(NoviRed("Iznos")) / CDec(rdr.Item("Kolicina")))
                         NoviRed("Rabat") = CDec(rdr.Item("Rabat"))
                         NoviRed("NabCijena") = CDec(NoviRed("Cijena")) + CDec(NoviRed("Rabat"))
                         NoviRed("DodatniTekst") = rdr.Item("DodatniTekst")
