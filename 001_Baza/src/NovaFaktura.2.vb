@@ -257,11 +257,11 @@ Partial Public Class NovaFaktura
                         ' to match the form of the entries kept in kGlavna.IntegeriFakture.
                         Dim iMojIntegerID As String = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
 
-                        If MojID Is Nothing Then
+                        If MojID IsNot Nothing Then
                             ' Broj is increased until the key is not already listed and
                             ' BrojPostoji is false. Each assignment to Broj also runs
                             ' provjeriPozivNaBroj, so PozivNaBroj follows every step.
-                            While kGlavna.IntegeriFakture.Contains(iMojIntegerID)
+                            While iMojIntegerID <> _MojID AndAlso kGlavna.IntegeriFakture.Contains(iMojIntegerID)
                                 Me.Broj += 1
                                 While Me.BrojPostoji
                                     Me.Broj += 1
@@ -308,8 +308,8 @@ Partial Public Class NovaFaktura
 
                         Dim iMojIntegerID As String = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
 
-                        ' Unlike the Datum setter, this search runs even when MojID is already
-                        ' set.
+                        ' Unlike the Datum setter, this search does not stop at this invoice's
+                        ' own key.
                         While kGlavna.IntegeriFakture.Contains(iMojIntegerID)
                             Me.Broj += 1
                             While Me.BrojPostoji
