@@ -323,13 +323,13 @@ Public Class NovaFakturaDostavnica
                 ' The reservation key is the number, the four-digit year and Sustav joined with no
                 ' separator. For Broj 12 and Sustav 1 it is "12", then the year, then "1".
                 Dim sTest As String = m_Broj.ToString & _Datum.Year.ToString & _Sustav.ToString
-                ' Only an instance that holds no reservation steps past numbers that other open
+                ' An instance that holds a reservation steps past numbers that other open
                 ' invoices hold or that already exist in the database. Both loops advance through
                 ' Broj, so PozivNaBroj follows each step.
-                If MojID Is Nothing Then
+                If MojID IsNot Nothing Then
 
 
-                    While kGlavna.IntegeriFakture.Contains(sTest)
+                    While sTest <> _MojID AndAlso kGlavna.IntegeriFakture.Contains(sTest)
                         Broj += 1
                         While BrojPostoji()
                             Broj += 1
