@@ -282,8 +282,8 @@ Public Class NovaAvansniRacun
                         Dim mNovi As String
                         mNovi = m_Broj.ToString & _Datum.Year.ToString
 
-                        If MojID Is Nothing Then
-                            While kGlavna.IntegeriAvansniRacuni.Contains(mNovi)
+                        If MojID IsNot Nothing Then
+                            While mNovi <> _MojID AndAlso kGlavna.IntegeriAvansniRacuni.Contains(mNovi)
                                 Broj = Broj + 1
                                 While BrojPostoji()
                                     Broj = Broj + 1
