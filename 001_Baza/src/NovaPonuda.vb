@@ -161,10 +161,10 @@ Partial Public Class NovaPonuda
                 ' The key used in IntegeriPonude is the number followed directly by the year
                 ' digits, with no separator.
                 Dim str As String = m_Broj.ToString & _Datum.Year.ToString
-                If MojID Is Nothing Then
+                If MojID IsNot Nothing Then
                     ' Keeps raising Broj until the key is free both in the in-memory list and in
                     ' the Ponude table for the numbering period.
-                    Do While kGlavna.IntegeriPonude.Contains(str)
+                    Do While str <> _MojID AndAlso kGlavna.IntegeriPonude.Contains(str)
                         Broj = Broj + 1
                         Do While BrojPostoji()
                             Broj = Broj + 1
