@@ -83,4 +83,39 @@ Public Class FaktureTests
         Assert.Equal(2L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Rate WHERE IDDokument IS NOT NULL")))
     End Sub
 
+    <Fact>
+    Public Sub Racun_KopijaSaStavkomBezKolicine_KopiraSveStavke()
+        Dim id As Integer
+        Using f As New NovaFaktura(0, 1, 0)
+            f.Partner = partnerID
+            DodajUslugu(f.Tablica, 1D)
+            DodajUslugu(f.Tablica, 0D)
+            f.Tablica.Rows(1)("rbr") = 2
+            Assert.True(f.SpremiFakturu(New Integer(10) {}))
+            id = f.IDFakture
+        End Using
+        Assert.Empty(TestBaza.Poruke(
+            Sub()
+                Using kopija As New NovaFaktura(0, 1, 0, id, CByte(0))
+                    Assert.Equal(2, kopija.Tablica.Rows.Count)
+                    Assert.Equal(100D, CDec(kopija.Tablica.Rows(1)("Cijena")))
+                End Using
+            End Sub))
+    End Sub
+
+    <Fact>
+    Public Sub Racun_IzDvaRadnaNalogaProizvodnje_UcitavaObaProizvoda()
+        For i As Integer = 1 To 2
+            baza.Izvrsi("INSERT INTO RadniNalog (ID, Broj, Datum, IDPartner) VALUES (@p0, @p0, @p1, @p2)", i, Now, partnerID)
+            baza.Izvrsi("INSERT INTO RadniNalogProizvodi (IDRadniNalog, IDProizvod, Sifra, Naziv, Kolicina, Rbr, IDMjera, IDPorez) VALUES (@p0, 9, 'A9', 'Vijak', @p0, 1, 0, 0)", i)
+        Next
+        ' The loader reads the quote template's extra-text setting.
+        Dim predlozak As New PredlozakPonuda
+        Using f As New NovaFaktura(0, 1, 0)
+            Assert.Empty(TestBaza.Poruke(Sub() f.UcitajRobuIzRadniNalogProizvodnja({1, 2})))
+            Assert.Equal(2, f.Tablica.Rows.Count)
+            Assert.Equal(partnerID, f.Partner)
+        End Using
+    End Sub
+
 End Class
