@@ -107,27 +107,27 @@ Partial Public Class Fakture
 
 
                                         Dim TempStr As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        TempStr = TempStr.Replace("<G>", Format(reader.Item("Datum"), "y"))
+                                        TempStr = TempStr.Replace("<G>", Format(reader.Item("Datum"), "%y"))
                                         TempStr = TempStr.Replace("<GG>", Format(reader.Item("Datum"), "yy"))
                                         TempStr = TempStr.Replace("<GGG>", Format(reader.Item("Datum"), "yyy"))
                                         TempStr = TempStr.Replace("<GGGG>", Format(reader.Item("Datum"), "yyyy"))
-                                        TempStr = TempStr.Replace("<M>", Format(reader.Item("Datum"), "M"))
+                                        TempStr = TempStr.Replace("<M>", Format(reader.Item("Datum"), "%M"))
                                         TempStr = TempStr.Replace("<MM>", Format(reader.Item("Datum"), "MM"))
                                         TempStr = TempStr.Replace("<MMM>", Format(reader.Item("Datum"), "MMM"))
                                         TempStr = TempStr.Replace("<MMMM>", Format(reader.Item("Datum"), "MMMM"))
-                                        TempStr = TempStr.Replace("<D>", Format(reader.Item("Datum"), "d"))
+                                        TempStr = TempStr.Replace("<D>", Format(reader.Item("Datum"), "%d"))
                                         TempStr = TempStr.Replace("<DD>", Format(reader.Item("Datum"), "dd"))
                                         TempStr = TempStr.Replace("<DDD>", Format(reader.Item("Datum"), "ddd"))
                                         TempStr = TempStr.Replace("<DDDD>", Format(reader.Item("Datum"), "dddd"))
                                         TempStr = TempStr.Replace("<B>", reader.Item("Broj").ToString)
 
 
-                                        ' This handles tokens of three or more B's, padded to
+                                        ' This handles tokens of two or more B's, padded to
                                         ' that many digits. When j = 2, "<BBB>" uses "00#", so
                                         ' Broj 7 becomes "007". A token can't be longer than
                                         ' the text it sits in, so the loop stops at that
                                         ' length.
-                                        For j As Integer = 2 To TempStr.Length - 1
+                                        For j As Integer = 1 To TempStr.Length - 1
 
                                             Dim sTemp As String = "<"
 
