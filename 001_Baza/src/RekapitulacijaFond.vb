@@ -324,8 +324,7 @@ Public Class RekapitulacijaFond
             End If
 
             ' Manual deposits (-1) go to the deposit filter and manual payouts (-2) to the payout
-            ' filter. With _VrstaDokument 0 the shown list gets only -1, while with 1 it still
-            ' lists both.
+            ' filter. With _VrstaDokument 0 the shown list gets only -1, and with 1 only -2.
             Select Case _VrstaDokument
                 Case -1
                     m_FilterString = m_FilterString & " VrstaDokument = -2 OR VrstaDokument = -1"
@@ -335,12 +334,12 @@ Public Class RekapitulacijaFond
                     m_FilterString = m_FilterString & " VrstaDokument = -1"
                     _FilterUplata = _FilterUplata & " VrstaDokument = -1"
                 Case 1
-                    m_FilterString = m_FilterString & " VrstaDokument = -2 OR VrstaDokument = -1"
+                    m_FilterString = m_FilterString & " VrstaDokument = -2"
                     _FilterIsplata = _FilterIsplata & " VrstaDokument = -2"
             End Select
         End If
         ' Closes the group opened above in each of the three filters.
-        m_FilterString = m_FilterString & ")"
+        If m_Zagrada_I Then m_FilterString = m_FilterString & ")" Else m_FilterString = m_FilterString & " AND 1 = 0"
         _FilterUplata = _FilterUplata & ")"
         _FilterIsplata = _FilterIsplata & ")"
 
