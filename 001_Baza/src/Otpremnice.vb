@@ -564,7 +564,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                 Dim strSQL As String = String.Empty
                 If strArtikli.Length > 0 Then strSQL &= "SELECT Dostavnice.ID FROM DostavnicaArtikli LEFT JOIN Dostavnice ON DostavnicaArtikli.IDDostavnica = Dostavnice.ID WHERE artikal = 1 AND " & strArtikli
                 If strUsluge.Length > 0 And strArtikli.Length > 0 Then strSQL &= " UNION "
-                If strUsluge.Length > 0 Then strSQL &= "SELECT Dostavnice.ID FROM DostavnicaArtikli LEFT JOIN Dostavnice ON DostavnicaArtikli.IDDostavnica = Dostavnice.ID WHERE artikal = 0 AND" & strUsluge
+                If strUsluge.Length > 0 Then strSQL &= "SELECT Dostavnice.ID FROM DostavnicaArtikli LEFT JOIN Dostavnice ON DostavnicaArtikli.IDDostavnica = Dostavnice.ID WHERE artikal = 0 AND " & strUsluge
                 If strUsluge.Length > 0 Or strArtikli.Length > 0 Then strSQL &= " GROUP BY Dostavnice.ID"
 
                 If _Sustav = Enumi.iSustav.Maloprodaja Then
@@ -607,7 +607,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
         End If
 
         If StringOtpremnice.Length > 0 Then
-            Povrat &= " AND " & StringOtpremnice
+            Povrat &= " AND (" & StringOtpremnice & ")"
         Else
             ' With no matching note, "ID = -1" keeps the filter from widening to every note in the
             ' range.
