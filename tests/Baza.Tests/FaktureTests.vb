@@ -118,4 +118,40 @@ Public Class FaktureTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub VlastitoNumeriranje_UListiPrenumeriranjuIStornu()
+        ' Broj 7 dated at midnight of the list's first day (1 January), and its storno.
+        Dim dan As New Date(Now.Year, 1, 1)
+        Dim id As Integer = NovaSpremljena(1D)
+        Dim idStorno As Integer = NovaSpremljena(-1D)
+        baza.Izvrsi("UPDATE Fakture SET Broj = 7, Datum = @p0 WHERE ID = @p1", dan, id)
+        baza.Izvrsi("UPDATE Fakture SET Broj = 8, Datum = @p0, StornoREF = @p1 WHERE ID = @p2", dan.AddHours(1), id, idStorno)
+        bOpcijeTvrtka.NumeriranjeCustomString = "<BB>-<M>.<D>/<G>"
+        bOpcijeTvrtka.NumeriranjeRacuna = 2
+        bOpcijeTvrtka.FakturaIspisFiskal = False
+        Dim ocekivano As String = "07-1.1/" & (Now.Year Mod 100).ToString
+
+        Dim lista As New Fakture(0)
+        Assert.Equal(ocekivano, lista.Tablica.Select("ID = " & id.ToString).Single()("Broj").ToString)
+        Assert.Equal("Storno računa br. " & ocekivano & "  od  " & dan.ToString("dd.MM.yyyy"), lista.DajStornoRacunString(idStorno.ToString))
+        lista.Numeriranje = 0
+        lista.Numeriranje = 2
+        Assert.Equal(ocekivano, lista.Tablica.Select("ID = " & id.ToString).Single()("Broj").ToString)
+        Assert.True(lista.Renumeriraj())
+        Assert.StartsWith("01-1.1/", lista.Tablica.Select("ID = " & id.ToString).Single()("Broj").ToString)
+    End Sub
+
+    <Fact>
+    Public Sub FilterPoUslugama_DrziUvjetPartnera()
+        Dim prvi As Integer = NovaSpremljena(1D)
+        Dim drugi As Integer = NovaSpremljena(2D)
+        Dim drugiPartner As Integer = CInt(baza.Izvrsi("INSERT INTO Partneri (Naziv, Rabat) VALUES ('Drugi', 0); SELECT last_insert_rowid()"))
+        baza.Izvrsi("UPDATE Fakture SET Partner = @p0 WHERE ID = @p1", drugiPartner, drugi)
+        Dim lista As New Fakture(0)
+        lista.Partner = partnerID
+        Dim filter As String = Nothing
+        Assert.Empty(TestBaza.Poruke(Sub() filter = lista.PopuniFilter("", "IDArtikal = 7")))
+        Assert.Equal({prvi}, lista.Tablica.Select(filter).Select(Function(r) CInt(r("ID"))).ToArray())
+    End Sub
+
 End Class

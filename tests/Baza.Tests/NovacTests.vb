@@ -34,6 +34,20 @@ Public Class NovacTests
     End Sub
 
     <Fact>
+    Public Sub Fond_PrikazIsplataIPrazanOdabirVrsta()
+        Dim fond As New FondoviPrometi
+        fond.SelektiraniFond = 1
+        Assert.True(fond.DodajUplatuIsplatu(Now, 100D, "Polog", True, False))
+        Assert.True(fond.DodajUplatuIsplatu(Now, 30D, "Trošak", False, False))
+        ' The payouts view lists the payouts only.
+        fond.VrstaDokument = 1
+        Assert.Equal({-30D}, fond.TablicaPrometi.Select(fond.FilterString()).Select(Function(r) CDec(r("Iznos"))).ToArray())
+        ' With no kind chosen the view is empty.
+        fond.FilterVrstaDokumentIzlazni = False : fond.FilterVrstaDokumentUlazni = False : fond.FilterVrstaDokumentSlobodniUnos = False
+        Assert.Empty(fond.TablicaPrometi.Select(fond.FilterString()))
+    End Sub
+
+    <Fact>
     Public Sub Blagajna_ZbrajaUplateIIsplateIStanje()
         baza.Izvrsi("INSERT INTO Blagajna (ID, Naziv, DatumOtvoren, PocetnoStanje, IDValuta) VALUES (1, 'Glavna', @p0, 50, 0)", New Date(Now.Year, 1, 1))
         baza.Izvrsi("INSERT INTO BlagajnaPrometi (IDBlagajna, Broj, Datum, Iznos, Subjekt, Vrsta) VALUES (1, 1, @p0, 200, 'Kupac', 0), (1, 1, @p0, 80, 'Dobavljač', 1)", Now)

@@ -57,6 +57,16 @@ Public Class GlavnaTests
     End Sub
 
     <Fact>
+    Public Sub RacunBezBankeIDatumaOtvaranjaSeUcitava()
+        Using baza As New TestBaza
+            baza.Izvrsi("INSERT INTO Zirac (ID, Ziro, IBAN, IDValuta, Osnovni) VALUES (1, '1234567', 'HR1210010051863000160', 1, 1)")
+            Dim glavna As Glavna = Nothing
+            Assert.Empty(TestBaza.Poruke(Sub() glavna = baza.UcitajGlavnu()))
+            Assert.Equal("1234567", glavna.TablaZiro.Select("ID = 1").Single()("Ziro").ToString)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TecajSeTraziZadnjiDoDatumaIliJeJedan()
         Using baza As New TestBaza
             Dim glavna As Glavna = baza.UcitajGlavnu()
