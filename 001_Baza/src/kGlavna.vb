@@ -58,6 +58,7 @@ Public Class Zabiljeske
 
             Finally
                 _TablicaZabiljeske.EndLoadData()
+                _TablicaZabiljeske.AcceptChanges()
                 _Mjenjam = False
                 CN.Dispose()
             End Try
@@ -70,7 +71,7 @@ Public Class Zabiljeske
     ''' Deletes by the row's ID and returns True only if a row was removed. Errors are shown and
     ''' give False.
     ''' </summary>
-    Private Function BrisiZabiljesku(ByVal redak As DataRow) As Boolean
+    Private Function BrisiZabiljesku(ByVal redak As DataRow, Optional ByRef greska As Boolean = False) As Boolean
         Using CN As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 CN.Open()
@@ -89,6 +90,7 @@ Public Class Zabiljeske
 
 
             Catch ex As Exception
+                greska = True
                 MsgBox("Brisanje zabilješke nije uspjelo !!!" & vbNewLine _
                        & "Opis greške : " & ex.Message, MsgBoxStyle.Critical, "Greška")
                 Return False
@@ -203,10 +205,11 @@ Public Class Zabiljeske
     ''' BrisiZabiljesku.
     ''' </summary>
     Private Sub TablaZabiljeske_RowDeleting(sender As Object, e As DataRowChangeEventArgs)
+        Dim greska As Boolean = False
         If Not _Mjenjam Then
             Try
                 _Mjenjam = True
-                If BrisiZabiljesku(e.Row) Then
+                If BrisiZabiljesku(e.Row, greska) Then
                     ' AcceptChanges and RejectChanges act on the whole table, not only e.Row. On
                     ' failure every pending change is rolled back.
                     _TablicaZabiljeske.AcceptChanges()
@@ -219,6 +222,7 @@ Public Class Zabiljeske
                 _Mjenjam = False
             End Try
         End If
+        If greska Then Throw New DataException("Brisanje zabilješke nije uspjelo.")
     End Sub
 
     ''' <summary>
