@@ -329,6 +329,7 @@ Partial Public Class Fakture
 
                     ' A row marked 0 is stamped with the current time, and that value is then
                     ' written as 1.
+                    IznosPlaceno = 0
                     If r("MailCheckBOOL").ToString.Length > 0 Then
                         If CType(r("MailCheckBOOL"), Integer) = 0 Then
                             IznosPlaceno = 1
@@ -364,6 +365,7 @@ Partial Public Class Fakture
                     r("MailCheckBOOL") = IznosPlaceno
 
                 Next
+                MailCheck = True
 
 
             Catch ex As Exception
