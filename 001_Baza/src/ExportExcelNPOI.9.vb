@@ -107,12 +107,12 @@ Partial Public Class ExportExcelNPOI
                                 Pom = Pom.Replace("<DDDD>", Strings.Format(row.Item("Datum"), "dddd"))
                                 Pom = Pom.Replace("<B>", row("Broj").ToString)
 
-                                ' Replaces zero-padded number tokens of three or more B's. The
+                                ' Replaces zero-padded number tokens of two or more B's. The
                                 ' token with n B's is padded to n digits. For example "<BBB>"
                                 ' becomes format "00#", so Broj 7 prints as "007", and "<BBBB>"
                                 ' becomes "000#", printing "0007". The loop bound is read once,
                                 ' from the template length after the replacements above.
-                                For i As Integer = 2 To Pom.Length - 1
+                                For i As Integer = 1 To Pom.Length - 1
                                     Dim search As String = "<"
 
                                     For i1 As Integer = 0 To i
