@@ -261,25 +261,25 @@ Public Class ArtikalDnevnik
                                 Case 2
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim SQLCustomString As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        SQLCustomString = SQLCustomString.Replace("<G>", Format(.Item("Datum"), "y"))
+                                        SQLCustomString = SQLCustomString.Replace("<G>", Format(.Item("Datum"), "%y"))
                                         SQLCustomString = SQLCustomString.Replace("<GG>", Format(.Item("Datum"), "yy"))
                                         SQLCustomString = SQLCustomString.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
                                         SQLCustomString = SQLCustomString.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
-                                        SQLCustomString = SQLCustomString.Replace("<M>", Format(.Item("Datum"), "M"))
+                                        SQLCustomString = SQLCustomString.Replace("<M>", Format(.Item("Datum"), "%M"))
                                         SQLCustomString = SQLCustomString.Replace("<MM>", Format(.Item("Datum"), "MM"))
                                         SQLCustomString = SQLCustomString.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
                                         SQLCustomString = SQLCustomString.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
-                                        SQLCustomString = SQLCustomString.Replace("<D>", Format(.Item("Datum"), "d"))
+                                        SQLCustomString = SQLCustomString.Replace("<D>", Format(.Item("Datum"), "%d"))
                                         SQLCustomString = SQLCustomString.Replace("<DD>", Format(.Item("Datum"), "dd"))
                                         SQLCustomString = SQLCustomString.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
                                         SQLCustomString = SQLCustomString.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
                                         SQLCustomString = SQLCustomString.Replace("<B>", .Item("Broj").ToString)
 
-                                        ' Handles <BBB> and longer tags. For i = 2 the tag has
+                                        ' Handles <BB> and longer tags. For i = 2 the tag has
                                         ' three B's and the format "00#", so Broj 7 becomes "007".
                                         ' Looping up to the string length covers any tag that can
                                         ' fit.
-                                        For i = 2 To SQLCustomString.Length - 1
+                                        For i = 1 To SQLCustomString.Length - 1
                                             Dim Trazeni As String = "<"
                                             For ii = 0 To i
                                                 Trazeni = Trazeni + "B"
