@@ -1043,23 +1043,23 @@ Public Class PeriodicniDokuemnti
                                         ' and the date.
                                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                             Dim rez As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                            rez = rez.Replace("<G>", Format(CDate(.Item("Datum")), "y"))
+                                            rez = rez.Replace("<G>", Format(CDate(.Item("Datum")), "%y"))
                                             rez = rez.Replace("<GG>", Format(CDate(.Item("Datum")), "yy"))
                                             rez = rez.Replace("<GGG>", Format(CDate(.Item("Datum")), "yyy"))
                                             rez = rez.Replace("<GGGG>", Format(CDate(.Item("Datum")), "yyyy"))
-                                            rez = rez.Replace("<M>", Format(CDate(.Item("Datum")), "M"))
+                                            rez = rez.Replace("<M>", Format(CDate(.Item("Datum")), "%M"))
                                             rez = rez.Replace("<MM>", Format(CDate(.Item("Datum")), "MM"))
                                             rez = rez.Replace("<MMM>", Format(CDate(.Item("Datum")), "MMM"))
                                             rez = rez.Replace("<MMMM>", Format(CDate(.Item("Datum")), "MMMM"))
-                                            rez = rez.Replace("<D>", Format(CDate(.Item("Datum")), "d"))
+                                            rez = rez.Replace("<D>", Format(CDate(.Item("Datum")), "%d"))
                                             rez = rez.Replace("<DD>", Format(CDate(.Item("Datum")), "dd"))
                                             rez = rez.Replace("<DDD>", Format(CDate(.Item("Datum")), "ddd"))
                                             rez = rez.Replace("<DDDD>", Format(CDate(.Item("Datum")), "dddd"))
                                             rez = rez.Replace("<B>", .Item("Broj").ToString)
-                                            ' Tokens of three or more B's are replaced by Broj
+                                            ' Tokens of two or more B's are replaced by Broj
                                             ' padded to that many digits. Example: <BBBB> with
                                             ' Broj 7 gives 0007.
-                                            For i As Integer = 2 To rez.Length - 1
+                                            For i As Integer = 1 To rez.Length - 1
                                                 Dim strToReplace As String = "<"
                                                 For j As Integer = 0 To i
                                                     strToReplace &= "B"
@@ -1194,20 +1194,20 @@ Public Class PeriodicniDokuemnti
                                     Case 2
                                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                             Dim rez As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                            rez = rez.Replace("<G>", Format(CDate(.Item("Datum")), "y"))
+                                            rez = rez.Replace("<G>", Format(CDate(.Item("Datum")), "%y"))
                                             rez = rez.Replace("<GG>", Format(CDate(.Item("Datum")), "yy"))
                                             rez = rez.Replace("<GGG>", Format(CDate(.Item("Datum")), "yyy"))
                                             rez = rez.Replace("<GGGG>", Format(CDate(.Item("Datum")), "yyyy"))
-                                            rez = rez.Replace("<M>", Format(CDate(.Item("Datum")), "M"))
+                                            rez = rez.Replace("<M>", Format(CDate(.Item("Datum")), "%M"))
                                             rez = rez.Replace("<MM>", Format(CDate(.Item("Datum")), "MM"))
                                             rez = rez.Replace("<MMM>", Format(CDate(.Item("Datum")), "MMM"))
                                             rez = rez.Replace("<MMMM>", Format(CDate(.Item("Datum")), "MMMM"))
-                                            rez = rez.Replace("<D>", Format(CDate(.Item("Datum")), "d"))
+                                            rez = rez.Replace("<D>", Format(CDate(.Item("Datum")), "%d"))
                                             rez = rez.Replace("<DD>", Format(CDate(.Item("Datum")), "dd"))
                                             rez = rez.Replace("<DDD>", Format(CDate(.Item("Datum")), "ddd"))
                                             rez = rez.Replace("<DDDD>", Format(CDate(.Item("Datum")), "dddd"))
                                             rez = rez.Replace("<B>", .Item("Broj").ToString)
-                                            For i As Integer = 2 To rez.Length - 1
+                                            For i As Integer = 1 To rez.Length - 1
                                                 Dim strToReplace As String = "<"
                                                 For j As Integer = 0 To i
                                                     strToReplace &= "B"
