@@ -83,24 +83,24 @@ Partial Public Class Printanje
                                 ' Each token keeps its angle brackets, so "<G>" never matches
                                 ' inside "<GG>" and the order of these replacements does not
                                 ' matter.
-                                x = x.Replace("<G>", Format(CDate(dr("Datum")), "y"))
+                                x = x.Replace("<G>", Format(CDate(dr("Datum")), "%y"))
                                 x = x.Replace("<GG>", Format(CDate(dr("Datum")), "yy"))
                                 x = x.Replace("<GGG>", Format(CDate(dr("Datum")), "yyy"))
                                 x = x.Replace("<GGGG>", Format(CDate(dr("Datum")), "yyyy"))
-                                x = x.Replace("<M>", Format(CDate(dr("Datum")), "M"))
+                                x = x.Replace("<M>", Format(CDate(dr("Datum")), "%M"))
                                 x = x.Replace("<MM>", Format(CDate(dr("Datum")), "MM"))
                                 x = x.Replace("<MMM>", Format(CDate(dr("Datum")), "MMM"))
                                 x = x.Replace("<MMMM>", Format(CDate(dr("Datum")), "MMMM"))
-                                x = x.Replace("<D>", Format(CDate(dr("Datum")), "d"))
+                                x = x.Replace("<D>", Format(CDate(dr("Datum")), "%d"))
                                 x = x.Replace("<DD>", Format(CDate(dr("Datum")), "dd"))
                                 x = x.Replace("<DDD>", Format(CDate(dr("Datum")), "ddd"))
                                 x = x.Replace("<DDDD>", Format(CDate(dr("Datum")), "dddd"))
                                 x = x.Replace("<B>", dr("Broj").ToString)
-                                ' Handles zero-padded number tokens of three or more Bs. At i = 2
+                                ' Handles zero-padded number tokens of two or more Bs. At i = 2
                                 ' the token is "<BBB>" with format "00#", so Broj 7 becomes "007".
                                 ' At i = 3 the token is "<BBBB>" with "000#", giving "0007". The
                                 ' template length bounds the widest token tried.
-                                For i As Integer = 2 To x.Length - 1
+                                For i As Integer = 1 To x.Length - 1
                                     Dim strBrojevi As String = "<"
                                     For j As Integer = 0 To i
                                         strBrojevi &= "B"
@@ -257,20 +257,20 @@ Partial Public Class Printanje
                             Case 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim x As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    x = x.Replace("<G>", Format(CDate(dr("Datum")), "y"))
+                                    x = x.Replace("<G>", Format(CDate(dr("Datum")), "%y"))
                                     x = x.Replace("<GG>", Format(CDate(dr("Datum")), "yy"))
                                     x = x.Replace("<GGG>", Format(CDate(dr("Datum")), "yyy"))
                                     x = x.Replace("<GGGG>", Format(CDate(dr("Datum")), "yyyy"))
-                                    x = x.Replace("<M>", Format(CDate(dr("Datum")), "M"))
+                                    x = x.Replace("<M>", Format(CDate(dr("Datum")), "%M"))
                                     x = x.Replace("<MM>", Format(CDate(dr("Datum")), "MM"))
                                     x = x.Replace("<MMM>", Format(CDate(dr("Datum")), "MMM"))
                                     x = x.Replace("<MMMM>", Format(CDate(dr("Datum")), "MMMM"))
-                                    x = x.Replace("<D>", Format(CDate(dr("Datum")), "d"))
+                                    x = x.Replace("<D>", Format(CDate(dr("Datum")), "%d"))
                                     x = x.Replace("<DD>", Format(CDate(dr("Datum")), "dd"))
                                     x = x.Replace("<DDD>", Format(CDate(dr("Datum")), "ddd"))
                                     x = x.Replace("<DDDD>", Format(CDate(dr("Datum")), "dddd"))
                                     x = x.Replace("<B>", dr("Broj").ToString)
-                                    For i As Integer = 2 To x.Length - 1
+                                    For i As Integer = 1 To x.Length - 1
                                         Dim strBrojevi As String = "<"
                                         For j As Integer = 0 To i
                                             strBrojevi &= "B"
