@@ -420,26 +420,26 @@ Public Class NovaPovratKupci
                             Case NumColNum.CustomString
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim t As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    t = t.Replace("<G>", Format(.Item("Datum"), "y"))
+                                    t = t.Replace("<G>", Format(.Item("Datum"), "%y"))
                                     t = t.Replace("<GG>", Format(.Item("Datum"), "yy"))
                                     t = t.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
                                     t = t.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
-                                    t = t.Replace("<M>", Format(.Item("Datum"), "M"))
+                                    t = t.Replace("<M>", Format(.Item("Datum"), "%M"))
                                     t = t.Replace("<MM>", Format(.Item("Datum"), "MM"))
                                     t = t.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
                                     t = t.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
                                     'Dan
-                                    t = t.Replace("<D>", Format(.Item("Datum"), "d"))
+                                    t = t.Replace("<D>", Format(.Item("Datum"), "%d"))
                                     t = t.Replace("<DD>", Format(.Item("Datum"), "dd"))
                                     t = t.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
                                     t = t.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
                                     'Broj
                                     t = t.Replace("<B>", .Item("Broj").ToString)
-                                    ' A token made of n B letters, with n of at least three, pads
+                                    ' A token made of n B letters, with n of at least two, pads
                                     ' the number to n digits. Example: for 7, <BBB> gives 007 and
                                     ' <BBBB> gives 0007. Token length is limited by the template
                                     ' length.
-                                    For i As Integer = 2 To t.Length - 1
+                                    For i As Integer = 1 To t.Length - 1
                                         Dim IM As String = "<"
                                         For ib As Integer = 0 To i
                                             IM &= "B"
