@@ -627,15 +627,15 @@ Public Class NovaFakturaDostavnica
                             Case 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim sString As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    sString = sString.Replace("<G>", Format(!Datum, "y"))
+                                    sString = sString.Replace("<G>", Format(!Datum, "%y"))
                                     sString = sString.Replace("<GG>", Format(!Datum, "yy"))
                                     sString = sString.Replace("<GGG>", Format(!Datum, "yyy"))
                                     sString = sString.Replace("<GGGG>", Format(!Datum, "yyyy"))
-                                    sString = sString.Replace("<M>", Format(!Datum, "M"))
+                                    sString = sString.Replace("<M>", Format(!Datum, "%M"))
                                     sString = sString.Replace("<MM>", Format(!Datum, "MM"))
                                     sString = sString.Replace("<MMM>", Format(!Datum, "MMM"))
                                     sString = sString.Replace("<MMMM>", Format(!Datum, "MMMM"))
-                                    sString = sString.Replace("<D>", Format(!Datum, "d"))
+                                    sString = sString.Replace("<D>", Format(!Datum, "%d"))
                                     sString = sString.Replace("<DD>", Format(!Datum, "dd"))
                                     sString = sString.Replace("<DDD>", Format(!Datum, "ddd"))
                                     sString = sString.Replace("<DDDD>", Format(!Datum, "dddd"))
@@ -645,7 +645,7 @@ Public Class NovaFakturaDostavnica
                                     ' padded to i+1 digits. For example, "<BBBB>" with Broj 7
                                     ' becomes "0007". The bound lets the loop reach any token that
                                     ' could fit in the string.
-                                    For i As Integer = 2 To sString.Length - 1
+                                    For i As Integer = 1 To sString.Length - 1
                                         Dim sBroj As String = "<"
                                         For j As Integer = 0 To i
                                             sBroj &= "B"
@@ -834,21 +834,21 @@ Public Class NovaFakturaDostavnica
                     Case 2
                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                             Dim sString As String = bOpcijeTvrtka.NumeriranjeCustomString
-                            sString = sString.Replace("<G>", Format(_Datum, "y"))
+                            sString = sString.Replace("<G>", Format(_Datum, "%y"))
                             sString = sString.Replace("<GG>", Format(_Datum, "yy"))
                             sString = sString.Replace("<GGG>", Format(_Datum, "yyy"))
                             sString = sString.Replace("<GGGG>", Format(_Datum, "yyyy"))
-                            sString = sString.Replace("<M>", Format(_Datum, "M"))
+                            sString = sString.Replace("<M>", Format(_Datum, "%M"))
                             sString = sString.Replace("<MM>", Format(_Datum, "MM"))
                             sString = sString.Replace("<MMM>", Format(_Datum, "MMM"))
                             sString = sString.Replace("<MMMM>", Format(_Datum, "MMMM"))
-                            sString = sString.Replace("<D>", Format(_Datum, "d"))
+                            sString = sString.Replace("<D>", Format(_Datum, "%d"))
                             sString = sString.Replace("<DD>", Format(_Datum, "dd"))
                             sString = sString.Replace("<DDD>", Format(_Datum, "ddd"))
                             sString = sString.Replace("<DDDD>", Format(_Datum, "dddd"))
                             sString = sString.Replace("<B>", m_Broj.ToString)
 
-                            For i As Integer = 2 To sString.Length - 1
+                            For i As Integer = 1 To sString.Length - 1
                                 Dim sBroj As String = "<"
                                 For j As Integer = 0 To i
                                     sBroj &= "B"
