@@ -344,28 +344,28 @@ Partial Public Class Printanje
                                     ' Each token includes its closing bracket, so "<G>" cannot
                                     ' match inside "<GG>" and the order of these calls does not
                                     ' matter.
-                                    StrNumeracija = StrNumeracija.Replace("<G>", Format(CDate(.Item("Datum")), "y"))
+                                    StrNumeracija = StrNumeracija.Replace("<G>", Format(CDate(.Item("Datum")), "%y"))
                                     StrNumeracija = StrNumeracija.Replace("<GG>", Format(CDate(.Item("Datum")), "yy"))
                                     StrNumeracija = StrNumeracija.Replace("<GGG>", Format(CDate(.Item("Datum")), "yyy"))
                                     StrNumeracija = StrNumeracija.Replace("<GGGG>", Format(CDate(.Item("Datum")), "yyyy"))
 
-                                    StrNumeracija = StrNumeracija.Replace("<M>", Format(CDate(.Item("Datum")), "M"))
+                                    StrNumeracija = StrNumeracija.Replace("<M>", Format(CDate(.Item("Datum")), "%M"))
                                     StrNumeracija = StrNumeracija.Replace("<MM>", Format(CDate(.Item("Datum")), "MM"))
                                     StrNumeracija = StrNumeracija.Replace("<MMM>", Format(CDate(.Item("Datum")), "MMM"))
                                     StrNumeracija = StrNumeracija.Replace("<MMMM>", Format(CDate(.Item("Datum")), "MMMM"))
 
-                                    StrNumeracija = StrNumeracija.Replace("<D>", Format(CDate(.Item("Datum")), "d"))
+                                    StrNumeracija = StrNumeracija.Replace("<D>", Format(CDate(.Item("Datum")), "%d"))
                                     StrNumeracija = StrNumeracija.Replace("<DD>", Format(CDate(.Item("Datum")), "dd"))
                                     StrNumeracija = StrNumeracija.Replace("<DDD>", Format(CDate(.Item("Datum")), "ddd"))
                                     StrNumeracija = StrNumeracija.Replace("<DDDD>", Format(CDate(.Item("Datum")), "dddd"))
 
                                     StrNumeracija = StrNumeracija.Replace("<B>", .Item("Broj").ToString)
 
-                                    ' Replaces <BBB>, <BBBB> and longer tokens with Broj padded to
+                                    ' Replaces <BB>, <BBB> and longer tokens with Broj padded to
                                     ' as many digits as the token has B's. For example, <BBBB>
                                     ' with Broj 7 gives "0007". The loop bound only caps token
                                     ' length by the template length.
-                                    For m = 2 To StrNumeracija.Length - 1
+                                    For m = 1 To StrNumeracija.Length - 1
                                         Dim StrBroj As String = "<"
                                         For n = 0 To m
                                             StrBroj += "B"
