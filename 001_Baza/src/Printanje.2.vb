@@ -531,27 +531,27 @@ Partial Public Class Printanje
 											If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
 												Dim ns As String = bOpcijeTvrtka.NumeriranjeCustomString
 
-												ns = ns.Replace("<G>", Format(.Item("Datum"), "y"))
+												ns = ns.Replace("<G>", Format(.Item("Datum"), "%y"))
 												ns = ns.Replace("<GG>", Format(.Item("Datum"), "yy"))
 												ns = ns.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
 												ns = ns.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
 
-												ns = ns.Replace("<M>", Format(.Item("Datum"), "M"))
+												ns = ns.Replace("<M>", Format(.Item("Datum"), "%M"))
 												ns = ns.Replace("<MM>", Format(.Item("Datum"), "MM"))
 												ns = ns.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
 												ns = ns.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
 
-												ns = ns.Replace("<D>", Format(.Item("Datum"), "d"))
+												ns = ns.Replace("<D>", Format(.Item("Datum"), "%d"))
 												ns = ns.Replace("<DD>", Format(.Item("Datum"), "dd"))
 												ns = ns.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
 												ns = ns.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
 
 												ns = ns.Replace("<B>", .Item("Broj").ToString)
 
-												' Tokens of three or more Bs pad Broj to that many
+												' Tokens of two or more Bs pad Broj to that many
 												' digits, so <BBBB> with Broj 7 gives 0007. The loop
 												' bound is the current pattern length.
-												For cont2 = 2 To ns.Length - 1
+												For cont2 = 1 To ns.Length - 1
 
 													Dim b As String = "<"
 													Dim test1 As String
