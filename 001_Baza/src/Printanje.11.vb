@@ -221,20 +221,20 @@ Partial Public Class Printanje
                                     Case 2
                                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                             Dim strTemp As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                            strTemp = strTemp.Replace("<G>", Format(CDate(.Item("Datum")), "y"))
+                                            strTemp = strTemp.Replace("<G>", Format(CDate(.Item("Datum")), "%y"))
                                             strTemp = strTemp.Replace("<GG>", Format(CDate(.Item("Datum")), "yy"))
                                             strTemp = strTemp.Replace("<GGG>", Format(CDate(.Item("Datum")), "yyy"))
                                             strTemp = strTemp.Replace("<GGGG>", Format(CDate(.Item("Datum")), "yyyy"))
-                                            strTemp = strTemp.Replace("<M>", Format(CDate(.Item("Datum")), "M"))
+                                            strTemp = strTemp.Replace("<M>", Format(CDate(.Item("Datum")), "%M"))
                                             strTemp = strTemp.Replace("<MM>", Format(CDate(.Item("Datum")), "MM"))
                                             strTemp = strTemp.Replace("<MMM>", Format(CDate(.Item("Datum")), "MMM"))
                                             strTemp = strTemp.Replace("<MMMM>", Format(CDate(.Item("Datum")), "MMMM"))
-                                            strTemp = strTemp.Replace("<D>", Format(CDate(.Item("Datum")), "d"))
+                                            strTemp = strTemp.Replace("<D>", Format(CDate(.Item("Datum")), "%d"))
                                             strTemp = strTemp.Replace("<DD>", Format(CDate(.Item("Datum")), "dd"))
                                             strTemp = strTemp.Replace("<DDD>", Format(CDate(.Item("Datum")), "ddd"))
                                             strTemp = strTemp.Replace("<DDDD>", Format(CDate(.Item("Datum")), "dddd"))
                                             strTemp = strTemp.Replace("<B>", .Item("Broj").ToString)
-                                            For ih As Integer = 2 To strTemp.Length - 1
+                                            For ih As Integer = 1 To strTemp.Length - 1
 
                                                 Dim strParameter As String = "<"
                                                 For count As Integer = 0 To ih
@@ -440,20 +440,20 @@ Partial Public Class Printanje
                                         Case 2
                                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                                 Dim strTemp As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                                strTemp = strTemp.Replace("<G>", Format(dr(i)("Datum"), "y"))
+                                                strTemp = strTemp.Replace("<G>", Format(dr(i)("Datum"), "%y"))
                                                 strTemp = strTemp.Replace("<GG>", Format(dr(i)("Datum"), "yy"))
                                                 strTemp = strTemp.Replace("<GGG>", Format(dr(i)("Datum"), "yyy"))
                                                 strTemp = strTemp.Replace("<GGGG>", Format(dr(i)("Datum"), "yyyy"))
-                                                strTemp = strTemp.Replace("<M>", Format(dr(i)("Datum"), "M"))
+                                                strTemp = strTemp.Replace("<M>", Format(dr(i)("Datum"), "%M"))
                                                 strTemp = strTemp.Replace("<MM>", Format(dr(i)("Datum"), "MM"))
                                                 strTemp = strTemp.Replace("<MMM>", Format(dr(i)("Datum"), "MMM"))
                                                 strTemp = strTemp.Replace("<MMMM>", Format(dr(i)("Datum"), "MMMM"))
-                                                strTemp = strTemp.Replace("<D>", Format(dr(i)("Datum"), "d"))
+                                                strTemp = strTemp.Replace("<D>", Format(dr(i)("Datum"), "%d"))
                                                 strTemp = strTemp.Replace("<DD>", Format(dr(i)("Datum"), "dd"))
                                                 strTemp = strTemp.Replace("<DDD>", Format(dr(i)("Datum"), "ddd"))
                                                 strTemp = strTemp.Replace("<DDDD>", Format(dr(i)("Datum"), "dddd"))
                                                 strTemp = strTemp.Replace("<B>", .Item("Broj").ToString)
-                                                For j As Integer = 2 To strTemp.Length - 1
+                                                For j As Integer = 1 To strTemp.Length - 1
 
                                                     Dim strParameter As String = "<"
                                                     For count As Integer = 0 To j
