@@ -989,21 +989,21 @@ Public Class NovaAvansniRacun
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim CustomString As String = bOpcijeTvrtka.NumeriranjeCustomString
 
-                                    CustomString = CustomString.Replace("<G>", Format(.Item("Datum"), "y"))
+                                    CustomString = CustomString.Replace("<G>", Format(.Item("Datum"), "%y"))
                                     CustomString = CustomString.Replace("<GG>", Format(.Item("Datum"), "yy"))
                                     CustomString = CustomString.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
                                     CustomString = CustomString.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
-                                    CustomString = CustomString.Replace("<M>", Format(.Item("Datum"), "M"))
+                                    CustomString = CustomString.Replace("<M>", Format(.Item("Datum"), "%M"))
                                     CustomString = CustomString.Replace("<MM>", Format(.Item("Datum"), "MM"))
                                     CustomString = CustomString.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
                                     CustomString = CustomString.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
-                                    CustomString = CustomString.Replace("<D>", Format(.Item("Datum"), "d"))
+                                    CustomString = CustomString.Replace("<D>", Format(.Item("Datum"), "%d"))
                                     CustomString = CustomString.Replace("<DD>", Format(.Item("Datum"), "dd"))
                                     CustomString = CustomString.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
                                     CustomString = CustomString.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
                                     CustomString = CustomString.Replace("<B>", .Item("Broj").ToString)
 
-                                    For t = 2 To CustomString.Length - 1
+                                    For t = 1 To CustomString.Length - 1
                                         Dim Oznaka As String = "<"
                                         For j = 0 To t
                                             Oznaka &= "B"
@@ -1133,21 +1133,21 @@ Public Class NovaAvansniRacun
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim CustomString As String = bOpcijeTvrtka.NumeriranjeCustomString
 
-                                    CustomString = CustomString.Replace("<G>", Format(.Item("Datum"), "y"))
+                                    CustomString = CustomString.Replace("<G>", Format(.Item("Datum"), "%y"))
                                     CustomString = CustomString.Replace("<GG>", Format(.Item("Datum"), "yy"))
                                     CustomString = CustomString.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
                                     CustomString = CustomString.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
-                                    CustomString = CustomString.Replace("<M>", Format(.Item("Datum"), "M"))
+                                    CustomString = CustomString.Replace("<M>", Format(.Item("Datum"), "%M"))
                                     CustomString = CustomString.Replace("<MM>", Format(.Item("Datum"), "MM"))
                                     CustomString = CustomString.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
                                     CustomString = CustomString.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
-                                    CustomString = CustomString.Replace("<D>", Format(.Item("Datum"), "d"))
+                                    CustomString = CustomString.Replace("<D>", Format(.Item("Datum"), "%d"))
                                     CustomString = CustomString.Replace("<DD>", Format(.Item("Datum"), "dd"))
                                     CustomString = CustomString.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
                                     CustomString = CustomString.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
                                     CustomString = CustomString.Replace("<B>", .Item("Broj").ToString)
 
-                                    For t = 2 To CustomString.Length - 1
+                                    For t = 1 To CustomString.Length - 1
                                         Dim Oznaka As String = "<"
                                         For j = 0 To t
                                             Oznaka &= "B"
