@@ -166,17 +166,17 @@ Public Class Ponude
                                     ' inside "<GG>" and the order of these replacements does not
                                     ' matter. The name tags such as <MMM> and <DDDD> come out in
                                     ' the current culture.
-                                    s_num = s_num.Replace("<G>", Format(uptv("Datum"), "y"))
+                                    s_num = s_num.Replace("<G>", Format(uptv("Datum"), "%y"))
                                     s_num = s_num.Replace("<GG>", Format(uptv("Datum"), "yy"))
                                     s_num = s_num.Replace("<GGG>", Format(uptv("Datum"), "yyy"))
                                     s_num = s_num.Replace("<GGGG>", Format(uptv("Datum"), "yyyy"))
 
-                                    s_num = s_num.Replace("<M>", Format(uptv("Datum"), "M"))
+                                    s_num = s_num.Replace("<M>", Format(uptv("Datum"), "%M"))
                                     s_num = s_num.Replace("<MM>", Format(uptv("Datum"), "MM"))
                                     s_num = s_num.Replace("<MMM>", Format(uptv("Datum"), "MMM"))
                                     s_num = s_num.Replace("<MMMM>", Format(uptv("Datum"), "MMMM"))
 
-                                    s_num = s_num.Replace("<D>", Format(uptv("Datum"), "d"))
+                                    s_num = s_num.Replace("<D>", Format(uptv("Datum"), "%d"))
                                     s_num = s_num.Replace("<DD>", Format(uptv("Datum"), "dd"))
                                     s_num = s_num.Replace("<DDD>", Format(uptv("Datum"), "ddd"))
                                     s_num = s_num.Replace("<DDDD>", Format(uptv("Datum"), "dddd"))
@@ -184,13 +184,13 @@ Public Class Ponude
 
                                     ' <B> is the plain number with no padding.
                                     s_num = s_num.Replace("<B>", uptv("Broj").ToString())
-                                    ' Tags with three or more B's pad the number to that many
+                                    ' Tags with two or more B's pad the number to that many
                                     ' digits. Pass i builds a tag of i+1 B's and a format of i
                                     ' zeros followed by '#', so "<BBBB>" with Broj 7 gives "0007".
                                     ' The bound, pattern length minus one, is longer than any tag
                                     ' the pattern can hold.
                                     Dim maxlen As Integer = s_num.Length - 1
-                                    For i = 2 To maxlen
+                                    For i = 1 To maxlen
                                         Dim Zam As String = "<"
                                         For j = 0 To i : Zam = Zam & "B" : Next
                                         Zam = Zam & ">"
@@ -850,17 +850,17 @@ Public Class Ponude
                                 Case Is = 2
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        s_num = s_num.Replace("<G>", Format(sqlData("Datum"), "y"))
+                                        s_num = s_num.Replace("<G>", Format(sqlData("Datum"), "%y"))
                                         s_num = s_num.Replace("<GG>", Format(sqlData("Datum"), "yy"))
                                         s_num = s_num.Replace("<GGG>", Format(sqlData("Datum"), "yyy"))
                                         s_num = s_num.Replace("<GGGG>", Format(sqlData("Datum"), "yyyy"))
 
-                                        s_num = s_num.Replace("<M>", Format(sqlData("Datum"), "M"))
+                                        s_num = s_num.Replace("<M>", Format(sqlData("Datum"), "%M"))
                                         s_num = s_num.Replace("<MM>", Format(sqlData("Datum"), "MM"))
                                         s_num = s_num.Replace("<MMM>", Format(sqlData("Datum"), "MMM"))
                                         s_num = s_num.Replace("<MMMM>", Format(sqlData("Datum"), "MMMM"))
 
-                                        s_num = s_num.Replace("<D>", Format(sqlData("Datum"), "d"))
+                                        s_num = s_num.Replace("<D>", Format(sqlData("Datum"), "%d"))
                                         s_num = s_num.Replace("<DD>", Format(sqlData("Datum"), "dd"))
                                         s_num = s_num.Replace("<DDD>", Format(sqlData("Datum"), "ddd"))
                                         s_num = s_num.Replace("<DDDD>", Format(sqlData("Datum"), "dddd"))
@@ -868,7 +868,7 @@ Public Class Ponude
 
                                         s_num = s_num.Replace("<B>", sqlData("Broj").ToString())
                                         Dim maxlen As Integer = s_num.Length - 1
-                                        For j = 2 To maxlen
+                                        For j = 1 To maxlen
                                             Dim Zam As String = "<"
                                             For k = 0 To j : Zam = Zam & "B" : Next
                                             Zam = Zam & ">"
@@ -913,17 +913,17 @@ Public Class Ponude
                             Case Is = 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    s_num = s_num.Replace("<G>", Format(sqlData("DostavniceDatum"), "y"))
+                                    s_num = s_num.Replace("<G>", Format(sqlData("DostavniceDatum"), "%y"))
                                     s_num = s_num.Replace("<GG>", Format(sqlData("DostavniceDatum"), "yy"))
                                     s_num = s_num.Replace("<GGG>", Format(sqlData("DostavniceDatum"), "yyy"))
                                     s_num = s_num.Replace("<GGGG>", Format(sqlData("DostavniceDatum"), "yyyy"))
 
-                                    s_num = s_num.Replace("<M>", Format(sqlData("DostavniceDatum"), "M"))
+                                    s_num = s_num.Replace("<M>", Format(sqlData("DostavniceDatum"), "%M"))
                                     s_num = s_num.Replace("<MM>", Format(sqlData("DostavniceDatum"), "MM"))
                                     s_num = s_num.Replace("<MMM>", Format(sqlData("DostavniceDatum"), "MMM"))
                                     s_num = s_num.Replace("<MMMM>", Format(sqlData("DostavniceDatum"), "MMMM"))
 
-                                    s_num = s_num.Replace("<D>", Format(sqlData("DostavniceDatum"), "d"))
+                                    s_num = s_num.Replace("<D>", Format(sqlData("DostavniceDatum"), "%d"))
                                     s_num = s_num.Replace("<DD>", Format(sqlData("DostavniceDatum"), "dd"))
                                     s_num = s_num.Replace("<DDD>", Format(sqlData("DostavniceDatum"), "ddd"))
                                     s_num = s_num.Replace("<DDDD>", Format(sqlData("DostavniceDatum"), "dddd"))
@@ -931,7 +931,7 @@ Public Class Ponude
 
                                     s_num = s_num.Replace("<B>", sqlData("DostavniceBroj").ToString())
                                     Dim maxlen As Integer = s_num.Length - 1
-                                    For j = 2 To maxlen
+                                    For j = 1 To maxlen
                                         Dim Zam As String = "<"
                                         For k = 0 To j : Zam = Zam & "B" : Next
                                         Zam = Zam & ">"
@@ -968,17 +968,17 @@ Public Class Ponude
                             Case Is = 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    s_num = s_num.Replace("<G>", Format(sqlData("DostavniceMaloDatum"), "y"))
+                                    s_num = s_num.Replace("<G>", Format(sqlData("DostavniceMaloDatum"), "%y"))
                                     s_num = s_num.Replace("<GG>", Format(sqlData("DostavniceMaloDatum"), "yy"))
                                     s_num = s_num.Replace("<GGG>", Format(sqlData("DostavniceMaloDatum"), "yyy"))
                                     s_num = s_num.Replace("<GGGG>", Format(sqlData("DostavniceMaloDatum"), "yyyy"))
 
-                                    s_num = s_num.Replace("<M>", Format(sqlData("DostavniceMaloDatum"), "M"))
+                                    s_num = s_num.Replace("<M>", Format(sqlData("DostavniceMaloDatum"), "%M"))
                                     s_num = s_num.Replace("<MM>", Format(sqlData("DostavniceMaloDatum"), "MM"))
                                     s_num = s_num.Replace("<MMM>", Format(sqlData("DostavniceMaloDatum"), "MMM"))
                                     s_num = s_num.Replace("<MMMM>", Format(sqlData("DostavniceMaloDatum"), "MMMM"))
 
-                                    s_num = s_num.Replace("<D>", Format(sqlData("DostavniceMaloDatum"), "d"))
+                                    s_num = s_num.Replace("<D>", Format(sqlData("DostavniceMaloDatum"), "%d"))
                                     s_num = s_num.Replace("<DD>", Format(sqlData("DostavniceMaloDatum"), "dd"))
                                     s_num = s_num.Replace("<DDD>", Format(sqlData("DostavniceMaloDatum"), "ddd"))
                                     s_num = s_num.Replace("<DDDD>", Format(sqlData("DostavniceMaloDatum"), "dddd"))
@@ -986,7 +986,7 @@ Public Class Ponude
 
                                     s_num = s_num.Replace("<B>", sqlData("DostavniceMaloBroj").ToString())
                                     Dim maxlen As Integer = s_num.Length - 1
-                                    For j = 2 To maxlen
+                                    For j = 1 To maxlen
                                         Dim Zam As String = "<"
                                         For k = 0 To j : Zam = Zam & "B" : Next
                                         Zam = Zam & ">"
@@ -1022,17 +1022,17 @@ Public Class Ponude
                             Case Is = 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    s_num = s_num.Replace("<G>", Format(sqlData("AvansRacunDatum"), "y"))
+                                    s_num = s_num.Replace("<G>", Format(sqlData("AvansRacunDatum"), "%y"))
                                     s_num = s_num.Replace("<GG>", Format(sqlData("AvansRacunDatum"), "yy"))
                                     s_num = s_num.Replace("<GGG>", Format(sqlData("AvansRacunDatum"), "yyy"))
                                     s_num = s_num.Replace("<GGGG>", Format(sqlData("AvansRacunDatum"), "yyyy"))
 
-                                    s_num = s_num.Replace("<M>", Format(sqlData("AvansRacunDatum"), "M"))
+                                    s_num = s_num.Replace("<M>", Format(sqlData("AvansRacunDatum"), "%M"))
                                     s_num = s_num.Replace("<MM>", Format(sqlData("AvansRacunDatum"), "MM"))
                                     s_num = s_num.Replace("<MMM>", Format(sqlData("AvansRacunDatum"), "MMM"))
                                     s_num = s_num.Replace("<MMMM>", Format(sqlData("AvansRacunDatum"), "MMMM"))
 
-                                    s_num = s_num.Replace("<D>", Format(sqlData("AvansRacunDatum"), "d"))
+                                    s_num = s_num.Replace("<D>", Format(sqlData("AvansRacunDatum"), "%d"))
                                     s_num = s_num.Replace("<DD>", Format(sqlData("AvansRacunDatum"), "dd"))
                                     s_num = s_num.Replace("<DDD>", Format(sqlData("AvansRacunDatum"), "ddd"))
                                     s_num = s_num.Replace("<DDDD>", Format(sqlData("AvansRacunDatum"), "dddd"))
@@ -1040,7 +1040,7 @@ Public Class Ponude
 
                                     s_num = s_num.Replace("<B>", sqlData("AvansRacunBroj").ToString())
                                     Dim maxlen As Integer = s_num.Length - 1
-                                    For j = 2 To maxlen
+                                    For j = 1 To maxlen
                                         Dim Zam As String = "<"
                                         For k = 0 To j : Zam = Zam & "B" : Next
                                         Zam = Zam & ">"
@@ -1077,17 +1077,17 @@ Public Class Ponude
                             Case Is = 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    s_num = s_num.Replace("<G>", Format(sqlData("FaktureDatum"), "y"))
+                                    s_num = s_num.Replace("<G>", Format(sqlData("FaktureDatum"), "%y"))
                                     s_num = s_num.Replace("<GG>", Format(sqlData("FaktureDatum"), "yy"))
                                     s_num = s_num.Replace("<GGG>", Format(sqlData("FaktureDatum"), "yyy"))
                                     s_num = s_num.Replace("<GGGG>", Format(sqlData("FaktureDatum"), "yyyy"))
 
-                                    s_num = s_num.Replace("<M>", Format(sqlData("FaktureDatum"), "M"))
+                                    s_num = s_num.Replace("<M>", Format(sqlData("FaktureDatum"), "%M"))
                                     s_num = s_num.Replace("<MM>", Format(sqlData("FaktureDatum"), "MM"))
                                     s_num = s_num.Replace("<MMM>", Format(sqlData("FaktureDatum"), "MMM"))
                                     s_num = s_num.Replace("<MMMM>", Format(sqlData("FaktureDatum"), "MMMM"))
 
-                                    s_num = s_num.Replace("<D>", Format(sqlData("FaktureDatum"), "d"))
+                                    s_num = s_num.Replace("<D>", Format(sqlData("FaktureDatum"), "%d"))
                                     s_num = s_num.Replace("<DD>", Format(sqlData("FaktureDatum"), "dd"))
                                     s_num = s_num.Replace("<DDD>", Format(sqlData("FaktureDatum"), "ddd"))
                                     s_num = s_num.Replace("<DDDD>", Format(sqlData("FaktureDatum"), "dddd"))
@@ -1095,7 +1095,7 @@ Public Class Ponude
 
                                     s_num = s_num.Replace("<B>", sqlData("FaktureBroj").ToString())
                                     Dim maxlen As Integer = s_num.Length - 1
-                                    For j = 2 To maxlen
+                                    For j = 1 To maxlen
                                         Dim Zam As String = "<"
                                         For k = 0 To j : Zam = Zam & "B" : Next
                                         Zam = Zam & ">"
@@ -1132,17 +1132,17 @@ Public Class Ponude
                             Case Is = 2
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                    s_num = s_num.Replace("<G>", Format(sqlData("FaktureMaloDatum"), "y"))
+                                    s_num = s_num.Replace("<G>", Format(sqlData("FaktureMaloDatum"), "%y"))
                                     s_num = s_num.Replace("<GG>", Format(sqlData("FaktureMaloDatum"), "yy"))
                                     s_num = s_num.Replace("<GGG>", Format(sqlData("FaktureMaloDatum"), "yyy"))
                                     s_num = s_num.Replace("<GGGG>", Format(sqlData("FaktureMaloDatum"), "yyyy"))
 
-                                    s_num = s_num.Replace("<M>", Format(sqlData("FaktureMaloDatum"), "M"))
+                                    s_num = s_num.Replace("<M>", Format(sqlData("FaktureMaloDatum"), "%M"))
                                     s_num = s_num.Replace("<MM>", Format(sqlData("FaktureMaloDatum"), "MM"))
                                     s_num = s_num.Replace("<MMM>", Format(sqlData("FaktureMaloDatum"), "MMM"))
                                     s_num = s_num.Replace("<MMMM>", Format(sqlData("FaktureMaloDatum"), "MMMM"))
 
-                                    s_num = s_num.Replace("<D>", Format(sqlData("FaktureMaloDatum"), "d"))
+                                    s_num = s_num.Replace("<D>", Format(sqlData("FaktureMaloDatum"), "%d"))
                                     s_num = s_num.Replace("<DD>", Format(sqlData("FaktureMaloDatum"), "dd"))
                                     s_num = s_num.Replace("<DDD>", Format(sqlData("FaktureMaloDatum"), "ddd"))
                                     s_num = s_num.Replace("<DDDD>", Format(sqlData("FaktureMaloDatum"), "dddd"))
@@ -1150,7 +1150,7 @@ Public Class Ponude
 
                                     s_num = s_num.Replace("<B>", sqlData("FaktureMaloBroj").ToString())
                                     Dim maxlen As Integer = s_num.Length - 1
-                                    For j = 2 To maxlen
+                                    For j = 1 To maxlen
                                         Dim Zam As String = "<"
                                         For k = 0 To j : Zam = Zam & "B" : Next
                                         Zam = Zam & ">"
@@ -1941,17 +1941,17 @@ Public Class Ponude
                                 Case Is = 2
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        s_num = s_num.Replace("<G>", Format(drFak(0).Item("Datum"), "y"))
+                                        s_num = s_num.Replace("<G>", Format(drFak(0).Item("Datum"), "%y"))
                                         s_num = s_num.Replace("<GG>", Format(drFak(0).Item("Datum"), "yy"))
                                         s_num = s_num.Replace("<GGG>", Format(drFak(0).Item("Datum"), "yyy"))
                                         s_num = s_num.Replace("<GGGG>", Format(drFak(0).Item("Datum"), "yyyy"))
 
-                                        s_num = s_num.Replace("<M>", Format(drFak(0).Item("Datum"), "M"))
+                                        s_num = s_num.Replace("<M>", Format(drFak(0).Item("Datum"), "%M"))
                                         s_num = s_num.Replace("<MM>", Format(drFak(0).Item("Datum"), "MM"))
                                         s_num = s_num.Replace("<MMM>", Format(drFak(0).Item("Datum"), "MMM"))
                                         s_num = s_num.Replace("<MMMM>", Format(drFak(0).Item("Datum"), "MMMM"))
 
-                                        s_num = s_num.Replace("<D>", Format(drFak(0).Item("Datum"), "d"))
+                                        s_num = s_num.Replace("<D>", Format(drFak(0).Item("Datum"), "%d"))
                                         s_num = s_num.Replace("<DD>", Format(drFak(0).Item("Datum"), "dd"))
                                         s_num = s_num.Replace("<DDD>", Format(drFak(0).Item("Datum"), "ddd"))
                                         s_num = s_num.Replace("<DDDD>", Format(drFak(0).Item("Datum"), "dddd"))
@@ -1959,7 +1959,7 @@ Public Class Ponude
 
                                         s_num = s_num.Replace("<B>", drFak(0).Item("BrojInt").ToString())
                                         Dim maxlen As Integer = s_num.Length - 1
-                                        For i = 2 To maxlen
+                                        For i = 1 To maxlen
                                             Dim Zam As String = "<"
                                             For j = 0 To i : Zam = Zam & "B" : Next
                                             Zam = Zam & ">"
@@ -2042,17 +2042,17 @@ Public Class Ponude
                         Case Is = 2
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim s_num As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                s_num = s_num.Replace("<G>", Format(m_Tablica.Rows(i).Item("Datum"), "y"))
+                                s_num = s_num.Replace("<G>", Format(m_Tablica.Rows(i).Item("Datum"), "%y"))
                                 s_num = s_num.Replace("<GG>", Format(m_Tablica.Rows(i).Item("Datum"), "yy"))
                                 s_num = s_num.Replace("<GGG>", Format(m_Tablica.Rows(i).Item("Datum"), "yyy"))
                                 s_num = s_num.Replace("<GGGG>", Format(m_Tablica.Rows(i).Item("Datum"), "yyyy"))
 
-                                s_num = s_num.Replace("<M>", Format(m_Tablica.Rows(i).Item("Datum"), "M"))
+                                s_num = s_num.Replace("<M>", Format(m_Tablica.Rows(i).Item("Datum"), "%M"))
                                 s_num = s_num.Replace("<MM>", Format(m_Tablica.Rows(i).Item("Datum"), "MM"))
                                 s_num = s_num.Replace("<MMM>", Format(m_Tablica.Rows(i).Item("Datum"), "MMM"))
                                 s_num = s_num.Replace("<MMMM>", Format(m_Tablica.Rows(i).Item("Datum"), "MMMM"))
 
-                                s_num = s_num.Replace("<D>", Format(m_Tablica.Rows(i).Item("Datum"), "d"))
+                                s_num = s_num.Replace("<D>", Format(m_Tablica.Rows(i).Item("Datum"), "%d"))
                                 s_num = s_num.Replace("<DD>", Format(m_Tablica.Rows(i).Item("Datum"), "dd"))
                                 s_num = s_num.Replace("<DDD>", Format(m_Tablica.Rows(i).Item("Datum"), "ddd"))
                                 s_num = s_num.Replace("<DDDD>", Format(m_Tablica.Rows(i).Item("Datum"), "dddd"))
@@ -2060,7 +2060,7 @@ Public Class Ponude
 
                                 s_num = s_num.Replace("<B>", m_Tablica.Rows(i).Item("BrojInt").ToString())
                                 Dim maxlen As Integer = s_num.Length - 1
-                                For j = 2 To maxlen
+                                For j = 1 To maxlen
                                     Dim Zam As String = "<"
                                     For k = 0 To j : Zam = Zam & "B" : Next
                                     Zam = Zam & ">"
