@@ -289,15 +289,15 @@ Partial Public Class Printanje
                                                 ' Each token ends in ">", so "<G>" cannot match
                                                 ' inside "<GG>", and the order of these replacements
                                                 ' does not matter.
-                                                tmp_b = tmp_b.Replace("<G>", Format(CDate(Reader("Datum")), "y"))
+                                                tmp_b = tmp_b.Replace("<G>", Format(CDate(Reader("Datum")), "%y"))
                                                 tmp_b = tmp_b.Replace("<GG>", Format(CDate(Reader("Datum")), "yy"))
                                                 tmp_b = tmp_b.Replace("<GGG>", Format(CDate(Reader("Datum")), "yyy"))
                                                 tmp_b = tmp_b.Replace("<GGGG>", Format(CDate(Reader("Datum")), "yyyy"))
-                                                tmp_b = tmp_b.Replace("<M>", Format(CDate(Reader("Datum")), "M"))
+                                                tmp_b = tmp_b.Replace("<M>", Format(CDate(Reader("Datum")), "%M"))
                                                 tmp_b = tmp_b.Replace("<MM>", Format(CDate(Reader("Datum")), "MM"))
                                                 tmp_b = tmp_b.Replace("<MMM>", Format(CDate(Reader("Datum")), "MMM"))
                                                 tmp_b = tmp_b.Replace("<MMMM>", Format(CDate(Reader("Datum")), "MMMM"))
-                                                tmp_b = tmp_b.Replace("<D>", Format(CDate(Reader("Datum")), "d"))
+                                                tmp_b = tmp_b.Replace("<D>", Format(CDate(Reader("Datum")), "%d"))
                                                 tmp_b = tmp_b.Replace("<DD>", Format(CDate(Reader("Datum")), "dd"))
                                                 tmp_b = tmp_b.Replace("<DDD>", Format(CDate(Reader("Datum")), "ddd"))
                                                 tmp_b = tmp_b.Replace("<DDDD>", Format(CDate(Reader("Datum")), "dddd"))
@@ -310,7 +310,7 @@ Partial Public Class Printanje
                                                 ' into "007" and "<BBBB>" into "0007". The bound is
                                                 ' read once, before the replacements shorten the
                                                 ' text.
-                                                For x = 2 To tmp_b.Length - 1
+                                                For x = 1 To tmp_b.Length - 1
                                                     Dim strtemp As String
                                                     strtemp = "<"
                                                     For y = 0 To x
