@@ -197,25 +197,25 @@ Public Class PartnerDnevnik
                                     sNumerija = bOpcijeTvrtka.NumeriranjeCustomString
                                     ' Each token is closed by ">", so "<G>" never matches inside
                                     ' "<GG>". The order of these replacements does not matter.
-                                    sNumerija = sNumerija.Replace("<G>", Format(dr("Datum"), "y"))
+                                    sNumerija = sNumerija.Replace("<G>", Format(dr("Datum"), "%y"))
                                     sNumerija = sNumerija.Replace("<GG>", Format(dr("Datum"), "yy"))
                                     sNumerija = sNumerija.Replace("<GGG>", Format(dr("Datum"), "yyy"))
                                     sNumerija = sNumerija.Replace("<GGGG>", Format(dr("Datum"), "yyyy"))
-                                    sNumerija = sNumerija.Replace("<M>", Format(dr("Datum"), "M"))
+                                    sNumerija = sNumerija.Replace("<M>", Format(dr("Datum"), "%M"))
                                     sNumerija = sNumerija.Replace("<MM>", Format(dr("Datum"), "MM"))
                                     sNumerija = sNumerija.Replace("<MMM>", Format(dr("Datum"), "MMM"))
                                     sNumerija = sNumerija.Replace("<MMMM>", Format(dr("Datum"), "MMMM"))
-                                    sNumerija = sNumerija.Replace("<D>", Format(dr("Datum"), "d"))
+                                    sNumerija = sNumerija.Replace("<D>", Format(dr("Datum"), "%d"))
                                     sNumerija = sNumerija.Replace("<DD>", Format(dr("Datum"), "dd"))
                                     sNumerija = sNumerija.Replace("<DDD>", Format(dr("Datum"), "ddd"))
                                     sNumerija = sNumerija.Replace("<DDDD>", Format(dr("Datum"), "dddd"))
 
                                     sNumerija = sNumerija.Replace("<B>", dr("Broj").ToString)
-                                    ' Builds "<BBB>", "<BBBB>" and so on, each with a matching
+                                    ' Builds "<BB>", "<BBB>" and so on, each with a matching
                                     ' zero-padded format. For i = 2, "<BBB>" becomes Format(Broj,
                                     ' "00#"), which turns 7 into "007". The loop bound is the
                                     ' template length, which no token of B's can exceed.
-                                    For i As Integer = 2 To sNumerija.Length - 1
+                                    For i As Integer = 1 To sNumerija.Length - 1
                                         Dim sFormatString As String = "<"
                                         For j As Integer = 0 To i
                                             sFormatString = sFormatString & "B"
