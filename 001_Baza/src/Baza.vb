@@ -243,23 +243,23 @@ Public Class UslugaDnevnik
                                 If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                     Dim Rac As String
                                     Rac = bOpcijeTvrtka.NumeriranjeCustomString
-                                    Rac = Rac.Replace("<G>", Format(.Item("Datum"), "y"))
+                                    Rac = Rac.Replace("<G>", Format(.Item("Datum"), "%y"))
                                     Rac = Rac.Replace("<GG>", Format(.Item("Datum"), "yy"))
                                     Rac = Rac.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
                                     Rac = Rac.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
-                                    Rac = Rac.Replace("<M>", Format(.Item("Datum"), "M"))
+                                    Rac = Rac.Replace("<M>", Format(.Item("Datum"), "%M"))
                                     Rac = Rac.Replace("<MM>", Format(.Item("Datum"), "MM"))
                                     Rac = Rac.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
                                     Rac = Rac.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
-                                    Rac = Rac.Replace("<D>", Format(.Item("Datum"), "d"))
+                                    Rac = Rac.Replace("<D>", Format(.Item("Datum"), "%d"))
                                     Rac = Rac.Replace("<DD>", Format(.Item("Datum"), "dd"))
                                     Rac = Rac.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
                                     Rac = Rac.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
                                     Rac = Rac.Replace("<B>", .Item("Broj").ToString)
-                                    ' Tags of three or more B's are filled here. x B's plus one
+                                    ' Tags of two or more B's are filled here. x B's plus one
                                     ' give x zeros plus "#", so <BBB> turns Broj 7 into 007. The
                                     ' loop bound depends on the current string length.
-                                    For x As Integer = 2 To Rac.Length - 1
+                                    For x As Integer = 1 To Rac.Length - 1
                                         Dim Tr As String = "<"
                                         For y As Integer = 0 To x
                                             Tr &= "B"
