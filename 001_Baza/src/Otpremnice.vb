@@ -863,27 +863,27 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                                         ' format.
                                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                             Dim StrBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                            StrBroj = StrBroj.Replace("<G>", Format(CitacReda("Datum"), "y"))
+                                            StrBroj = StrBroj.Replace("<G>", Format(CitacReda("Datum"), "%y"))
                                             StrBroj = StrBroj.Replace("<GG>", Format(CitacReda("Datum"), "yy"))
                                             StrBroj = StrBroj.Replace("<GGG>", Format(CitacReda("Datum"), "yyy"))
                                             StrBroj = StrBroj.Replace("<GGGG>", Format(CitacReda("Datum"), "yyyy"))
-                                            StrBroj = StrBroj.Replace("<M>", Format(CitacReda("Datum"), "M"))
+                                            StrBroj = StrBroj.Replace("<M>", Format(CitacReda("Datum"), "%M"))
                                             StrBroj = StrBroj.Replace("<MM>", Format(CitacReda("Datum"), "MM"))
                                             StrBroj = StrBroj.Replace("<MMM>", Format(CitacReda("Datum"), "MMM"))
                                             StrBroj = StrBroj.Replace("<MMMM>", Format(CitacReda("Datum"), "MMMM"))
-                                            StrBroj = StrBroj.Replace("<D>", Format(CitacReda("Datum"), "d"))
+                                            StrBroj = StrBroj.Replace("<D>", Format(CitacReda("Datum"), "%d"))
                                             StrBroj = StrBroj.Replace("<DD>", Format(CitacReda("Datum"), "dd"))
                                             StrBroj = StrBroj.Replace("<DDD>", Format(CitacReda("Datum"), "ddd"))
                                             StrBroj = StrBroj.Replace("<DDDD>", Format(CitacReda("Datum"), "dddd"))
                                             StrBroj = StrBroj.Replace("<B>", CitacReda("Broj").ToString)
-                                            ' Pads tokens of three or more B's to that many
+                                            ' Pads tokens of two or more B's to that many
                                             ' digits. ib = 2 builds "<BBB>" with format "00#", and
                                             ' ib = 3 builds "<BBBB>" with "000#", so Broj 7 under
-                                            ' "<BBBB>" becomes "0007". "<BB>" is never matched.
+                                            ' "<BBBB>" becomes "0007".
                                             ' The upper bound is read once, after the other tokens
                                             ' are replaced. A token of n B's is n + 2 characters
                                             ' long, so any token still in the string is reached.
-                                            For ib As Integer = 2 To StrBroj.Length - 1
+                                            For ib As Integer = 1 To StrBroj.Length - 1
                                                 Dim StrSearch As String = "<"
                                                 For ti As Integer = 0 To ib
                                                     StrSearch &= "B"
@@ -923,20 +923,20 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                                 Case 2
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim StrBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        StrBroj = StrBroj.Replace("<G>", Format(CitacReda("DatumRacun"), "y"))
+                                        StrBroj = StrBroj.Replace("<G>", Format(CitacReda("DatumRacun"), "%y"))
                                         StrBroj = StrBroj.Replace("<GG>", Format(CitacReda("DatumRacun"), "yy"))
                                         StrBroj = StrBroj.Replace("<GGG>", Format(CitacReda("DatumRacun"), "yyy"))
                                         StrBroj = StrBroj.Replace("<GGGG>", Format(CitacReda("DatumRacun"), "yyyy"))
-                                        StrBroj = StrBroj.Replace("<M>", Format(CitacReda("DatumRacun"), "M"))
+                                        StrBroj = StrBroj.Replace("<M>", Format(CitacReda("DatumRacun"), "%M"))
                                         StrBroj = StrBroj.Replace("<MM>", Format(CitacReda("DatumRacun"), "MM"))
                                         StrBroj = StrBroj.Replace("<MMM>", Format(CitacReda("DatumRacun"), "MMM"))
                                         StrBroj = StrBroj.Replace("<MMMM>", Format(CitacReda("DatumRacun"), "MMMM"))
-                                        StrBroj = StrBroj.Replace("<D>", Format(CitacReda("DatumRacun"), "d"))
+                                        StrBroj = StrBroj.Replace("<D>", Format(CitacReda("DatumRacun"), "%d"))
                                         StrBroj = StrBroj.Replace("<DD>", Format(CitacReda("DatumRacun"), "dd"))
                                         StrBroj = StrBroj.Replace("<DDD>", Format(CitacReda("DatumRacun"), "ddd"))
                                         StrBroj = StrBroj.Replace("<DDDD>", Format(CitacReda("DatumRacun"), "dddd"))
                                         StrBroj = StrBroj.Replace("<B>", CitacReda("BrojRacun").ToString)
-                                        For ib As Integer = 2 To StrBroj.Length - 1
+                                        For ib As Integer = 1 To StrBroj.Length - 1
                                             Dim StrSearch As String = "<"
                                             For ti As Integer = 0 To ib
                                                 StrSearch &= "B"
@@ -1360,20 +1360,20 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                                 Case 2
                                     If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                         Dim StrBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                        StrBroj = StrBroj.Replace("<G>", Format(row_edit(0).Item("Datum"), "y"))
+                                        StrBroj = StrBroj.Replace("<G>", Format(row_edit(0).Item("Datum"), "%y"))
                                         StrBroj = StrBroj.Replace("<GG>", Format(row_edit(0).Item("Datum"), "yy"))
                                         StrBroj = StrBroj.Replace("<GGG>", Format(row_edit(0).Item("Datum"), "yyy"))
                                         StrBroj = StrBroj.Replace("<GGGG>", Format(row_edit(0).Item("Datum"), "yyyy"))
-                                        StrBroj = StrBroj.Replace("<M>", Format(row_edit(0).Item("Datum"), "M"))
+                                        StrBroj = StrBroj.Replace("<M>", Format(row_edit(0).Item("Datum"), "%M"))
                                         StrBroj = StrBroj.Replace("<MM>", Format(row_edit(0).Item("Datum"), "MM"))
                                         StrBroj = StrBroj.Replace("<MMM>", Format(row_edit(0).Item("Datum"), "MMM"))
                                         StrBroj = StrBroj.Replace("<MMMM>", Format(row_edit(0).Item("Datum"), "MMMM"))
-                                        StrBroj = StrBroj.Replace("<D>", Format(row_edit(0).Item("Datum"), "d"))
+                                        StrBroj = StrBroj.Replace("<D>", Format(row_edit(0).Item("Datum"), "%d"))
                                         StrBroj = StrBroj.Replace("<DD>", Format(row_edit(0).Item("Datum"), "dd"))
                                         StrBroj = StrBroj.Replace("<DDD>", Format(row_edit(0).Item("Datum"), "ddd"))
                                         StrBroj = StrBroj.Replace("<DDDD>", Format(row_edit(0).Item("Datum"), "dddd"))
                                         StrBroj = StrBroj.Replace("<B>", row_edit(0).Item("BrojInt").ToString)
-                                        For ib As Integer = 2 To StrBroj.Length - 1
+                                        For ib As Integer = 1 To StrBroj.Length - 1
                                             Dim StrSearch As String = "<"
                                             For ti As Integer = 0 To ib
                                                 StrSearch &= "B"
@@ -1615,20 +1615,20 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                         Case 2
                             If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                                 Dim StrBroj As String = bOpcijeTvrtka.NumeriranjeCustomString
-                                StrBroj = StrBroj.Replace("<G>", Format(Me.Tablica.Rows(i).Item("Datum"), "y"))
+                                StrBroj = StrBroj.Replace("<G>", Format(Me.Tablica.Rows(i).Item("Datum"), "%y"))
                                 StrBroj = StrBroj.Replace("<GG>", Format(Me.Tablica.Rows(i).Item("Datum"), "yy"))
                                 StrBroj = StrBroj.Replace("<GGG>", Format(Me.Tablica.Rows(i).Item("Datum"), "yyy"))
                                 StrBroj = StrBroj.Replace("<GGGG>", Format(Me.Tablica.Rows(i).Item("Datum"), "yyyy"))
-                                StrBroj = StrBroj.Replace("<M>", Format(Me.Tablica.Rows(i).Item("Datum"), "M"))
+                                StrBroj = StrBroj.Replace("<M>", Format(Me.Tablica.Rows(i).Item("Datum"), "%M"))
                                 StrBroj = StrBroj.Replace("<MM>", Format(Me.Tablica.Rows(i).Item("Datum"), "MM"))
                                 StrBroj = StrBroj.Replace("<MMM>", Format(Me.Tablica.Rows(i).Item("Datum"), "MMM"))
                                 StrBroj = StrBroj.Replace("<MMMM>", Format(Me.Tablica.Rows(i).Item("Datum"), "MMMM"))
-                                StrBroj = StrBroj.Replace("<D>", Format(Me.Tablica.Rows(i).Item("Datum"), "d"))
+                                StrBroj = StrBroj.Replace("<D>", Format(Me.Tablica.Rows(i).Item("Datum"), "%d"))
                                 StrBroj = StrBroj.Replace("<DD>", Format(Me.Tablica.Rows(i).Item("Datum"), "dd"))
                                 StrBroj = StrBroj.Replace("<DDD>", Format(Me.Tablica.Rows(i).Item("Datum"), "ddd"))
                                 StrBroj = StrBroj.Replace("<DDDD>", Format(Me.Tablica.Rows(i).Item("Datum"), "dddd"))
                                 StrBroj = StrBroj.Replace("<B>", Me.Tablica.Rows(i).Item("BrojInt").ToString)
-                                For ib As Integer = 2 To StrBroj.Length - 1
+                                For ib As Integer = 1 To StrBroj.Length - 1
                                     Dim StrSearch As String = "<"
                                     For ti As Integer = 0 To ib
                                         StrSearch &= "B"
