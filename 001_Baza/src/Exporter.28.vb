@@ -585,23 +585,23 @@ Partial Public Class Exporter : Implements IDisposable
                             Dim pom1 As String = bOpcijeTvrtka.NumeriranjeCustomString
                             ' Tokens are matched together with their closing bracket, so <G> never
                             ' matches inside <GG> and the replace order does not matter.
-                            pom1 = pom1.Replace("<G>", Format(aRow("Datum"), "y"))
+                            pom1 = pom1.Replace("<G>", Format(aRow("Datum"), "%y"))
                             pom1 = pom1.Replace("<GG>", Format(aRow("Datum"), "yy"))
                             pom1 = pom1.Replace("<GGG>", Format(aRow("Datum"), "yyy"))
                             pom1 = pom1.Replace("<GGGG>", Format(aRow("Datum"), "yyyy"))
-                            pom1 = pom1.Replace("<M>", Format(aRow("Datum"), "M"))
+                            pom1 = pom1.Replace("<M>", Format(aRow("Datum"), "%M"))
                             pom1 = pom1.Replace("<MM>", Format(aRow("Datum"), "MM"))
                             pom1 = pom1.Replace("<MMM>", Format(aRow("Datum"), "MMM"))
                             pom1 = pom1.Replace("<MMMM>", Format(aRow("Datum"), "MMMM"))
-                            pom1 = pom1.Replace("<D>", Format(aRow("Datum"), "d"))
+                            pom1 = pom1.Replace("<D>", Format(aRow("Datum"), "%d"))
                             pom1 = pom1.Replace("<DD>", Format(aRow("Datum"), "dd"))
                             pom1 = pom1.Replace("<DDD>", Format(aRow("Datum"), "ddd"))
                             pom1 = pom1.Replace("<DDDD>", Format(aRow("Datum"), "dddd"))
                             pom1 = pom1.Replace("<B>", aRow("Broj").ToString)
-                            ' Builds zero-padded number tokens of three or more B's: for i1 = 2
+                            ' Builds zero-padded number tokens of two or more B's: for i1 = 2
                             ' the token is <BBB> and the format 00#, so number 7 prints as 007.
                             ' Each further pass adds one B and one zero.
-                            For i1 As Integer = 2 To pom1.Length - 1
+                            For i1 As Integer = 1 To pom1.Length - 1
                                 Dim tempA As String = "<"
                                 For l As Integer = 0 To i1
                                     tempA = tempA & "B"
