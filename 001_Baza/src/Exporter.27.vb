@@ -756,27 +756,27 @@ Partial Public Class Exporter
                         If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
                             Dim broj As String = bOpcijeTvrtka.NumeriranjeCustomString
 
-                            broj = broj.Replace("<G>", Format(_Row.Item("Datum"), "y"))
+                            broj = broj.Replace("<G>", Format(_Row.Item("Datum"), "%y"))
                             broj = broj.Replace("<GG>", Format(_Row.Item("Datum"), "yy"))
                             broj = broj.Replace("<GGG>", Format(_Row.Item("Datum"), "yyy"))
                             broj = broj.Replace("<GGGG>", Format(_Row.Item("Datum"), "yyyy"))
 
-                            broj = broj.Replace("<M>", Format(_Row.Item("Datum"), "M"))
+                            broj = broj.Replace("<M>", Format(_Row.Item("Datum"), "%M"))
                             broj = broj.Replace("<MM>", Format(_Row.Item("Datum"), "MM"))
                             broj = broj.Replace("<MMM>", Format(_Row.Item("Datum"), "MMM"))
                             broj = broj.Replace("<MMMM>", Format(_Row.Item("Datum"), "MMMM"))
 
-                            broj = broj.Replace("<D>", Format(_Row.Item("Datum"), "d"))
+                            broj = broj.Replace("<D>", Format(_Row.Item("Datum"), "%d"))
                             broj = broj.Replace("<DD>", Format(_Row.Item("Datum"), "dd"))
                             broj = broj.Replace("<DDD>", Format(_Row.Item("Datum"), "ddd"))
                             broj = broj.Replace("<DDDD>", Format(_Row.Item("Datum"), "dddd"))
 
                             broj = broj.Replace("<B>", _Row.Item("Broj").ToString)
-                            ' Tokens of three or more B's pad the number with zeros. For _i = 3
+                            ' Tokens of two or more B's pad the number with zeros. For _i = 3
                             ' the token "<BBBB>" uses "000#", so Broj 7 becomes "0007". A token
                             ' cannot be longer than the string, so the string's current length
                             ' bounds the loop.
-                            For _i = 2 To broj.Length - 1
+                            For _i = 1 To broj.Length - 1
                                 Dim _replaceString As String = "<"
                                 For _a = 0 To _i
                                     _replaceString = _replaceString & "B"
