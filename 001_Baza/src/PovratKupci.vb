@@ -401,8 +401,8 @@ Public Class PovratKupci
 				Dim sqlCmd = New SQLiteCommand(SQLQueryString, myConnection)
 
 				If _id_povrat = -1 Then
-					sqlCmd.Parameters.AddWithValue("@DatumOd", New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0))
-					sqlCmd.Parameters.AddWithValue("@DatumDo", New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59))
+					sqlCmd.Parameters.AddWithValue("@DatumOd", New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0))
+					sqlCmd.Parameters.AddWithValue("@DatumDo", New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59))
 				End If
 				Dim MyReader = sqlCmd.ExecuteReader(CommandBehavior.CloseConnection)
 				Dim Replace As Boolean
