@@ -810,8 +810,8 @@ Public Class Ponude
             End If
             Dim sqlCommand As New SQLiteCommand(strSQL, sqlkon)
             If _id_racun = -1 Then
-                sqlCommand.Parameters.AddWithValue("@DatumOd", New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0))
-                sqlCommand.Parameters.AddWithValue("@DatumDo", New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59))
+                sqlCommand.Parameters.AddWithValue("@DatumOd", New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0))
+                sqlCommand.Parameters.AddWithValue("@DatumDo", New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59))
             End If
             Dim sqlData As SQLiteDataReader = sqlCommand.ExecuteReader(CommandBehavior.CloseConnection)
             '-----------------------------------------------------------------
