@@ -706,8 +706,8 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
             Try
                 ' Widens the range to whole days. A DatumDo of 14:30 still includes notes later
                 ' that day, up to 23:59:59.
-                Dim DatumOd As New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-                Dim DatumDo As New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+                Dim DatumOd As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim DatumDo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 ' Only a full reload (no ID and no list) clears the table and sets _Popunjavam.
                 ' That keeps totals from being recomputed for every added row. Loads by ID or by
                 ' list update rows in place and keep the rest.
