@@ -409,8 +409,8 @@ Public Class Narudzbenice
 
         Using connection As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
-                Datumnovi1 = New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-                Datumdo1 = New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+                Datumnovi1 = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Datumdo1 = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 If _id_racun = -1 Then
                     _Popunjavam = True
                     m_Tablica.Rows.Clear()
