@@ -268,8 +268,8 @@ Public Class PovratDobavljaci
                 Dim datumOd, datumdo As Date
                 ' Both ends are cut to whole days. The SQL comparison below is strict, unlike the
                 ' inclusive in-memory filter.
-                datumOd = New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-                datumdo = New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+                datumOd = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                datumdo = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 If _id_povrat = -1 Then
                     _Popunjavam = True
                     m_Tablica.Rows.Clear()
