@@ -577,8 +577,8 @@ Zavrsi:
                 ' The bounds cover whole days, but the query compares with strict > and <. An
                 ' invoice stamped exactly 00:00:00 on the first day, or 23:59:59 on the last, is
                 ' not loaded.
-                Dim _DatumOd As New Date(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-                Dim _DatumDo As New Date(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+                Dim _DatumOd As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim _DatumDo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 If _id_racun = -1 Then
                     m_Popunjavam = True
                     m_Tablica.Rows.Clear()
