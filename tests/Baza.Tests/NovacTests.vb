@@ -82,4 +82,18 @@ Public Class NovacTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub IzvodBanke_StavkeNarudzbenice()
+        baza.Izvrsi("INSERT INTO Narudzbenica (ID, IDPartner, Datum, Broj, Vrijednost) VALUES (1, @p0, @p1, 2, 60)", partnerID, Now)
+        baza.Izvrsi("INSERT INTO NarudzbenicaArtikli (IDNarudzbenica, IDArtikal, Sifra, Naziv, Kolicina, NabCijena, rbr) VALUES (1, 9, 'A-9', 'Vijak', 2, 30, 1)")
+        kBankeIzvodi = New BankaIzvodi
+        Using odabir As New BankaIzvodiOdabirRacuna
+            odabir.VrstaDokumenta = 7
+            odabir.SelektiraniID = 1
+            Dim stavka As DataRow = odabir.TablicaArtikli.Rows.Cast(Of DataRow).Single()
+            ' Two at 30: price 30, amount and total 60.
+            Assert.Equal({30D, 60D, 60D}, {CDec(stavka("Cijena")), CDec(stavka("Iznos")), CDec(stavka("Ukupno"))})
+        End Using
+    End Sub
+
 End Class

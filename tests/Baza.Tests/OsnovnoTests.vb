@@ -301,6 +301,22 @@ Public Class PlanerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ZabiljeskePartnera_NeuspjelaPromjenaNeBriseOstale()
+        Using baza As New TestBaza
+            For id = 1 To 2
+                baza.Izvrsi("INSERT INTO Zabiljeske (ID, Rtf, Datum, IDPartner, Vrsta) VALUES (@p0, 'Bilješka', @p1, 3, 0)", id, New Date(2024, 5, id))
+            Next
+            Using kontakti As New KlasaKontakti
+                kontakti.IDPartner = 3
+                ' Another station has deleted the first note, so changing it here is undone.
+                baza.Izvrsi("DELETE FROM Zabiljeske WHERE ID = 1")
+                kontakti.TablicaZabiljeske.Rows(0)("Rtf") = "Izmjena"
+                Assert.Equal({"Bilješka", "Bilješka"}, kontakti.TablicaZabiljeske.Rows.Cast(Of DataRow).Select(Function(r) r("Rtf").ToString).ToArray)
+            End Using
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Exchange rates: the bank's list parsed by AutoTecajna, a rate entered through Tecaj.</summary>
@@ -393,6 +409,29 @@ Public Class BrojeviTests
             bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.Godina_Mjesec_Broj
             Assert.Equal("007/2023", DajBrojRacuna(1, 7, datum, ""))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub BrojRacunaSKratkimOznakama()
+        Using baza As New TestBaza
+            bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.CustomString
+            bOpcijeTvrtka.NumeriranjeCustomString = "<BB>/<D>.<M>.<G>"
+            Assert.Equal("07/4.5.23", DajBrojRacuna(TipFakture.R, 7, New Date(2023, 5, 4), ""))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IznosSlovimaSDecimalama()
+        Dim kultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        Try
+            Using baza As New TestBaza
+                baza.UcitajGlavnu()
+                Assert.Equal("dva euros i pedeset cent", KuneString(2.5D, 1))
+            End Using
+        Finally
+            Thread.CurrentThread.CurrentCulture = kultura
+        End Try
     End Sub
 
     <Fact>

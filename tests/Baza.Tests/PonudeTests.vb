@@ -89,4 +89,24 @@ Public Class PonudeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AvansniRacuni_OznakaSlanjaIPrenumeriranje()
+        Dim idPonude As Integer = SpremljenaPonuda()
+        For id = 1 To 2
+            baza.Izvrsi("INSERT INTO AvansRacun (ID, IDPonuda, Datum, Broj, Ukupno, Porez, Sveukupno, IDNacPlac, MailCheck) VALUES (@p0, @p1, @p2, @p3, 100, 25, 125, 0, @p4)",
+                        id, idPonude, Today.AddHours(id), id + 4, If(id = 2, CObj(Now), DBNull.Value))
+        Next
+        bOpcijeTvrtka.NumeriranjeRacuna = NumColNum.CustomString
+        bOpcijeTvrtka.NumeriranjeCustomString = "<BB>-<GGGG>"
+        Using avansi As New AvansRacunBaza
+            ' Each mark is toggled: the first invoice is marked as mailed, the second cleared.
+            Assert.True(avansi.MailCheck({1, 2}))
+            Assert.Equal({1, 0}, avansi.Tablica.Select("", "ID").Select(Function(r) CInt(r("MailCheckBOOL"))).ToArray)
+            Dim renumerirano As Boolean
+            Assert.Empty(TestBaza.Poruke(Sub() renumerirano = avansi.Renumeriraj()))
+            Assert.True(renumerirano)
+            Assert.Equal({"01-" & Today.Year, "02-" & Today.Year}, avansi.Tablica.Select("", "ID").Select(Function(r) r("Broj").ToString).ToArray)
+        End Using
+    End Sub
+
 End Class
