@@ -349,7 +349,7 @@ Partial Public Class Exporter
                     End If
                 Else
                     If _AutoImageWidth = 0 Then
-                        SLI = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoPathString))
+                        SLI = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakPonuda.LogoDolePathString))
                         _AutoImageWidth = XUnit.FromPoint(SLI.Size.Width).Millimeter
                         _AutoImageHeight = XUnit.FromPoint(SLI.Size.Height).Millimeter
                         SLI.Dispose()
