@@ -1911,6 +1911,7 @@ Partial Public Class Exporter
                     Xn1 = PdfSharp.Drawing.XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakFaktura.PecatPathString))
                     _pecatX1 = PdfSharp.Drawing.XUnit.FromPoint(Xn1.Size.Width).Centimeter
                     Dim _pecatY1 As Double = PdfSharp.Drawing.XUnit.FromPoint(Xn1.Size.Height).Centimeter
+                    Xn1.Dispose()
                 End If
 
                 ' Position 0 aligns the stamp's right edge with the content, 1 centres it, and 2
