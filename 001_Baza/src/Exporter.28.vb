@@ -1281,6 +1281,7 @@ Partial Public Class Exporter : Implements IDisposable
                     Dim mr As XImage = XImage.FromFile(bOpcijeLokalno.DajLogoPath(bPredlozakAvans.PecatPathString))
                     lWidth1 = XUnit.FromPoint(mr.Size.Width).Centimeter
                     Height1 = XUnit.FromPoint(mr.Size.Height).Centimeter
+                    mr.Dispose()
                 End If
                 Select Case bPredlozakAvans.FakturaPecatPozicija
                     Case 0
