@@ -770,7 +770,7 @@ Zavrsi:
         If m_Partner > -1 Then PopuniFilter &= " AND Partner = " & m_Partner.ToString
 
         If strIDovi.Length > 0 Then
-            PopuniFilter &= " AND " & strIDovi
+            PopuniFilter &= " AND (" & strIDovi & ")"
         Else
             ' When no invoice matches, the filter becomes ID = -1, which matches no row. The view
             ' then shows nothing instead of everything.
