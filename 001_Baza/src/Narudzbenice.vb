@@ -336,7 +336,7 @@ Public Class Narudzbenice
         End If
 
         If StringArtikli.Length > 0 Then
-            PopuniFilter += " AND " + StringArtikli
+            PopuniFilter += " AND (" + StringArtikli + ")"
         Else
             PopuniFilter += " AND ID = -1"
         End If
