@@ -396,7 +396,7 @@ Public Class Ponude
             str = str & " AND Partner = " & m_Partner.ToString
         End If
         If strID.Length > 0 Then
-            str = str & " AND " & strID
+            str = str & " AND (" & strID & ")"
         Else
             ' With no matching quote, "ID = -1" makes the view empty instead of showing every
             ' quote in the range.
@@ -464,7 +464,7 @@ Public Class Ponude
             str = str & " AND Partner = " & m_Partner.ToString
         End If
         If strID.Length > 0 Then
-            str = str & " AND " & strID
+            str = str & " AND (" & strID & ")"
         Else
             ' With no matching quote, "ID = -1" makes the view empty instead of showing every
             ' quote in the range.
@@ -614,9 +614,9 @@ Public Class Ponude
     Private _StariDatumOd As Date
     Private _StariDatumDo As Date
     ''' <summary>
-    ''' With no argument, clears the table and loads every quote from DatumOd to DatumDo. With a
-    ''' quote ID, refreshes or adds only that row and leaves the rest. Returns the last row written,
-    ''' or Nothing when no quote was read.
+    ''' With no argument, clears the table and loads every quote in the widest DatumOd to DatumDo
+    ''' range loaded so far. With a quote ID, refreshes or adds only that row and leaves the rest.
+    ''' Returns the last row written, or Nothing when no quote was read.
     ''' </summary>
     Public Function Popuni(Optional ByVal _id_racun As Integer = -1) As DataRow
         Dim ulaz_je_update As Boolean
@@ -800,8 +800,8 @@ Public Class Ponude
                                                LEFT JOIN ERacuniCTE ON Ponude.ID = ERacuniCTE.IDDokument AND ERacuniCTE.rn = 1"
 
 
-            ' For a full load the bounds are parameters set to 00:00:00 on DatumOd and 23:59:59 on
-            ' DatumDo, and both comparisons are strict.
+            ' For a full load the bounds are parameters set to 00:00:00 on the earliest DatumOd and
+            ' 23:59:59 on the latest DatumDo loaded so far, and both comparisons are strict.
             If _id_racun = -1 Then
                 strSQL = strSQL & " WHERE Ponude.Datum > @DatumOd AND Ponude.Datum < @DatumDo "
             Else
