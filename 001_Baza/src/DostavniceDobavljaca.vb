@@ -501,8 +501,8 @@ Public Class DostavniceDobavljaca
         Using dbKonekcija As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
 
-                Dim dtmOd As New Date(Me.m_DatumOd.Year, Me.m_DatumOd.Month, Me.m_DatumOd.Day, 0, 0, 0)
-                Dim dtmDo As New Date(Me.m_DatumDo.Year, Me.m_DatumDo.Month, Me.m_DatumDo.Day, 23, 59, 59)
+                Dim dtmOd As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim dtmDo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 Dim EditMode As Boolean
                 ' A full load (-1) clears the table and sets m_Popunjavam, so adding rows does not
                 ' recompute totals per row. A single-ID refresh keeps the other rows and lets its
@@ -525,8 +525,9 @@ Public Class DostavniceDobavljaca
                     & " LEFT JOIN Partneri ON DostavniceDobavljaca.Partner = Partneri.ID "
 
                 If _id_dostavnica = -1 Then
-                    ' Both bounds are strict comparisons against midnight of DatumOd and 23:59:59
-                    ' of DatumDo, passed as parameters. Notes come back in date order.
+                    ' Both bounds are strict comparisons against midnight of the earliest DatumOd
+                    ' and 23:59:59 of the latest DatumDo loaded so far, passed as parameters. Notes
+                    ' come back in date order.
                     strSql &= " WHERE DostavniceDobavljaca.Datum > @DatumOd And DostavniceDobavljaca.Datum < @DatumDo ORDER BY DostavniceDobavljaca.Datum"
                 Else
                     strSql = strSql & " WHERE DostavniceDobavljaca.ID = " & _id_dostavnica.ToString
@@ -717,7 +718,7 @@ Public Class DostavniceDobavljaca
             PopuniFilter = "Datum >= " & Vratidatum(m_DatumOd, False, True) & " AND " & "Datum <= " & Vratidatum(m_DatumDo, True, True)
             If m_Partner > -1 Then PopuniFilter = PopuniFilter & " AND Partner = " & m_Partner.ToString
             If sqlUvjet.Length > 0 Then
-                PopuniFilter &= " AND " & sqlUvjet
+                PopuniFilter &= " AND (" & sqlUvjet & ")"
             Else
                 ' No note matched the item condition. "ID = -1" stands for no match instead of
                 ' dropping the item condition.
