@@ -249,7 +249,7 @@ Public Class Inventure
         If m_Zakljucena > -1 Then m_StringFilter &= " AND Zakljucena = " & m_Zakljucena.ToString
 
         If m_JeStroki.Length > 0 Then
-            m_StrFilter &= " AND " & m_JeStroki
+            m_StrFilter &= " AND (" & m_JeStroki & ")"
         Else
             m_StrFilter &= " AND ID = -1"
         End If
@@ -363,8 +363,8 @@ Public Class Inventure
 
                 _Popunjavam = True
 
-                Dim lDatumOd As New DateTime(m_DatumOd.Year, m_DatumOd.Month, m_DatumOd.Day, 0, 0, 0)
-                Dim lDatumDo As New DateTime(m_DatumDo.Year, m_DatumDo.Month, m_DatumDo.Day, 23, 59, 59)
+                Dim lDatumOd As New DateTime(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim lDatumDo As New DateTime(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
 
                 If _id_inventura = -1 Then m_Tablica.Rows.Clear()
 
