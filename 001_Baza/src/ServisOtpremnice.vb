@@ -373,8 +373,8 @@ Public Class ServisOtpremnice
         Using veza As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 _Popunjavam = True
-                Dim _pDatumOd As New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
-                Dim _pDatumDo As New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
+                Dim _pDatumOd As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim _pDatumDo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 Dim _indexi As String
                 If _id_nalog Is Nothing Then
                     _TablicaOtpremnice.Rows.Clear()
