@@ -37,8 +37,8 @@ Public Class ServisPeriodicni
 
                 ' Bounds are widened to whole days so that every due date on the first and last
                 ' day falls inside BETWEEN.
-                Dim nDatumOd As New Date(bDatumOd.Year, bDatumOd.Month, bDatumOd.Day, 0, 0, 0)
-                Dim nDatumDo As New Date(bDatumDo.Year, bDatumDo.Month, bDatumDo.Day, 23, 59, 59)
+                Dim nDatumOd As New Date(bStariDatumOd.Year, bStariDatumOd.Month, bStariDatumOd.Day, 0, 0, 0)
+                Dim nDatumDo As New Date(bStariDatumDo.Year, bStariDatumDo.Month, bStariDatumDo.Day, 23, 59, 59)
 
                 bTablicaServisi.Rows.Clear()
                 conn.Open()
