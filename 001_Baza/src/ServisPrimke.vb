@@ -322,8 +322,8 @@ Public Class ServisPrimke
                 ' Internal fills set the field directly, so no Popunjavam notification is raised
                 ' while loading.
                 _Popunjavam = True
-                Dim dat_od As DateTime = New DateTime(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
-                Dim dat_do As DateTime = New DateTime(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
+                Dim dat_od As DateTime = New DateTime(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim dat_do As DateTime = New DateTime(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 Dim sql_in As String
 
                 ' A full reload clears the table. A reload by ID keeps the table and updates the
