@@ -389,8 +389,8 @@ Public Class ServisRadniNalog
         Using veza As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 _Popunjavam = True
-                Dim datumOd As Date = New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
-                Dim datumDo As Date = New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
+                Dim datumOd As Date = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim datumDo As Date = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 Dim upito As String = Nothing
                 ' Without IDs this is a full reload: the table is cleared and filled by date
                 ' range. With IDs only those orders are fetched and merged, and the date range is
