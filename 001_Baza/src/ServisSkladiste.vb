@@ -55,8 +55,8 @@ Public Class ServisSkladiste
                 Dim objPomocniObjekt As DataRow = Nothing
                 ' Both ends are stretched to whole days. A range from day A to day B reads
                 ' everything from A at 00:00:00 through B at 23:59:59.
-                Dim datumOd As New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
-                Dim datumDo As New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
+                Dim datumOd As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim datumDo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
 
                 ' Each load replaces the rows rather than adding to them.
                 _TablicaArtikli.Rows.Clear()
