@@ -516,10 +516,10 @@ Public Class RadniNalog
     End Function
 
     ''' <summary>
-    ''' With no ids, the table is cleared and refilled with every order in the current DatumOd to
-    ''' DatumDo day range. With ids, only those orders are fetched regardless of date, and they are
-    ''' updated in place or added. Returns the last row processed, or Nothing if the query returned
-    ''' no rows.
+    ''' With no ids, the table is cleared and refilled with every order in the widest DatumOd to
+    ''' DatumDo day range loaded so far. With ids, only those orders are fetched regardless of
+    ''' date, and they are updated in place or added. Returns the last row processed, or Nothing
+    ''' if the query returned no rows.
     ''' </summary>
     Public Function Popuni(Optional _id_nalog() As Integer = Nothing) As DataRow
         Dim id_nalog_sql As String
@@ -527,8 +527,8 @@ Public Class RadniNalog
         Using _DBKonekcija As SQLiteConnection = New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 _Popunjavam = True
-                Dim _min_datum As DateTime = New DateTime(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
-                Dim _max_datum As DateTime = New DateTime(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
+                Dim _min_datum As DateTime = New DateTime(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim _max_datum As DateTime = New DateTime(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 If _id_nalog Is Nothing Then
                     _TablicaNalog.Rows.Clear()
                 Else
@@ -594,8 +594,8 @@ Public Class RadniNalog
                                             LEFT OUTER JOIN DostavniceMalo T8 ON T4.IDOtpremnica = T8.ID AND T4.SustavOtpremnica = 1
                                             LEFT OUTER JOIN Ponude T9 ON T4.IDPonuda = T9.ID "
                 If _id_nalog Is Nothing Then
-                    ' The bounds are whole days, from 00:00:00 of DatumOd to 23:59:59 of DatumDo,
-                    ' compared with strict > and <.
+                    ' The bounds are whole days, from 00:00:00 of the earliest DatumOd to 23:59:59
+                    ' of the latest DatumDo loaded so far, compared with strict > and <.
                     sUpit &= " WHERE T1.Datum > @DatumOd AND T1.Datum < @DatumDo ORDER BY T1.Datum"
                     _DBCommand.Parameters.AddWithValue("@DatumOd", _min_datum)
                     _DBCommand.Parameters.AddWithValue("@DatumDo", _max_datum)
