@@ -106,8 +106,9 @@ Public Class PartnerDnevnik
 #Region "Metode"
 
     ''' <summary>
-    ''' Reloads the document table for the current partner and range and gives each row a readable
-    ''' title in Naziv. Errors are shown in a message box and leave the table partly filled.
+    ''' Reloads the document table for the current partner and the widest range loaded so far,
+    ''' and gives each row a readable title in Naziv. Errors are shown in a message box and leave
+    ''' the table partly filled.
     ''' </summary>
     Function Popuni() As Byte
         Dim sTekst As String
@@ -118,8 +119,8 @@ Public Class PartnerDnevnik
                 Me._Popunjavam = True
                 ' Widens the range to whole days, so a DatumDo at 14:20 still matches documents
                 ' later that day up to 23:59:59.
-                Dim DatumOd1 As Date = New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0)
-                Dim DatumDo1 As Date = New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59)
+                Dim DatumOd1 As Date = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
+                Dim DatumDo1 As Date = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
 
                 ' Both tables are cleared here: the second result set below refills the attachments.
                 _Tablica.Rows.Clear()
