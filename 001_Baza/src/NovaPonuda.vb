@@ -738,16 +738,16 @@ Partial Public Class NovaPonuda
                 ' _Numeriranje.
                 Select Case _Numeriranje
                     Case 0      'GODISNJE
-                        Datum1 = New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                        Datum1 = New Date(_Datum.Year, 1, 1, 0, 0, 0)
                         Datum2 = New Date(_Datum.Year, 12, 31, 23, 59, 59)
                     Case 1      'Mjesecno
-                        Datum1 = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
+                        Datum1 = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
                         Datum2 = New Date(_Datum.Year, _Datum.Month, DateTime.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
                     Case 2      'Dnevno
-                        Datum1 = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                        Datum1 = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         Datum2 = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
                 End Select
-                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum > " & Vratidatum(Datum1, True, False) & " AND datum < " & Vratidatum(Datum2, True, False) & " AND Broj = " & m_Broj.ToString, KonekcijaLokalna)
+                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum >= " & Vratidatum(Datum1, True, False) & " AND datum < " & Vratidatum(Datum2, True, False) & " AND Broj = " & m_Broj.ToString, KonekcijaLokalna)
 
                 ' When editing, the quote's own row is excluded so that its unchanged number does
                 ' not count as taken.
