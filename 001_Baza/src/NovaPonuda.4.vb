@@ -25,19 +25,19 @@ Partial Public Class NovaPonuda
                 ' and the number falls back to _NumerStart.
                 Select Case _Numeriranje
                     Case 0 'Tak
-                        DatumOd = New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                        DatumOd = New Date(_Datum.Year, 1, 1, 0, 0, 0)
                         DatumDo = New Date(_Datum.Year, 12, 31, 23, 59, 59)
                     Case 1 'Mje
-                        DatumOd = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
+                        DatumOd = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
                         ' DaysInMonth accounts for leap years. For example, a quote dated 15 Feb
-                        ' 2024 searches 1 Feb 00:00:01 to 29 Feb 23:59:59.
+                        ' 2024 searches 1 Feb 00:00:00 to 29 Feb 23:59:59.
                         DatumDo = New Date(_Datum.Year, _Datum.Month, DateTime.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
                     Case 2 'Dan
-                        DatumOd = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                        DatumOd = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         DatumDo = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
                 End Select
 
-                Dim komanda As New SQLite.SQLiteCommand("SELECT MAX(Broj) FROM Ponude WHERE Datum > @DatumOd AND Datum < @DatumDo", veza)
+                Dim komanda As New SQLite.SQLiteCommand("SELECT MAX(Broj) FROM Ponude WHERE Datum >= @DatumOd AND Datum < @DatumDo", veza)
                 Dim parametri As SQLite.SQLiteParameterCollection = komanda.Parameters
                 parametri.AddWithValue("@DatumOd", DatumOd)
                 parametri.AddWithValue("@DatumDo", DatumDo)
