@@ -144,18 +144,18 @@ Partial Public Class NovaInoPonuda
                 ' leaves both bounds at the default Date.
                 Select Case _Numeriranje
                     Case 0
-                        PocetakRazdoblja = New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                        PocetakRazdoblja = New Date(_Datum.Year, 1, 1, 0, 0, 0)
                         KrajRazdoblja = New Date(_Datum.Year, 12, 31, 23, 59, 59)
                     Case 1
-                        PocetakRazdoblja = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
+                        PocetakRazdoblja = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
                         KrajRazdoblja = New Date(_Datum.Year, _Datum.Month, Date.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
                     Case 2
-                        PocetakRazdoblja = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                        PocetakRazdoblja = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         KrajRazdoblja = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
                 End Select
-                ' Both comparisons are strict, so only dates strictly between the two bounds are
-                ' counted.
-                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum > " & Vratidatum(PocetakRazdoblja, True, False) & " AND datum < " & Vratidatum(KrajRazdoblja, True, False) & " AND Broj = " & m_Broj.ToString, idbc)
+                ' The start bound is included and the end bound is not, so a quote dated at midnight
+                ' of the period's first day is counted.
+                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum >= " & Vratidatum(PocetakRazdoblja, True, False) & " AND datum < " & Vratidatum(KrajRazdoblja, True, False) & " AND Broj = " & m_Broj.ToString, idbc)
                 ' When editing, the quote's own row is excluded so that it does not count as a
                 ' duplicate of itself.
                 If Uredi = 1 Then
