@@ -327,22 +327,22 @@ Partial Public Class NovaInoPonuda
                 Dim _VrijemeDo As Date
                 Select Case _Numeriranje
                     Case 0 'godišnje
-                        _VrijemeOd = New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                        _VrijemeOd = New Date(_Datum.Year, 1, 1, 0, 0, 0)
                         _VrijemeDo = New Date(_Datum.Year, 12, 31, 23, 59, 59)
                     Case 1 'mjesečno
-                        _VrijemeOd = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
-                        ' For example, _Datum 14 Feb 2024 gives 1 Feb 00:00:01 to 29 Feb 23:59:59.
+                        _VrijemeOd = New Date(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
+                        ' For example, _Datum 14 Feb 2024 gives 1 Feb 00:00:00 to 29 Feb 23:59:59.
                         ' For a _Numeriranje outside 0 to 2, both bounds stay Date.MinValue, no
                         ' row matches, and numbering falls to the no-result branch.
                         _VrijemeDo = New Date(_Datum.Year, _Datum.Month, Date.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
                     Case 2 'dnevno
-                        _VrijemeOd = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                        _VrijemeOd = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         _VrijemeDo = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
                 End Select
 
-                ' Both comparisons are strict, so a Datum exactly on a bound counts as outside the
-                ' period.
-                Dim cmd As New SQLiteCommand("SELECT MAX(Broj) FROM Ponude WHERE Datum > @DatumOd AND Datum < @DatumDo", cn)
+                ' The start bound counts as inside the period and the end bound as outside, so a quote
+                ' dated at midnight of the period's first day is counted.
+                Dim cmd As New SQLiteCommand("SELECT MAX(Broj) FROM Ponude WHERE Datum >= @DatumOd AND Datum < @DatumDo", cn)
                 With cmd.Parameters
                     .AddWithValue("@DatumOd", _VrijemeOd)
                     .AddWithValue("@DatumDo", _VrijemeDo)
