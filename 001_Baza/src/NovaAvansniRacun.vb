@@ -506,13 +506,13 @@ Public Class NovaAvansniRacun
 
                     Select Case bOpcijeTvrtka.NumeriranjeInterval
                         Case 0
-                            odDatum = New DateTime(_Datum.Year, 1, 1, 0, 0, 1)
+                            odDatum = New DateTime(_Datum.Year, 1, 1, 0, 0, 0)
                             doDatum = New DateTime(_Datum.Year, 12, 31, 23, 59, 59)
                         Case 1
-                            odDatum = New DateTime(_Datum.Year, _Datum.Month, 1, 0, 0, 1)
+                            odDatum = New DateTime(_Datum.Year, _Datum.Month, 1, 0, 0, 0)
                             doDatum = New DateTime(_Datum.Year, _Datum.Month, DateTime.DaysInMonth(_Datum.Year, _Datum.Month), 23, 59, 59)
                         Case 2
-                            odDatum = New DateTime(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 1)
+                            odDatum = New DateTime(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                             doDatum = New DateTime(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
 
                     End Select
@@ -521,7 +521,7 @@ Public Class NovaAvansniRacun
 
                     tSQL = "SELECT COUNT(*) " &
                   "FROM AvansRacun " &
-                  "WHERE Datum > " & Vratidatum(odDatum, True, False) &
+                  "WHERE Datum >= " & Vratidatum(odDatum, True, False) &
                   " AND datum < " & Vratidatum(doDatum, True, False) &
                   " AND Broj = " & m_Broj.ToString
 
