@@ -266,11 +266,11 @@ Public Class NovaNarudzba
         Using con As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 con.Open()
-                ' Both bounds are strict, so an order dated exactly 00:00:00 on 1 January falls
-                ' outside this window.
-                Dim DatumOd As New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                ' The start bound is included and the end bound is not, so an order dated exactly
+                ' 00:00:00 on 1 January falls inside this window.
+                Dim DatumOd As New Date(_Datum.Year, 1, 1, 0, 0, 0)
                 Dim DatumDo As New Date(_Datum.Year, 12, 31, 23, 59, 59)
-                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Narudzbenica WHERE Datum > " & Vratidatum(DatumOd, True, False) + " AND datum < " & Vratidatum(DatumDo, True, False) + " AND Broj = " & m_Broj.ToString, con)
+                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Narudzbenica WHERE Datum >= " & Vratidatum(DatumOd, True, False) + " AND datum < " & Vratidatum(DatumDo, True, False) + " AND Broj = " & m_Broj.ToString, con)
                 If Uredi = 1 Then
                     cmd.CommandText = cmd.CommandText + " AND ID <> " + m_IDNarudzbenice.ToString
                 End If
@@ -748,9 +748,9 @@ Public Class NovaNarudzba
         Using con As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 con.Open()
-                Dim DatumOd As New Date(_Datum.Year, 1, 1, 0, 0, 1)
+                Dim DatumOd As New Date(_Datum.Year, 1, 1, 0, 0, 0)
                 Dim DatumDo As New Date(_Datum.Year, 12, 31, 23, 59, 59)
-                Dim cmd As New SQLiteCommand("SELECT MAX(Broj) FROM Narudzbenica WHERE Datum > @DatumOd AND Datum < @DatumDo", con)
+                Dim cmd As New SQLiteCommand("SELECT MAX(Broj) FROM Narudzbenica WHERE Datum >= @DatumOd AND Datum < @DatumDo", con)
                 With cmd.Parameters
                     .AddWithValue("@DatumOd", DatumOd)
                     .AddWithValue("@DatumDo", DatumDo)
