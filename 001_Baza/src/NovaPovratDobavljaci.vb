@@ -161,10 +161,10 @@ Public Class NovaPovratDobavljaci
                 Dim rezultat As New Object
                 VezaSQLite.Open()
                 Dim Pocetak, Kraj As DateTime
-                Pocetak = New Date(m_Datum.Year, 1, 1, 0, 0, 1)
+                Pocetak = New Date(m_Datum.Year, 1, 1, 0, 0, 0)
                 Kraj = New Date(m_Datum.Year, 12, 31, 23, 59, 59)
 
-                naredba_tekst = "SELECT MAX(Broj) FROM PovratDobavljacima WHERE Datum > " & Vratidatum(Pocetak, True, False) & " AND datum < " & Vratidatum(Kraj, True, False)
+                naredba_tekst = "SELECT MAX(Broj) FROM PovratDobavljacima WHERE Datum >= " & Vratidatum(Pocetak, True, False) & " AND datum < " & Vratidatum(Kraj, True, False)
 
                 Naredba = New SQLiteCommand(naredba_tekst, VezaSQLite)
 
@@ -209,10 +209,10 @@ Public Class NovaPovratDobavljaci
                 Dim rezultat As New Object
                 VezaSQLite.Open()
                 Dim Pocetak, Kraj As DateTime
-                Pocetak = New Date(Now.Year, 1, 1, 0, 0, 1)
+                Pocetak = New Date(Now.Year, 1, 1, 0, 0, 0)
                 Kraj = New Date(Now.Year, 12, 31, 23, 59, 59)
 
-                naredba_tekst = "SELECT COUNT(*) FROM PovratDobavljacima WHERE Datum > " & Vratidatum(Pocetak, True, False) & " AND datum < " & Vratidatum(Kraj, True, False) & _
+                naredba_tekst = "SELECT COUNT(*) FROM PovratDobavljacima WHERE Datum >= " & Vratidatum(Pocetak, True, False) & " AND datum < " & Vratidatum(Kraj, True, False) & _
                 " AND Broj = " & m_Broj.ToString
 
                 Naredba = New SQLiteCommand(naredba_tekst, VezaSQLite)
