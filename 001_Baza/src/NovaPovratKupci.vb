@@ -563,7 +563,7 @@ Public Class NovaPovratKupci
             Try
                 PokusajKonekcija.Open()
                 'Uzmi zadnju fakturu ove godine
-                Dim NovaPovratnica As New SQLiteCommand("SELECT MAX(Broj) FROM PovratKupcima WHERE Datum > " & Vratidatum(New Date(m_Datum.Year, 1, 1, 0, 0, 1), True, False) & " AND datum < " & Vratidatum(New Date(m_Datum.Year, 12, 31, 23, 59, 59), True, False), PokusajKonekcija)
+                Dim NovaPovratnica As New SQLiteCommand("SELECT MAX(Broj) FROM PovratKupcima WHERE Datum >= " & Vratidatum(New Date(m_Datum.Year, 1, 1, 0, 0, 0), True, False) & " AND datum < " & Vratidatum(New Date(m_Datum.Year, 12, 31, 23, 59, 59), True, False), PokusajKonekcija)
                 Dim jel = NovaPovratnica.ExecuteScalar
                 If jel IsNot Nothing Then
                     If Not jel.Equals(DBNull.Value) Then
@@ -587,7 +587,7 @@ Public Class NovaPovratKupci
             Try
                 PokusajKonekcija.Open()
                 'Uzmi zadnju fakturu ove godine
-                Dim NovaPovratnica As New SQLiteCommand("SELECT COUNT(*) FROM PovratKupcima WHERE Datum > " & Vratidatum(New Date(Now.Year, 1, 1, 0, 0, 1), True, False) & " AND datum < " & Vratidatum(New Date(Now.Year, 12, 31, 23, 59, 59), True, False) & " AND Broj = " & m_Broj.ToString, PokusajKonekcija)
+                Dim NovaPovratnica As New SQLiteCommand("SELECT COUNT(*) FROM PovratKupcima WHERE Datum >= " & Vratidatum(New Date(Now.Year, 1, 1, 0, 0, 0), True, False) & " AND datum < " & Vratidatum(New Date(Now.Year, 12, 31, 23, 59, 59), True, False) & " AND Broj = " & m_Broj.ToString, PokusajKonekcija)
                 ' When editing, the return's own record is left out so that keeping its number
                 ' does not count as a duplicate.
                 If Uredi = 1 Then NovaPovratnica.CommandText &= " AND ID <> " & m_IDPovratnice.ToString
