@@ -120,8 +120,8 @@ Public Class NovaNarudzba
                 ' The reservation key is the number followed by the year. For example, number 7 in
                 ' 2025 gives "72025".
                 Dim gID As String = m_Broj.ToString & _Datum.Year.ToString
-                If IsNothing(MojID) Then
-                    While kGlavna.IntegeriNarudzbe.Contains(gID)
+                If Not IsNothing(MojID) Then
+                    While gID <> _MojID AndAlso kGlavna.IntegeriNarudzbe.Contains(gID)
                         Broj = Broj + 1
                         While BrojPostoji()
                             Broj = Broj + 1
