@@ -180,6 +180,7 @@ Partial Public Class NovaPonuda
                     End With
 
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 Finally
                     veza.Close()
                 End Try
