@@ -109,4 +109,13 @@ Public Class PonudeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NovaPonuda_BrojPoslijePonudeUPonoc()
+        ' Offer no. 1 dated at midnight of 1 January counts in the year's numbering.
+        UpisiPonudu(baza, 1, 1, New Date(Now.Year, 1, 1), partnerID, 9, 10D, 20D)
+        Using p As New NovaPonuda(0, 1)
+            Assert.Equal(2, p.Broj)
+        End Using
+    End Sub
+
 End Class
