@@ -664,7 +664,7 @@ Partial Public Class ExportExcelNPOI
                 cell.SetCellType(CellType.String)
                 cell.SetCellValue(strKomentarPoslije)
                 cell.CellStyle = cellStyleDodatnoLijevo
-                arrMerge.Add(New NPOI.SS.Util.CellRangeAddress(iRed, iRed, 0, iBrojKolona))
+                arrMerge.Add(New NPOI.SS.Util.CellRangeAddress(iRed, iRed, 0, iBrojKolona - 1))
                 iRed += 1
             End If
 
