@@ -328,7 +328,7 @@ Partial Public Class ExportExcelNPOI
                 eventOwner1Fim.SetCellType(CellType.String)
                 eventOwner1Fim.SetCellValue("DOBAVLJAČEV BROJ RAČUNA : " & stavka("PartnerBroj").ToString)
                 eventOwner1Fim.CellStyle = styleNormalniFontFim
-                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 0, BrojKol))
+                kolekcijaSpajanja.Add(New CellRangeAddress(rowIndexFim, rowIndexFim, 0, BrojKol - 1))
                 rowIndexFim = rowIndexFim + 1
             End If
 
