@@ -136,12 +136,13 @@ Partial Public Class ExportExcelNPOI
             End If
 
             ' Excel sheet names may not contain "/" or "\" and are limited to 31 characters.
-            ' The " (idN)" suffix keeps apart orders that share a title, but only while it
-            ' survives the cut to 30 characters.
+            ' The " (idN)" suffix keeps apart orders that share a title; the cut to 30 characters
+            ' is taken from the title, so the suffix is kept.
             Dim strNaziv As String = strNazivDokumenta.Replace("/", "_").Replace("\", "_") + " (id" + kRow.Item("ID").ToString + ")"
 
             If strNaziv.Length > 30 Then
-                strNaziv = strNaziv.Substring(0, 30)
+                Dim strSufiks As String = " (id" + kRow.Item("ID").ToString + ")"
+                strNaziv = strNaziv.Substring(0, Math.Max(0, 30 - strSufiks.Length)) + strSufiks
             End If
 
 
