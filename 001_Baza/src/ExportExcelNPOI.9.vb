@@ -165,9 +165,10 @@ Partial Public Class ExportExcelNPOI
 
             ' Excel rejects "/" and "\" in sheet names and allows at most 31 characters. The ID
             ' suffix tells apart invoices whose numbers render the same. The cut at 30 characters
-            ' can drop part of that suffix.
+            ' is taken from the number, so that suffix is kept.
             Dim NazivSheeta As String = sBroj.Replace("/", "_").Replace("\", "_") & " (id" & row("ID").ToString & ")"
-            If NazivSheeta.Length > 30 Then NazivSheeta = NazivSheeta.Substring(0, 30)
+            Dim strSufiks As String = " (id" & row("ID").ToString & ")"
+            If NazivSheeta.Length > 30 Then NazivSheeta = NazivSheeta.Substring(0, Math.Max(0, 30 - strSufiks.Length)) & strSufiks
 
             Dim sheet As ISheet = hwb.CreateSheet(NazivSheeta)
 
