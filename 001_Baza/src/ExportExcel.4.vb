@@ -146,8 +146,10 @@ Partial Public Class ExportExcel
                 ' "/" cannot appear in an Excel sheet name. The id suffix tells apart sheets of
                 ' invoices whose titles come out the same.
                 Dim naziv_tablice As String = naziv_rada.Replace("/", "_") & " (id" & dRow.Item("ID").ToString & ")"
-                ' Excel limits sheet names to 31 characters.
-                If naziv_tablice.Length > 30 Then naziv_tablice = naziv_tablice.Substring(0, 30)
+                ' Excel limits sheet names to 31 characters. The cut is taken from the title, so the
+                ' id suffix is kept.
+                Dim sufiks As String = " (id" & dRow.Item("ID").ToString & ")"
+                If naziv_tablice.Length > 30 Then naziv_tablice = naziv_tablice.Substring(0, Math.Max(0, 30 - sufiks.Length)) & sufiks
                 Dim ex_tabela As ExcelExportLib.ExcelTable = doc.AddTable(naziv_tablice)
                 With ex_tabela
                     If CInt(dRow.Item("Dostavnice")) = 1 Then
