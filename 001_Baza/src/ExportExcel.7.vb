@@ -111,9 +111,11 @@ Partial Public Class ExportExcel
                 ' Slashes are replaced because Excel forbids "/" in sheet names. The ID is
                 ' appended to tell apart orders that share a title.
                 Dim sheetName As String = title_narudzbenica.Replace("/", "_") & " (id" & dr.Item("ID").ToString & ")"
-                ' Cut to 30 characters to stay under Excel's 31-character limit on sheet names.
+                ' Cut to 30 characters to stay under Excel's 31-character limit on sheet names. The
+                ' cut is taken from the title, so the ID suffix is kept.
                 If (sheetName.Length > 30) Then
-                    sheetName = sheetName.Substring(0, 30)
+                    Dim sufiks As String = " (id" & dr.Item("ID").ToString & ")"
+                    sheetName = sheetName.Substring(0, Math.Max(0, 30 - sufiks.Length)) & sufiks
                 End If
                 Dim table_data As ExcelExportLib.ExcelTable = excelFile.AddTable(sheetName)
 
