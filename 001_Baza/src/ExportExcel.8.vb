@@ -145,10 +145,11 @@ Partial Public Class ExportExcel
                 ' "/" is replaced because it is not allowed in a sheet name. The id suffix is
                 ' there to tell apart documents that share a number.
                 Dim TableName As String = NazivZaglavlja.Replace("/", "_") & " (id" & kRowOtprema("ID").ToString & ")"
-                ' Excel caps sheet names at 31 characters, and this keeps the first 30. With a
-                ' long title, the id suffix is partly or wholly cut.
+                ' Excel caps sheet names at 31 characters, and this keeps 30. With a long title,
+                ' the cut is taken from the title, so the id suffix is kept.
                 If TableName.Length > 30 Then
-                    TableName = TableName.Substring(0, 30)
+                    Dim Sufiks As String = " (id" & kRowOtprema("ID").ToString & ")"
+                    TableName = TableName.Substring(0, Math.Max(0, 30 - Sufiks.Length)) & Sufiks
                 End If
                 kTable = kExcelFile.AddTable(TableName)
 
