@@ -408,10 +408,12 @@ Partial Public Class ExportExcel
                 ' The sheet name is the item name plus "_(Sifra)". Characters that would break a
                 ' sheet name, or the quoted '...' target in the hyperlinks, are stripped; /
                 ' becomes _.
-                Dim naziv_tabele As String = tr("Naziv").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty) & "_(" & tr("Sifra").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty) & ")"
+                Dim sufiks_tabele As String = "_(" & tr("Sifra").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty).Replace(":", String.Empty) & ")"
+                Dim naziv_tabele As String = tr("Naziv").ToString.Trim.Replace("'", String.Empty).Replace("/", "_").Replace("\", String.Empty).Replace("]", String.Empty).Replace("[", String.Empty).Replace("*", String.Empty).Replace("?", String.Empty).Replace("""", String.Empty).Replace(":", String.Empty) & sufiks_tabele
                 ' Names are capped at 30 characters, under Excel's 31-character limit. Long names
-                ' lose the suffix: a 28-character name keeps only "_(", so two such items can get
-                ' the same sheet name.
+                ' are cut before the suffix, so the "_(Sifra)" suffix stays whole and two items with
+                ' the same long name prefix still get different sheet names.
+                If naziv_tabele.Length > 30 Then naziv_tabele = naziv_tabele.Substring(0, Math.Max(0, 30 - sufiks_tabele.Length)) & sufiks_tabele
                 If naziv_tabele.Length > 30 Then naziv_tabele = naziv_tabele.Substring(0, 30)
                 current_table = exDokument.AddTable(naziv_tabele)
 
