@@ -46,112 +46,8 @@ Partial Public Class ExportExcelNPOI
 
         Dim arrMerge As New List(Of NPOI.SS.Util.CellRangeAddress)
 
-        For Each kRow As DataRow In _Tablica.Select(String.Empty, "Broj")
-
-            Dim decUkupno As Decimal = 0
-
-            Dim iDecimalePrikaz As Integer = 2
-
-            iDecimalePrikaz = kGlavna.DajParametarOsnovneValute("Id", CDate(kRow.Item("Datum")))
-
-            arrMerge.Clear()
-
-            iRedniBrojIndex = 0
-            iBrojArtikliPrikazani = 0
-
-            ' Format "00#" pads the number to at least three digits: Broj 7 gives "007", and
-            ' 1234 stays "1234". Setting 0 appends "/" and the four-digit year, setting 1 puts
-            ' year and month first, and setting 2 fills a custom template.
-            Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                Case 0
-                    strBroj = Format(kRow.Item("Broj"), "00#") & "/" & Format(kRow.Item("Datum"), "yyyy")
-                Case 1
-                    strBroj = Format(kRow.Item("Datum"), "yyyy") & "-" & Format(kRow.Item("Datum"), "MM") & Format(kRow.Item("Broj"), "00#")
-                Case 2
-
-                    ' An empty custom template falls back to the same layout as setting 0.
-                    If Not bOpcijeTvrtka.NumeriranjeCustomString.Length = 0 Then
-                        strBroj = bOpcijeTvrtka.NumeriranjeCustomString
-                        ' Every token is closed by angle brackets, so a shorter token such as
-                        ' "<G>" or "<D>" never matches inside "<GG>", "<DD>" or "<DODATNO>".
-                        ' The order of the replacements therefore does not matter.
-                        strBroj = strBroj.Replace("<G>", Format(kRow.Item("Datum"), "%y"))
-                        strBroj = strBroj.Replace("<GG>", Format(kRow.Item("Datum"), "yy"))
-                        strBroj = strBroj.Replace("<GGG>", Format(kRow.Item("Datum"), "yyy"))
-                        strBroj = strBroj.Replace("<GGGG>", Format(kRow.Item("Datum"), "yyyy"))
-                        strBroj = strBroj.Replace("<M>", Format(kRow.Item("Datum"), "%M"))
-                        strBroj = strBroj.Replace("<MM>", Format(kRow.Item("Datum"), "MM"))
-                        strBroj = strBroj.Replace("<MMM>", Format(kRow.Item("Datum"), "MMM"))
-                        strBroj = strBroj.Replace("<MMMM>", Format(kRow.Item("Datum"), "MMMM"))
-
-                        strBroj = strBroj.Replace("<D>", Format(kRow.Item("Datum"), "%d"))
-                        strBroj = strBroj.Replace("<DD>", Format(kRow.Item("Datum"), "dd"))
-                        strBroj = strBroj.Replace("<DDD>", Format(kRow.Item("Datum"), "ddd"))
-                        strBroj = strBroj.Replace("<DDDD>", Format(kRow.Item("Datum"), "dddd"))
-
-                        strBroj = strBroj.Replace("<B>", kRow.Item("Broj").ToString)
-
-                        ' Tokens of two or more B characters pad the number with zeros: a
-                        ' token with n Bs uses n-1 zeros plus "#", so "<BBB>" with Broj 7
-                        ' gives "007" and "<BBBB>" gives "0007". No token can be longer than
-                        ' the string, so its length bounds the loop.
-                        For i As Integer = 1 To strBroj.Length - 1
-                            Dim strTrazeno As String = "<"
-                            For j As Integer = 0 To i
-                                strTrazeno += "B"
-                            Next
-                            strTrazeno += ">"
-                            Dim strStvarniFormat As String = String.Empty
-                            For j As Integer = 0 To i - 1
-                                strStvarniFormat += "0"
-                            Next
-                            strStvarniFormat += "#"
-                            strBroj = strBroj.Replace(strTrazeno, Format(kRow.Item("Broj"), strStvarniFormat))
-                        Next
-
-                        ' A null BrojDodatno removes the token rather than leaving it in the
-                        ' number.
-                        If Not kRow.Item("BrojDodatno").Equals(DBNull.Value) Then
-                            strBroj = strBroj.Replace("<DODATNO>", kRow.Item("BrojDodatno").ToString)
-                        Else
-                            strBroj = strBroj.Replace("<DODATNO>", String.Empty)
-                        End If
-
-
-                    Else
-                        strBroj = Format(kRow.Item("Broj"), "00#") & "/" & Format(kRow.Item("Datum"), "yyyy")
-                    End If
-
-
-
-            End Select
-
-            strNazivDokumenta = String.Empty
-            ' A non-empty title template is joined directly to the number with no separator,
-            ' so any space must be part of the template.
-            If bPredlozakNarudzbenica.NaslovNarudzbenica.Length = 0 Then
-                strNazivDokumenta = "Narudžbenica br." & strBroj
-            Else
-                strNazivDokumenta = bPredlozakNarudzbenica.NaslovNarudzbenica & strBroj
-            End If
-
-            ' Excel sheet names may not contain "/" or "\" and are limited to 31 characters.
-            ' The " (idN)" suffix keeps apart orders that share a title; the cut to 30 characters
-            ' is taken from the title, so the suffix is kept.
-            Dim strNaziv As String = strNazivDokumenta.Replace("/", "_").Replace("\", "_") + " (id" + kRow.Item("ID").ToString + ")"
-
-            If strNaziv.Length > 30 Then
-                Dim strSufiks As String = " (id" + kRow.Item("ID").ToString + ")"
-                strNaziv = strNaziv.Substring(0, Math.Max(0, 30 - strSufiks.Length)) + strSufiks
-            End If
-
-
-            Dim sheet1 As ISheet
-            sheet1 = workbook.CreateSheet(strNaziv)
-
-
-            ' Styles are created anew for every order, so each sheet adds fifteen cell styles
-            ' to the workbook. The .xls format allows about 4000 per workbook.
+            ' Styles are created once, before the orders, and shared by every sheet: the .xls
+            ' format allows about 4000 cell styles per workbook.
             Dim DataFormat As IDataFormat = workbook.CreateDataFormat()
 
             'CONTENT
@@ -257,6 +153,110 @@ Partial Public Class ExportExcelNPOI
             Dim cellStyleDodatnoLijevo As ICellStyle = workbook.CreateCellStyle()
             cellStyleDodatnoLijevo.CloneStyleFrom(cellStyleDodatno)
             cellStyleDodatnoLijevo.Alignment = HorizontalAlignment.Left
+        For Each kRow As DataRow In _Tablica.Select(String.Empty, "Broj")
+
+            Dim decUkupno As Decimal = 0
+
+            Dim iDecimalePrikaz As Integer = 2
+
+            iDecimalePrikaz = kGlavna.DajParametarOsnovneValute("Id", CDate(kRow.Item("Datum")))
+
+            arrMerge.Clear()
+
+            iRedniBrojIndex = 0
+            iBrojArtikliPrikazani = 0
+
+            ' Format "00#" pads the number to at least three digits: Broj 7 gives "007", and
+            ' 1234 stays "1234". Setting 0 appends "/" and the four-digit year, setting 1 puts
+            ' year and month first, and setting 2 fills a custom template.
+            Select Case bOpcijeTvrtka.NumeriranjeRacuna
+                Case 0
+                    strBroj = Format(kRow.Item("Broj"), "00#") & "/" & Format(kRow.Item("Datum"), "yyyy")
+                Case 1
+                    strBroj = Format(kRow.Item("Datum"), "yyyy") & "-" & Format(kRow.Item("Datum"), "MM") & Format(kRow.Item("Broj"), "00#")
+                Case 2
+
+                    ' An empty custom template falls back to the same layout as setting 0.
+                    If Not bOpcijeTvrtka.NumeriranjeCustomString.Length = 0 Then
+                        strBroj = bOpcijeTvrtka.NumeriranjeCustomString
+                        ' Every token is closed by angle brackets, so a shorter token such as
+                        ' "<G>" or "<D>" never matches inside "<GG>", "<DD>" or "<DODATNO>".
+                        ' The order of the replacements therefore does not matter.
+                        strBroj = strBroj.Replace("<G>", Format(kRow.Item("Datum"), "%y"))
+                        strBroj = strBroj.Replace("<GG>", Format(kRow.Item("Datum"), "yy"))
+                        strBroj = strBroj.Replace("<GGG>", Format(kRow.Item("Datum"), "yyy"))
+                        strBroj = strBroj.Replace("<GGGG>", Format(kRow.Item("Datum"), "yyyy"))
+                        strBroj = strBroj.Replace("<M>", Format(kRow.Item("Datum"), "%M"))
+                        strBroj = strBroj.Replace("<MM>", Format(kRow.Item("Datum"), "MM"))
+                        strBroj = strBroj.Replace("<MMM>", Format(kRow.Item("Datum"), "MMM"))
+                        strBroj = strBroj.Replace("<MMMM>", Format(kRow.Item("Datum"), "MMMM"))
+
+                        strBroj = strBroj.Replace("<D>", Format(kRow.Item("Datum"), "%d"))
+                        strBroj = strBroj.Replace("<DD>", Format(kRow.Item("Datum"), "dd"))
+                        strBroj = strBroj.Replace("<DDD>", Format(kRow.Item("Datum"), "ddd"))
+                        strBroj = strBroj.Replace("<DDDD>", Format(kRow.Item("Datum"), "dddd"))
+
+                        strBroj = strBroj.Replace("<B>", kRow.Item("Broj").ToString)
+
+                        ' Tokens of two or more B characters pad the number with zeros: a
+                        ' token with n Bs uses n-1 zeros plus "#", so "<BBB>" with Broj 7
+                        ' gives "007" and "<BBBB>" gives "0007". No token can be longer than
+                        ' the string, so its length bounds the loop.
+                        For i As Integer = 1 To strBroj.Length - 1
+                            Dim strTrazeno As String = "<"
+                            For j As Integer = 0 To i
+                                strTrazeno += "B"
+                            Next
+                            strTrazeno += ">"
+                            Dim strStvarniFormat As String = String.Empty
+                            For j As Integer = 0 To i - 1
+                                strStvarniFormat += "0"
+                            Next
+                            strStvarniFormat += "#"
+                            strBroj = strBroj.Replace(strTrazeno, Format(kRow.Item("Broj"), strStvarniFormat))
+                        Next
+
+                        ' A null BrojDodatno removes the token rather than leaving it in the
+                        ' number.
+                        If Not kRow.Item("BrojDodatno").Equals(DBNull.Value) Then
+                            strBroj = strBroj.Replace("<DODATNO>", kRow.Item("BrojDodatno").ToString)
+                        Else
+                            strBroj = strBroj.Replace("<DODATNO>", String.Empty)
+                        End If
+
+
+                    Else
+                        strBroj = Format(kRow.Item("Broj"), "00#") & "/" & Format(kRow.Item("Datum"), "yyyy")
+                    End If
+
+
+
+            End Select
+
+            strNazivDokumenta = String.Empty
+            ' A non-empty title template is joined directly to the number with no separator,
+            ' so any space must be part of the template.
+            If bPredlozakNarudzbenica.NaslovNarudzbenica.Length = 0 Then
+                strNazivDokumenta = "Narudžbenica br." & strBroj
+            Else
+                strNazivDokumenta = bPredlozakNarudzbenica.NaslovNarudzbenica & strBroj
+            End If
+
+            ' Excel sheet names may not contain "/" or "\" and are limited to 31 characters.
+            ' The " (idN)" suffix keeps apart orders that share a title; the cut to 30 characters
+            ' is taken from the title, so the suffix is kept.
+            Dim strNaziv As String = strNazivDokumenta.Replace("/", "_").Replace("\", "_") + " (id" + kRow.Item("ID").ToString + ")"
+
+            If strNaziv.Length > 30 Then
+                Dim strSufiks As String = " (id" + kRow.Item("ID").ToString + ")"
+                strNaziv = strNaziv.Substring(0, Math.Max(0, 30 - strSufiks.Length)) + strSufiks
+            End If
+
+
+            Dim sheet1 As ISheet
+            sheet1 = workbook.CreateSheet(strNaziv)
+
+
             ' Partner details start on the third row (index 2), leaving the first two rows
             ' empty.
             Dim iRed As Integer = 2
