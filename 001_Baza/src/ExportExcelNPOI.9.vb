@@ -54,125 +54,7 @@ Partial Public Class ExportExcelNPOI
         ' An empty filter selects every invoice. Sheets are created in ascending Broj order.
         Dim _Racuni() As DataRow = _Tablica.Select(String.Empty, "Broj")
 
-        For x As Integer = 0 To _Racuni.Length - 1
-
-            Dim row As DataRow = _Racuni(x)
-
-            ' The base-currency parameter is looked up for each invoice's own date, since it can
-            ' differ between invoices.
-            Dim IDOsnovneValutePorezi As Integer = CInt(kGlavna.DajParametarOsnovneValute("Id", CDate(row.Item("Datum"))))
-
-            ' Merge ranges are collected separately for each sheet, so the list has to be emptied
-            ' before each invoice.
-            MergeCell.Clear()
-
-            ' The fiscal number is used only when fiscalization is on and the row actually has
-            ' one. Otherwise the number is built from the company numbering settings.
-            If JeFiskalizacija AndAlso row("FiskalniBroj").ToString.Length > 0 Then
-                sBroj = row("FiskalniBroj").ToString
-            Else
-                If bOpcijeTvrtka.FakturaIspisFiskal Then
-                    ' Number, business premises and device id, joined with "/".
-                    sBroj = row("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovnePredujmovi & "/" & bOpcijeTvrtka.FakturaBrojUredjajaPredujmovi
-                Else
-                    Select Case bOpcijeTvrtka.NumeriranjeRacuna
-                        Case 0
-                            ' Broj is padded to at least three digits and followed by the
-                            ' four-digit invoice year, so Broj 7 gives "007/" plus the year.
-                            sBroj = Strings.Format(row.Item("Broj"), "00#") & "/" & Strings.Format(row.Item("Datum"), "yyyy")
-
-                        Case 1
-                            ' The year, a dash, then the two-digit month immediately followed by
-                            ' the padded number, with no separator between month and number.
-                            sBroj = Strings.Format(row.Item("Datum"), "yyyy") & "-" & Strings.Format(row.Item("Datum"), "MM") & Strings.Format(row.Item("Broj"), "00#")
-
-                        Case 2
-                            If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
-                                Dim Pom As String = bOpcijeTvrtka.NumeriranjeCustomString
-
-                                ' Each placeholder includes its closing ">", so "<G>" cannot match
-                                ' inside "<GG>", and the order of these replacements does not
-                                ' change the result.
-                                Pom = Pom.Replace("<G>", Strings.Format(row.Item("Datum"), "%y"))
-                                Pom = Pom.Replace("<GG>", Strings.Format(row.Item("Datum"), "yy"))
-                                Pom = Pom.Replace("<GGG>", Strings.Format(row.Item("Datum"), "yyy"))
-                                Pom = Pom.Replace("<GGGG>", Strings.Format(row.Item("Datum"), "yyyy"))
-                                Pom = Pom.Replace("<M>", Strings.Format(row.Item("Datum"), "%M"))
-                                Pom = Pom.Replace("<MM>", Strings.Format(row.Item("Datum"), "MM"))
-                                Pom = Pom.Replace("<MMM>", Strings.Format(row.Item("Datum"), "MMM"))
-                                Pom = Pom.Replace("<MMMM>", Strings.Format(row.Item("Datum"), "MMMM"))
-                                Pom = Pom.Replace("<D>", Strings.Format(row.Item("Datum"), "%d"))
-                                Pom = Pom.Replace("<DD>", Strings.Format(row.Item("Datum"), "dd"))
-                                Pom = Pom.Replace("<DDD>", Strings.Format(row.Item("Datum"), "ddd"))
-                                Pom = Pom.Replace("<DDDD>", Strings.Format(row.Item("Datum"), "dddd"))
-                                Pom = Pom.Replace("<B>", row("Broj").ToString)
-
-                                ' Replaces zero-padded number tokens of two or more B's. The
-                                ' token with n B's is padded to n digits. For example "<BBB>"
-                                ' becomes format "00#", so Broj 7 prints as "007", and "<BBBB>"
-                                ' becomes "000#", printing "0007". The loop bound is read once,
-                                ' from the template length after the replacements above.
-                                For i As Integer = 1 To Pom.Length - 1
-                                    Dim search As String = "<"
-
-                                    For i1 As Integer = 0 To i
-                                        search = search & "B"
-                                    Next
-
-                                    search = search & ">"
-
-                                    Dim replacement = String.Empty
-
-                                    For i1 As Integer = 0 To i - 1
-                                        replacement = replacement & "0"
-                                    Next
-
-                                    replacement = replacement & "#"
-
-                                    Pom = Pom.Replace(search, Strings.Format(row.Item("Broj"), replacement))
-                                Next
-
-                                ' A DBNull BrojDodatno removes the "<DODATNO>" placeholder instead
-                                ' of leaving it in the number.
-                                If row("BrojDodatno").Equals(DBNull.Value) = False Then
-                                    Pom = Pom.Replace("<DODATNO>", row("BrojDodatno").ToString)
-                                Else
-                                    Pom = Pom.Replace("<DODATNO>", String.Empty)
-                                End If
-
-
-                                sBroj = Pom
-                            Else
-                                sBroj = Strings.Format(row.Item("Broj"), "00#") & "/" & Strings.Format(row.Item("Datum"), "yyyy")
-                            End If
-                    End Select
-                End If
-            End If
-
-            Dim Naslov As String = String.Empty
-
-            If _PrintajOsnovniJezik = True Then
-                ' A custom title is joined directly to the number, so any space between them must
-                ' be part of the template. When the base language is not printed, the title row
-                ' stays empty.
-                If bPredlozakAvans.NaslovFakturaPredujam.Length = 0 Then
-                    Naslov = "RAČUN ZA PRIMLJENI PREDUJAM br. " & sBroj
-                Else
-                    Naslov = (bPredlozakAvans.NaslovFakturaPredujam & sBroj)
-                End If
-
-            End If
-
-            ' Excel rejects "/" and "\" in sheet names and allows at most 31 characters. The ID
-            ' suffix tells apart invoices whose numbers render the same. The cut at 30 characters
-            ' is taken from the number, so that suffix is kept.
-            Dim NazivSheeta As String = sBroj.Replace("/", "_").Replace("\", "_") & " (id" & row("ID").ToString & ")"
-            Dim strSufiks As String = " (id" & row("ID").ToString & ")"
-            If NazivSheeta.Length > 30 Then NazivSheeta = NazivSheeta.Substring(0, Math.Max(0, 30 - strSufiks.Length)) & strSufiks
-
-            Dim sheet As ISheet = hwb.CreateSheet(NazivSheeta)
-
-            ' Every sheet adds its own set of styles and fonts to the workbook.
+            ' The styles and fonts are created once and shared by every sheet of the workbook.
             Dim df As IDataFormat = hwb.CreateDataFormat()
 
             Dim cs As ICellStyle = hwb.CreateCellStyle
@@ -310,6 +192,124 @@ Partial Public Class ExportExcelNPOI
             Dim csCentriranoLijevo As ICellStyle = hwb.CreateCellStyle
             csCentriranoLijevo.CloneStyleFrom(csCentrirano)
             csCentriranoLijevo.Alignment = HorizontalAlignment.Left
+        For x As Integer = 0 To _Racuni.Length - 1
+
+            Dim row As DataRow = _Racuni(x)
+
+            ' The base-currency parameter is looked up for each invoice's own date, since it can
+            ' differ between invoices.
+            Dim IDOsnovneValutePorezi As Integer = CInt(kGlavna.DajParametarOsnovneValute("Id", CDate(row.Item("Datum"))))
+
+            ' Merge ranges are collected separately for each sheet, so the list has to be emptied
+            ' before each invoice.
+            MergeCell.Clear()
+
+            ' The fiscal number is used only when fiscalization is on and the row actually has
+            ' one. Otherwise the number is built from the company numbering settings.
+            If JeFiskalizacija AndAlso row("FiskalniBroj").ToString.Length > 0 Then
+                sBroj = row("FiskalniBroj").ToString
+            Else
+                If bOpcijeTvrtka.FakturaIspisFiskal Then
+                    ' Number, business premises and device id, joined with "/".
+                    sBroj = row("Broj").ToString & "/" & bOpcijeTvrtka.FakturaNazivPoslovnePredujmovi & "/" & bOpcijeTvrtka.FakturaBrojUredjajaPredujmovi
+                Else
+                    Select Case bOpcijeTvrtka.NumeriranjeRacuna
+                        Case 0
+                            ' Broj is padded to at least three digits and followed by the
+                            ' four-digit invoice year, so Broj 7 gives "007/" plus the year.
+                            sBroj = Strings.Format(row.Item("Broj"), "00#") & "/" & Strings.Format(row.Item("Datum"), "yyyy")
+
+                        Case 1
+                            ' The year, a dash, then the two-digit month immediately followed by
+                            ' the padded number, with no separator between month and number.
+                            sBroj = Strings.Format(row.Item("Datum"), "yyyy") & "-" & Strings.Format(row.Item("Datum"), "MM") & Strings.Format(row.Item("Broj"), "00#")
+
+                        Case 2
+                            If bOpcijeTvrtka.NumeriranjeCustomString.Length > 0 Then
+                                Dim Pom As String = bOpcijeTvrtka.NumeriranjeCustomString
+
+                                ' Each placeholder includes its closing ">", so "<G>" cannot match
+                                ' inside "<GG>", and the order of these replacements does not
+                                ' change the result.
+                                Pom = Pom.Replace("<G>", Strings.Format(row.Item("Datum"), "%y"))
+                                Pom = Pom.Replace("<GG>", Strings.Format(row.Item("Datum"), "yy"))
+                                Pom = Pom.Replace("<GGG>", Strings.Format(row.Item("Datum"), "yyy"))
+                                Pom = Pom.Replace("<GGGG>", Strings.Format(row.Item("Datum"), "yyyy"))
+                                Pom = Pom.Replace("<M>", Strings.Format(row.Item("Datum"), "%M"))
+                                Pom = Pom.Replace("<MM>", Strings.Format(row.Item("Datum"), "MM"))
+                                Pom = Pom.Replace("<MMM>", Strings.Format(row.Item("Datum"), "MMM"))
+                                Pom = Pom.Replace("<MMMM>", Strings.Format(row.Item("Datum"), "MMMM"))
+                                Pom = Pom.Replace("<D>", Strings.Format(row.Item("Datum"), "%d"))
+                                Pom = Pom.Replace("<DD>", Strings.Format(row.Item("Datum"), "dd"))
+                                Pom = Pom.Replace("<DDD>", Strings.Format(row.Item("Datum"), "ddd"))
+                                Pom = Pom.Replace("<DDDD>", Strings.Format(row.Item("Datum"), "dddd"))
+                                Pom = Pom.Replace("<B>", row("Broj").ToString)
+
+                                ' Replaces zero-padded number tokens of two or more B's. The
+                                ' token with n B's is padded to n digits. For example "<BBB>"
+                                ' becomes format "00#", so Broj 7 prints as "007", and "<BBBB>"
+                                ' becomes "000#", printing "0007". The loop bound is read once,
+                                ' from the template length after the replacements above.
+                                For i As Integer = 1 To Pom.Length - 1
+                                    Dim search As String = "<"
+
+                                    For i1 As Integer = 0 To i
+                                        search = search & "B"
+                                    Next
+
+                                    search = search & ">"
+
+                                    Dim replacement = String.Empty
+
+                                    For i1 As Integer = 0 To i - 1
+                                        replacement = replacement & "0"
+                                    Next
+
+                                    replacement = replacement & "#"
+
+                                    Pom = Pom.Replace(search, Strings.Format(row.Item("Broj"), replacement))
+                                Next
+
+                                ' A DBNull BrojDodatno removes the "<DODATNO>" placeholder instead
+                                ' of leaving it in the number.
+                                If row("BrojDodatno").Equals(DBNull.Value) = False Then
+                                    Pom = Pom.Replace("<DODATNO>", row("BrojDodatno").ToString)
+                                Else
+                                    Pom = Pom.Replace("<DODATNO>", String.Empty)
+                                End If
+
+
+                                sBroj = Pom
+                            Else
+                                sBroj = Strings.Format(row.Item("Broj"), "00#") & "/" & Strings.Format(row.Item("Datum"), "yyyy")
+                            End If
+                    End Select
+                End If
+            End If
+
+            Dim Naslov As String = String.Empty
+
+            If _PrintajOsnovniJezik = True Then
+                ' A custom title is joined directly to the number, so any space between them must
+                ' be part of the template. When the base language is not printed, the title row
+                ' stays empty.
+                If bPredlozakAvans.NaslovFakturaPredujam.Length = 0 Then
+                    Naslov = "RAČUN ZA PRIMLJENI PREDUJAM br. " & sBroj
+                Else
+                    Naslov = (bPredlozakAvans.NaslovFakturaPredujam & sBroj)
+                End If
+
+            End If
+
+            ' Excel rejects "/" and "\" in sheet names and allows at most 31 characters. The ID
+            ' suffix tells apart invoices whose numbers render the same. The cut at 30 characters
+            ' is taken from the number, so that suffix is kept.
+            Dim NazivSheeta As String = sBroj.Replace("/", "_").Replace("\", "_") & " (id" & row("ID").ToString & ")"
+            Dim strSufiks As String = " (id" & row("ID").ToString & ")"
+            If NazivSheeta.Length > 30 Then NazivSheeta = NazivSheeta.Substring(0, Math.Max(0, 30 - strSufiks.Length)) & strSufiks
+
+            Dim sheet As ISheet = hwb.CreateSheet(NazivSheeta)
+
 
             'Zaglavlje
 
