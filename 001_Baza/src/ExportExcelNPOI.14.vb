@@ -92,27 +92,6 @@ Partial Public Class ExportExcelNPOI
         Dim sviPodaci() As DataRow
         Dim DodatnoPresaoGornju As Boolean
 
-        For f As Integer = 0 To sviRacuni.Length - 1
-            Dim stavka As DataRow = sviRacuni(f)
-
-            Dim KurentIDuRacunu As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(stavka("Datum")))
-            ' Merge regions belong to one sheet, so the list starts empty for each invoice.
-            kolekcijaSpajanja.Clear()
-
-            ' "00#" pads the number to at least three digits. Broj 7 gives "007", then "/" and the
-            ' four-digit year of the invoice date.
-            broj = Format(stavka("Broj"), "00#") & "/" & Format(stavka("Datum"), "yyyy")
-            naslov = "ULAZNI RAČUN br." & broj
-            ' Excel does not allow "/" or "\" in sheet names, so both become "_".
-            ImeSheet = broj.Replace("/", "_").Replace("\", "_") & " (id" & stavka("ID").ToString & ")"
-
-            'do it only for 30 chars
-            If ImeSheet.Length > 30 Then ImeSheet = ImeSheet.Substring(0, 30)
-
-            ' CreateSheet rejects a name already used in the workbook. The "(id…)" suffix keeps
-            ' invoices with the same number and year apart.
-            sheet1 = hssfworkbook.CreateSheet(ImeSheet)
-
             'dajemo formate i tipove stila
 
             DataFormatNpois = hssfworkbook.CreateDataFormat()
@@ -200,6 +179,27 @@ Partial Public Class ExportExcelNPOI
             styleImePrezimeFim = hssfworkbook.CreateCellStyle
             styleImePrezimeFim.CloneStyleFrom(styleNaslov)
             styleImePrezimeFim.Alignment = HorizontalAlignment.Left
+        For f As Integer = 0 To sviRacuni.Length - 1
+            Dim stavka As DataRow = sviRacuni(f)
+
+            Dim KurentIDuRacunu As Integer = kGlavna.DajParametarOsnovneValute("Id", CDate(stavka("Datum")))
+            ' Merge regions belong to one sheet, so the list starts empty for each invoice.
+            kolekcijaSpajanja.Clear()
+
+            ' "00#" pads the number to at least three digits. Broj 7 gives "007", then "/" and the
+            ' four-digit year of the invoice date.
+            broj = Format(stavka("Broj"), "00#") & "/" & Format(stavka("Datum"), "yyyy")
+            naslov = "ULAZNI RAČUN br." & broj
+            ' Excel does not allow "/" or "\" in sheet names, so both become "_".
+            ImeSheet = broj.Replace("/", "_").Replace("\", "_") & " (id" & stavka("ID").ToString & ")"
+
+            'do it only for 30 chars
+            If ImeSheet.Length > 30 Then ImeSheet = ImeSheet.Substring(0, 30)
+
+            ' CreateSheet rejects a name already used in the workbook. The "(id…)" suffix keeps
+            ' invoices with the same number and year apart.
+            sheet1 = hssfworkbook.CreateSheet(ImeSheet)
+
             ' Rows 0 and 1 stay empty above the partner block.
             rowIndexFim = 2
 
