@@ -383,6 +383,7 @@ Public Class BrojeviTests
                 Assert.Equal("dvanaest tisuća jedan euro", KuneString(12001D, 1))
                 Assert.Equal("dvadesetdvije tisuće jedan euro", KuneString(22001D, 1))
                 Assert.Equal("dva milijuna tristo euro", KuneString(2000300D, 1))
+                Assert.Equal("dva euros i pedeset cent", KuneString(2.5D, 1))
                 Assert.Equal("minus pet euro", KuneString(-5D, 1))
                 Assert.Equal("tri cents", KuneString(0.03D, 1))
             End Using
@@ -418,20 +419,6 @@ Public Class BrojeviTests
             bOpcijeTvrtka.NumeriranjeCustomString = "<BB>/<D>.<M>.<G>"
             Assert.Equal("07/4.5.23", DajBrojRacuna(TipFakture.R, 7, New Date(2023, 5, 4), ""))
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub IznosSlovimaSDecimalama()
-        Dim kultura As CultureInfo = Thread.CurrentThread.CurrentCulture
-        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
-        Try
-            Using baza As New TestBaza
-                baza.UcitajGlavnu()
-                Assert.Equal("dva euros i pedeset cent", KuneString(2.5D, 1))
-            End Using
-        Finally
-            Thread.CurrentThread.CurrentCulture = kultura
-        End Try
     End Sub
 
     <Fact>
