@@ -136,7 +136,7 @@ Partial Public Class Exporter
         Dim _PrintableArea As Double
         If _PostavkePrintera.DefaultPageSettings.Landscape = True Then
             ' GetPageSize gives portrait dimensions, so in landscape the page height runs across
-            ' the page. The left and right margins are still the ones subtracted.
+            ' the page. The left and right margins are then the ones subtracted.
             _PrintableArea = _PageHeight.Millimeter - (_Dokument.DefaultPageSetup.RightMargin.Millimeter + _Dokument.DefaultPageSetup.LeftMargin.Millimeter)
         Else
             _PrintableArea = _PageWidth.Millimeter - (_Dokument.DefaultPageSetup.RightMargin.Millimeter + _Dokument.DefaultPageSetup.LeftMargin.Millimeter)
