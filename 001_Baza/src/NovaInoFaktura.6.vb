@@ -224,11 +224,11 @@ Partial Public Class NovaInoFaktura
                 ' vRez2 is 1 after an insert, and the affected row count after an update.
                 If vRez2 = 1 Then
 
-                    ' Only Uredi = 1 without an instalment sale reverses the stock effect of the
-                    ' saved lines and deletes them before they are rewritten. The add-back queries
+                    ' Only Uredi = 1 deletes the saved lines before they are rewritten, and without
+                    ' an instalment sale first reverses their stock effect. The add-back queries
                     ' read the old FakturaArtikli and FakturaNormativ rows, so they must run
                     ' before the DELETEs.
-                    If Uredi = 1 And Me._JeProdajaRate = False Then
+                    If Uredi = 1 Then
 
 
                         ' UNION removes duplicates, so an article on several lines or in several
@@ -258,7 +258,7 @@ Partial Public Class NovaInoFaktura
                         rdr = Nothing
 
 
-                        If indexiArtikli.Length > 0 Then
+                        If indexiArtikli.Length > 0 And Me._JeProdajaRate = False Then
 
                             ' The IN filter keeps other articles out. Without it, their SUM would
                             ' be NULL and Kolicina + NULL would set their stock to NULL.
@@ -387,10 +387,6 @@ Partial Public Class NovaInoFaktura
                             End With
 
                             If CInt(x("artikal")) = 1 And Me._JeProdajaRate = False Then
-
-                                cmd.CommandText = "UPDATE Artikli SET Kolicina = Kolicina - @Kolicina WHERE ID = @IDArtikal"
-                                cmd.ExecuteNonQuery()
-
 
                                 Array.Resize(indexiArtikli, vIndex + 1)
                                 indexiArtikli.SetValue(vID, vIndex)
@@ -672,8 +668,9 @@ Partial Public Class NovaInoFaktura
 
                                 Dim b64String As String = String.Empty
 
+                                Dim fs As FileStream = Nothing
                                 Try
-                                    Dim fs As FileStream = New FileStream(vPorezi(i)("FilePath").ToString, FileMode.Open, FileAccess.Read)
+                                    fs = New FileStream(vPorezi(i)("FilePath").ToString, FileMode.Open, FileAccess.Read)
                                     ' CInt(fs.Length) throws for files of 2 GiB or more. The inner
                                     ' Catch turns that into a skipped attachment.
                                     Dim byteData() As Byte = New Byte(CInt(fs.Length) - 1) {}
@@ -690,6 +687,8 @@ Partial Public Class NovaInoFaktura
 
                                 Catch ex As Exception
 
+                                Finally
+                                    If fs IsNot Nothing Then fs.Close()
                                 End Try
 
                             End If
