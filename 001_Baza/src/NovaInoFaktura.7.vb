@@ -7,6 +7,7 @@ Partial Public Class NovaInoFaktura : Implements IDisposable, System.ComponentMo
         Dim Provjera As Boolean = False
         Using cn As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Dim mtran As System.Data.SQLite.SQLiteTransaction = Nothing
+            Dim Naredba As SQLite.SQLiteCommand = Nothing
             Try
                 cn.Open()
                 mtran = cn.BeginTransaction
@@ -16,7 +17,7 @@ Partial Public Class NovaInoFaktura : Implements IDisposable, System.ComponentMo
                 If _Sustav = 1 Then
                     sUpit = sUpit.Replace("Fakture", "FaktureMalo")
                 End If
-                Dim Naredba As New SQLite.SQLiteCommand(sUpit, cn)
+                Naredba = New SQLite.SQLiteCommand(sUpit, cn)
                 Naredba.Transaction = mtran
                 With Naredba.Parameters
                     .Clear()
@@ -109,6 +110,7 @@ Partial Public Class NovaInoFaktura : Implements IDisposable, System.ComponentMo
                 If mtran IsNot Nothing Then mtran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Spremanje računa - Greška")
             Finally
+                If Naredba IsNot Nothing Then Naredba.Dispose()
                 cn.Close()
             End Try
         End Using
