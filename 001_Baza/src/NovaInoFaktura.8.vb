@@ -176,15 +176,14 @@ Partial Public Class NovaInoFaktura
                         SveUkupno = 0
                     End Try
                 Else
-                    ' In this branch the RUC and NabavaIznos sums are stored unrounded, while the
-                    ' other sums are rounded.
+                    ' In this branch every sum is rounded, as in the other strict branch.
                     Try
-                        _RUC = m_Tablica.Compute("SUM(RUC)", "RUC IS NOT NULL")
+                        _RUC = Math.Round(CDec(m_Tablica.Compute("SUM(RUC)", "RUC IS NOT NULL")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                     Catch ex As Exception
                         _RUC = 0
                     End Try
                     Try
-                        m_IznosPrvi = m_Tablica.Compute("SUM(NabavaIznos)", "NabavaIznos IS NOT NULL")
+                        m_IznosPrvi = Math.Round(CDec(m_Tablica.Compute("SUM(NabavaIznos)", "NabavaIznos IS NOT NULL")), bOpcijeTvrtka.FakturaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                     Catch ex As Exception
                         m_IznosPrvi = 0
                     End Try
@@ -566,6 +565,8 @@ Partial Public Class NovaInoFaktura
             ' m_RabatPosto in the foreign-currency branches. Writing a field raises no event by
             ' itself, so each change is announced here for listeners.
             NotifyPropertyChanged("RUC")
+            NotifyPropertyChanged("IznosPrvi")
+            NotifyPropertyChanged("IznosPrviValuta")
             NotifyPropertyChanged("Rabat")
             NotifyPropertyChanged("RabatValuta")
             NotifyPropertyChanged("RabatPosto")
