@@ -12,7 +12,7 @@ Partial Public Class NovaInoFaktura
 
         Using veza As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
-                m_PonudaID = IDFakture
+                m_PonudaID = ID_Fakture
                 ' This flag stays set only while the lines are loaded. Finally resets it.
                 mjenjam = True
                 veza.Open()
@@ -406,7 +406,7 @@ Partial Public Class NovaInoFaktura
     End Function
 
     ''' <summary>
-    ''' Nothing adds no rows. An empty array throws at mIndexi(0), the Catch shows no message and no
+    ''' Nothing adds no rows. An empty array throws at mIndexi(0), the Catch shows the message and no
     ''' rows are added.
     ''' </summary>
     Public Function UcitajRobuIzUlaznih(mIndexi As Integer()) As Byte
@@ -420,9 +420,14 @@ Partial Public Class NovaInoFaktura
 
                     Dim naredba As New SQLiteCommand(upit, veza)
                     naredba.Parameters.AddWithValue("@ID", mIndexi(0))
-                    Dim DatumVel As Date = naredba.ExecuteScalar()
-                    ' Only the first selected invoice's date decides conversion for all the lines.
-                    Dim jeUcitanaEura As Boolean = (DatumVel.Year < 2023) And (_Datum.Year > 2022) And kGlavna.UcitajEuroIzKune()
+                    ' Each selected invoice's own date decides conversion for its lines.
+                    Dim jeEuro As Boolean = (_Datum.Year > 2022) And kGlavna.UcitajEuroIzKune()
+                    Dim stari As New List(Of Integer)
+                    For Each mID As Integer In mIndexi
+                        naredba.Parameters("@ID").Value = mID
+                        If jeEuro AndAlso CDate(naredba.ExecuteScalar()).Year < 2023 Then stari.Add(mID)
+                    Next
+                    Dim jeUcitanaEura As Boolean = stari.Count > 0
 
                     ' Only rows with artikal = 1 are taken. The reads below use column positions,
                     ' so this SELECT order must not change. Position 8 is ProdCijena.
@@ -432,7 +437,7 @@ Partial Public Class NovaInoFaktura
 
                     If jeUcitanaEura Then
                         upit = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), " &
-                        "Kolicina, round((NabCijena/7.5345),2) AS NabCijena, round((ProdCijena/7.5345),2) AS ProdCijena, 0, 0, round((ProdCijena/7.5345),2), artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno  " &
+                        "Kolicina, CASE WHEN IDUFaktura IN " & DajIndexiSqlIn(stari.ToArray) & " THEN round((NabCijena/7.5345),2) ELSE NabCijena END AS NabCijena, CASE WHEN IDUFaktura IN " & DajIndexiSqlIn(stari.ToArray) & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END AS ProdCijena, 0, 0, CASE WHEN IDUFaktura IN " & DajIndexiSqlIn(stari.ToArray) & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END, artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno  " &
                         " FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN "
                     End If
 
@@ -509,6 +514,7 @@ Partial Public Class NovaInoFaktura
                     citac = Nothing
 
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 Finally
                     veza.Close()
                 End Try
