@@ -434,8 +434,10 @@ Partial Public Class NovaInoFaktura : Implements IDisposable, INotifyPropertyCha
         mjenjam = False
         ' This runs before scaling, which reads _RataIznos, _UkupnoBrojRata and
         ' _IznosDokumentaZaRatu.
-        UcitajRatu()
-        PostelajArtikleZaProdajuNaRate()
+        If _JeProdajaRate Then
+            UcitajRatu()
+            PostelajArtikleZaProdajuNaRate()
+        End If
         ' The due date is the invoice date plus the payment delay in days taken from the company
         ' options.
         _DatumValute = _Datum.AddDays(m_Odgoda) ' odgoda placanja
@@ -454,7 +456,7 @@ Partial Public Class NovaInoFaktura : Implements IDisposable, INotifyPropertyCha
         ' This is the percentage of the whole document that the instalment represents. An
         ' instalment of 250 on a document of 1000 gives 25, so each price becomes price / 100 *
         ' 25. Decimal.Divide throws DivideByZeroException when _IznosDokumentaZaRatu is zero. The
-        ' constructor calls this method for every invoice, not only instalments.
+        ' constructor calls this method only for instalment sales.
         Dim dMultiply As Decimal = Decimal.Divide(_RataIznos, Decimal.Divide(_IznosDokumentaZaRatu, 100D))
 
         Dim dr As DataRow = Nothing
