@@ -340,7 +340,7 @@ Partial Public Class NovaInoPonuda
                             ' quote still commits.
                             If File.Exists(SviPrivitci(j)("FilePath").ToString) Then
 
-                                Dim FileToConvert As FileStream
+                                Dim FileToConvert As FileStream = Nothing
                                 Dim rawData As Byte() = Nothing
                                 Dim _Base64Privitak As String = String.Empty
 
@@ -367,6 +367,8 @@ Partial Public Class NovaInoPonuda
 
                                 Catch ex As Exception
                                     'Pokušaj zaštite kod nedozvoljenih slova u imenima datoteka
+                                Finally
+                                    If FileToConvert IsNot Nothing Then FileToConvert.Close()
                                 End Try
 
                             End If
