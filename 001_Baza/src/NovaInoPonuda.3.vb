@@ -45,14 +45,14 @@ Partial Public Class NovaInoPonuda
                     ' _ValutaJeManjaOdOsnovne is set, the rate runs the other way, so the code
                     ' divides instead.
                     If Not _ValutaJeManjaOdOsnovne Then
-                        m_IznosPrviValuta = Math.Round(m_IznosPrviValuta * (_Tecaj / _TecajJedinica), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                        m_IznosPrvi = Math.Round(m_IznosPrviValuta * (_Tecaj / _TecajJedinica), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                     Else
-                        m_IznosPrviValuta = Math.Round(m_IznosPrviValuta / (_Tecaj / _TecajJedinica), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                        m_IznosPrvi = Math.Round(m_IznosPrviValuta / (_Tecaj / _TecajJedinica), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                     End If
                 Catch ex As Exception
                     ' Any exception in the conversion, such as a zero rate unit, leaves the home
                     ' value at 0 even when the currency sum is non-zero.
-                    m_IznosPrviValuta = 0
+                    m_IznosPrvi = 0
                 End Try
                 ' rabat
                 Try
@@ -171,15 +171,14 @@ Partial Public Class NovaInoPonuda
             Else
                 ' Valuta artikla je osnovna,
                 Try
-                    ' In this branch the margin and the purchase sum are kept unrounded; only
-                    ' their converted currency values are rounded.
-                    _RUC = CType(m_Tablica.Compute("SUM(RUC)", "RUC IS NOT NULL"), Decimal)
+                    ' In this branch every sum is rounded, as in the other strict branch.
+                    _RUC = Math.Round(CType(m_Tablica.Compute("SUM(RUC)", "RUC IS NOT NULL"), Decimal), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 Catch ex As Exception
                     _RUC = 0D
                 End Try
                 ' prvi
                 Try
-                    m_IznosPrvi = CType(m_Tablica.Compute("SUM(NabavaIznos)", "NabavaIznos IS NOT NULL"), Decimal)
+                    m_IznosPrvi = Math.Round(CType(m_Tablica.Compute("SUM(NabavaIznos)", "NabavaIznos IS NOT NULL"), Decimal), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                 Catch ex As Exception
                     m_IznosPrvi = 0D
                 End Try
@@ -328,12 +327,12 @@ Partial Public Class NovaInoPonuda
                     If Not _ValutaJeManjaOdOsnovne Then
                         ' The rounding is fixed at 2 places here, whatever PonudaCijenaDecimala is
                         ' set to.
-                        m_IznosPrviValuta = Math.Round(m_IznosPrviValuta * (_Tecaj / _TecajJedinica), 2)
+                        m_IznosPrvi = Math.Round(m_IznosPrviValuta * (_Tecaj / _TecajJedinica), 2)
                     Else
-                        m_IznosPrviValuta = Math.Round(m_IznosPrviValuta / (_Tecaj / _TecajJedinica), 2)
+                        m_IznosPrvi = Math.Round(m_IznosPrviValuta / (_Tecaj / _TecajJedinica), 2)
                     End If
                 Catch ex As Exception
-                    m_IznosPrviValuta = 0
+                    m_IznosPrvi = 0
                 End Try
                 ' rabat
                 Try
@@ -575,6 +574,7 @@ Partial Public Class NovaInoPonuda
         ' _RUC, _Popust and _PopustPosto were written straight to fields, so these calls are what
         ' tell listeners about them. Only the listed names are announced from here.
         NotifyPropertyChanged("RUC")
+        NotifyPropertyChanged("IznosPrvi")
         NotifyPropertyChanged("Rabat")
         NotifyPropertyChanged("RabatValuta")
         NotifyPropertyChanged("RabatPosto")
