@@ -83,7 +83,7 @@ Partial Public Class NovaInoPonuda
                         End If
 
 
-                        rRow("artikal") = .Item(9)
+                        rRow("artikal") = .Item(12)
                         rRow("NazivOsnovni") = rRow("Naziv")
                         rRow("rbr") = mRbr
                         mRbr += 1
@@ -92,6 +92,7 @@ Partial Public Class NovaInoPonuda
                     .Close()
                 End With
             Catch ex As Exception
+                MsgBox(ex.Message)
             Finally
                 My_Connection.Close()
             End Try
