@@ -253,10 +253,12 @@ Partial Public Class NovaInoPonuda
                     m_Tablica.Rows.Add(RedArtikla)
                 End While
                 rd.Close() : rd = Nothing
+                Return True
             Catch ex As Exception
                 ' Every failure ends in a message box and is not rethrown. Rows added before the
                 ' failure remain in m_Tablica.
                 MsgBox("Greška kod učitavanja rate !!!" + vbCrLf + "Opis greške : " & ex.Message)
+                Return False
             Finally
                 bp.Close()
             End Try
