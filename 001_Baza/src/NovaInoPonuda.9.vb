@@ -337,8 +337,10 @@ Partial Public Class NovaInoPonuda
         kGlavna.IntegeriPonude.Add(_MojID)
 
         mjenjam = False
-        UcitajRatu()
-        PostelajArtikleZaProdajuNaRate()
+        If _JeProdajaRate Then
+            UcitajRatu()
+            PostelajArtikleZaProdajuNaRate()
+        End If
 
         _DatumValute = _Datum.AddDays(m_Odgoda)
 
@@ -376,8 +378,8 @@ Partial Public Class NovaInoPonuda
     End Sub
 
     ''' <summary>
-    ''' Quote from a recurring template. The number is registered in IntegeriFakture, not
-    ''' IntegeriPonude.
+    ''' Quote from a recurring template. The number is registered in IntegeriPonude, like
+    ''' other new quotes.
     ''' </summary>
     Public Sub New(numer As Integer, start As Integer, ID_PERIODICNOG As Integer, nesto As Byte, jOSnesto As Byte)
         mjenjam = True
@@ -394,14 +396,14 @@ Partial Public Class NovaInoPonuda
 
         NoviBroj()
         _MojID = m_Broj.ToString & _Datum.Year.ToString
-        While kGlavna.IntegeriFakture.Contains(_MojID)
+        While kGlavna.IntegeriPonude.Contains(_MojID)
             Broj += 1
             While BrojPostoji()
                 Broj += 1
             End While
             _MojID = m_Broj.ToString & _Datum.Year.ToString
         End While
-        kGlavna.IntegeriFakture.Add(_MojID)
+        kGlavna.IntegeriPonude.Add(_MojID)
 
         ' Must run before the name step and the due date, because it sets _RataBroj,
         ' _UkupnoBrojRata, the name text and m_Odgoda.
