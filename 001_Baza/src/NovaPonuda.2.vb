@@ -212,7 +212,7 @@ Partial Public Class NovaPonuda : Implements IDisposable, INotifyPropertyChanged
         Dim rowsUsluga = From row In m_Tablica.Rows.OfType(Of DataRow)() Where row.Item("artikal").ToString() = "0"
         Dim usluga = rowsUsluga.Select(Function(row) CInt(row.Item("IDArtikal"))).ToArray()
 
-        Dim rowsNormativ = From row In m_Tablica.Rows.OfType(Of DataRow)() Where row.Item("artikal").ToString() = "0"
+        Dim rowsNormativ = From row In m_Tablica.Rows.OfType(Of DataRow)() Where row.Item("artikal").ToString() = "2"
         Dim normativ = rowsNormativ.Select(Function(row) CInt(row.Item("IDArtikal"))).ToArray()
 
 
