@@ -352,9 +352,8 @@ Partial Public Class NovaPonuda
 
 
                         ' Unit price is derived, not read. With Iznos 105 and Kolicina 3 it is 35.
-                        ' A zero Kolicina throws DivideByZeroException, the Catch reports it, and
-                        ' the remaining items are not loaded.
-                        r("Cijena") = Math.Round(CDec(r("Iznos")) / CDec(citacT("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
+                        ' A zero Kolicina keeps the stored price.
+                        r("Cijena") = If(CDec(citacT("Kolicina")) = 0, CDec(citacT("Cijena")), Math.Round(CDec(r("Iznos")) / CDec(citacT("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala))
 
                         r("Rabat") = Math.Round(CDec(citacT("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                         r("NabCijena") = Math.Round(CDec(r("Cijena")) + CDec(r("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
@@ -375,7 +374,7 @@ Partial Public Class NovaPonuda
 
                         r("Iznos") = CDec(r("IznosMinusPopust")) + CDec(r("Popust"))
 
-                        r("Cijena") = CDec(r("Iznos")) / CDec(citacT("Kolicina"))
+                        r("Cijena") = If(CDec(citacT("Kolicina")) = 0, CDec(citacT("Cijena")), CDec(r("Iznos")) / CDec(citacT("Kolicina")))
 
                         r("Rabat") = CDec(citacT("Rabat"))
                         r("NabCijena") = CDec(r("Cijena")) + CDec(r("Rabat"))
