@@ -1,23 +1,34 @@
 Imports System.ComponentModel
 Imports System.Data.SQLite
+Imports System.Collections.Generic
 
 Partial Public Class NovaPonuda : Implements IDisposable, INotifyPropertyChanged
 
     Public Function UcitajRobuIzUlaznih(mIndexi() As Integer) As Byte
         If mIndexi Is Nothing Then Return 0
+        Dim mPocetno As Integer = -1
         Using c As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 c.Open()
+                mPocetno = m_Tablica.Rows.Count
                 Dim mCmd As New SQLiteCommand("SELECT  Datum  FROM UFakture WHERE ID = " & mIndexi(0).ToString, c)
                 Dim mDat As Date = CDate(mCmd.ExecuteScalar)
-                ' Only the first invoice's date decides, and the conversion then applies to every
-                ' chosen invoice. VB's And evaluates all three operands, so UcitajEuroIzKune is
-                ' always called.
-                Dim mPrijasnjaGodina As Boolean = mDat.Year < 2023 And _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune()
+                ' Each chosen invoice's date decides for its own rows. VB's And evaluates both
+                ' operands, so UcitajEuroIzKune is always called.
+                Dim mEuro As Boolean = _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune()
+                Dim mStari As New List(Of Integer)
+                For Each mID As Integer In mIndexi
+                    mCmd.CommandText = "SELECT  Datum  FROM UFakture WHERE ID = " & mID.ToString
+                    mDat = CDate(mCmd.ExecuteScalar)
+                    If mEuro AndAlso mDat.Year < 2023 Then mStari.Add(mID)
+                Next
+                Dim mPrijasnjaGodina As Boolean = mStari.Count > 0
+                Dim mStariIn As String = ""
+                If mPrijasnjaGodina Then mStariIn = DajIndexiSqlIn(mStari.ToArray())
                 Dim mSQL As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN "
                 ' Prices are divided by 7.5345 kuna per euro and rounded to 2 places, e.g. 100.00
                 ' kn becomes 13.27. The column order must match the ordinal reads below.
-                If mPrijasnjaGodina Then mSQL = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, round((NabCijena/7.5345),2) AS NabCijena, round((ProdCijena/7.5345),2) AS ProdCijena, 0, 0, round((ProdCijena/7.5345),2), artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN "
+                If mPrijasnjaGodina Then mSQL = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((NabCijena/7.5345),2) ELSE NabCijena END AS NabCijena, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END AS ProdCijena, 0, 0, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END, artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN "
                 mSQL &= DajIndexiSqlIn(mIndexi)
                 ' Rows come out invoice by invoice in their own line order, so rbr follows that
                 ' order.
@@ -72,7 +83,14 @@ Partial Public Class NovaPonuda : Implements IDisposable, INotifyPropertyChanged
                     Loop
                     .Close()
                 End With
+                Return 1
             Catch ex As Exception
+                If mPocetno >= 0 Then
+                    Do While m_Tablica.Rows.Count > mPocetno
+                        m_Tablica.Rows.RemoveAt(m_Tablica.Rows.Count - 1)
+                    Loop
+                End If
+                Return 0
             Finally
                 c.Close()
             End Try
