@@ -41,6 +41,7 @@ Partial Public Class NovaPonuda
             Try
                 dbKomanda.ExecuteNonQuery()
             Catch ex As Exception
+                Return False
             End Try
 
             ' last_insert_rowid returns the last rowid inserted on this connection, so it must run
@@ -82,7 +83,7 @@ Partial Public Class NovaPonuda
                     ' succeeded. It is compared with m_SveUkupno at the end.
                     If i = 0 Then _RataIznos = CDec(_UnosProdajeRate.TablaRate.Rows(i).Item("Iznos"))
                 Catch ex As Exception
-
+                    Return False
                 End Try
             Next
 
@@ -148,6 +149,7 @@ Partial Public Class NovaPonuda
                                 Dim dPomNoviPorez1 As Decimal = (((CDec(rwStavka.Item("PorezStopa")) * 100) / (CDec(rwStavka.Item("PorezStopa")) + 100)) / 100)
                                 rwStavka.Item("PorezIznos") = Ostatak * dPomNoviPorez1
                                 rwStavka.Item("IznosMinusPopust") = Ostatak - CDec(rwStavka.Item("PorezIznos"))
+                                rwStavka.Item("Iznos") = CDec(rwStavka.Item("IznosMinusPopust")) + CDec(rwStavka.Item("Popust"))
                                 ' A zero Kolicina throws DivideByZeroException, which ends the
                                 ' method with False.
                                 rwStavka.Item("Cijena") = Math.Round(CDec(rwStavka.Item("Iznos")) / CDec(rwStavka.Item("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
@@ -156,7 +158,6 @@ Partial Public Class NovaPonuda
                                 rwStavka.Item("RabatPosto") = Math.Round(CDec(rwStavka.Item("Rabat")) / (CDec(rwStavka.Item("NabCijena")) / 100), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                                 rwStavka.Item("RabatIznos") = Math.Round(CDec(rwStavka.Item("Rabat")) * CDec(rwStavka.Item("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
 
-                                rwStavka.Item("Iznos") = CDec(rwStavka.Item("IznosMinusPopust")) + CDec(rwStavka.Item("RabatIznos"))
                                 rwStavka.Item("NabavaIznos") = Math.Round(CDec(rwStavka.Item("NabCijena")) * CDec(rwStavka.Item("Kolicina")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
 
                                 rwStavka.Item("Ukupno") = CDec(rwStavka.Item("IznosMinusPopust")) + CDec(rwStavka.Item("PorezIznos"))
