@@ -171,7 +171,7 @@ Partial Public Class NovaPonuda
 
                    Veza.Open()
 
-                   Dim Komanda As New SQLiteCommand("SELECT BoolArtikliTekst, DodatniTekstArtikli, ProdajaRate.VrstaDokumenta, Rate.Iznos, IDPartner, Odgoda, RateOsnovni.Sveukupno, RateOsnovni.ID, BrojRata FROM ProdajaRate INNER JOIN  Rate ON ProdajaRate.ID = Rate.IDProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate WHERE ProdajaRate.ID = @IDProdajaRate AND Rata = @Rata", Veza)
+                   Using Komanda As New SQLiteCommand("SELECT BoolArtikliTekst, DodatniTekstArtikli, ProdajaRate.VrstaDokumenta, Rate.Iznos, IDPartner, Odgoda, RateOsnovni.Sveukupno, RateOsnovni.ID, BrojRata FROM ProdajaRate INNER JOIN  Rate ON ProdajaRate.ID = Rate.IDProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate WHERE ProdajaRate.ID = @IDProdajaRate AND Rata = @Rata", Veza)
                    With Komanda.Parameters
                        .Clear()
                        .AddWithValue("@IDProdajaRate", _IDProdajaRate)
@@ -181,6 +181,7 @@ Partial Public Class NovaPonuda
                    ' SingleRow means only the first matching row is read.
                    Dim Citac As SQLiteDataReader = Komanda.ExecuteReader(CommandBehavior.SingleRow)
                    Dim IDOsnovniDokument As Integer
+                   Try
                    If Citac.Read Then
 
                        ' Any positive numeric flag turns on the extra item text. Without a text
@@ -204,7 +205,9 @@ Partial Public Class NovaPonuda
                        Throw New Exception("Učitavanje parametara rate nije uspjelo !!!")
                    End If
 
-                   Citac.Close()
+                   Finally
+                       Citac.Close()
+                   End Try
                    Citac = Nothing
 
                    ' artikal chooses the source table for code, name and unit: 0 is Usluge, 1 is
@@ -267,6 +270,8 @@ Partial Public Class NovaPonuda
 
                    Procitaj.Close()
                    Procitaj = Nothing
+                   End Using
+                   Return True
 
                Catch ex As Exception
                    MsgBox("Greška kod učitavanja rate !!!" & vbNewLine & "Opis greške : " & ex.Message)
