@@ -548,7 +548,9 @@ Public Class NovaPovratDobavljaci
                                     End With
                                     Naredba.ExecuteNonQuery()
                                 Catch ex As Exception
-
+                                    Throw
+                                Finally
+                                    If Not stream Is Nothing Then stream.Close()
                                 End Try
 
                             End If
@@ -763,7 +765,7 @@ Public Class NovaPovratDobavljaci
     ''' </summary>
     Public Function UcitajPonuduKupac(ByVal ID_Fakture As Integer) As Integer
 
-        Uredi = 1
+        Uredi = 0
 
         m_IDPovratnica = ID_Fakture
 
