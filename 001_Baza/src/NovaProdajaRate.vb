@@ -280,9 +280,9 @@ Public Class NovaProdajaRate : Implements ComponentModel.INotifyPropertyChanged,
         Try
             Dim dr As DataRow = Nothing
             Dim datZadnjiDatum As Date = _Datum
-            ' Row 0 is not written here. Row rb gets _Datum advanced rb steps, each step taken
+            ' Row 0 gets _Datum. Row rb gets _Datum advanced rb steps, each step taken
             ' from the previous row's date.
-            For rb As Integer = 1 To _TablaRate.Rows.Count - 1
+            For rb As Integer = 0 To _TablaRate.Rows.Count - 1
                 dr = _TablaRate.Rows(rb)
                 If rb + 1 > 1 Then
                     Select Case _OpcijaRate
