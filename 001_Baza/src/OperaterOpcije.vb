@@ -510,7 +510,7 @@ Public Class OperaterOpcije
 
     Private _IzvjestajiDatumi As Boolean
     <CategoryAttribute("Izvještaji")>
-    <DisplayName("Pregled zarade")>
+    <DisplayName("Pregled po datumima")>
     Public Property IzvjestajiDatumi As Boolean
         Get
             Return _IzvjestajiDatumi
