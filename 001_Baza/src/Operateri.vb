@@ -323,7 +323,7 @@ Public Class Operateri
                 drSQL.Close()
                 drSQL = Nothing
             Catch myEx As Exception
-
+                MessageBox.Show("Učitavanje operatera nije uspjelo !!!" & vbCrLf & "Opis greške : " & myEx.Message, "Greška", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 kDec = Nothing
                 _MjenjamOperatere = False
@@ -400,8 +400,11 @@ Public Class Operateri
         If DRLista.Length = 1 Then
             'ako imamo zapisa u modulu dostavljaca
             kGlavna.TablicaDostavljaci.Rows.Remove(DRLista(0))
-            DRLista = _Operateri.Select("ID = " + _TrenutniOperater.ToString)
-            If DRLista.Length = 1 Then _Operateri.Rows.Remove(DRLista(0))
+        End If
+        DRLista = _Operateri.Select("ID = " + _TrenutniOperater.ToString)
+        If DRLista.Length = 1 Then
+            _Operateri.Rows.Remove(DRLista(0))
+            BrisiOperatera = True
         End If
 
     End Function
@@ -486,9 +489,17 @@ Public Class Operateri
     Public Function PromijeniSifru(ByVal nova_sifra As String) As Boolean
         Dim DRLista As DataRow() = _Operateri.Select("ID = " + _TrenutniOperater.ToString)
         If DRLista.Length = 1 Then
+            Dim stara_sifra As Object = DRLista(0).Item("Sifra")
+            _MjenjamOperatere = True
             DRLista(0).BeginEdit()
             DRLista(0).Item("Sifra") = nova_sifra
             DRLista(0).EndEdit()
+            If Not UrediOperatera(DRLista(0)) Then
+                DRLista(0).Item("Sifra") = stara_sifra
+                _MjenjamOperatere = False
+                Return False
+            End If
+            _MjenjamOperatere = False
         End If
         Return True
     End Function
@@ -538,7 +549,7 @@ Public Class Operateri
                     DodajOperatera = True
                 End If
             Catch myEx As Exception
-                tran.Rollback()
+                If tran IsNot Nothing Then tran.Rollback()
                 poruka = "Unos operatera nije uspio !!!" & vbCrLf & "Opis greške : " & myEx.Message
                 DodajOperatera = False
             Finally
