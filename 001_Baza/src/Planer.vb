@@ -44,9 +44,8 @@ Public Class Planer
         Else 'BRISANJE -> ponovno punjenje
             Using veza As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
                 Try
-                    ' If the query then returns no rows, the array keeps its old length with every
-                    ' entry set to the default date.
-                    If _BoldedDates IsNot Nothing Then Array.Clear(_BoldedDates, 0, _BoldedDates.Length)
+                    ' If the query then returns no rows, the array is left empty.
+                    If _BoldedDates IsNot Nothing Then _BoldedDates = New Date() {}
 
                     veza.Open()
 
@@ -269,9 +268,9 @@ Public Class Planer
         If e.Action = DataRowAction.Add Then
             If Not _Mjenjam Then
                 _Mjenjam = True
-                ' Runs the INSERT and fills in the ID from the database. The result is not
-                ' checked, so a failed insert leaves the row in the table.
-                DodajSastanak(e.Row)
+                ' Runs the INSERT and fills in the ID from the database. A failed insert
+                ' removes the row from the table again.
+                If DodajSastanak(e.Row) Then e.Row.AcceptChanges() Else e.Row.RejectChanges()
                 _Mjenjam = False
             End If
         ElseIf e.Action = DataRowAction.Delete Then
@@ -294,7 +293,7 @@ Public Class Planer
                 Else
                     ' Reverts the edited row to its previous values when the UPDATE changed
                     ' nothing or failed.
-                    _TablicaPlaner.RejectChanges()
+                    e.Row.RejectChanges()
                 End If
                 _Mjenjam = False
             End If
