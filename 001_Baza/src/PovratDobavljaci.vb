@@ -266,8 +266,8 @@ Public Class PovratDobavljaci
         Using veza As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 Dim datumOd, datumdo As Date
-                ' Both ends are cut to whole days. The SQL comparison below is strict, unlike the
-                ' inclusive in-memory filter.
+                ' Both ends are cut to whole days. The SQL comparison below is inclusive, like the
+                ' in-memory filter.
                 datumOd = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
                 datumdo = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 If _id_povrat = -1 Then
@@ -281,7 +281,7 @@ Public Class PovratDobavljaci
                                 "CASE WHEN PovratDobavljacima.IDOperater <>-1 THEN PovratDobavljacima.IDOperater ELSE -4 END AS IDOperater " &
                                 "FROM PovratDobavljacima "
                 If _id_povrat = -1 Then
-                    _sql = _sql & " WHERE Datum > @DatumOd AND Datum < @DatumDo "
+                    _sql = _sql & " WHERE Datum >= @DatumOd AND Datum <= @DatumDo "
                 Else
                     _sql = _sql & " WHERE ID =" + _id_povrat.ToString
                 End If
@@ -338,6 +338,7 @@ Public Class PovratDobavljaci
             _Popunjavam = False
             Tabla_RowChanged(Nothing, New DataRowChangeEventArgs(Nothing, DataRowAction.Add))
         End Using
+        Return _red
     End Function
 
     ''' <summary>
@@ -735,7 +736,7 @@ Public Class PovratDobavljaci
         ' Disposes the table once; repeated calls do nothing.
         If Not Me.disposedValue Then
             m_Tablica.Dispose()
-            kUFakture = Nothing
+            If kPovratniceDobavljacima Is Me Then kPovratniceDobavljacima = Nothing
         End If
         disposedValue = True
     End Sub
