@@ -224,6 +224,8 @@ Public Class PredlozakHUB
         ' This keeps FontIspis in step with the font fields that were just saved.
         NapraviFont()
 
+        Return True
+
     End Function
 
     Public Function SetDefault() As Boolean
