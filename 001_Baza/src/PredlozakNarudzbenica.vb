@@ -278,7 +278,7 @@ Public Class PredlozakNarudzbenica
         End Get
         Set(ByVal value As String)
             _NarudzbeniceTekstIznadDatumaTekst = value
-            NotifyPropertyChanged("NarudzbeniceIzradioTekst")
+            NotifyPropertyChanged("NarudzbeniceTekstIznadDatumaTekst")
         End Set
     End Property
 
@@ -752,7 +752,7 @@ Public Class PredlozakNarudzbenica
             Else
                 _PrimateljAlajnDodatnoLijevo = 0
             End If
-            NotifyPropertyChanged("_PrimateljAlajnDodatnoLijevo")
+            NotifyPropertyChanged("PrimateljAlajnDodatnoLijevo")
         End Set
     End Property
     ''' <summary>
@@ -1594,6 +1594,7 @@ Public Class PredlozakNarudzbenica
         End Get
         Set(ByVal value As Decimal)
             _NarudzbenicaArtikliSlikaVisina = value
+            NotifyPropertyChanged("NarudzbenicaArtikliSlikaVisina")
         End Set
     End Property
     Public Property NarudzbenicaArtikliSlikaPozicija As Integer
@@ -1873,7 +1874,7 @@ Public Class PredlozakNarudzbenica
             ' affect it. Each replacement runs on the result of the one before. For example,
             ' "PonudaFontM" becomes "NarudzbenicaFontM" and "FakturaIspisBanka" becomes
             ' "NarudzbenicaIspisBanka".
-            pOpcija = Me.GetType.GetProperty(name.Replace("Ponuda", "Narudzbenica").Replace("Racun", "Narudzbenica").Replace("Faktura", "Narudzbenica").Replace("Otpremnica", "Narudzbenica").Replace("Ponude", "Narudzbenice").Replace("Racuni", "Narudzbenice").Replace("Fakture", "Narudzbenice").Replace("Otpremnice", "Narudzbenice"))
+            pOpcija = Me.GetType.GetProperty(name.Replace("Ponuda", "Narudzbenica").Replace("Racuni", "Narudzbenice").Replace("Racun", "Narudzbenica").Replace("Faktura", "Narudzbenica").Replace("Otpremnica", "Narudzbenica").Replace("Ponude", "Narudzbenice").Replace("Fakture", "Narudzbenice").Replace("Otpremnice", "Narudzbenice"))
         Catch ex As Exception
         End Try
         Return pOpcija
