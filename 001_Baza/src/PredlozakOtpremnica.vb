@@ -467,7 +467,7 @@ Public Class PredlozakOtpremnica
             Else
                 _PrimateljAlajnDodatnoLijevo = 0
             End If
-            NotifyPropertyChanged("_PrimateljAlajnDodatnoLijevo")
+            NotifyPropertyChanged("PrimateljAlajnDodatnoLijevo")
         End Set
 
     End Property
@@ -881,7 +881,7 @@ Public Class PredlozakOtpremnica
         End Get
         Set(ByVal Value As String)
             _OtpremniceTekstIznadDatumaTekst = Value
-            NotifyPropertyChanged("OtpremniceIzradioTekst")
+            NotifyPropertyChanged("OtpremniceTekstIznadDatumaTekst")
         End Set
     End Property
 
@@ -2979,9 +2979,9 @@ Public Class PredlozakOtpremnica
                     ' Renames options from offer, invoice and order templates to this class's
                     ' names. For example, "PonudaFontV" becomes "OtpremnicaFontV" and
                     ' "PonudeIspisBrojKopija" becomes "OtpremniceIspisBrojKopija". String.Replace
-                    ' is ordinal and case-sensitive, and the singular words are replaced before
-                    ' the plurals.
-                    otputDTO = Me.GetType.GetProperty(name.Replace("Ponuda", "Otpremnica").Replace("Racun", "Otpremnica").Replace("Faktura", "Otpremnica").Replace("Narudzbenica", "Otpremnica").Replace("Ponude", "Otpremnice").Replace("Racuni", "Otpremnice").Replace("Fakture", "Otpremnice").Replace("Narudzbenice", "Otpremnice"))
+                    ' is ordinal and case-sensitive, and the plural words are replaced before
+                    ' the singulars.
+                    otputDTO = Me.GetType.GetProperty(name.Replace("Ponude", "Otpremnice").Replace("Racuni", "Otpremnice").Replace("Fakture", "Otpremnice").Replace("Narudzbenice", "Otpremnice").Replace("Ponuda", "Otpremnica").Replace("Racun", "Otpremnica").Replace("Faktura", "Otpremnica").Replace("Narudzbenica", "Otpremnica"))
             End Select
             If otputDTO IsNot Nothing Then
                 ' A translated name never sets the delivery-note title, so a template loaded from
@@ -3280,8 +3280,8 @@ Public Class PredlozakOtpremnica
         RedosljedKolona.Add(New Kolona("RabatPosto", 9, OtpremnicaArtikliRabatPosto, CellWidth * 10, bTrenutniJezik.RabatPosto))
         RedosljedKolona.Add(New Kolona("CijenaRabat", 10, OtpremnicaArtikliCijenaRabat, CellWidth * 10, bTrenutniJezik.CijenaMinusRabat))
 
-        RedosljedKolona.Add(New Kolona("PopustPosto", 11, OtpremnicaArtikliPopust, CellWidth * 10, bTrenutniJezik.PopustPosto))
-        RedosljedKolona.Add(New Kolona("Popust", 12, OtpremnicaArtikliPopustPosto, CellWidth * 10, bTrenutniJezik.PopustIznos))
+        RedosljedKolona.Add(New Kolona("PopustPosto", 11, OtpremnicaArtikliPopustPosto, CellWidth * 10, bTrenutniJezik.PopustPosto))
+        RedosljedKolona.Add(New Kolona("Popust", 12, OtpremnicaArtikliPopust, CellWidth * 10, bTrenutniJezik.PopustIznos))
         RedosljedKolona.Add(New Kolona("PoreznaStopa", 13, OtpremnicaArtikliPoreznaStopa, CellWidth * 10, bTrenutniJezik.PorezKolona))
         RedosljedKolona.Add(New Kolona("Iznos", 14, Not DostavnicaIspisSamoKolicina, CellWidth * 10, bTrenutniJezik.Iznos))
 
@@ -3297,9 +3297,9 @@ Public Class PredlozakOtpremnica
         RedosljedKolona.Add(New Kolona("Dodatno9", 23, False, CellWidth * 10, bOpcijeTvrtka.ArtikalDodatno9))
         RedosljedKolona.Add(New Kolona("Dodatno10", 24, False, CellWidth * 10, bOpcijeTvrtka.ArtikalDodatno10))
 
-        RedosljedKolona.Add(New Kolona("NabavnaCijena", 25, False, CellWidth * 10, bTrenutniJezik.NabavnaCijena))
+        RedosljedKolona.Add(New Kolona("NabavnaCijena", 27, False, CellWidth * 10, bTrenutniJezik.NabavnaCijena))
         RedosljedKolona.Add(New Kolona("PorezIznos", 25, OtpremnicaArtikliPorezIznos, CellWidth * 10, bTrenutniJezik.PorezIznosKolona))
-        RedosljedKolona.Add(New Kolona("PorezPlusIznos", 25, OtpremnicaArtikliIznosPlusPorez, CellWidth * 10, bTrenutniJezik.PorezPlusIznosKolona))
+        RedosljedKolona.Add(New Kolona("PorezPlusIznos", 26, OtpremnicaArtikliIznosPlusPorez, CellWidth * 10, bTrenutniJezik.PorezPlusIznosKolona))
     End Sub
 
 
