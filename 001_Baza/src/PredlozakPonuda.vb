@@ -628,7 +628,7 @@ Public Class PredlozakPonuda
         End Get
         Set(value As Boolean)
             If value = True Then _PrimateljAlajnDodatnoLijevo = 1 Else _PrimateljAlajnDodatnoLijevo = 0
-            NotifyPropertyChanged("_PrimateljAlajnDodatnoLijevo")
+            NotifyPropertyChanged("PrimateljAlajnDodatnoLijevo")
         End Set
     End Property
 
@@ -1597,7 +1597,7 @@ Public Class PredlozakPonuda
                     ' Swaps the other document type's word for Ponuda or Ponude. For example,
                     ' "FakturaLOGO" becomes "PonudaLOGO" and "OtpremnicaFontV" becomes
                     ' "PonudaFontV".
-                    f = Me.GetType.GetProperty(name.Replace("Otpremnica", "Ponuda").Replace("Racun", "Ponuda").Replace("Faktura", "Ponuda").Replace("Narudzbenica", "Ponuda").Replace("Otpremnice", "Ponude").Replace("Racuni", "Ponude").Replace("Fakture", "Ponude").Replace("Narudzbenice", "Ponude"))
+                    f = Me.GetType.GetProperty(System.Text.RegularExpressions.Regex.Replace(System.Text.RegularExpressions.Regex.Replace(name, "^Racuni", "Ponude"), "^Racun", "Ponuda").Replace("Otpremnica", "Ponuda").Replace("Faktura", "Ponuda").Replace("Narudzbenica", "Ponuda").Replace("Otpremnice", "Ponude").Replace("Fakture", "Ponude").Replace("Narudzbenice", "Ponude"))
             End Select
             If f IsNot Nothing Then
                 ' The quote title is never taken over from another document. For example,
@@ -1773,8 +1773,8 @@ Public Class PredlozakPonuda
         RedosljedKolona.Add(New Kolona("Rabat", 8, If(_PonudaArtikliRabatKN = 0, False, True), CInt(w * 10), bTrenutniJezik.RabatIznos))
         RedosljedKolona.Add(New Kolona("RabatPosto", 9, If(_PonudaArtikliRabatPosto = 0, False, True), CInt(w * 10), bTrenutniJezik.RabatPosto))
         RedosljedKolona.Add(New Kolona("CijenaRabat", 10, If(_PonudaArtikliCijenaRabat = 0, False, True), CInt(w * 10), bTrenutniJezik.CijenaMinusRabat))
-        RedosljedKolona.Add(New Kolona("PopustPosto", 11, If(_PonudaArtikliPopust = 0, False, True), CInt(w * 10), bTrenutniJezik.PopustPosto))
-        RedosljedKolona.Add(New Kolona("Popust", 12, If(_PonudaArtikliPopustPosto = 0, False, True), CInt(w * 10), bTrenutniJezik.PopustIznos))
+        RedosljedKolona.Add(New Kolona("PopustPosto", 11, If(_PonudaArtikliPopustPosto = 0, False, True), CInt(w * 10), bTrenutniJezik.PopustPosto))
+        RedosljedKolona.Add(New Kolona("Popust", 12, If(_PonudaArtikliPopust = 0, False, True), CInt(w * 10), bTrenutniJezik.PopustIznos))
         RedosljedKolona.Add(New Kolona("PoreznaStopa", 13, If(_PonudaArtikliPoreznaStopa = 0, False, True), CInt(w * 10), bTrenutniJezik.PorezKolona))
         RedosljedKolona.Add(New Kolona("Iznos", 14, If(_PonudaArtikliIznos = 0, False, True), CInt(w * 10), bTrenutniJezik.Iznos))
         ' The extra article columns always start hidden. Their captions come from the company
@@ -1789,7 +1789,7 @@ Public Class PredlozakPonuda
         RedosljedKolona.Add(New Kolona("Dodatno8", 22, False, CInt(w * 10), bOpcijeTvrtka.ArtikalDodatno8))
         RedosljedKolona.Add(New Kolona("Dodatno9", 23, False, CInt(w * 10), bOpcijeTvrtka.ArtikalDodatno9))
         RedosljedKolona.Add(New Kolona("Dodatno10", 24, False, CInt(w * 10), bOpcijeTvrtka.ArtikalDodatno10))
-        RedosljedKolona.Add(New Kolona("NabavnaCijena", 25, False, CInt(w * 10), bTrenutniJezik.NabavnaCijena))
+        RedosljedKolona.Add(New Kolona("NabavnaCijena", 27, False, CInt(w * 10), bTrenutniJezik.NabavnaCijena))
         RedosljedKolona.Add(New Kolona("PorezIznos", 25, If(_PonudaArtikliPorezIznos = 0, False, True), CInt(w * 10), bTrenutniJezik.PorezIznosKolona))
         RedosljedKolona.Add(New Kolona("PorezPlusIznos", 26, If(_PonudaArtikliIznosPlusPorez = 0, False, True), CInt(w * 10), bTrenutniJezik.PorezPlusIznosKolona))
 
@@ -1860,7 +1860,7 @@ Public Class PredlozakPonuda
                         property_Attribute.Value = CDate(prop.GetValue(Me, Nothing)).ToBinary().ToString()
                     ElseIf strtype = "Tipovi.Class1+PredlozakOrientation" OrElse strtype = "Tipovi.Class1+DocumentContentAlign" Then
                         Try
-                            property_Attribute.Value = CStr(CInt(prop.GetValue(Me, Nothing).ToString()))
+                            property_Attribute.Value = CStr(CInt(prop.GetValue(Me, Nothing)))
                         Catch ex As Exception
                         End Try
                     Else
