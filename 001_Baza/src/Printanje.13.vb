@@ -129,7 +129,7 @@ Partial Public Class Printanje
                         row("Broj") = "STORNO - " & id
                     End If
                     row("Datum") = dr(1)
-                    partner = dr.GetString(2)
+                    partner = dr(2).ToString
                     ' Appends the place only when it is present, giving "Name, Place".
                     If Not dr.IsDBNull(3) AndAlso dr(3).ToString.Length > 0 Then
                         partner &= ", " & dr.GetString(3)
@@ -230,15 +230,16 @@ Partial Public Class Printanje
                 With cm.Parameters
                     .Clear()
                     .AddWithValue("@DatumOd", _DatumOd)
+                    .AddWithValue("@DatumDo", New Date(_datumDo.Year, _datumDo.Month, _datumDo.Day, 23, 59, 59))
                 End With
                 Dim strSQL As String
                 If _SviZapisi Then
                     ' Vrsta marks the source: 0 for UFakture, 1 for Fakture, 2 for FaktureMalo.
                     ' Because it differs per table, UNION cannot merge rows from different tables.
-                    ' Only rows from the year of DatumOd onward are read.
-                    strSQL = "SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 0 AS Vrsta, Broj, NULL AS BrojDodatno, IDNacPlac  FROM UFakture LEFT OUTER JOIN Partneri ON UFakture.Partner = Partneri.ID WHERE storno = 0 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) UNION SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 1 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM Fakture LEFT OUTER JOIN Partneri ON Fakture.Partner  = Partneri.ID  WHERE storno = 0 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) UNION SELECT Datum, Naziv, MB, OIB,Ukupno, Porez, Sveukupno, 2 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM FaktureMalo LEFT OUTER JOIN Partneri ON FaktureMalo.Partner  = Partneri.ID WHERE storno = 0 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) ORDER BY Datum"
+                    ' Only rows from the year of DatumOd up to the end of datumDo are read.
+                    strSQL = "SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 0 AS Vrsta, Broj, NULL AS BrojDodatno, IDNacPlac  FROM UFakture LEFT OUTER JOIN Partneri ON UFakture.Partner = Partneri.ID WHERE storno = 0 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) AND Datum <= @DatumDo UNION SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 1 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM Fakture LEFT OUTER JOIN Partneri ON Fakture.Partner  = Partneri.ID  WHERE storno = 0 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) AND Datum <= @DatumDo UNION SELECT Datum, Naziv, MB, OIB,Ukupno, Porez, Sveukupno, 2 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM FaktureMalo LEFT OUTER JOIN Partneri ON FaktureMalo.Partner  = Partneri.ID WHERE storno = 0 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) AND Datum <= @DatumDo ORDER BY Datum"
                 Else
-                    strSQL = "SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 0 AS Vrsta, Broj, NULL AS BrojDodatno, IDNacPlac  FROM UFakture LEFT OUTER JOIN Partneri ON UFakture.Partner = Partneri.ID WHERE storno = 0 AND Placeno=1 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) UNION SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 1 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM Fakture LEFT OUTER JOIN Partneri ON Fakture.Partner  = Partneri.ID  WHERE storno = 0 AND Placeno=1 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) UNION SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 2 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM FaktureMalo LEFT OUTER JOIN Partneri ON FaktureMalo.Partner  = Partneri.ID WHERE storno = 0 AND Placeno=1 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) ORDER BY Datum"
+                    strSQL = "SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 0 AS Vrsta, Broj, NULL AS BrojDodatno, IDNacPlac  FROM UFakture LEFT OUTER JOIN Partneri ON UFakture.Partner = Partneri.ID WHERE storno = 0 AND Placeno=1 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) AND Datum <= @DatumDo UNION SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 1 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM Fakture LEFT OUTER JOIN Partneri ON Fakture.Partner  = Partneri.ID  WHERE storno = 0 AND Placeno=1 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) AND Datum <= @DatumDo UNION SELECT Datum, Naziv, MB, OIB, Ukupno, Porez, Sveukupno, 2 AS Vrsta, Broj, BrojDodatno, IDNacPlac FROM FaktureMalo LEFT OUTER JOIN Partneri ON FaktureMalo.Partner  = Partneri.ID WHERE storno = 0 AND Placeno=1 AND strftime('%Y',Datum) >= strftime('%Y',@DatumOd) AND Datum <= @DatumDo ORDER BY Datum"
                 End If
                 cm.CommandText = strSQL
                 Dim Partner As String
