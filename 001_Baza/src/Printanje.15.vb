@@ -82,9 +82,11 @@ Partial Public Class Printanje
                     Next
 
                     ' Cijena is recomputed as net total per unit, rounded to 2 decimals. Example:
-                    ' Ukupno 30.00 over Kolicina 4 gives 7.50. A zero quantity throws, the catch
-                    ' below shows the message, and later rows are not added.
-                    RowNovi("Cijena") = Math.Round(CDec(RowNovi("Ukupno")) / CDec(RowNovi("Kolicina")), 2)
+                    ' Ukupno 30.00 over Kolicina 4 gives 7.50. A zero quantity keeps the averaged
+                    ' price read from the query.
+                    If CDec(RowNovi("Kolicina")) <> 0 Then
+                        RowNovi("Cijena") = Math.Round(CDec(RowNovi("Ukupno")) / CDec(RowNovi("Kolicina")), 2)
+                    End If
 
                     Me.mTablica.Rows.Add(RowNovi)
                 End While
@@ -548,9 +550,9 @@ Partial Public Class Printanje
                             prvo = True
                         End If
                     Next
-
-                    uvjet = uvjet + ") "
                 End If
+
+                uvjet = uvjet + ") "
 
                 cmdText = "SELECT ID, RedniBroj, DatumUnosa, DatumIzvadka, PocetnoStanje, ZavrsnoStanje, BrojRacun, UkupnoUplata, UkupnoIsplata FROM BankaIzvodi " + uvjet + " ORDER BY RedniBroj"
 
