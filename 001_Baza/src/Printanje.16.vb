@@ -36,7 +36,7 @@ Partial Public Class Printanje
                     DataK.CommandText = "SELECT NormativPravi.ID, NormativPravi.Naziv, Sifra, Mjere.Naziv, Porezi.Naziv, Cijena FROM NormativPravi LEFT OUTER JOIN Porezi ON IDPorez = Porezi.ID LEFT OUTER JOIN Mjere ON IDMjera = Mjere.ID WHERE NormativPravi.ID = @ID"
                     DataK.Parameters(0).Value = mIndexi(i)
                     ' SingleRow takes only the first match. An ID with no row adds neither a
-                    ' header nor items, and its reader is not closed on that path.
+                    ' header nor items, and its reader is closed on that path.
                     DataT = DataK.ExecuteReader(CommandBehavior.SingleRow)
                     If DataT.Read Then
 
@@ -86,6 +86,8 @@ Partial Public Class Printanje
                             Loop
                             .Close()
                         End With
+                    Else
+                        DataT.Close()
                     End If
                 Next
 
@@ -313,12 +315,12 @@ Partial Public Class Printanje
                 " WHERE T1.ID IN " & sIndexi & _
                 ";SELECT IDPrimka, Rbr, ServisPrimkeArtikli.Naziv, IDGrupa, OpisKvara, " & _
                                     "Komentar, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Kolicina, Mjere.Naziv FROM ServisPrimkeArtikli " & _
-                                    "LEFT OUTER JOIN Mjere ON ServisPrimkeArtikli.IDMjera = Mjere.ID WHERE IDPrimka =" & _
+                                    "LEFT OUTER JOIN Mjere ON ServisPrimkeArtikli.IDMjera = Mjere.ID WHERE IDPrimka IN " & _
                                     "(SELECT IDPrimka FROM ServisOtpremnice WHERE ID IN " & sIndexi & ")"
 
-                ' The item statement compares IDPrimka with = against a subquery, and SQLite uses
-                ' only the first row such a subquery returns. With several delivery note IDs
-                ' passed, items therefore come from a single receipt.
+                ' The item statement matches IDPrimka with IN against a subquery, so every row
+                ' the subquery returns is used. With several delivery note IDs passed, items
+                ' come from each receipt they belong to.
                 DataK.CommandText = sSQL
                 DataT = DataK.ExecuteReader(CommandBehavior.CloseConnection)
 
