@@ -280,8 +280,8 @@ Partial Public Class Printanje : Implements IDisposable
                                             Sifra,
                                             A.Naziv,
                                             M.Naziv,
-                                            IA.KolicinaNova,
                                             IA.KolicinaStara,
+                                            IA.KolicinaNova,
                                             IA.ProdCijena,
                                             IA.NabCijena,
                                                     ifnull( (
