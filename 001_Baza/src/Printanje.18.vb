@@ -182,10 +182,10 @@ Partial Public Class Printanje
                         End If
                     Next
 
-                    ' If a 'P.P. 3%' row already exists for this invoice, its figures are
+                    ' If a 'P.N.P. 3%' row already exists for this invoice, its figures are
                     ' overwritten with the running 3% totals. Otherwise a new row named 'P.N.P.
                     ' 3%' is added.
-                    Rekap3 = mTablicaArtikli1.Select("Naziv = 'P.P. 3%' AND IDFakture = " & IDFakture.ToString)
+                    Rekap3 = mTablicaArtikli1.Select("Naziv = 'P.N.P. 3%' AND IDFakture = " & IDFakture.ToString)
                     If Rekap3.Length = 0 Then
                         redakA = mTablicaArtikli1.NewRow
                         redakA("IDFakture") = IDFakture
@@ -232,7 +232,7 @@ Partial Public Class Printanje
 
                     ' MPV3 and UkupnoPorez3 still hold the 23% combined lines, so the row added or
                     ' updated here carries the 3% share of both combined rates.
-                    Rekap3 = mTablicaArtikli1.Select("Naziv = 'P.P. 3%' AND IDFakture = " & IDFakture.ToString)
+                    Rekap3 = mTablicaArtikli1.Select("Naziv = 'P.N.P. 3%' AND IDFakture = " & IDFakture.ToString)
                     If Rekap3.Length = 0 Then
                         redakA = mTablicaArtikli1.NewRow
                         redakA("IDFakture") = IDFakture
@@ -273,13 +273,19 @@ Partial Public Class Printanje
 
                     ' This row's base and tax also include any 3% share gathered in the
                     ' combined-rate blocks above, not only the lines with TBP3.
-                    redakA = mTablicaArtikli1.NewRow
-                    redakA("IDFakture") = IDFakture
-                    redakA("IDPorez") = TBP3
-                    redakA("Naziv") = "P.N.P. 3%"
-                    redakA("Osnovica") = MPV3
-                    redakA("Porez") = UkupnoPorez3
-                    mTablicaArtikli1.Rows.Add(redakA)
+                    Rekap3 = mTablicaArtikli1.Select("Naziv = 'P.N.P. 3%' AND IDFakture = " & IDFakture.ToString)
+                    If Rekap3.Length = 0 Then
+                        redakA = mTablicaArtikli1.NewRow
+                        redakA("IDFakture") = IDFakture
+                        redakA("IDPorez") = TBP3
+                        redakA("Naziv") = "P.N.P. 3%"
+                        redakA("Osnovica") = MPV3
+                        redakA("Porez") = UkupnoPorez3
+                        mTablicaArtikli1.Rows.Add(redakA)
+                    Else
+                        Rekap3(0)("Osnovica") = MPV3
+                        Rekap3(0)("Porez") = UkupnoPorez3
+                    End If
                 End If
             End If
 
