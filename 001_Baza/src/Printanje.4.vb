@@ -259,19 +259,19 @@ Partial Public Class Printanje
                   If bPredlozakPonuda.PonudeIspisMaloprodaja Then
                     If _IspisUOsnovnojValuti = False Then
                       If red.Item("Prolazna").ToString = "0" Then
-                        ' The INNER JOIN drops any line without a PonudaArtikliIno row from the
-                        ' print. ifnull keeps the base Naziv and DodatniTekst and uses the foreign
-                        ' text only where the base one is NULL; an empty string is not replaced.
-                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikli.Naziv, PonudaArtikliIno.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
+                        ' PonudaArtikliIno keeps the base-language Naziv and DodatniTekst. ifnull
+                        ' takes them and uses the quotation's own text only where they are NULL, as
+                        ' on a line without a PonudaArtikliIno row; an empty string is not replaced.
+                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikliIno.Naziv, PonudaArtikli.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
                           & "ROUND(NabCijena " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), RabatPosto, " _
                           & "ROUND(PonudaArtikli.Rabat " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2)," _
                           & "ROUND(PonudaArtikli.Skonto " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), SkontoPosto, " _
                           & " ROUND(Cijena " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), " _
                           & "round((PonudaArtikli.Ukupno - PorezIznos) " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), " _
-                          & "rbr, CijenaNabava, artikal, IDArtikal, TBP, ifnull(PonudaArtikli.DodatniTekst, PonudaArtikliIno.DodatniTekst) AS DodatniTekst, PorezStopa, " _
+                          & "rbr, CijenaNabava, artikal, IDArtikal, TBP, ifnull(PonudaArtikliIno.DodatniTekst, PonudaArtikli.DodatniTekst) AS DodatniTekst, PorezStopa, " _
                           & "ROUND(PonudaArtikli.Ukupno " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2) AS ArtikalUkupno, " _
                           & "round(PorezIznos " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2) AS PorezIznos " _
-                          & "FROM (PonudaArtikli INNER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID " _
+                          & "FROM (PonudaArtikli LEFT OUTER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID " _
                           & "WHERE PonudaArtikli.IDPonuda = @ID ORDER BY rbr"
                       Else
                         ' For one-off lines the foreign texts sit in the same table as NazivIno
@@ -290,11 +290,11 @@ Partial Public Class Printanje
                       End If
                     Else
                       If red.Item("Prolazna").ToString = "0" Then
-                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikli.Naziv, PonudaArtikliIno.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
+                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikliIno.Naziv, PonudaArtikli.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
                            & "NabCijena, RabatPosto, PonudaArtikli.Rabat, PonudaArtikli.Skonto,SkontoPosto, Cijena, PonudaArtikli.Ukupno - PorezIznos, " _
-                           & "rbr, CijenaNabava, artikal, IDArtikal, TBP, ifnull(PonudaArtikli.DodatniTekst, PonudaArtikliIno.DodatniTekst) AS DodatniTekst, " _
+                           & "rbr, CijenaNabava, artikal, IDArtikal, TBP, ifnull(PonudaArtikliIno.DodatniTekst, PonudaArtikli.DodatniTekst) AS DodatniTekst, " _
                            & "PorezStopa, PonudaArtikli.Ukupno AS ArtikalUkupno, PorezIznos " _
-                           & " FROM (PonudaArtikli INNER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID WHERE PonudaArtikli.IDPonuda = @ID" _
+                           & " FROM (PonudaArtikli LEFT OUTER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID WHERE PonudaArtikli.IDPonuda = @ID" _
                            & " ORDER BY rbr"
                       Else
                         naredba.CommandText = "SELECT PonudaArtikliProlazni.IDPonuda, '---' AS Sifra, ifnull(Naziv,NazivIno) AS Naziv, Mjera, Kolicina, " _
@@ -308,14 +308,14 @@ Partial Public Class Printanje
                   Else
                     If _IspisUOsnovnojValuti = False Then
                       If red.Item("Prolazna").ToString = "0" Then
-                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikli.Naziv, PonudaArtikliIno.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
+                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikliIno.Naziv, PonudaArtikli.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
                          & "ROUND(NabCijena " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), RabatPosto, " _
                          & "ROUND(PonudaArtikli.Rabat " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2)," _
                          & "ROUND(PonudaArtikli.Skonto " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), SkontoPosto, " _
                          & " ROUND(Cijena " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), " _
                          & "round((PonudaArtikli.Ukupno - PorezIznos) " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2), " _
-                         & "rbr, CijenaNabava, artikal, IDArtikal, TBP,ifnull(PonudaArtikli.DodatniTekst, PonudaArtikliIno.DodatniTekst) AS DodatniTekst, round(PorezIznos " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2) AS PorezIznos " _
-                         & "FROM (PonudaArtikli INNER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID " _
+                         & "rbr, CijenaNabava, artikal, IDArtikal, TBP,ifnull(PonudaArtikliIno.DodatniTekst, PonudaArtikli.DodatniTekst) AS DodatniTekst, round(PorezIznos " & prefiksVrijednostiValuteUDjelovniku & " (Tecaj / Jedinica),2) AS PorezIznos " _
+                         & "FROM (PonudaArtikli LEFT OUTER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID " _
                          & "WHERE PonudaArtikli.IDPonuda = @ID ORDER BY rbr"
 
                       Else
@@ -332,11 +332,11 @@ Partial Public Class Printanje
                       End If
                     Else
                       If red.Item("Prolazna").ToString = "0" Then
-                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikli.Naziv, PonudaArtikliIno.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
+                        naredba.CommandText = "SELECT PonudaArtikli.IDPonuda, Sifra, ifnull(PonudaArtikliIno.Naziv, PonudaArtikli.Naziv) AS Naziv, Mjere.Naziv, Kolicina, " _
                        & "NabCijena, RabatPosto, PonudaArtikli.Rabat, PonudaArtikli.Skonto,SkontoPosto, " _
                        & "Cijena, PonudaArtikli.Ukupno - PorezIznos," _
-                       & " rbr, CijenaNabava, artikal, IDArtikal, TBP, ifnull(PonudaArtikli.DodatniTekst, PonudaArtikliIno.DodatniTekst) AS DodatniTekst, PorezIznos " _
-                       & "FROM (PonudaArtikli INNER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID WHERE PonudaArtikli.IDPonuda = @ID" _
+                       & " rbr, CijenaNabava, artikal, IDArtikal, TBP, ifnull(PonudaArtikliIno.DodatniTekst, PonudaArtikli.DodatniTekst) AS DodatniTekst, PorezIznos " _
+                       & "FROM (PonudaArtikli LEFT OUTER JOIN PonudaArtikliIno ON PonudaArtikli.ID = PonudaArtikliIno.IDPonudaArtikal) LEFT OUTER JOIN Ponude ON PonudaArtikli.IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID WHERE PonudaArtikli.IDPonuda = @ID" _
                        & " ORDER BY rbr"
                       Else
                         naredba.CommandText = "SELECT PonudaArtikliProlazni.IDPonuda, '---' AS Sifra, ifnull(Naziv,NazivIno) AS Naziv, Mjera, Kolicina, " _
@@ -609,6 +609,8 @@ Partial Public Class Printanje
               End If
 
               If bPredlozakPonuda.IspisRekapitulacijaPorezaPonude = True Then RekapitulacijaPOreza(mIndexi(br), red, bPredlozakPonuda.PonudeIspisMaloprodaja)
+            Else
+              reader.Close()
             End If
           Next
 
