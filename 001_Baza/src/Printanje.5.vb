@@ -149,8 +149,9 @@ Partial Public Class Printanje
                 End If
                 skladiste_cn.Open()
                 Dim sqlCmd As SQLite.SQLiteCommand = New SQLite.SQLiteCommand(String.Empty, skladiste_cn)
-                ' This operator is spliced into the item queries to apply Tecaj / Jedinica. Only
-                ' "/" and "*" are ever assigned, and only in the conversion block below.
+                ' This operator is spliced into the item queries to apply Tecaj / Jedinica. It is
+                ' set per invoice in the conversion block below and leaves prices as they are
+                ' when that block is skipped.
                 Dim tecaj_string As String = "/"
                 Dim reader As SQLite.SQLiteDataReader = Nothing
                 Dim row As DataRow = Nothing
@@ -291,6 +292,8 @@ Partial Public Class Printanje
                             Else
                                 row("Ukupno") = Math.Round(CDec(row("Ukupno")) * (CDec(row("Tecaj")) / CDec(row("TecajJedinica"))), 2)
                             End If
+                        Else
+                            tecaj_string = "+ 0 * TYPEOF"
                         End If
 
                         If row("Prolazna").ToString = "0" Then ' standardni artikli s partij
@@ -299,7 +302,7 @@ Partial Public Class Printanje
                             ' spliced operator and rounded to 2 decimals. For example, Cijena
                             ' 75.00 with Tecaj 7.5 and Jedinica 1 gives 10.00 with "/". Iznos is
                             ' the net amount, Ukupno minus PorezIznos.
-                            sqlCmd.CommandText = "SELECT @ID, Sifra, PonudaArtikli.Naziv, Mjere.Naziv, Kolicina, ROUND(NabCijena " & tecaj_string & " (Tecaj / Jedinica),2), RabatPosto, ROUND(PonudaArtikli.Rabat " & tecaj_string & " (Tecaj / Jedinica),2),ROUND(PonudaArtikli.Skonto " & tecaj_string & " (Tecaj / Jedinica),2), SkontoPosto,  ROUND(Cijena " & tecaj_string & " (Tecaj / Jedinica),2), round((PonudaArtikli.Ukupno - PorezIznos) " & tecaj_string & " (Tecaj / Jedinica),2), rbr, CijenaNabava, artikal, IDArtikal, TBP, DodatniTekst, round(PorezIznos " & tecaj_string & " (Tecaj / Jedinica),2) AS PorezIznos FROM PonudaArtikli LEFT OUTER JOIN Ponude ON IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID WHERE IDPonuda = (SELECT IDPonuda FROM AvansRacun WHERE ID =@ID) ORDER BY rbr"
+                            sqlCmd.CommandText = "SELECT @ID, Sifra, PonudaArtikli.Naziv, Mjere.Naziv, Kolicina, ROUND(NabCijena " & tecaj_string & " (Tecaj / Jedinica),2), RabatPosto, ROUND(PonudaArtikli.Rabat " & tecaj_string & " (Tecaj / Jedinica),2),ROUND(PonudaArtikli.Skonto " & tecaj_string & " (Tecaj / Jedinica),2), SkontoPosto,  ROUND(Cijena " & tecaj_string & " (Tecaj / Jedinica),2), round((PonudaArtikli.Ukupno - PorezIznos) " & tecaj_string & " (Tecaj / Jedinica),2), rbr, CijenaNabava, artikal, IDArtikal, TBP, DodatniTekst, round(PorezIznos " & tecaj_string & " (Tecaj / Jedinica),2) AS PorezIznos, PonudaArtikli.ID AS IDStavka FROM PonudaArtikli LEFT OUTER JOIN Ponude ON IDPonuda = Ponude.ID LEFT OUTER JOIN Mjere ON PonudaArtikli.Mjera = Mjere.ID WHERE IDPonuda = (SELECT IDPonuda FROM AvansRacun WHERE ID =@ID) ORDER BY rbr"
                         Else ' artikli bez partija
                             ' Pass-through items have no stock item: the code is '---' and artikal
                             ' and IDArtikal are -1, so none of the image or composite branches
@@ -311,8 +314,8 @@ Partial Public Class Printanje
                         With reader
                             While .Read()
                                 row_detail = mTablicaArtikli.NewRow
-                                ' The first 16 fields of the standard query, or 17 of the
-                                ' pass-through query, line up with the item columns by position,
+                                ' The first 17 fields of either query line up with the item
+                                ' columns by position,
                                 ' and the trailing fields are set by name below. Copying every
                                 ' field would put PorezIznos into MaloprodajnaCijena. For the
                                 ' pass-through query it would also put KPD2025 into the computed
@@ -325,6 +328,7 @@ Partial Public Class Printanje
                                 row_detail("PorezIznos") = .Item("PorezIznos")
                                 If row("Prolazna").ToString = "0" Then
                                     row_detail("KPD2025") = kGlavna.DajKPD2025(CInt(row_detail("artikal")), CInt(row_detail("IDArtikal")))
+                                    row_detail("ID") = .Item("IDStavka")
                                 Else
                                     row_detail("KPD2025") = .Item("KPD2025")
                                 End If
@@ -351,6 +355,8 @@ Partial Public Class Printanje
                                 mTablicaArtikli1.Rows.Add(row_detail)
                             End While
                         End With
+                        reader.Close()
+                    Else
                         reader.Close()
                     End If
                 Next
