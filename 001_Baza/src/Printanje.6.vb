@@ -161,12 +161,12 @@ Partial Public Class Printanje
 
                         row = mTablica.NewRow
 
-                        ' Only the first FieldCount - 9 fields are copied by position. With the 27
-                        ' selected fields that is indices 0 to 17, so the first 18 SELECT fields
-                        ' must stay in the same order as the first 18 columns. Field 16 lands in
+                        ' Only the first FieldCount - 10 fields are copied by position. With the 27
+                        ' selected fields that is indices 0 to 16, so the first 17 SELECT fields
+                        ' must stay in the same order as the first 17 columns. Field 16 lands in
                         ' IznosPlusRabat and is overwritten below, and the fields after it are
                         ' assigned by name.
-                        For n1 As Integer = 0 To reader.FieldCount - 10
+                        For n1 As Integer = 0 To reader.FieldCount - 11
                             row(n1) = reader(n1)
                         Next
 
@@ -232,6 +232,8 @@ Partial Public Class Printanje
                             .Close()
                         End With
 
+                    Else
+                        reader.Close()
                     End If
 
                     'dodatno s artiklima
@@ -518,6 +520,8 @@ Partial Public Class Printanje
                             .Close()
                         End With
 
+                    Else
+                        reader.Close()
                     End If
 
                 Next
