@@ -82,6 +82,8 @@ Partial Public Class Printanje
                         Loop
                         r.Close()
                         r = Nothing
+                    Else
+                        dr.Close()
                     End If
                 Next
                 ' This runs once, after every order and its lines are loaded.
@@ -215,6 +217,8 @@ Partial Public Class Printanje
                         Loop
                         r.Close()
                         r = Nothing
+                    Else
+                        dr.Close()
                     End If
                 Next
             Catch ex As Exception
@@ -366,6 +370,8 @@ Partial Public Class Printanje
                         Loop
                         r.Close()
                         r = Nothing
+                    Else
+                        dr.Close()
                     End If
                 Next
             Catch ex As Exception
@@ -461,6 +467,8 @@ Partial Public Class Printanje
                         Loop
                         r.Close()
                         r = Nothing
+                    Else
+                        dr.Close()
                     End If
                 Next
             Catch ex As Exception
@@ -541,7 +549,7 @@ Partial Public Class Printanje
                                         "FROM Fakture LEFT OUTER JOIN NacinPlacanja ON IDNacPlac = NacinPlacanja.ID " & _
                                         "WHERE storno =0 AND Datum BETWEEN @DatumOd  AND @DatumDo " & _
                                         "GROUP BY DATE(Datum),NacinPlacanja.Naziv " & vbCrLf & _
-                                        "UNION" & vbCrLf & _
+                                        "UNION ALL" & vbCrLf & _
                                         "SELECT DATE(Datum), SUM(Sveukupno), NacinPlacanja.Naziv " & _
                                         "FROM FaktureMalo LEFT OUTER JOIN NacinPlacanja ON IDNacPlac = NacinPlacanja.ID " & _
                                         "WHERE storno =0 AND Datum BETWEEN @DatumOd  AND @DatumDo" & vbCrLf & _
