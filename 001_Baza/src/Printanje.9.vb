@@ -81,46 +81,46 @@ Partial Public Class Printanje
                 Dim rDataRow As DataRow = Nothing
 
                 cmdLokalno.CommandText = "SELECT DostavniceDobavljacaArtikli.IDArtikal, Datum, NabCijena, Kolicina, 0 FROM DostavniceDobavljacaArtikli LEFT OUTER JOIN DostavniceDobavljaca ON IDDostavnica = DOstavniceDobavljaca.ID " &
-                                         "WHERE  storno = 0 AND DostavniceDobavljaca.Datum > @DatumOd AND DostavniceDobavljaca.Datum < @DatumDo " &
-                                         " UNION " &
+                                         "WHERE  storno = 0 AND DostavniceDobavljaca.Datum >= @DatumOd AND DostavniceDobavljaca.Datum <= @DatumDo " &
+                                         " UNION ALL " &
                                          "SELECT UFaktureArtikli.IDArtikal, Datum, NabCijena, Kolicina, 0 FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID " &
                                          "WHERE artikal = 1 AND storno = 0 AND IDDostavnicaDobavljaca IS NULL " &
-                                         "AND UFakture.Datum > @DatumOd AND UFakture.Datum < @DatumDo " &
-                                         " UNION " &
+                                         "AND UFakture.Datum >= @DatumOd AND UFakture.Datum <= @DatumDo " &
+                                         " UNION ALL " &
                                          "SELECT DostavnicaNormativ.IDArtikal, Datum, CASE WHEN NormativNabCijena IS NULL THEN CASE WHEN (SELECT COUNT(*) FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < Dostavnice.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = DostavnicaNormativ.IDArtikal) > 0  " &
                                          " THEN (SELECT NabCijena FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < Dostavnice.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = DostavnicaNormativ.IDArtikal ORDER BY Datum DESC LIMIT 1) else (SELECT NabCijena FROM Artikli WHERE ID = DostavnicaNormativ.IDArtikal)  end ELSE NormativNabCijena END, (Kolicina * (SELECT Kolicina FROM DostavnicaArtikli WHERE ID = DostavnicaNormativ.IDDostavnicaArtikli)), 1 " &
                                          " FROM DostavnicaNormativ LEFT OUTER JOIN Dostavnice ON IDDostavnica= Dostavnice.ID " &
-                                         "WHERE  Artikal= 1  AND Dostavnice.Datum > @DatumOd AND Dostavnice.Datum < @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Dostavnice.ID) = 0" &
-                                         " UNION " &
+                                         "WHERE  Artikal= 1  AND Dostavnice.Datum >= @DatumOd AND Dostavnice.Datum <= @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Dostavnice.ID) = 0" &
+                                         " UNION ALL " &
                                          "SELECT DostavnicaMaloNormativ.IDArtikal, Datum, CASE WHEN NormativNabCijena IS NULL THEN CASE WHEN (SELECT COUNT(*) FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < DostavniceMalo.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = DostavnicaMaloNormativ.IDArtikal) > 0  " &
                                          " THEN (SELECT NabCijena FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < DostavniceMalo.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = DostavnicaMaloNormativ.IDArtikal ORDER BY Datum DESC LIMIT 1) else (SELECT NabCijena FROM Artikli WHERE ID = DostavnicaMaloNormativ.IDArtikal) " &
                                          " end  ELSE NormativNabCijena END, (Kolicina * (SELECT Kolicina FROM DostavnicaMaloArtikli WHERE ID = DostavnicaMaloNormativ.IDDostavnicaArtikli)), 1" &
-                                         " FROM DostavnicaMaloNormativ LEFT OUTER JOIN DostavniceMalo ON IDDostavnica= DostavniceMalo.ID WHERE  Artikal= 1  AND DostavniceMalo.Datum > @DatumOd AND DostavniceMalo.Datum < @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=DostavniceMalo.ID) = 0 " &
-                                         " UNION " &
+                                         " FROM DostavnicaMaloNormativ LEFT OUTER JOIN DostavniceMalo ON IDDostavnica= DostavniceMalo.ID WHERE  Artikal= 1  AND DostavniceMalo.Datum >= @DatumOd AND DostavniceMalo.Datum <= @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=DostavniceMalo.ID) = 0 " &
+                                         " UNION ALL " &
                                          "SELECT DostavnicaArtikli.IDArtikal, Datum, CijenaNabava, Kolicina, 1 FROM DostavnicaArtikli LEFT OUTER JOIN Dostavnice ON IDDostavnica= Dostavnice.ID WHERE artikal = 1 " &
-                                         " AND Dostavnice.Datum > @DatumOd AND Dostavnice.Datum < @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Dostavnice.ID) = 0 " &
-                                         " UNION " &
+                                         " AND Dostavnice.Datum >= @DatumOd AND Dostavnice.Datum <= @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Dostavnice.ID) = 0 " &
+                                         " UNION ALL " &
                                          "SELECT DostavnicaMaloArtikli.IDArtikal, Datum, CijenaNabava, Kolicina, 1 FROM DostavnicaMaloArtikli LEFT OUTER JOIN DostavniceMalo ON IDDostavnica= DostavniceMalo.ID WHERE artikal = 1" &
-                                         " AND DostavniceMalo.Datum > @DatumOd AND DostavniceMalo.Datum < @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=DostavniceMalo.ID) = 0 " &
-                                         " UNION " &
+                                         " AND DostavniceMalo.Datum >= @DatumOd AND DostavniceMalo.Datum <= @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=DostavniceMalo.ID) = 0 " &
+                                         " UNION ALL " &
                                          "SELECT FakturaNormativ.IDArtikal, Datum, CASE WHEN NormativNabCijena IS NULL THEN CASE WHEN (SELECT COUNT(*) FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < Fakture.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = FakturaNormativ.IDArtikal) > 0  " &
                                          " THEN (SELECT NabCijena FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < Fakture.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = FakturaNormativ.IDArtikal ORDER BY Datum DESC LIMIT 1) else (SELECT NabCijena FROM Artikli WHERE ID = FakturaNormativ.IDArtikal)  end  " &
                                          " ELSE NormativNabCijena END, ( FakturaNormativ.Kolicina * (SELECT Kolicina FROM FakturaArtikli WHERE ID = FakturaNormativ.IDFakturaArtikli)), 1" &
-                                         " FROM FakturaNormativ LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID WHERE Artikal= 1  AND Fakture.Datum > @DatumOd AND Fakture.Datum < @DatumDo  AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Fakture.ID) = 0 AND (SELECT COUNT(*) FROM Dostavnice WHERE IDFaktura = Fakture.ID) = 0 " &
-                                         " UNION " &
+                                         " FROM FakturaNormativ LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID WHERE Artikal= 1  AND Fakture.Datum >= @DatumOd AND Fakture.Datum <= @DatumDo  AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Fakture.ID) = 0 AND (SELECT COUNT(*) FROM Dostavnice WHERE IDFaktura = Fakture.ID) = 0 " &
+                                         " UNION ALL " &
                                          "SELECT FakturaMaloNormativ.IDArtikal, Datum, CASE WHEN NormativNabCijena IS NULL THEN CASE WHEN (SELECT COUNT(*) FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < FaktureMalo.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = FakturaMaloNormativ.IDArtikal) > 0  " &
                                          " THEN (SELECT NabCijena FROM UFakture INNER JOIN UFaktureArtikli ON UFakture.ID=UFaktureArtikli.IDUFaktura WHERE Datum < FaktureMalo.Datum AND storno = 0 AND Artikal = 1 AND IDArtikal = FakturaMaloNormativ.IDArtikal ORDER BY Datum DESC LIMIT 1) else (SELECT NabCijena FROM Artikli WHERE ID = FakturaMaloNormativ.IDArtikal) " &
                                          " end  ELSE NormativNabCijena END, (Kolicina * (SELECT Kolicina FROM FakturaArtikliMalo WHERE ID = FakturaMaloNormativ.IDFakturaArtikli)), 1 " &
                                          " FROM FakturaMaloNormativ LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID WHERE Artikal= 1  " &
-                                         " AND FaktureMalo.Datum > @DatumOd AND FaktureMalo.Datum < @DatumDo  AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=FaktureMalo.ID) = 0 AND (SELECT COUNT(*) FROM DostavniceMalo WHERE IDFaktura = FaktureMalo.ID) = 0 " &
-                                         " UNION " &
-                                         "SELECT FakturaArtikli.IDArtikal, Datum, CijenaNabava, Kolicina, 1 FROM FakturaArtikli LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID WHERE artikal = 1  AND Fakture.Datum > @DatumOd AND Fakture.Datum < @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Fakture.ID) = 0 AND (SELECT COUNT(*) FROM Dostavnice WHERE IDFaktura = Fakture.ID) = 0 " &
-                                         " UNION " &
-                                         "SELECT FakturaArtikliMalo.IDArtikal, Datum, CijenaNabava, Kolicina, 1 FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID WHERE artikal = 1 AND FaktureMalo.Datum > @DatumOd AND FaktureMalo.Datum < @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=FaktureMalo.ID) = 0 AND (SELECT COUNT(*) FROM DostavniceMalo WHERE IDFaktura = FaktureMalo.ID) = 0 " &
-                                         " UNION " &
-                                         "SELECT  PovratKupciArtikli.IDArtikal, Datum, NabCijena, Kolicina, 0 FROM PovratKupciArtikli LEFT OUTER JOIN PovratKupcima ON IDPovrat = PovratKupcima.ID WHERE storno = 0  AND PovratKupcima.Datum > @DatumOd AND PovratKupcima.Datum < @DatumDo " &
-                                         " UNION " &
-                                         "SELECT PovratDobavljaciArtikli.IDArtikal, Datum, NabCijena, Kolicina, 1 FROM PovratDobavljaciArtikli LEFT OUTER JOIN PovratDobavljacima ON IDPovrat = PovratDobavljacima.ID WHERE storno = 0  AND PovratDobavljacima.Datum > @DatumOd AND PovratDobavljacima.Datum < @DatumDo  " &
+                                         " AND FaktureMalo.Datum >= @DatumOd AND FaktureMalo.Datum <= @DatumDo  AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=FaktureMalo.ID) = 0 AND (SELECT COUNT(*) FROM DostavniceMalo WHERE IDFaktura = FaktureMalo.ID) = 0 " &
+                                         " UNION ALL " &
+                                         "SELECT FakturaArtikli.IDArtikal, Datum, CijenaNabava, Kolicina, 1 FROM FakturaArtikli LEFT OUTER JOIN Fakture ON IDFaktura = Fakture.ID WHERE artikal = 1  AND Fakture.Datum >= @DatumOd AND Fakture.Datum <= @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 1 AND IDDokument=Fakture.ID) = 0 AND (SELECT COUNT(*) FROM Dostavnice WHERE IDFaktura = Fakture.ID) = 0 " &
+                                         " UNION ALL " &
+                                         "SELECT FakturaArtikliMalo.IDArtikal, Datum, CijenaNabava, Kolicina, 1 FROM FakturaArtikliMalo LEFT OUTER JOIN FaktureMalo ON IDFaktura = FaktureMalo.ID WHERE artikal = 1 AND FaktureMalo.Datum >= @DatumOd AND FaktureMalo.Datum <= @DatumDo AND storno = 0 AND (SELECT COUNT(*) FROM Rate WHERE Rata > 1 AND VrstaDokumenta = 2 AND IDDokument=FaktureMalo.ID) = 0 AND (SELECT COUNT(*) FROM DostavniceMalo WHERE IDFaktura = FaktureMalo.ID) = 0 " &
+                                         " UNION ALL " &
+                                         "SELECT  PovratKupciArtikli.IDArtikal, Datum, NabCijena, Kolicina, 0 FROM PovratKupciArtikli LEFT OUTER JOIN PovratKupcima ON IDPovrat = PovratKupcima.ID WHERE storno = 0  AND PovratKupcima.Datum >= @DatumOd AND PovratKupcima.Datum <= @DatumDo " &
+                                         " UNION ALL " &
+                                         "SELECT PovratDobavljaciArtikli.IDArtikal, Datum, NabCijena, Kolicina, 1 FROM PovratDobavljaciArtikli LEFT OUTER JOIN PovratDobavljacima ON IDPovrat = PovratDobavljacima.ID WHERE storno = 0  AND PovratDobavljacima.Datum >= @DatumOd AND PovratDobavljacima.Datum <= @DatumDo  " &
                                          " ORDER BY Datum"
 
                 With cmdLokalno.Parameters
@@ -139,9 +139,9 @@ Partial Public Class Printanje
 
                 drLokalno.Close()
             Catch ex As Exception
-                ' After a failure the message is shown and the loop below still runs. Every active
-                ' item then gets totals from whatever rows were read, which is zero if none were.
+                ' After a failure the message is shown and no summary rows are built.
                 MsgBox(ex.Message)
+                Return 0
             Finally
                 cnLokalno.Close()
             End Try
