@@ -32,6 +32,7 @@ Partial Public Class Printanje : Implements IDisposable
                 Dim dr As SQLiteDataReader = Nothing
                 Dim r As DataRow = Nothing
                 Dim r1 As DataRow = Nothing, r1a() As DataRow
+                Try
                 For i As Integer = 0 To mIndexi.Length - 1
                     ' The code comes from kGlavna.TablaArtikli. If the ID is not there, (0) throws
                     ' and the whole report stops in the outer Catch.
@@ -236,6 +237,12 @@ Partial Public Class Printanje : Implements IDisposable
                         dr.Close()
                     End If
                 Next
+                Finally
+                    If dr IsNot Nothing AndAlso dr.IsClosed = False Then
+                        dr.Close()
+                    End If
+                    cms.Dispose()
+                End Try
 
                 Dim ra As DataRow, datum As Date, bVecImaDatum As Boolean
                 Dim r0() As DataRow
@@ -250,8 +257,8 @@ Partial Public Class Printanje : Implements IDisposable
                     ' A closed stocktake dated strictly before _DatumOd less one second replaces
                     ' the opening figures. Its quantity becomes Pocetno and quantity times price
                     ' becomes Saldo, and the sums further down then count only movements after its
-                    ' date. When several stocktakes match, only r0(0) is used.
-                    r0 = mTablicaArtikli.Select("IDArtikal = " & ra.Item("ID").ToString & " AND Datum < " & Module1.Vratidatum(_DatumOd.AddSeconds(-1), True, True) & " AND Vrsta = -1")
+                    ' date. When several stocktakes match, only the latest, r0(0), is used.
+                    r0 = mTablicaArtikli.Select("IDArtikal = " & ra.Item("ID").ToString & " AND Datum < " & Module1.Vratidatum(_DatumOd.AddSeconds(-1), True, True) & " AND Vrsta = -1", "Datum DESC")
                     If r0.Length > 0 Then
                         datum = CDate(r0(0).Item("Datum"))
                         ra.Item("Saldo") = CDec(r0(0).Item("Kolicina")) * CDec(r0(0).Item("Cijena"))
@@ -324,7 +331,7 @@ Partial Public Class Printanje : Implements IDisposable
                                                             decR = CDec(r1a(l).Item("Utroseno"))
                                                             If decStanje < decRasp Then
                                                                 decRasp = decRasp - decStanje
-                                                                r1a(l).Item("Utroseno") = CDec(r1a(l).Item("Utroseno")) + decRasp
+                                                                r1a(l).Item("Utroseno") = CDec(r1a(l).Item("Utroseno")) + decStanje
                                                                 ra0 = mTablicaArtikli.NewRow()
                                                                 ' Columns here are set by position, unlike the named
                                                                 ' writes above, so positions 0 to 6 must keep
@@ -356,6 +363,8 @@ Partial Public Class Printanje : Implements IDisposable
                                                                 Exit Select
                                                             End If
                                                         Next
+                                                        r.Item("Kolicina") = CDec(r.Item("Kolicina")) + decRasp
+                                                        Exit For
                                                     End If
                                                 Else
                                                     ' The first layer that can cover the whole quantity
@@ -415,7 +424,7 @@ Partial Public Class Printanje : Implements IDisposable
                                                         decR = CDec(r1a(l).Item("Utroseno"))
                                                         If decStanje < decRasp Then
                                                             decRasp = decRasp - decStanje
-                                                            r1a(l).Item("Utroseno") = CDec(r1a(l).Item("Utroseno")) + decRasp
+                                                            r1a(l).Item("Utroseno") = CDec(r1a(l).Item("Utroseno")) + decStanje
                                                             ra0 = mTablicaArtikli.NewRow()
                                                             ra0.Item(0) = r.Item(0)
                                                             ra0.Item(1) = r.Item(1)
@@ -440,6 +449,8 @@ Partial Public Class Printanje : Implements IDisposable
                                                             Exit Select
                                                         End If
                                                     Next
+                                                    r.Item("Kolicina") = CDec(r.Item("Kolicina")) + decRasp
+                                                    Exit For
                                                 End If
                                             Else
                                                 r.Item("Cijena") = r1a(k).Item("NabCijena")
