@@ -275,11 +275,11 @@ Partial Public Class Printanje
         ' whose IDs limit them. A new document kind needs a case in both.
         s += " WHERE ID IN (SELECT ID FROM "
         Select Case VrstaDokument
-            Case ArtikalDodatnoParent.IzlazniRacun : s += " Artikli "
+            Case ArtikalDodatnoParent.IzlazniRacun : s += " Artikli WHERE ID="
             Case ArtikalDodatnoParent.UlazniRacun : s += " DostavniceDobavljacaArtikli WHERE IDDostavnica="
             Case ArtikalDodatnoParent.Faktura : s += " FakturaArtikli WHERE IDFaktura="
             Case ArtikalDodatnoParent.FakturaMalo : s += " FakturaArtikliMalo WHERE IDFaktura="
-            Case ArtikalDodatnoParent.Narudzbenica : s += " NarudzbenicaArtikli "
+            Case ArtikalDodatnoParent.Narudzbenica : s += " NarudzbenicaArtikli WHERE IDNarudzbenica="
             Case ArtikalDodatnoParent.Dostavnica : s += " DostavnicaArtikli WHERE IDDostavnica="
             Case ArtikalDodatnoParent.DostavnicaMalo : s += " DostavnicaMaloArtikli WHERE IDDostavnica="
             Case ArtikalDodatnoParent.Ponuda : s += " PonudaArtikli WHERE IDPonuda="
