@@ -332,6 +332,8 @@ Public Class PromijenaCijena
                         ' The value 2 marks a row as saved. It drops out of the next "IsChanged =
                         ' 1" selection and is picked up by the refresh below.
                         dr("IsChanged") = 2
+                        dr("Cijena") = dr("NovaCijena")
+                        dr("MaloprodajnaCijena") = dr("NovaMaloprodajnaCijena")
                     Next
                 End With
                 fRet = True
@@ -395,8 +397,8 @@ Public Class PromijenaCijena
         If _FilterString.Length > 0 Then
             If sFilter.Length > 0 Then sFilter = sFilter & " AND "
             ' Single quotes are doubled to fit the DataTable expression literal, so "O'Neil"
-            ' becomes 'O''Neil'. Other characters are passed through unchanged.
-            sFilter = sFilter & "(Naziv LIKE '%" & _FilterString.Replace("'", "''") & "%' OR Sifra LIKE '%" & _FilterString.Replace("'", "''") & "%')"
+            ' becomes 'O''Neil'. Brackets and wildcards are wrapped in brackets to match literally.
+            sFilter = sFilter & "(Naziv LIKE '%" & EscapeLike(_FilterString) & "%' OR Sifra LIKE '%" & EscapeLike(_FilterString) & "%')"
         End If
 
         ' SpremiPromjene reuses this same expression, so only rows visible under the current
@@ -406,6 +408,21 @@ Public Class PromijenaCijena
         ' This is raised on every rebuild, even when the expression is unchanged.
         RaiseEvent FilterPromijenjen()
 
+    End Function
+
+    Private Function EscapeLike(s As String) As String
+        Dim sb As New System.Text.StringBuilder
+        For Each c As Char In s
+            Select Case c
+                Case "["c, "]"c, "*"c, "%"c
+                    sb.Append("[").Append(c).Append("]")
+                Case "'"c
+                    sb.Append("''")
+                Case Else
+                    sb.Append(c)
+            End Select
+        Next
+        Return sb.ToString
     End Function
 
     Public Event FilterPromijenjen()
