@@ -173,10 +173,14 @@ Public Class RekapitulacijaSkladista
         If arrArtikli.Length = 1 Then
             arrArtikli(0)("Kolicina") = mPocetnoStanje
         End If
-        ' Every dated row is added here, inventory rows included.
-        arrArtikli = _TablicaDokumenti.Select("IDArtikal = " & mIDArtikal.ToString & " AND Datum IS NOT NULL")
+        ' Dated rows are added in date order; a closed inventory sets the quantity instead.
+        arrArtikli = _TablicaDokumenti.Select("IDArtikal = " & mIDArtikal.ToString & " AND Datum IS NOT NULL", "Datum")
         For i As Integer = 0 To arrArtikli.Length - 1
-            mPocetnoStanje += CDec(arrArtikli(i)("Kolicina"))
+            If Not arrArtikli(i)("Broj").ToString.Contains("INVENTURA") Then
+                mPocetnoStanje += CDec(arrArtikli(i)("Kolicina"))
+            Else
+                mPocetnoStanje = CDec(arrArtikli(i)("Kolicina"))
+            End If
         Next
         arrArtikli = _TablicaArtikli.Select("ID = " & mIDArtikal.ToString)
         If arrArtikli.Length = 1 Then
