@@ -410,7 +410,7 @@ Public Class ServisRadniNalog
                 If _id_nalog Is Nothing Then
                     ' The day-widened bounds are passed as parameters. The ID branch below takes
                     ' no date condition.
-                    sqlnaredba += " WHERE T1.Datum > @DatumOd AND T1.Datum < @DatumDo ORDER BY T1.Datum"
+                    sqlnaredba += " WHERE T1.Datum >= @DatumOd AND T1.Datum <= @DatumDo ORDER BY T1.Datum"
                     naredba.Parameters.AddWithValue("@DatumOd", datumOd)
                     naredba.Parameters.AddWithValue("@DatumDo", datumDo)
                 Else
