@@ -523,7 +523,7 @@ Partial Public Class SinkronizacijaBaze
         For NormativPraviArtikliIndex = 0 To MojSet.Tables("NormativPraviArtikli").Rows.Count - 1
             MojRow = MojSet.Tables("NormativPravi").Select("ID = " + MojSet.Tables("NormativPraviArtikli").Rows(NormativPraviArtikliIndex)("IDNormativ").ToString)
             If MojRow.Length = 0 Then
-                dbKomanda.CommandText = "SELECT  rowid AS RowID,* FROM Normativ WHERE ID = @ID"
+                dbKomanda.CommandText = "SELECT  rowid AS RowID,* FROM NormativPravi WHERE ID = @ID"
                 ParametarID.Value = MojSet.Tables("NormativPraviArtikli").Rows(NormativPraviArtikliIndex)("IDNormativ")
                 _DataReader = dbKomanda.ExecuteReader(CommandBehavior.SingleRow)
                 If _DataReader.Read = True Then
