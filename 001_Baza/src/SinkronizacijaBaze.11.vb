@@ -297,7 +297,7 @@ Partial Public Class SinkronizacijaBaze
         NotifyPropertyChanged("HeaderAlatiTecajna")
         NotifyPropertyChanged("HeaderAlatiPodsjetnik")
 
-        NotifyPropertyChanged("HeaderOsnovniZiroRacuni")
+        NotifyPropertyChanged("HeaderSifrarnici")
         NotifyPropertyChanged("HeaderOsnovniPartneri")
         NotifyPropertyChanged("HeaderOsnovniUsluge")
         NotifyPropertyChanged("HeaderOsnovniArtikli")
