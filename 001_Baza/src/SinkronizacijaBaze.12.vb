@@ -153,8 +153,8 @@ Partial Public Class SinkronizacijaBaze
         End Get
         Set(ByVal value As Boolean)
             _UvozOsnovniUsluge = value
-            NotifyPropertyChanged("UvozUsluge")
-            NotifyOpcijaPromijenjena("UvozUsluge", value)
+            NotifyPropertyChanged("UvozOsnovniUsluge")
+            NotifyOpcijaPromijenjena("UvozOsnovniUsluge", value)
         End Set
     End Property
 
@@ -281,7 +281,7 @@ Partial Public Class SinkronizacijaBaze
         End Set
     End Property
 
-    <DisplayName("Planer")> _
+    <DisplayName("Podsjetnik")> _
     <Category("4. Alati")> _
     Public Property UvozAlatiPodsjetnik() As Boolean
         Get
