@@ -248,8 +248,8 @@ Partial Public Class SinkronizacijaBaze : Implements IDisposable, System.Compone
     'fja za uvoz kontakata (zasebno)
     Private Function UvozOsnovnihPartneriKontakti(ByVal dbKomanda As SQLiteCommand) As Byte
 
-        dbKomanda.CommandText = "INSERT INTO PartneriKontakti (Ime, Email, Telefoni, IDPartner) VALUES (@Ime, @Email, @Telefoni, @IDPartner)"
-        dbKomanda.CommandText = "UPDATE PartneriKontakti SET Ime=@Ime, Email=@Email, Telefoni = @Telefoni, IDPartner=@IDPartner WHERE ID = @ID"
+        Dim Insert As String = "INSERT INTO PartneriKontakti (Ime, Email, Telefoni, IDPartner) VALUES (@Ime, @Email, @Telefoni, @IDPartner)"
+        Dim Update As String = "UPDATE PartneriKontakti SET Ime=@Ime, Email=@Email, Telefoni = @Telefoni, IDPartner=@IDPartner WHERE ID = @ID"
 
         Dim ListaRedakaKontakti As DataRow()
         ' Partners are selected with the same extra RowStatus = -2 condition used for norms.
@@ -281,9 +281,18 @@ Partial Public Class SinkronizacijaBaze : Implements IDisposable, System.Compone
 
                 If ListaRedakaKontakti.Length > 0 Then
 
-                    RaiseEvent UvozPodatakNapred()
-
                     For i = 0 To ListaRedakaKontakti.Length - 1
+
+                        Select Case ListaRedakaKontakti(i)("Akcija").ToString()
+                            Case "0", "2"
+                                dbKomanda.CommandText = Insert
+                            Case "1"
+                                dbKomanda.CommandText = Update
+                            Case Else
+                                Continue For
+                        End Select
+
+                        RaiseEvent UvozPodatakNapred()
 
                         With dbKomanda.Parameters
                             If ListaRedakaKontakti(i)("Akcija").ToString() = "1" Then
