@@ -88,10 +88,6 @@ Partial Public Class SinkronizacijaBaze
             ' skipped, and so are all their child rows.
             redN = MojSet.Tables(TableD(i)).Select("Akcija > -1 AND Akcija < 3")
 
-            If stIme = "IDUFakture" Or stIme = "IDUFaktura" Then
-                MsgBox("", MsgBoxStyle.OkOnly)
-            End If
-
             For j = 0 To TableDa.Length - 1
 
                 RaiseEvent UvozTablicaNapred(TableDa(j))
@@ -177,7 +173,7 @@ Partial Public Class SinkronizacijaBaze
                                     Case "IDArtikal"
                                         ' The artikal value picks the lookup table: 0 maps to
                                         ' Usluge, 1 to Artikli, 2 to NormativPravi. For any other
-                                        ' value no assignment happens here. Without an artikal
+                                        ' value it is copied unchanged. Without an artikal
                                         ' column, Artikli is used.
                                         If MojSet.Tables(TableDa(j)).Columns.Contains("artikal") = True Then
                                             stVrijednostP = redN1(l)("artikal").ToString
@@ -188,6 +184,8 @@ Partial Public Class SinkronizacijaBaze
                                                     dbKomanda.Parameters(stIme1).Value = UvozDajNoviID("Artikli", redN1(l)(stIme))
                                                 Case "2"
                                                     dbKomanda.Parameters(stIme1).Value = UvozDajNoviID("NormativPravi", redN1(l)(stIme))
+                                                Case Else
+                                                    dbKomanda.Parameters(stIme1).Value = redN1(l)(stIme)
                                             End Select
                                         Else
                                             dbKomanda.Parameters(stIme1).Value = UvozDajNoviID("Artikli", redN1(l)(stIme))
