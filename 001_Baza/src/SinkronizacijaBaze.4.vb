@@ -268,7 +268,7 @@ Partial Public Class SinkronizacijaBaze
                         IDCentrale = CInt(RezultatProvjere)
                     End If
 
-                    dbKomanda.CommandText = "SELECT T1.IDArtikal, T1.Kolicina FROM PovratKupciArtikli WHERE INNER JOIN " & _PoljePoveznica & " = @ID"
+                    dbKomanda.CommandText = "SELECT IDArtikal, Kolicina FROM PovratKupciArtikli WHERE " & _PoljePoveznica & " = @ID"
                     Dim dbCitac As SQLiteDataReader = dbKomanda.ExecuteReader
 
                     With dbCitac
@@ -310,7 +310,7 @@ Partial Public Class SinkronizacijaBaze
 
                         RezultatProvjere = dbKomanda.ExecuteScalar
 
-                        If RezultatProvjere IsNot Nothing AndAlso RezultatProvjere.ToString.Length > 0 Then
+                        If RezultatProvjere IsNot Nothing AndAlso CInt(RezultatProvjere) > 0 Then
                             VecUstvarnojKolicini = False
                         End If
 
@@ -320,7 +320,7 @@ Partial Public Class SinkronizacijaBaze
 
                     If VecUstvarnojKolicini Then
 
-                        dbKomanda.CommandText = "SELECT IDArtikal, Kolicina FROM " & _NazivTablice & " WHERE " & _PoljePoveznica & " = @ID AND artikal > 0"
+                        dbKomanda.CommandText = "SELECT IDArtikal, Kolicina FROM " & _NazivTablice & " WHERE " & _PoljePoveznica & " = @ID AND artikal > 0 AND artikal <> 2"
                         Dim dbCitac As SQLiteDataReader = dbKomanda.ExecuteReader
 
                         With dbCitac
@@ -359,7 +359,7 @@ Partial Public Class SinkronizacijaBaze
 
     ''' <summary>
     ''' Mirror of SkiniRobuPoDokumentArtiklu, with every sign reversed, for when a document's lines
-    ''' are added. The same parameter rules apply. Unlike the removal method, invoice lines with
+    ''' are added. The same parameter rules apply. As in the removal method, invoice lines with
     ''' artikal = 2 are left out here.
     ''' </summary>
     Private Function DodajRobuPoDokumentArtiklu(dbKomanda As SQLiteCommand, _HashRoba As Hashtable, Nabava As Boolean, _NazivTablice As String, ByVal _PoljePoveznica As String) As Byte
@@ -457,7 +457,7 @@ Partial Public Class SinkronizacijaBaze
                         IDCentrale = CInt(RezultatProvjere)
                     End If
 
-                    dbKomanda.CommandText = "SELECT T1.IDArtikal, T1.Kolicina FROM PovratKupciArtikli WHERE INNER JOIN " & _PoljePoveznica & " = @ID"
+                    dbKomanda.CommandText = "SELECT IDArtikal, Kolicina FROM PovratKupciArtikli WHERE " & _PoljePoveznica & " = @ID"
                     Dim dbCitac As SQLiteDataReader = dbKomanda.ExecuteReader
 
                     With dbCitac
@@ -494,7 +494,7 @@ Partial Public Class SinkronizacijaBaze
 
                         RezultatProvjere = dbKomanda.ExecuteScalar
 
-                        If RezultatProvjere IsNot Nothing AndAlso RezultatProvjere.ToString.Length > 0 Then
+                        If RezultatProvjere IsNot Nothing AndAlso CInt(RezultatProvjere) > 0 Then
                             VecUstvarnojKolicini = False
                         End If
 
