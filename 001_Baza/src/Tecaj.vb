@@ -60,12 +60,12 @@ Public Class Tecaj
         End With
         AddHandler _TablicaTecaj.RowChanged, AddressOf TablicaValute_RowChanged
 
-        ' RowDeleting fires before the row is marked deleted, so ObrisiTecaj can still read its
+        ' RowDeleted fires after the row is marked deleted, so ObrisiTecaj reads its original
         ' ID.
-        AddHandler _TablicaTecaj.RowDeleting, AddressOf TablicaValute_RowChanged
+        AddHandler _TablicaTecaj.RowDeleted, AddressOf TablicaValute_RowChanged
     End Sub
     ''' <summary>
-    ''' Also handles RowDeleting. The _popunjavam flag blocks re-entry, because AcceptChanges and
+    ''' Also handles RowDeleted. The _popunjavam flag blocks re-entry, because AcceptChanges and
     ''' RejectChanges raise RowChanged again. It also keeps rows added by Popuni from being written
     ''' back to the database.
     ''' </summary>
@@ -142,7 +142,7 @@ Public Class Tecaj
                 Try
                 veza.Open()
                 Dim naredba As New SQLiteCommand("DELETE FROM Tecaj WHERE ID =@ID", veza)
-                naredba.Parameters.AddWithValue("@ID", redak("ID"))
+                naredba.Parameters.AddWithValue("@ID", redak("ID", DataRowVersion.Original))
                 If naredba.ExecuteNonQuery = 1 Then ObrisiTecaj = True
                 Catch ex As SQLiteException
                     MsgBox(ex.Message)
@@ -217,6 +217,7 @@ Public Class Tecaj
 
                     sdr.Close()
                     sdr = Nothing
+                    _TablicaTecaj.AcceptChanges()
 
                 End If
             Catch ex As Exception
