@@ -156,13 +156,13 @@ SELECT @Broj, @Datum, @IDOperater, IDKontakt, IDPartner, @IDPrimke, @Komentar FR
                 command.Parameters.AddWithValue("@IDOtpremnica", Me.IDOtpremnica)
                 command.ExecuteNonQuery()
 
-                SpremiOtpremnicu = True
-
                 transakcija.Commit()
+
+                SpremiOtpremnicu = True
             Catch ex As Exception
                 ' Any failure before the commit rolls back every write. The function then returns
                 ' False.
-                transakcija.Rollback()
+                If transakcija IsNot Nothing Then transakcija.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Greška - unos otpremnice")
             End Try
         End Using
