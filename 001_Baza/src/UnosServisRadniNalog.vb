@@ -560,6 +560,7 @@ Public Class UnosServisRadniNalog
     Public Function SpremiNalog() As Boolean
         Using veza As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Dim transakcija As SQLite.SQLiteTransaction = Nothing
+            Dim IDPrijeSpremanja As Integer = _IDNalog
             Try
                 veza.Open()
                 transakcija = veza.BeginTransaction
@@ -720,7 +721,8 @@ Public Class UnosServisRadniNalog
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Greška - unos naloga")
                 ' The rollback undoes everything written in this call: the header, the device
                 ' rows, and the goods and services.
-                transakcija.Rollback()
+                If transakcija IsNot Nothing Then transakcija.Rollback()
+                _IDNalog = IDPrijeSpremanja
                 SpremiNalog = False
             Finally
                 transakcija = Nothing
