@@ -215,7 +215,7 @@ Partial Public Class OpcijeOperater
             ' The port is kept as text, so no number or range check happens here; "587" and "abc"
             ' are stored alike.
             _SlanjeMail_Port = value
-            NotifyPropertyChanged("SlanjeMail_Host")
+            NotifyPropertyChanged("SlanjeMail_Port")
         End Set
     End Property
 
@@ -247,7 +247,7 @@ Partial Public Class OpcijeOperater
         End Get
         Set(ByVal value As String)
             _SlanjeMail_Lozinka = value
-            NotifyPropertyChanged("SlanjeMail_Adresa")
+            NotifyPropertyChanged("SlanjeMail_Lozinka")
         End Set
     End Property
 
@@ -999,7 +999,7 @@ Partial Public Class OpcijeOperater
         Set(ByVal value As String)
             _NarudzbeniceTekstIznadDatumaTekst = value
 
-            NotifyPropertyChanged("NarudzbeniceIzradioTekst")
+            NotifyPropertyChanged("NarudzbeniceTekstIznadDatumaTekst")
         End Set
     End Property
 
@@ -1110,7 +1110,7 @@ Partial Public Class OpcijeOperater
         End Get
         Set(ByVal value As String)
             _OtpremniceTekstIznadDatumaTekst = value
-            NotifyPropertyChanged("OtpremniceIzradioTekst")
+            NotifyPropertyChanged("OtpremniceTekstIznadDatumaTekst")
         End Set
     End Property
 
