@@ -1120,7 +1120,7 @@ Partial Public Class OpcijeOperater
         End Get
         Set(ByVal Value As Boolean)
             Me._FiskalizacijaPocetakNumeracijaOdJedan = Value
-            Me.NotifyPropertyChanged("PocetakNumeracijaOdJedan")
+            Me.NotifyPropertyChanged("FiskalizacijaPocetakNumeracijaOdJedan")
         End Set
     End Property
 
