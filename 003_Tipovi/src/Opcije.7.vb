@@ -166,6 +166,7 @@ Partial Public Class OpcijeOperater
             XMLDOK = Nothing
         Catch ex As Exception
             MsgBox(ex.Message)
+            Return 1
         End Try
     End Function
 
