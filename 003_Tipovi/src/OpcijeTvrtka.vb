@@ -293,7 +293,7 @@ Public Class OpcijeTvrtka
         End Get
         Set(value As Boolean)
             _FiskalizacijaPocetakNumeracijaOdJedan = value
-            NotifyPropertyChanged("PocetakNumeracijaOdJedan")
+            NotifyPropertyChanged("FiskalizacijaPocetakNumeracijaOdJedan")
         End Set
     End Property
 
@@ -868,7 +868,7 @@ Public Class OpcijeTvrtka
         End Get
         Set(value As String)
             _eRacuniTaxSchemeId = value
-            NotifyPropertyChanged("RacuniTaxSchemeId")
+            NotifyPropertyChanged("eRacuniTaxSchemeId")
         End Set
     End Property
 
