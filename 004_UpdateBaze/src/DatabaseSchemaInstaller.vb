@@ -2796,7 +2796,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2818,7 +2818,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2828,7 +2828,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
                                 WHERE ID = FakturaNormativ.IDFakturaArtikli
                            )
                ) AS Kolicina,
-           3 AS VrstaDokumenta,
+           1 AS VrstaDokumenta,
            t3.Naziv AS PartnerNaziv,
            IDArtikal,
            CASE WHEN (
@@ -2845,7 +2845,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE Artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2867,7 +2867,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2877,7 +2877,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
                                 WHERE ID = FakturaMaloNormativ.IDFakturaArtikli
                            )
                ) AS Kolicina,
-           3 AS VrstaDokumenta,
+           2 AS VrstaDokumenta,
            t3.Naziv AS PartnerNaziv,
            IDArtikal,
            CASE WHEN (
@@ -2894,7 +2894,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE Artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2910,7 +2910,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2931,7 +2931,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE Artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2947,7 +2947,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2957,7 +2957,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
                                 WHERE ID = DostavnicaMaloNormativ.IDDostavnicaArtikli
                            )
                ) AS Kolicina,
-           3 AS VrstaDokumenta,
+           4 AS VrstaDokumenta,
            t3.Naziv AS PartnerNaziv,
            IDArtikal,
            1 AS Broji
@@ -2968,7 +2968,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE Artikal = 1 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -2983,7 +2983,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            LEFT OUTER JOIN
            Partneri t3 ON t1.Partner = t3.ID
      WHERE storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID,
            Datum,
            Broj,
@@ -2998,7 +2998,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            LEFT OUTER JOIN
            Partneri t3 ON t1.IDPartner = t3.ID
      WHERE storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID,
            Datum,
            Broj,
@@ -3013,7 +3013,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            LEFT OUTER JOIN
            Partneri t3 ON t1.Partner = t3.ID
      WHERE storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID,
            Datum,
            Broj,
@@ -3034,7 +3034,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            LEFT OUTER JOIN
            Partneri t3 ON t1.Partner = t3.ID
      WHERE storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID,
            Datum,
            Broj,
@@ -3049,7 +3049,7 @@ CREATE VIEW IF NOT EXISTS ArtikalDnevnikNovi AS
            LEFT OUTER JOIN
            Partneri t3 ON t1.Partner = t3.ID
      WHERE storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID,
            Datum,
            Broj,
@@ -3385,7 +3385,7 @@ CREATE VIEW IF NOT EXISTS UslugaDnevnik AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 0 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -3407,7 +3407,7 @@ CREATE VIEW IF NOT EXISTS UslugaDnevnik AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 0 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -3429,7 +3429,7 @@ CREATE VIEW IF NOT EXISTS UslugaDnevnik AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 0 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
@@ -3445,7 +3445,7 @@ CREATE VIEW IF NOT EXISTS UslugaDnevnik AS
            Partneri t3 ON t1.Partner = t3.ID
      WHERE artikal = 0 AND
            storno = 0
-    UNION
+    UNION ALL
     SELECT t1.ID AS ID,
            Datum,
            Broj,
