@@ -117,6 +117,7 @@ Partial Public Class NovaFaktura
             End Try
         End If
         NotifyPropertyChanged("RUC")
+        NotifyPropertyChanged("IznosPrvi")
         NotifyPropertyChanged("Rabat")
         NotifyPropertyChanged("RabatPosto")
         NotifyPropertyChanged("Popust")
