@@ -52,6 +52,7 @@ Partial Public Class NovaPonuda
         Porez = Zbroj("PorezIznos", decimala)
         SveUkupno = Math.Round(Ukupno + Porez, decimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
         NotifyPropertyChanged("RUC")
+        NotifyPropertyChanged("IznosPrvi")
         NotifyPropertyChanged("Rabat")
         NotifyPropertyChanged("RabatPosto")
         NotifyPropertyChanged("Popust")
