@@ -276,11 +276,11 @@ Partial Public Class NovaFaktura
         mjenjam = False
 
         ' UcitajRatu runs before the price scaling. The scaling reads _RataIznos,
-        ' _IznosDokumentaZaRatu and _UkupnoBrojRata.
-        UcitajRatu()
-
-        ' This call also runs when prodajaRate is False.
-        PostelajArtikleZaProdajuNaRate()
+        ' _IznosDokumentaZaRatu and _UkupnoBrojRata. Both run only for an instalment sale.
+        If _JeProdajaRate Then
+            UcitajRatu()
+            PostelajArtikleZaProdajuNaRate()
+        End If
 
         ' The due date is m_Odgoda days after _Datum. For example, RacunRokPlacanja 15 gives a
         ' due date 15 days after creation.
