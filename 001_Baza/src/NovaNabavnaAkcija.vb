@@ -1037,6 +1037,7 @@ Public Class NovaNabavnaAkcija
                     myDataReader.Close()
                     myDataReader = Nothing
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 Finally
                     myconn.Close()
 
