@@ -154,4 +154,24 @@ Public Class FaktureTests
         Assert.Equal({prvi}, lista.Tablica.Select(filter).Select(Function(r) CInt(r("ID"))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ProdajaNaRate_NoviDatum_PomicePrvuRatu()
+        Using rate As New NovaProdajaRate(New Date(2024, 1, 10), 300D, 0)
+            rate.BrojRata = 3
+            rate.Datum = New Date(2024, 2, 10)
+            Assert.Equal(New Date(2024, 2, 10), CDate(rate.TablaRate.Rows(0)("Datum")))
+            Assert.Equal(New Date(2024, 3, 10), CDate(rate.TablaRate.Rows(1)("Datum")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Racun_BezProdajeNaRate_SeStvara()
+        Assert.Empty(TestBaza.Poruke(
+            Sub()
+                Using f As New NovaFaktura(False, 0, 0, 0, 0)
+                    Assert.Equal(0, f.Tablica.Rows.Count)
+                End Using
+            End Sub))
+    End Sub
+
 End Class

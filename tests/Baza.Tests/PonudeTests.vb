@@ -118,4 +118,14 @@ Public Class PonudeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub InoRacun_BezProdajeNaRate_SeStvara()
+        Assert.Empty(TestBaza.Poruke(
+            Sub()
+                Using f As New NovaInoFaktura(False, 0, 0)
+                    Assert.Equal(0, f.Tablica.Rows.Count)
+                End Using
+            End Sub))
+    End Sub
+
 End Class
