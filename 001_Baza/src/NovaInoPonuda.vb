@@ -155,7 +155,7 @@ Partial Public Class NovaInoPonuda
                 End Select
                 ' The start bound is included and the end bound is not, so a quote dated at midnight
                 ' of the period's first day is counted.
-                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum >= " & Vratidatum(PocetakRazdoblja, True, False) & " AND datum < " & Vratidatum(KrajRazdoblja, True, False) & " AND Broj = " & m_Broj.ToString, idbc)
+                Using cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum >= " & Vratidatum(PocetakRazdoblja, True, False) & " AND datum < " & Vratidatum(KrajRazdoblja, True, False) & " AND Broj = " & m_Broj.ToString, idbc)
                 ' When editing, the quote's own row is excluded so that it does not count as a
                 ' duplicate of itself.
                 If Uredi = 1 Then
@@ -175,6 +175,7 @@ Partial Public Class NovaInoPonuda
                 Else
                     Return False
                 End If
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message)
             Finally
@@ -444,10 +445,10 @@ Partial Public Class NovaInoPonuda
 
     Public Function ImaPartnerRabateArtikli() As Boolean
         ' Rows are split by the artikal code as text: "1" for items, "0" for services. Rows with
-        ' codes 2 and 3 are not passed on.
+        ' code 2 go in as normatives; code 3 is not passed on.
         Dim Artikli() As Integer = (From row In m_Tablica.Rows.OfType(Of DataRow)() Where row("artikal").ToString = "1" Select CType(row("IDArtikal"), Integer)).ToArray
         Dim Usluge() As Integer = (From row In m_Tablica.Rows.OfType(Of DataRow)() Where row("artikal").ToString = "0" Select CType(row("IDArtikal"), Integer)).ToArray
-        Dim Usluge2() As Integer = (From row In m_Tablica.Rows.OfType(Of DataRow)() Where row("artikal").ToString = "0" Select CType(row("IDArtikal"), Integer)).ToArray
+        Dim Usluge2() As Integer = (From row In m_Tablica.Rows.OfType(Of DataRow)() Where row("artikal").ToString = "2" Select CType(row("IDArtikal"), Integer)).ToArray
         Return kGlavna.ImaPopustiPartner(Partner, Artikli, Usluge, Usluge2)
     End Function
 
