@@ -132,8 +132,7 @@ Partial Public Class NovaInoPonuda
                             ' stored Cijena. For example, with Ukupno 125, PorezIznos 25, Skonto
                             ' 10 and Kolicina 4, IznosMinusPopust is 100, Iznos is 110 and Cijena
                             ' is 27.5. The divisor is the unrounded stored quantity. A zero
-                            ' quantity throws DivideByZeroException, which ends the loop in the
-                            ' Catch.
+                            ' quantity keeps the stored Cijena instead.
                             red.Item("Cijena") = Math.Round(If(CDec(.Item("Kolicina")) = 0D, CDec(.Item("Cijena")), CDec(red.Item("Iznos")) / CDec(.Item("Kolicina"))), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             red.Item("Rabat") = Math.Round(CDec(.Item("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
                             red.Item("NabCijena") = Math.Round(CDec(red.Item("Cijena")) + CDec(red.Item("Rabat")), bOpcijeTvrtka.PonudaCijenaDecimala, bOpcijeTvrtka.ZaokruzivanjeDecimala)
