@@ -1407,7 +1407,7 @@ Public Class NovaDostavnica
                             cmd2.CommandText = cmd2.CommandText.Replace("DostavnicaPrivitci", "DostavnicaMaloPrivitci")
                         End If
                         Dim DefaultPutanja As String
-                        Dim mfs As FileStream
+                        Dim mfs As FileStream = Nothing
                         Dim fileData As Byte()
                         For i As Integer = 0 To mRowsDatoteke.Length - 1 Step 1
                             ' A path that no longer exists is skipped. A file that fails to read
@@ -1429,6 +1429,8 @@ Public Class NovaDostavnica
 
                                 Catch ex As Exception
 
+                                Finally
+                                    If mfs IsNot Nothing Then mfs.Close()
                                 End Try
 
                             End If
