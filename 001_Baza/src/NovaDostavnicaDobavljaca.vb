@@ -919,9 +919,10 @@ Public Class NovaDostavnicaDobavljaca
                             If File.Exists(oznaceniRedci(intiii).Item("FilePath").ToString) Then
 
                                 Dim strfile As String = String.Empty
+                                Dim str As FileStream = Nothing
 
                                 Try
-                                    Dim str As FileStream = New FileStream(oznaceniRedci(intiii).Item("FilePath").ToString, FileMode.Open, FileAccess.Read)
+                                    str = New FileStream(oznaceniRedci(intiii).Item("FilePath").ToString, FileMode.Open, FileAccess.Read)
                                     Dim stream(CInt(str.Length) - 1) As Byte
                                     Dim Ukupno As Long = str.Read(stream, 0, CInt(str.Length))
                                     str.Close()
@@ -935,6 +936,8 @@ Public Class NovaDostavnicaDobavljaca
                                     MyCommand.ExecuteNonQuery()
                                 Catch exFile As Exception
 
+                                Finally
+                                    If str IsNot Nothing Then str.Close()
                                 End Try
 
                             End If
