@@ -975,7 +975,7 @@ Public Class NovaPovratKupci
                         .Parameters.Add("@File", DbType.String)
                         .CommandText = "INSERT INTO PovratKupcimaPrivitci(IDPovrat,[FileName], [File]) VALUES (@IDFaktura, @FileName, @File)"
                         Dim FileUPorukom As String
-                        Dim Stream As FileStream
+                        Dim Stream As FileStream = Nothing
                         Dim memory() As Byte
                         For unutarnjibrojac = 0 To Obrada.Length - 1
                             'NE REGISTRIRAM GRESKU UPISA POVRATNICE KOJA JE PRIVITAK NECEGA
@@ -994,6 +994,8 @@ Public Class NovaPovratKupci
                                     .ExecuteNonQuery()
                                 Catch ex As Exception
                                     't te fileove ne registriram
+                                Finally
+                                    If Stream IsNot Nothing Then Stream.Close()
                                 End Try
                             Else
                                 'nista  taj nisam nasao
