@@ -1081,7 +1081,7 @@ Public Class NovaFakturaDostavnica
 
                             Dim sFajl As String
 
-                            Dim fs As IO.FileStream
+                            Dim fs As IO.FileStream = Nothing
                             Dim BinaryData() As Byte
                             For i As Integer = 0 To dr.Length - 1
                                 ' A missing file is skipped without notice. Read errors, and files
@@ -1110,6 +1110,8 @@ Public Class NovaFakturaDostavnica
 
                                     Catch ex As Exception
                                         Continue For
+                                    Finally
+                                        If fs IsNot Nothing Then fs.Close()
                                     End Try
 
                                 End If
