@@ -779,10 +779,11 @@ Public Class NovaAvansniRacun
                         For t = 0 To StoRedataka.Length - 1
                             If System.IO.File.Exists(StoRedataka(t).Item("FilePath").ToString) Then
                                 Dim Content As String = String.Empty
+                                Dim Stream As System.IO.FileStream = Nothing
 
 
                                 Try
-                                    Dim Stream As New System.IO.FileStream(StoRedataka(t).Item("FilePath").ToString,
+                                    Stream = New System.IO.FileStream(StoRedataka(t).Item("FilePath").ToString,
                                                                    System.IO.FileMode.Open, IO.FileAccess.Read)
 
                                     Dim StreamLength = CInt(Stream.Length)
@@ -801,6 +802,8 @@ Public Class NovaAvansniRacun
                                     Komanda.ExecuteNonQuery()
                                 Catch ex As Exception
 
+                                Finally
+                                    If Stream IsNot Nothing Then Stream.Close()
                                 End Try
                             End If
                         Next
