@@ -139,6 +139,7 @@ Partial Public Class NovaFaktura
                     .Close()
 
                 End With
+                Return True
 
             Catch exc As Exception
 
