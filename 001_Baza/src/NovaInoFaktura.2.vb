@@ -752,6 +752,7 @@ Partial Public Class NovaInoFaktura
                 rdr1.Close()
                 rdr1 = Nothing
                 End Using
+                Return True
 
             Catch ex As Exception
                 MsgBox("Greška kod učitavanja rate !!!" & vbNewLine &
