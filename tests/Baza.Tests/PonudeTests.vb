@@ -128,4 +128,18 @@ Public Class PonudeTests
             End Sub))
     End Sub
 
+    <Fact>
+    Public Sub InoPonuda_IzPeriodicnogIObicnaNemajuIstiBroj()
+        baza.Izvrsi("INSERT INTO Periodicni (ID, Datum, BrojIzvrsiti, OpcijaRate, SDUM, SBD, SBDV, SDUMK, SDUMD) VALUES (1, @p0, 3, 0, 0, 0, 0, 0, 0)", Today)
+        baza.Izvrsi("INSERT INTO PeriodOsnovni (ID, IDPeriod, IDPartner, Odgoda, DatumIzvrsen, VrstaDokumenta) VALUES (1, 1, @p0, 15, @p1, 0)", partnerID, Today)
+        baza.Izvrsi("INSERT INTO PeriodOsnovniArtikli (ID, IDPeriodOsnovni, IDArtikal, artikal, Kolicina, RabatPosto, rbr) VALUES (1, 1, 9, 1, 10, 0, 1)")
+        ' The quote from the template holds number 1 until it is saved, so the next new quote takes 2.
+        Using periodicna As New NovaInoPonuda(0, 1, 1, 0, 0)
+            Using obicna As New NovaInoPonuda(0, 1)
+                Assert.Equal(1, periodicna.Broj)
+                Assert.Equal(2, obicna.Broj)
+            End Using
+        End Using
+    End Sub
+
 End Class
