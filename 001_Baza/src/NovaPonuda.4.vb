@@ -341,9 +341,9 @@ Partial Public Class NovaPonuda
                     If primjeniEUR Then
                         upit = "SELECT IDArtikal, T2.Sifra, T2.Naziv, Mjera, tbp, Stopa, T1.Kolicina, round((T1.NabCijena/7.5345),2), round((T1.Cijena/7.5345),2), 0, 0, round((T1.Cijena/7.5345),2), 1 AS artikal,  Dodatno, Rbr  FROM ServisRadniNalogRoba T1 INNER JOIN Artikli T2 ON T1.IDArtikal = T2.ID LEFT OUTER JOIN Porezi on T2.TBP = Porezi.ID WHERE T1.IDNalog IN (SELECT ID FROM ServisRadniNalog WHERE IDPrimka IN " & IndexiString
                     End If
-                    ' UNION drops duplicate rows, and the ORDER BY Rbr at the end sorts the
+                    ' UNION ALL keeps duplicate rows, and the ORDER BY Rbr at the end sorts the
                     ' combined result.
-                    upit = upit & vbCrLf & ") UNION " & vbCrLf
+                    upit = upit & vbCrLf & ") UNION ALL " & vbCrLf
 
                     If Not primjeniEUR Then
                         ' Services carry no purchase price, so column 7 is 0 and artikal is 0.
