@@ -117,10 +117,16 @@ Partial Public Class NovaFaktura
                     ' The same command is reused, first for the date and then for the line query.
                     Dim sqlCmd As New SQLiteCommand("SELECT  Datum  FROM UFakture WHERE ID = " & mIndexi(0).ToString, sqlCon)
                     Dim mDatum As Date = CDate(sqlCmd.ExecuteScalar)
-                    ' The date of the first index alone decides the currency for every invoice in
-                    ' the list. Conversion applies only when that source is from before 2023, this
-                    ' invoice is from 2023 or later, and the option is on.
-                    Dim mKuna As Boolean = (mDatum.Year < 2023 And _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune) ' do prije godine 2023, racuni su u valuti kune
+                    ' Each source invoice's own date decides the currency of its lines. Conversion
+                    ' applies only when that source is from before 2023, this invoice is from 2023
+                    ' or later, and the option is on.
+                    Dim mEuro As Boolean = _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune
+                    Dim mStari As New List(Of Integer)
+                    For Each mID As Integer In mIndexi
+                        sqlCmd.CommandText = "SELECT  Datum  FROM UFakture WHERE ID = " & mID.ToString
+                        If mEuro AndAlso CDate(sqlCmd.ExecuteScalar).Year < 2023 Then mStari.Add(mID)
+                    Next
+                    Dim mKuna As Boolean = mStari.Count > 0 ' do prije godine 2023, racuni su u valuti kune
 
 
 
@@ -129,7 +135,8 @@ Partial Public Class NovaFaktura
                     If mKuna Then
                         ' Kuna prices are divided by 7.5345 and rounded to 2 decimals. For
                         ' example, 100.00 kn becomes 13.27.
-                        mSql = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, round((NabCijena/7.5345),2) AS NabCijena, round((ProdCijena/7.5345),2) AS ProdCijena, 0, 0, round((ProdCijena/7.5345),2), artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN "
+                        Dim mStariIn As String = DajIndexiSqlIn(mStari.ToArray)
+                        mSql = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((NabCijena/7.5345),2) ELSE NabCijena END AS NabCijena, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END AS ProdCijena, 0, 0, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END, artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura IN "
                     End If
 
                     mSql = mSql & DajIndexiSqlIn(mIndexi)
@@ -249,10 +256,9 @@ Partial Public Class NovaFaktura
                     End If
 
 
-                    ' This closes the goods subquery. UNION, unlike UNION ALL, drops rows that are
-                    ' identical in every column. The final ORDER BY Rbr sorts goods and services
-                    ' together.
-                    mSql &= vbNewLine & ") UNION " & vbNewLine
+                    ' This closes the goods subquery. UNION ALL keeps rows that are identical in
+                    ' every column. The final ORDER BY Rbr sorts goods and services together.
+                    mSql &= vbNewLine & ") UNION ALL " & vbNewLine
                     If mKuna = False Then
                         ' Service lines have a purchase price of 0 and are marked artikal = 0, so
                         ' the row loop can tell them apart from goods.
