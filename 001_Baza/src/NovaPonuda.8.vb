@@ -250,8 +250,10 @@ Partial Public Class NovaPonuda
 
         mjenjam = False
 
-        UcitajRatu()
-        PostelajArtikleZaProdajuNaRate()
+        If _JeProdajaRate Then
+            UcitajRatu()
+            PostelajArtikleZaProdajuNaRate()
+        End If
         ' The due date is the offer date plus m_Odgoda days, so a delay of 15 days puts it 15 days
         ' after _Datum.
         _DatumValute = _Datum.AddDays(m_Odgoda)
@@ -294,15 +296,15 @@ Partial Public Class NovaPonuda
         NoviBroj()
         _MojID = m_Broj.ToString & _Datum.Year.ToString
 
-        ' This overload checks and reserves the key in IntegeriFakture.
-        Do Until Not kGlavna.IntegeriFakture.Contains(_MojID)
+        ' This overload checks and reserves the key in IntegeriPonude.
+        Do Until Not kGlavna.IntegeriPonude.Contains(_MojID)
             Broj += 1
             Do Until Not BrojPostoji()
                 Broj += 1
             Loop
             _MojID = m_Broj.ToString & _Datum.Year.ToString
         Loop
-        kGlavna.IntegeriFakture.Add(_MojID)
+        kGlavna.IntegeriPonude.Add(_MojID)
 
         ' This overwrites the m_Odgoda set above with the template's value, so the due date below
         ' uses the template's delay.
