@@ -548,9 +548,10 @@ Partial Public Class NovaPonuda
             Return _PopustPosto
         End Get
         Set(value As Decimal)
+            Dim stariPopustPosto As Decimal = _PopustPosto
             _PopustPosto = value
             If m_RucnoMjenjamRabatPosto = True Then
-                If value <> m_RabatPosto Then
+                If value <> stariPopustPosto Then
                     _PopustPosto = value
                     Racunaj_RabatPosto()
                     If ChengamTablicu = False Then
@@ -747,7 +748,7 @@ Partial Public Class NovaPonuda
                         Datum1 = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 0, 0, 0)
                         Datum2 = New Date(_Datum.Year, _Datum.Month, _Datum.Day, 23, 59, 59)
                 End Select
-                Dim cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum >= " & Vratidatum(Datum1, True, False) & " AND datum < " & Vratidatum(Datum2, True, False) & " AND Broj = " & m_Broj.ToString, KonekcijaLokalna)
+                Using cmd As New SQLiteCommand("SELECT COUNT(*) FROM Ponude WHERE Datum >= " & Vratidatum(Datum1, True, False) & " AND datum < " & Vratidatum(Datum2, True, False) & " AND Broj = " & m_Broj.ToString, KonekcijaLokalna)
 
                 ' When editing, the quote's own row is excluded so that its unchanged number does
                 ' not count as taken.
@@ -766,6 +767,7 @@ Partial Public Class NovaPonuda
                 Else
                     Return False
                 End If
+                End Using
 
             Catch ex As Exception
                 ' After the message the function ends with its default value, False.
