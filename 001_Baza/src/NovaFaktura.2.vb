@@ -735,10 +735,11 @@ Partial Public Class NovaFaktura
             Return _PopustPosto
         End Get
         Set(value As Decimal)
+            Dim stariPopustPosto As Decimal = _PopustPosto
             ' The new value is stored before any branch, so Racunaj_RabatPosto already reads it.
             _PopustPosto = value
             If m_RucnoMjenjamRabatPosto Then
-                If value <> m_RabatPosto Then
+                If value <> stariPopustPosto Then
                     _PopustPosto = value
                     Me.Racunaj_RabatPosto()
                     If Not ChengamTablicu Then m_TablaArtikli_RowChanged(Nothing, Nothing)
