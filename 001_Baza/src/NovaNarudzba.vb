@@ -519,9 +519,10 @@ Public Class NovaNarudzba
                         For i As Integer = 0 To Datoteke2.Length - 1
                             If File.Exists(Datoteke2(i).Item("FilePath").ToString) Then
                                 Dim [cByte] As String = String.Empty
+                                Dim fs As System.IO.FileStream = Nothing
                                 Try
-                                    Dim fs As New System.IO.FileStream(Datoteke2(i).Item("FilePath").ToString, IO.FileMode.Open, IO.FileAccess.Read)
-                                    Dim FileData As Byte() = New Byte(CInt(fs.Length)) {}
+                                    fs = New System.IO.FileStream(Datoteke2(i).Item("FilePath").ToString, IO.FileMode.Open, IO.FileAccess.Read)
+                                    Dim FileData As Byte() = New Byte(CInt(fs.Length) - 1) {}
                                     Dim RetVal As Long = fs.Read(FileData, 0, CInt(fs.Length))
                                     fs.Close()
                                     [cByte] = Convert.ToBase64String(FileData, 0, FileData.Length)
@@ -532,6 +533,8 @@ Public Class NovaNarudzba
                                     cmd.ExecuteNonQuery()
                                 Catch ex As Exception
 
+                                Finally
+                                    If fs IsNot Nothing Then fs.Close()
                                 End Try
                             End If
                         Next
@@ -1015,7 +1018,7 @@ Public Class NovaNarudzba
 
                 cmd.CommandText = SQLdodatakArtikli
                 Dim dr As SQLiteDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-                Dim il As Integer = 1
+                Dim il As Integer = MaxRbrArtikli()
                 With dr
                     Dim dr2 As DataRow = Nothing
                     Do While .Read
@@ -1085,7 +1088,7 @@ Public Class NovaNarudzba
         If Not mIndexi Is Nothing Then
             Using cn As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
                 Try
-                    Dim cmdStr As String = "SELECT IDArtikal, UFaktureArtikli.Sifra, UFaktureArtikli.Naziv, SUM(UFaktureArtikli.Kolicina) AS Kolicina, Dodatno, Mjere.Naziv AS Mjera FROM UFaktureArtikli INNER JOIN Artikli ON UFaktureArtikli.Sifra = Artikli.Sifra LEFT OUTER JOIN Mjere ON Artikli.Mjera = Mjere.ID WHERE artikal = 1 AND IDUFaktura = "
+                    Dim cmdStr As String = "SELECT IDArtikal, UFaktureArtikli.Sifra, UFaktureArtikli.Naziv, SUM(UFaktureArtikli.Kolicina) AS Kolicina, Dodatno, Mjere.Naziv AS Mjera FROM UFaktureArtikli INNER JOIN Artikli ON UFaktureArtikli.Sifra = Artikli.Sifra LEFT OUTER JOIN Mjere ON Artikli.Mjera = Mjere.ID WHERE artikal = 1 AND (IDUFaktura = "
                     Dim ima As Boolean
                     For i As Integer = 0 To mIndexi.Length - 1
                         If ima = False Then
@@ -1095,7 +1098,7 @@ Public Class NovaNarudzba
                             cmdStr += " OR IDUFaktura =" + mIndexi(i).ToString
                         End If
                     Next
-                    cmdStr += " GROUP BY IDArtikal, UFaktureArtikli.Sifra, UFaktureArtikli.Naziv, Dodatno ORDER BY UFaktureArtikli.Sifra, UFaktureArtikli.Naziv, Mjere.Naziv"
+                    cmdStr += ") GROUP BY IDArtikal, UFaktureArtikli.Sifra, UFaktureArtikli.Naziv, Dodatno ORDER BY UFaktureArtikli.Sifra, UFaktureArtikli.Naziv, Mjere.Naziv"
 
                     cn.Open()
                     Dim cmd As New SQLiteCommand(cmdStr, cn)
@@ -1113,7 +1116,7 @@ Public Class NovaNarudzba
                     Loop
                     dr.Close()
                 Catch ex As Exception
-
+                    MsgBox(ex.Message)
                 Finally
                     cn.Close()
                 End Try
@@ -1131,7 +1134,7 @@ Public Class NovaNarudzba
         If Not mIndexi Is Nothing Then
             Using cn As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
                 Try
-                    Dim cmdStr As String = "SELECT Artikli.ID, Artikli.Sifra, Artikli.Naziv, SUM(PonudaArtikli.Kolicina) AS Kolicina, Artikli.Dodatno, Mjere.Naziv AS Mjera, Artikli.NabCijena AS NabCijena FROM PonudaArtikli INNER JOIN Artikli ON PonudaArtikli.Sifra = Artikli.Sifra LEFT OUTER JOIN Mjere ON Artikli.Mjera = Mjere.ID WHERE artikal = 1 AND IDPonuda = "
+                    Dim cmdStr As String = "SELECT Artikli.ID, Artikli.Sifra, Artikli.Naziv, SUM(PonudaArtikli.Kolicina) AS Kolicina, Artikli.Dodatno, Mjere.Naziv AS Mjera, Artikli.NabCijena AS NabCijena FROM PonudaArtikli INNER JOIN Artikli ON PonudaArtikli.Sifra = Artikli.Sifra LEFT OUTER JOIN Mjere ON Artikli.Mjera = Mjere.ID WHERE artikal = 1 AND (IDPonuda = "
                     Dim ima As Boolean
                     For i As Integer = 0 To mIndexi.Length - 1
                         If ima = False Then
@@ -1141,7 +1144,7 @@ Public Class NovaNarudzba
                             cmdStr += " OR IDPonuda =" + mIndexi(i).ToString
                         End If
                     Next
-                    cmdStr += " GROUP BY Artikli.ID, Artikli.Sifra, Artikli.Naziv, Artikli.Dodatno, Mjere.Naziv "
+                    cmdStr += ") GROUP BY Artikli.ID, Artikli.Sifra, Artikli.Naziv, Artikli.Dodatno, Mjere.Naziv "
 
                     cn.Open()
                     Dim cmd As New SQLiteCommand(cmdStr, cn)
@@ -1164,7 +1167,7 @@ Public Class NovaNarudzba
                     'normativi
                     cmdStr = "SELECT Artikli.ID, Artikli.Sifra, Artikli.Naziv, SUM(PonudaArtikli.Kolicina * NormativPraviArtikli.Kolicina) AS Kolicina, Artikli.Dodatno, Mjere.Naziv AS Mjera, Artikli.NabCijena AS NabCijena  FROM PonudaArtikli INNER JOIN NormativPraviArtikli " + _
                         "ON PonudaArtikli.IDArtikal = NormativPraviArtikli.IDNormativ INNER JOIN Artikli ON NormativPraviArtikli.IDArtikal = Artikli.ID LEFT OUTER JOIN Mjere ON Artikli.Mjera = Mjere.ID " + _
-                        " WHERE PonudaArtikli.artikal = 2 AND IDPonuda="
+                        " WHERE PonudaArtikli.artikal = 2 AND (IDPonuda="
                     ima = False
                     For i As Integer = 0 To mIndexi.Length - 1
                         If ima = False Then
@@ -1174,7 +1177,7 @@ Public Class NovaNarudzba
                             cmdStr += " OR IDPonuda =" + mIndexi(i).ToString
                         End If
                     Next
-                    cmdStr += " GROUP BY Artikli.ID, Artikli.Sifra, Artikli.Naziv, Artikli.Dodatno, Mjere.Naziv "
+                    cmdStr += ") GROUP BY Artikli.ID, Artikli.Sifra, Artikli.Naziv, Artikli.Dodatno, Mjere.Naziv "
                     cmd.CommandText = cmdStr
                     dr = cmd.ExecuteReader
                     RedRez = Nothing
@@ -1193,7 +1196,7 @@ Public Class NovaNarudzba
                         .Close()
                     End With
                 Catch ex As Exception
-
+                    MsgBox(ex.Message)
                 Finally
                     cn.Close()
                 End Try
