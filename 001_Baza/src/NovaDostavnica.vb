@@ -2171,9 +2171,16 @@ Public Class NovaDostavnica
                 cn.Open()
                 Dim Cmd As New SQLiteCommand("SELECT  Datum  FROM UFakture WHERE ID = " & mIndexi(0).ToString, cn)
                 Dim mDatum = CDate(Cmd.ExecuteScalar)
-                Dim konvertEuro As Boolean = mDatum.Year < 2023 And _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune
-                Dim mUpit As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, artikal, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8 FROM UFaktureArtikli LEFT OUTER JOIN UFaktureArtikliDodatno ON UFaktureArtikli.ID = UFaktureArtikliDodatno.IDUFakturaArtikal WHERE artikal = 1 AND IDUFaktura = "
-                If konvertEuro Then mUpit = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, round((NabCijena/7.5345),2) AS NabCijena, round((ProdCijena/7.5345),2) AS ProdCijena, 0, 0, round((ProdCijena/7.5345),2), artikal, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8 FROM UFaktureArtikli LEFT OUTER JOIN UFaktureArtikliDodatno ON UFaktureArtikli.ID = UFaktureArtikliDodatno.IDUFakturaArtikal WHERE artikal = 1 AND IDUFaktura = "
+                Dim mEuro As Boolean = _Datum.Year > 2022 And kGlavna.UcitajEuroIzKune
+                Dim mStari As New List(Of Integer)
+                For Each mID As Integer In mIndexi
+                    Cmd.CommandText = "SELECT  Datum  FROM UFakture WHERE ID = " & mID.ToString
+                    If mEuro AndAlso CDate(Cmd.ExecuteScalar).Year < 2023 Then mStari.Add(mID)
+                Next
+                Dim konvertEuro As Boolean = mStari.Count > 0
+                Dim mStariIn As String = DajIndexiSqlIn(mStari.ToArray)
+                Dim mUpit As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, artikal, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8 FROM UFaktureArtikli LEFT OUTER JOIN UFaktureArtikliDodatno ON UFaktureArtikli.ID = UFaktureArtikliDodatno.IDUFakturaArtikal WHERE artikal = 1 AND (IDUFaktura = "
+                If konvertEuro Then mUpit = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((NabCijena/7.5345),2) ELSE NabCijena END AS NabCijena, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END AS ProdCijena, 0, 0, CASE WHEN IDUFaktura IN " & mStariIn & " THEN round((ProdCijena/7.5345),2) ELSE ProdCijena END, artikal, Dodatno1, Dodatno2, Dodatno3, Dodatno4, Dodatno5, Dodatno6, Dodatno7, Dodatno8 FROM UFaktureArtikli LEFT OUTER JOIN UFaktureArtikliDodatno ON UFaktureArtikli.ID = UFaktureArtikliDodatno.IDUFakturaArtikal WHERE artikal = 1 AND (IDUFaktura = "
                 Dim mFirst As Boolean
                 For i As Integer = 0 To mIndexi.Length - 1
                     If mFirst = False Then
@@ -2184,7 +2191,7 @@ Public Class NovaDostavnica
                     End If
 
                 Next
-                mUpit &= " ORDER BY IDUFaktura, rbr"
+                mUpit &= ") ORDER BY IDUFaktura, rbr"
                 Cmd.CommandText = mUpit
                 Dim r As SQLiteDataReader = Cmd.ExecuteReader(CommandBehavior.CloseConnection)
                 Dim mBrojac As Integer = 1
