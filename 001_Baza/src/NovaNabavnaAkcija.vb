@@ -991,9 +991,9 @@ Public Class NovaNabavnaAkcija
         If mIndexi Is Nothing = False Then
             Using myconn As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
                 Try
-                    Dim SQLstring As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND IDUFaktura = "
+                    Dim SQLstring As String = "SELECT IDArtikal, Sifra, Naziv, Mjera, tbp, (SELECT Stopa FROM Porezi WHERE ID = tbp), Kolicina, NabCijena, ProdCijena, 0, 0, ProdCijena, artikal, (SELECT Dodatno FROM Artikli WHERE ID = IDArtikal) AS Dodatno FROM UFaktureArtikli WHERE artikal = 1 AND (IDUFaktura = "
                     ' The first ID completes "IDUFaktura = " and each later one adds an OR. For
-                    ' example, {5, 9} gives "IDUFaktura = 5 OR IDUFaktura =9".
+                    ' example, {5, 9} gives "(IDUFaktura = 5 OR IDUFaktura =9)".
                     For i As Integer = 0 To mIndexi.Length - 1
                         If bJeBio = False Then
                             SQLstring = SQLstring & mIndexi(i).ToString
@@ -1002,7 +1002,7 @@ Public Class NovaNabavnaAkcija
                             SQLstring = SQLstring & " OR IDUFaktura =" & mIndexi(i).ToString
                         End If
                     Next
-                    SQLstring = SQLstring & " ORDER BY IDUFaktura, rbr"
+                    SQLstring = SQLstring & ") ORDER BY IDUFaktura, rbr"
                     myconn.Open()
                     Dim myDataReader As SQLiteDataReader
                     myDataReader = New SQLiteCommand(SQLstring, myconn).ExecuteReader(CommandBehavior.CloseConnection)
