@@ -108,7 +108,7 @@ Partial Public Class NovaFaktura
         ' the discount check per kind.
         Dim _listaArtikala = (From row As DataRow In m_Tablica.Rows Where row("artikal").ToString = "1" Select CInt(row("IDArtikal"))).ToArray
         Dim _listaUsluga = (From row As DataRow In m_Tablica.Rows Where row("artikal").ToString = "0" Select CInt(row("IDArtikal"))).ToArray
-        Dim _listaDodaci = (From row As DataRow In m_Tablica.Rows Where row("artikal").ToString = "0" Select CInt(row("IDArtikal"))).ToArray
+        Dim _listaDodaci = (From row As DataRow In m_Tablica.Rows Where row("artikal").ToString = "2" Select CInt(row("IDArtikal"))).ToArray
         Return kGlavna.ImaPopustiPartner(Me.Partner, _listaArtikala, _listaUsluga, _listaDodaci)
     End Function
 
