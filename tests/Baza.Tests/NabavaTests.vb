@@ -147,4 +147,38 @@ Public Class NabavaTests
         Assert.Equal(100D, Zaliha())
     End Sub
 
+    <Fact>
+    Public Sub Narudzbenica_PrivitakSeSpremaNepromijenjen()
+        Dim datoteka As String = IO.Path.Combine(baza.Folder, "ponuda.txt")
+        Dim sadrzaj() As Byte = {1, 2, 3, 4, 5}
+        IO.File.WriteAllBytes(datoteka, sadrzaj)
+        Dim id As Integer
+        Using n As New NovaNarudzba(0, 1)
+            n.Partner = partnerID
+            Dim red As DataRow = n.Tablica.NewRow
+            red("IDArtikal") = 9 : red("Sifra") = "A9" : red("Naziv") = "Vijak" : red("Mjera") = 0
+            red("Kolicina") = 50D : red("NabCijena") = 10D
+            n.Tablica.Rows.Add(red)
+            Dim privitak As DataRow = n.TablicaDatoteke.NewRow
+            privitak("FileName") = "ponuda.txt" : privitak("FilePath") = datoteka
+            n.TablicaDatoteke.Rows.Add(privitak)
+            Assert.True(n.SpremiNarudzbenicu())
+            id = n.IDNarudzbenice
+        End Using
+        Assert.Equal(sadrzaj, Convert.FromBase64String(baza.Izvrsi("SELECT File FROM NarudzbenicaPrivitci WHERE IDNaruzbenica = @p0", id).ToString))
+    End Sub
+
+    <Fact>
+    Public Sub Narudzbenica_IzDvijuPonuda_ArtikalNijeNormativ()
+        UpisiPonudu(baza, 1, 1, Today, partnerID, 9, 10D, 20D)
+        UpisiPonudu(baza, 2, 2, Today, partnerID, 9, 5D, 20D)
+        ' Normative 9 shares the article's ID and is made of two of it; no offer holds a normative.
+        baza.Izvrsi("INSERT INTO NormativPraviArtikli (IDNormativ, IDArtikal, Artikal, Kolicina, rbr) VALUES (9, 9, 1, 2, 1)")
+        Using n As New NovaNarudzba(0, 1)
+            n.UcitajRobuIzPonuda({1, 2})
+            Assert.Equal(1, n.Tablica.Rows.Count)
+            Assert.Equal(15D, CDec(n.Tablica.Rows(0)("Kolicina")))
+        End Using
+    End Sub
+
 End Class

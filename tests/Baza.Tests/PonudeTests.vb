@@ -142,4 +142,40 @@ Public Class PonudeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NovaPonuda_IzRacuna_UcitavaIStavkuBezKolicine()
+        UpisiRacun(baza, 1, 1, Today, partnerID, 9, 10D, 20D)
+        ' A text line with no quantity, ahead of the goods line.
+        baza.Izvrsi("INSERT INTO FakturaArtikli (IDFaktura, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, NabCijena, Cijena, RabatPosto, Rabat, Skonto, SkontoPosto, PorezStopa, PorezIznos, Ukupno, TBP, CijenaNabava) " &
+                    "VALUES (1, 0, 7, 0, 0, 'U7', 'Napomena', 0, 0, 0, 0, 0, 0, 0, 25, 0, 0, 0, 0)")
+        Using p As New NovaPonuda(0, 1)
+            Assert.Empty(TestBaza.Poruke(Sub() p.UcitajFakturu(1, 0)))
+            Assert.Equal(2, p.Tablica.Rows.Count)
+            Assert.Equal(200D, p.Iznos)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NovaPonuda_PartnerovaCijenaNormativa()
+        baza.Izvrsi("INSERT INTO NormativiPraviCjenici (IDNormativ, IDPartner, CijenaRabat) VALUES (5, @p0, 45)", partnerID)
+        Using p As New NovaPonuda(0, 1)
+            p.Partner = partnerID
+            DodajRed(p.Tablica, 5, "N5", "Komplet", 2, 1D, 50D)
+            Assert.True(p.ImaPartnerRabateArtikli())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NovaPonuda_PopustJednakRabatu_PreracunavaStavke()
+        Using p As New NovaPonuda(0, 1)
+            DodajArtikal(p.Tablica, 10D)
+            p.MjenjamRucnoRabatPosto = True
+            p.RabatPosto = 10D
+            p.PopustPosto = 10D
+            ' 200 less 10 % rabat is 180, less 10 % discount 162.
+            Assert.Equal(18D, CDec(p.Tablica.Rows(0)("Popust")))
+            Assert.Equal(162D, CDec(p.Tablica.Rows(0)("IznosMinusPopust")))
+        End Using
+    End Sub
+
 End Class
