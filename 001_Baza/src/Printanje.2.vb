@@ -54,6 +54,7 @@ Partial Public Class Printanje
 				Dim predznak As String = "/"
 
 				For ii = 0 To mIndexi.Length - 1
+					Dim porStart As Integer = mTablicaArtikli1.Rows.Count
 
 					' Fiscal number, JIR, ZK and operator OIB come from FiskalizacijaRacuni, so
 					' they are NULL for an invoice without a fiscal row. Broj || NULL also yields
@@ -573,12 +574,12 @@ Partial Public Class Printanje
 
 												Next
 
-												' A NULL BrojDodatno empties the whole number, not
-												' only the <DODATNO> token.
+												' A NULL BrojDodatno empties only the <DODATNO>
+												' token.
 												If Not .Item("BrojDodatno") Is DBNull.Value Then
 													ns = ns.Replace("<DODATNO>", .Item("BrojDodatno").ToString)
 												Else
-													ns = String.Empty
+													ns = ns.Replace("<DODATNO>", String.Empty)
 												End If
 
 												rowa("Sifra") = ns
@@ -660,7 +661,7 @@ Partial Public Class Printanje
 
 										End If
 
-										Dim rg As Integer = CInt(rowa("TBP"))
+										Dim rg As Integer = If(IsDBNull(rowa("TBP")), -1, CInt(rowa("TBP")))
 
 										If CDec(rows(0).Item("Ukupno")) <> paSumIznos Then
 											rowa("Iznos") = CDec(rowa("Iznos")) _
@@ -784,6 +785,9 @@ Partial Public Class Printanje
 								RekapitulacijaPOreza(mIndexi(ii), row, MaloprodajaIsipisRacun(bPredlozakFaktura, _Sustav))
 							End If
 						End If
+					Else
+						reader.Close()
+						Continue For
 					End If
 
 					' Tax-summary amounts use the same rate and direction rule as the header. When
@@ -794,7 +798,7 @@ Partial Public Class Printanje
 							valutaManjaOdOsnovne = kGlavna.ValutaJeManjaOdOSnovne(CInt(row("IDValuta")))
 						End If
 
-						For jj = 0 To mTablicaArtikli1.Rows.Count - 1
+						For jj = porStart To mTablicaArtikli1.Rows.Count - 1
 
 							If Not valutaManjaOdOsnovne Then
 								mTablicaArtikli1.Rows(jj)("Osnovica") = Math.Round(CDec(mTablicaArtikli1.Rows(jj)("Osnovica")) _
