@@ -238,7 +238,7 @@ Partial Public Class Printanje
                         & "Broj || (SELECT '/' || PoslovnaJedinica || '/' || NaplatniUredjaj FROM FiskalizacijaRacuni WHERE VrstaRacun = 0 AND IDRacun= Fakture.ID) AS FiskalniBroj, " _
                         & "BrojDodatno, Komentar " _
                     & "FROM Fakture LEFT OUTER JOIN Partneri ON Fakture.Partner = Partneri.ID " _
-                    & "WHERE storno =1 AND strftime('%Y',Datum) = strftime('%Y',@DatumOd) AND Fakture.ID NOT IN (SELECT StornoREF FROM Fakture) " _
+                    & "WHERE storno =1 AND strftime('%Y',Datum) = strftime('%Y',@DatumOd) AND Fakture.ID NOT IN (SELECT StornoREF FROM Fakture WHERE StornoREF IS NOT NULL) " _
                     & " AND Sveukupno > 0 "
 
 
@@ -391,7 +391,7 @@ Partial Public Class Printanje
                         End Select
                         red("Broj") = Broj
                         red.Item("Datum") = citac(1)
-                        strIme = citac.GetString(2)
+                        strIme = If(citac.IsDBNull(2), String.Empty, citac.GetString(2))
                         If citac.IsDBNull(3) = False Then
                             If citac(3).ToString.Length > 0 Then
 
@@ -510,7 +510,7 @@ Partial Public Class Printanje
                             red = mTablica.NewRow()
                             red.Item("Broj") = "Knjižno odobrenje br." & citac("Broj")
                             red.Item("Datum") = citac("Datum")
-                            strIme = citac.GetString(2)
+                            strIme = If(citac.IsDBNull(2), String.Empty, citac.GetString(2))
                             If citac.IsDBNull(3) = False Then
                                 If citac(3).ToString.Length > 0 Then
                                     strIme = strIme & ", " & citac.GetString(3)
