@@ -273,4 +273,39 @@ Public Class IspisTests
         Assert.Contains("Telefon : 01 555 666", PdfTekst(pdf))
     End Sub
 
+    <Fact>
+    Public Sub RobnoStanje_DvaJednakaRacunaNaPrviDan_IzlazObaju()
+        ' A second sale of two on 10 March, the period's first day, like invoice no. 7.
+        UpisiRacun(baza, 2, 8, New Date(2026, 3, 10), 1, 1, 2D, 50D, nabCijena:=30D)
+        Dim ispis As New Printanje
+        ispis.IzvjestajiRobnoStanje(New Date(2026, 3, 10), New Date(2026, 3, 31))
+        Assert.Equal(4D, CDec(ispis.Tablica.Select("Sifra = 'A-001'")(0)("Izlaz")))
+    End Sub
+
+    <Fact>
+    Public Sub BlagajnickiIzvjestaj_JednakiIznosiIzObjeTabliceUDanu()
+        ' A retail invoice of the same day, payment method and total as invoice no. 7.
+        UpisiRacun(baza, 2, 1, New Date(2026, 3, 10), 1, 1, 2D, 50D, malo:=True)
+        Dim ispis As New Printanje
+        ispis.BlagajnickiIzvjestaj(New Date(2026, 3, 1), New Date(2026, 3, 31))
+        Assert.Equal(250D, CDec(ispis.Tablica.Rows.Cast(Of DataRow).Single()("Ukupno")))
+    End Sub
+
+    <Fact>
+    Public Sub KnjigaIRA_StorniraniRacunDobivaNegativniRedak()
+        baza.Izvrsi("UPDATE Fakture SET storno = 1 WHERE ID = 1")
+        Dim ispis As New Printanje
+        ispis.IRA(New Date(2026, 3, 1), New Date(2026, 3, 31), True, True, False, 0, String.Empty)
+        Assert.Equal({125D, -125D}, ispis.Tablica.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("IznosUkupno"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Racuni_NepostojeciIDNeZaustavljaIspisOstalih()
+        Dim ispis As New Printanje
+        Dim poruke = TestBaza.Poruke(Sub() ispis.IzlazniRacuni(False, True, {99, 1}, Enumi.iSustav.Veleprodaja))
+        Assert.Empty(poruke)
+        Assert.Equal(1, ispis.Tablica.Rows.Count)
+        Assert.Equal(1, ispis.TablicaArtikli.Rows.Count)
+    End Sub
+
 End Class
