@@ -438,7 +438,7 @@ Public Class PredlozakFaktura
         End Get
         Set(ByVal Value As Boolean)
             If Value = True Then _PrimateljAlajnDodatnoLijevo = 1 Else _PrimateljAlajnDodatnoLijevo = 0
-            NotifyPropertyChanged("_PrimateljAlajnDodatnoLijevo")
+            NotifyPropertyChanged("PrimateljAlajnDodatnoLijevo")
         End Set
     End Property
     ''' <summary>
@@ -2036,8 +2036,8 @@ Public Class PredlozakFaktura
         RedosljedKolona.Add(New Kolona("RabatPosto", 9, FakturaArtikliRabatPosto, podjela * 10, bTrenutniJezik.RabatPosto))
         RedosljedKolona.Add(New Kolona("CijenaRabat", 10, FakturaArtikliCijenaRabat, podjela * 10, bTrenutniJezik.CijenaMinusRabat))
 
-        RedosljedKolona.Add(New Kolona("PopustPosto", 11, FakturaArtikliPopust, podjela * 10, bTrenutniJezik.PopustPosto))
-        RedosljedKolona.Add(New Kolona("Popust", 12, FakturaArtikliPopustPosto, podjela * 10, bTrenutniJezik.PopustIznos))
+        RedosljedKolona.Add(New Kolona("PopustPosto", 11, FakturaArtikliPopustPosto, podjela * 10, bTrenutniJezik.PopustPosto))
+        RedosljedKolona.Add(New Kolona("Popust", 12, FakturaArtikliPopust, podjela * 10, bTrenutniJezik.PopustIznos))
 
         RedosljedKolona.Add(New Kolona("PoreznaStopa", 13, FakturaArtikliPoreznaStopa, podjela * 10, bTrenutniJezik.PorezKolona))
         RedosljedKolona.Add(New Kolona("Iznos", 14, FakturaArtikliIznos, podjela * 10, bTrenutniJezik.Iznos))
@@ -2055,9 +2055,9 @@ Public Class PredlozakFaktura
         RedosljedKolona.Add(New Kolona("Dodatno9", 23, False, podjela * 10, bOpcijeTvrtka.ArtikalDodatno9))
         RedosljedKolona.Add(New Kolona("Dodatno10", 24, False, podjela * 10, bOpcijeTvrtka.ArtikalDodatno10))
 
-        RedosljedKolona.Add(New Kolona("NabavnaCijena", 25, False, podjela * 10, bTrenutniJezik.NabavnaCijena))
+        RedosljedKolona.Add(New Kolona("NabavnaCijena", 27, False, podjela * 10, bTrenutniJezik.NabavnaCijena))
         RedosljedKolona.Add(New Kolona("PorezIznos", 25, FakturaArtikliPorezIznos, podjela * 10, bTrenutniJezik.PorezIznosKolona))
-        RedosljedKolona.Add(New Kolona("PorezPlusIznos", 25, FakturaArtikliIznosPlusPorez, podjela * 10, bTrenutniJezik.PorezPlusIznosKolona))
+        RedosljedKolona.Add(New Kolona("PorezPlusIznos", 26, FakturaArtikliIznosPlusPorez, podjela * 10, bTrenutniJezik.PorezPlusIznosKolona))
     End Sub
     ''' <summary>
     ''' Returns the font as a Base64 string, or an empty string on failure.
