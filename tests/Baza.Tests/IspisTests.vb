@@ -308,4 +308,36 @@ Public Class IspisTests
         Assert.Equal(1, ispis.TablicaArtikli.Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub ProdanaRoba_ArtikalBezProdaneKolicineNeSkracujeIzvjestaj()
+        ' A credit note takes back the two pieces of invoice 1; another article is sold after it.
+        UpisiRacun(baza, 2, 8, New Date(2026, 3, 11), 1, 1, -2D, 50D)
+        UpisiArtikal(baza, 2, "B-002", "Matica M8", 5D, 10D)
+        UpisiRacun(baza, 3, 9, New Date(2026, 3, 12), 1, 2, 3D, 10D)
+        Dim ispis As New Printanje
+        Assert.Empty(TestBaza.Poruke(Sub() ispis.ProdanaRoba(New Date(2026, 3, 1), New Date(2026, 3, 31), True)))
+        Assert.Equal(2, ispis.Tablica.Rows.Count)
+        Assert.Equal(10D, CDec(ispis.Tablica.Select("Sifra = 'B-002'").Single()("Cijena")))
+    End Sub
+
+    <Fact>
+    Public Sub KarticaArtikla_PocetnoStanjeIzZadnjeInventurePrijeRazdoblja()
+        baza.Izvrsi("INSERT INTO Inventure (ID, Broj, Datum, Zakljucena) VALUES (1, 1, @p0, 1), (2, 2, @p1, 1)", New Date(2026, 1, 5), New Date(2026, 2, 5))
+        baza.Izvrsi("INSERT INTO InventureArtikli (IDInventure, IDArtikal, KolicinaStara, KolicinaNova, NabCijena, ProdCijena, rbr) VALUES (1, 1, 0, 10, 30, 50, 1), (2, 1, 10, 20, 30, 50, 1)")
+        Dim ispis As New Printanje
+        ispis.IzvjestajiKarticeArtikala({1}, New Date(2026, 3, 1), New Date(2026, 3, 31), False, True)
+        Assert.Equal(20D, CDec(ispis.Tablica.Rows(0)("Pocetno")))
+    End Sub
+
+    <Fact>
+    Public Sub KarticaArtikla_FifoIzlazVeciOdZaliheZadrzavaCijeluKolicinu()
+        ' Five pieces received in two lots; eight sold, two on invoice 1 and six on invoice 2.
+        UpisiUlazniRacun(baza, 1, New Date(2026, 2, 1), 1, 3D, 30D)
+        UpisiUlazniRacun(baza, 2, New Date(2026, 2, 5), 1, 2D, 40D)
+        UpisiRacun(baza, 2, 8, New Date(2026, 3, 12), 1, 1, 6D, 50D, nabCijena:=30D)
+        Dim ispis As New Printanje
+        ispis.IzvjestajiKarticeArtikala({1}, New Date(2026, 1, 1), New Date(2026, 3, 31), False, True)
+        Assert.Equal(8D, CDec(ispis.TablicaArtikli.Compute("SUM(Kolicina)", "Vrsta = 1")))
+    End Sub
+
 End Class

@@ -180,6 +180,16 @@ Public Class PredlozakTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PredlozakPonudeCuvaOrijentacijuStranice()
+        Using baza As New TestBaza
+            Dim ponuda As New PredlozakPonuda With {.DocumentOrientation = Tipovi.Class1.PredlozakOrientation.Landscape}
+            Dim ucitana As New PredlozakPonuda
+            Assert.True(ucitana.UcitajOpcije(ponuda.XmlOpcije(), False))
+            Assert.Equal(Tipovi.Class1.PredlozakOrientation.Landscape, ucitana.DocumentOrientation)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>The change log: an entry written on one workstation and replayed by another's poll.</summary>

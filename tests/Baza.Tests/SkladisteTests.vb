@@ -49,4 +49,19 @@ Public Class SkladisteTests
         Assert.Equal(96D, CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 9")))
     End Sub
 
+    <Fact>
+    Public Sub InventuraIspis_StaraINovaKolicinaNaSvojimStupcima()
+        Dim lista As New Inventure
+        Using i As New NovaInventura()
+            i.Tablica.Select("IDArtikal = 9").Single()("KolicinaNova") = 90D
+            Assert.True(i.SpremiInventuru(1, True))
+        End Using
+        Dim ispis As New Printanje
+        Assert.True(ispis.InventuraIspis({CInt(baza.Izvrsi("SELECT ID FROM Inventure"))}))
+        Dim red As DataRow = ispis.TablicaArtikli.Rows.Cast(Of DataRow).Single()
+        Assert.Equal(100D, CDec(red("KolicinaStara")))
+        Assert.Equal(90D, CDec(red("KolicinaNova")))
+        Assert.Equal(10D, CDec(red("KolicinaRazlika")))
+    End Sub
+
 End Class
