@@ -80,4 +80,17 @@ Public Class MaticniTests
         Assert.Equal(10D, CDec(baza.Izvrsi("SELECT CijenaRabat FROM ArtikliCjenici WHERE IDArtikal = 9 AND IDPartner = @p0", partnerID)))
     End Sub
 
+    <Fact>
+    Public Sub DnevnikArtiklaBrojiDvijeJednakeStavkeOtpremnice()
+        ' A supplier's delivery of 10 on 1 February, a delivery note with two equal lines of 3 on 1 March.
+        baza.Izvrsi("INSERT INTO DostavniceDobavljaca (ID, Broj, Datum, Partner, storno) VALUES (1, 1, @p0, @p1, 0)", New Date(2026, 2, 1), partnerID)
+        baza.Izvrsi("INSERT INTO DostavniceDobavljacaArtikli (IDDostavnica, IDArtikal, Kolicina) VALUES (1, 9, 10)")
+        baza.Izvrsi("INSERT INTO Dostavnice (ID, Broj, Datum, Partner, storno) VALUES (1, 1, @p0, @p1, 0)", New Date(2026, 3, 1), partnerID)
+        baza.Izvrsi("INSERT INTO DostavnicaArtikli (IDDostavnica, artikal, IDArtikal, Kolicina) VALUES (1, 1, 9, 3), (1, 1, 9, 3)")
+
+        Dim dnevnik As New ArtikalDnevnik With {.DatumOd = New Date(2026, 2, 15), .DatumDo = New Date(2026, 3, 31)}
+        dnevnik.IDArtikal = 9
+        Assert.Equal(4D, CDec(dnevnik.Tablica.Select("Prvi = 2").Single()("Kolicina")))
+    End Sub
+
 End Class

@@ -48,4 +48,37 @@ Public Class SinkronizacijaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Backup_NoviKontaktPartneraSeUvozi()
+        baza.Izvrsi("INSERT INTO PartneriKontakti (Ime, Email, Telefoni, IDPartner) VALUES ('Ana', 'ana@kupac.hr', '01 234', @p0)", partnerID)
+        UveziKopiju("DELETE FROM PartneriKontakti")
+
+        Assert.Equal("Ana", CStr(baza.Izvrsi("SELECT Ime FROM PartneriKontakti WHERE IDPartner = @p0", partnerID)))
+    End Sub
+
+    <Fact>
+    Public Sub Backup_StavkaGotovogProizvodaZadrzavaSvojProizvod()
+        ' A delivery note with article 9, then finished product 5 (artikal 3).
+        baza.Izvrsi("INSERT INTO Dostavnice (ID, Broj, Datum, Partner, storno) VALUES (1, 1, @p0, @p1, 0)", New Date(2026, 3, 1), partnerID)
+        baza.Izvrsi("INSERT INTO DostavnicaArtikli (IDDostavnica, artikal, IDArtikal, Kolicina, rbr) VALUES (1, 1, 9, 3, 1), (1, 3, 5, 1, 2)")
+        UveziKopiju("DELETE FROM DostavnicaArtikli; DELETE FROM Dostavnice")
+
+        Assert.Equal(5L, CLng(baza.Izvrsi("SELECT IDArtikal FROM DostavnicaArtikli WHERE artikal = 3")))
+    End Sub
+
+    ''' <summary>Copies the database as a backup, runs <paramref name="brisanje"/> and imports the backup back.</summary>
+    Private Sub UveziKopiju(brisanje As String)
+        SQLite.SQLiteConnection.ClearAllPools()
+        Dim backup As String = Path.Combine(baza.Folder, "backup.db")
+        File.Copy(Path.Combine(baza.Opcije.DatabaseTvrtkaDirectory, "Baza.db"), backup)
+        baza.Izvrsi(brisanje)
+
+        Using s As New SinkronizacijaBaze
+            s.BackupBazePath = backup
+            Dim greska As String = String.Empty
+            Assert.True(s.OtovoriBazuBackup(greska), greska)
+            Assert.True(s.Uvoz(False, False, False))
+        End Using
+    End Sub
+
 End Class
