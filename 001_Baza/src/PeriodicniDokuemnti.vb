@@ -206,9 +206,9 @@ Public Class PeriodicniDokuemnti
                     ' on the date of the last executed instalment, so records with none executed
                     ' are left out.
                     If _OpcijaFilterDatum = 0 Then
-                        naredba = "SELECT ProdajaRate.ID, Datum, Naziv, (SELECT SUM(Rate.Iznos) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS NaplaceniIznos, RateOsnovni.Sveukupno, TrenutniStatus, (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS ZadnjiDatum FROM ProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate INNER JOIN Partneri ON IDPartner = Partneri.ID  LEFT OUTER JOIN Rate ON ProdajaRate.ID = Rate.IDProdajaRate WHERE Datum  > @DatumOd AND Datum < @DatumDo"
+                        naredba = "SELECT ProdajaRate.ID, Datum, Naziv, (SELECT SUM(Rate.Iznos) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS NaplaceniIznos, RateOsnovni.Sveukupno, TrenutniStatus, (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS ZadnjiDatum FROM ProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate INNER JOIN Partneri ON IDPartner = Partneri.ID  LEFT OUTER JOIN Rate ON ProdajaRate.ID = Rate.IDProdajaRate WHERE Datum  >= @DatumOd AND Datum <= @DatumDo"
                     Else
-                        naredba = "SELECT ProdajaRate.ID, Datum, Naziv, (SELECT SUM(Rate.Iznos) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS NaplaceniIznos, RateOsnovni.Sveukupno, TrenutniStatus, (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS ZadnjiDatum FROM ProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate INNER JOIN Partneri ON IDPartner = Partneri.ID  LEFT OUTER JOIN Rate ON ProdajaRate.ID = Rate.IDProdajaRate WHERE  (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND DatumIzvrsen IS NOT NULL) > @DatumOd AND  (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND DatumIzvrsen IS NOT NULL) < @DatumDo"
+                        naredba = "SELECT ProdajaRate.ID, Datum, Naziv, (SELECT SUM(Rate.Iznos) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS NaplaceniIznos, RateOsnovni.Sveukupno, TrenutniStatus, (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND IDDokument IS NOT NULL AND DatumIzvrsen IS NOT NULL) AS ZadnjiDatum FROM ProdajaRate INNER JOIN RateOsnovni ON ProdajaRate.ID = RateOsnovni.IDProdajaRate INNER JOIN Partneri ON IDPartner = Partneri.ID  LEFT OUTER JOIN Rate ON ProdajaRate.ID = Rate.IDProdajaRate WHERE  (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND DatumIzvrsen IS NOT NULL) >= @DatumOd AND  (SELECT MAX(DatumIzvrsen) FROM Rate WHERE IDProdajaRate = ProdajaRate.ID AND DatumIzvrsen IS NOT NULL) <= @DatumDo"
                     End If
 
                     ' A partner of -1 means all partners.
@@ -220,9 +220,9 @@ Public Class PeriodicniDokuemnti
                     naredba &= " GROUP BY ProdajaRate.ID, Datum, Naziv, RateOsnovni.Sveukupno order by Datum"
                 Else
                     If _OpcijaFilterDatum = 0 Then
-                        naredba = "SELECT Periodicni.ID, Periodicni.Datum, Naziv,(SELECT SUM(Sveukupno) FROM Fakture WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =1)), (SELECT SUM(Sveukupno) FROM Fakture WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =2)), TrenutniStatus, (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) AS ZadnjiDatum FROM Periodicni INNER JOIN PeriodOsnovni ON PeriodOsnovni.IDPeriod = Periodicni.ID INNER JOIN Partneri ON IDPartner = Partneri.ID WHERE Periodicni.Datum > @DatumOd AND Periodicni.Datum < @DatumDo"
+                        naredba = "SELECT Periodicni.ID, Periodicni.Datum, Naziv,(SELECT SUM(Sveukupno) FROM Fakture WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =1)), (SELECT SUM(Sveukupno) FROM FaktureMalo WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =2)), TrenutniStatus, (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) AS ZadnjiDatum FROM Periodicni INNER JOIN PeriodOsnovni ON PeriodOsnovni.IDPeriod = Periodicni.ID INNER JOIN Partneri ON IDPartner = Partneri.ID WHERE Periodicni.Datum >= @DatumOd AND Periodicni.Datum <= @DatumDo"
                     Else
-                        naredba = "SELECT Periodicni.ID, Periodicni.Datum, Naziv,(SELECT SUM(Sveukupno) FROM Fakture WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =1)), (SELECT SUM(Sveukupno) FROM Fakture WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =2)), TrenutniStatus, (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) AS ZadnjiDatum FROM Periodicni INNER JOIN PeriodOsnovni ON PeriodOsnovni.IDPeriod = Periodicni.ID INNER JOIN Partneri ON IDPartner = Partneri.ID WHERE (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) > @DatumOd AND (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) < @DatumDo"
+                        naredba = "SELECT Periodicni.ID, Periodicni.Datum, Naziv,(SELECT SUM(Sveukupno) FROM Fakture WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =1)), (SELECT SUM(Sveukupno) FROM FaktureMalo WHERE ID IN (SELECT IDDokument FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID AND VrstaDokumenta =2)), TrenutniStatus, (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) AS ZadnjiDatum FROM Periodicni INNER JOIN PeriodOsnovni ON PeriodOsnovni.IDPeriod = Periodicni.ID INNER JOIN Partneri ON IDPartner = Partneri.ID WHERE (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) >= @DatumOd AND (SELECT MAX(Datum) FROM PeriodicniIzvrseno WHERE IDPeriodicni = Periodicni.ID) <= @DatumDo"
                     End If
 
                     If _IDPartner > -1 Then
@@ -233,7 +233,7 @@ Public Class PeriodicniDokuemnti
 
                 Dim cmd As New SQLiteCommand(naredba, konekcija)
                 ' The range covers whole days, from midnight of DatumOd to 23:59:59 of DatumDo.
-                ' The comparisons are strict, so a value exactly on either bound is not included.
+                ' The comparisons are inclusive, so a value exactly on either bound is included.
                 cmd.Parameters.AddWithValue("@DatumOd", New Date(_DatumOd.Year, _DatumOd.Month, _DatumOd.Day, 0, 0, 0))
                 cmd.Parameters.AddWithValue("@DatumDo", New Date(_DatumDo.Year, _DatumDo.Month, _DatumDo.Day, 23, 59, 59))
                 If _IDPartner > -1 Then
@@ -252,6 +252,7 @@ Public Class PeriodicniDokuemnti
                             red("NaplaceniIznos") = .Item(3)
                             red("IznosUkupno") = .Item(4)
                             red("Status") = .Item(5)
+                            red("ZadnjiDatum") = .Item("ZadnjiDatum")
                         Else
                             ' Column 3 sums documents of VrstaDokumenta 1 and column 4 those of
                             ' VrstaDokumenta 2, with a NULL sum counted as 0. Example: 100 and
@@ -395,7 +396,7 @@ Public Class PeriodicniDokuemnti
         End Get
         Set(value As Boolean)
             _BoolArtikalNaziv = value
-            NotifyPropertyChanged("BoolArtikliNaziv")
+            NotifyPropertyChanged("BoolArtikalNaziv")
             If Not _mjenjam Then OpcijaPromijenjena = True
         End Set
     End Property
@@ -968,7 +969,8 @@ Public Class PeriodicniDokuemnti
     End Property
     ''' <summary>
     ''' Clears and refills the options, _TablaRate and _TablaArtikli for _SelektiraniID in the
-    ''' current mode. Any exception silently stops the load at that point.
+    ''' current mode. Any exception stops the load and leaves the options and tables cleared with
+    ''' no record selected.
     ''' </summary>
     Private Function PopuniSelektiraniID() As Byte
         Using konekcija = New SQLiteConnection(bOpcijeLokalno.ConnectionString)
@@ -1298,7 +1300,11 @@ Public Class PeriodicniDokuemnti
                     citac = Nothing
                 End If
             Catch ex As Exception
-
+                _TablaRate.Rows.Clear()
+                _TablaArtikli.Rows.Clear()
+                CistiOpcije()
+                _SelektiraniID = -1
+                PanelEnabled = True
             End Try
 
 
