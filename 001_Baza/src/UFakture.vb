@@ -574,9 +574,9 @@ Zavrsi:
         Dim returnRow As DataRow = Nothing
         Using dbKonekcija As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
-                ' The bounds cover whole days, but the query compares with strict > and <. An
+                ' The bounds cover whole days, and the query compares with >= and <=. An
                 ' invoice stamped exactly 00:00:00 on the first day, or 23:59:59 on the last, is
-                ' not loaded.
+                ' loaded.
                 Dim _DatumOd As New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
                 Dim _DatumDo As New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
                 If _id_racun = -1 Then
@@ -594,7 +594,7 @@ Zavrsi:
                     "CASE WHEN UFakture.IDOperater <>-1 THEN UFakture.IDOperater ELSE -4 END AS IDOperater, Partneri.Naziv AS PartnerString " &
                     "FROM UFakture LEFT JOIN Partneri ON UFakture.Partner = Partneri.ID "
                 If _id_racun = -1 Then
-                    sqlSelect &= " WHERE Datum > @DatumOd And Datum < @DatumDo ORDER BY Datum"
+                    sqlSelect &= " WHERE Datum >= @DatumOd And Datum <= @DatumDo ORDER BY Datum"
                 Else
                     sqlSelect &= " WHERE UFakture.ID=" & _id_racun.ToString
                 End If
@@ -1352,6 +1352,9 @@ Zavrsi:
         Dim PromijeniUPlaceno As Integer
 
         Dim FondIDRefresh As New ArrayList
+        Dim StaroPlaceno As Object = redak("Placeno")
+        Dim RedPartner As DataRow = Nothing
+        Dim StaroPotrazuje As Object = Nothing
 
         Using dbKonekcija As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Dim transDB As SQLiteTransaction = Nothing
@@ -1384,6 +1387,8 @@ Zavrsi:
                     Dim Partner() As DataRow = kGlavna.TablaPartneri.Select("ID = " & redak("Partner").ToString)
 
                     If Partner.Length = 1 Then
+                        RedPartner = Partner(0)
+                        StaroPotrazuje = Partner(0)("Potrazuje")
                         If PromijeniUPlaceno = 1 Then
                             Partner(0)("Potrazuje") = CDec(Partner(0)("Potrazuje")) - CDec(redak("Ukupno"))
                         Else
@@ -1393,6 +1398,8 @@ Zavrsi:
 
                     If PromijeniUPlaceno = 1 Then
                         If IDZiro > -1 Then
+                            dbKomanda.CommandText = "SELECT last_insert_rowid()"
+                            Dim IDPlacanje As Object = dbKomanda.ExecuteScalar
                             dbKomanda.CommandText = "SELECT MAX(ID) FROM ZiracPromet"
                             Dim vrati As Object = dbKomanda.ExecuteScalar
                             Dim IDPromet As Integer
@@ -1416,7 +1423,7 @@ Zavrsi:
                                 .AddWithValue("@Iznos", (-CDec(redak("Ukupno"))))
                                 .AddWithValue("@Komentar", "Isplata generirana plaćanjem ulaznog računa br." & Chr(34) & redak("Broj").ToString & Chr(34))
                                 .AddWithValue("@IDZirac", IDZiro)
-                                .AddWithValue("@IDDokument", redak("ID"))
+                                .AddWithValue("@IDDokument", IDPlacanje)
                                 .AddWithValue("@VrstaDokumenta", 2)
                             End With
                             dbKomanda.ExecuteNonQuery()
@@ -1445,7 +1452,8 @@ Zavrsi:
             Catch ex As Exception
                 CheckFakture = False
                 transDB.Rollback()
-                kGlavna.TablaArtikli.RejectChanges()
+                redak("Placeno") = StaroPlaceno
+                If Not RedPartner Is Nothing Then RedPartner("Potrazuje") = StaroPotrazuje
                 MsgBox(ex.Message)
             Finally
                 dbKonekcija.Close()
@@ -1461,8 +1469,12 @@ Zavrsi:
         End If
         Dim drZiro() As DataRow = kGlavna.TablaZiro.Select("ID = " & IDZiro.ToString)
 
-        If drZiro.Length = 1 Then
-            drZiro(0)("Stanje") = CDec(drZiro(0)("Stanje")) - CDec(redak("Ukupno"))
+        If drZiro.Length = 1 And CheckFakture = True Then
+            If PromijeniUPlaceno = 1 Then
+                drZiro(0)("Stanje") = CDec(drZiro(0)("Stanje")) - CDec(redak("Ukupno"))
+            Else
+                drZiro(0)("Stanje") = CDec(drZiro(0)("Stanje")) + CDec(redak("Ukupno"))
+            End If
         End If
 
         ' Funds are refreshed only after a committed change.
@@ -1617,7 +1629,7 @@ Zavrsi:
 
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
