@@ -393,7 +393,7 @@ Public Class PovratKupci
 				" WHERE "
 
 				If _id_povrat = -1 Then
-					SQLQueryString = SQLQueryString & " Datum > @DatumOd AND Datum < @DatumDo ORDER BY Datum"
+					SQLQueryString = SQLQueryString & " Datum >= @DatumOd AND Datum <= @DatumDo ORDER BY Datum"
 				Else
 					SQLQueryString = SQLQueryString & " ID = " & _id_povrat.ToString
 				End If
