@@ -93,4 +93,16 @@ Public Class MaticniTests
         Assert.Equal(4D, CDec(dnevnik.Tablica.Select("Prvi = 2").Single()("Kolicina")))
     End Sub
 
+    <Fact>
+    Public Sub PromjenaCijenaDrugoSpremanjePamtiSpremljenuCijenu()
+        Dim promjena As New PromijenaCijena(Tipovi.Class1.VrstaArtikla.Usluga)
+        Dim red As DataRow = promjena.TablicaArtikli.Select("ID = 7").Single()
+        For Each nova In {120D, 150D}
+            red("NovaCijena") = nova
+            red("IsChanged") = 1
+            Assert.True(promjena.SpremiPromjene())
+        Next
+        Assert.Equal(120D, CDec(baza.Izvrsi("SELECT StaraCijena FROM PromCijenaArtikli WHERE IDStavka = 7 ORDER BY IDPromCijena DESC LIMIT 1")))
+    End Sub
+
 End Class

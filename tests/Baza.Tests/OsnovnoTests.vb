@@ -327,6 +327,16 @@ Public Class PlanerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BrisanjemZadnjegSastankaNemaIstaknutihDatuma()
+        Using baza As New TestBaza
+            Dim planer As New Planer
+            planer.TablicaPlaner.Rows.Add(Nothing, New Date(2024, 5, 6, 9, 0, 0), New Date(2024, 5, 7, 10, 0, 0), "Sastanak", 255, 0, 128, 0)
+            planer.TablicaPlaner.Rows(0).Delete()
+            Assert.Empty(planer.BoldedDates)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Exchange rates: the bank's list parsed by AutoTecajna, a rate entered through Tecaj.</summary>
@@ -374,6 +384,20 @@ Public Class TecajTests
             Dim autoTecaj As New AutoTecajna("kratko" & vbCr & Redak("USD", "840", 0.95D))
             autoTecaj.ProcitajTecaj()
             Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM Tecaj")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NeuspjeloBrisanjeTecajaOstavljaRedak()
+        Using baza As New TestBaza
+            baza.UcitajGlavnu()
+            Dim tecajevi As New Tecaj
+            tecajevi.OdabranaValuta = 2
+            tecajevi.TablicaTecaj.Rows.Add(Nothing, New Date(2023, 1, 2), 1, 0.93D)
+            ' Another station has deleted the rate meanwhile, so deleting it here fails.
+            baza.Izvrsi("DELETE FROM Tecaj")
+            tecajevi.TablicaTecaj.Rows(0).Delete()
+            Assert.Equal(DataRowState.Unchanged, tecajevi.TablicaTecaj.Rows(0).RowState)
         End Using
     End Sub
 
