@@ -178,4 +178,15 @@ Public Class PonudeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub InoPonuda_PartnerovaCijenaNormativa()
+        baza.Izvrsi("INSERT INTO NormativiPraviCjenici (IDNormativ, IDPartner, CijenaRabat) VALUES (5, @p0, 45)", partnerID)
+        ' A stored quote whose only line is normative 5.
+        Dim id As Integer = SpremljenaPonuda()
+        baza.Izvrsi("UPDATE PonudaArtikli SET artikal = 2, IDArtikal = 5 WHERE IDPonuda = @p0", id)
+        Using p As New NovaInoPonuda(0, 1, id)
+            Assert.True(p.ImaPartnerRabateArtikli())
+        End Using
+    End Sub
+
 End Class
