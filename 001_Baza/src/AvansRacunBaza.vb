@@ -844,7 +844,7 @@ Public Class AvansRacunBaza
                 ' end instead.
                 RemoveHandler Tablica.RowChanged, New DataRowChangeEventHandler(AddressOf Tabla_RowChanged)
                 ' The range is widened to whole days, from midnight to 23:59:59. The query
-                ' compares with > and <, so times exactly on those bounds are outside.
+                ' compares with >= and <=, so times exactly on those bounds are inside.
                 Dim DatumOd = New Date(_StariDatumOd.Year, _StariDatumOd.Month, _StariDatumOd.Day, 0, 0, 0)
                 Dim DatumDo = New Date(_StariDatumDo.Year, _StariDatumDo.Month, _StariDatumDo.Day, 23, 59, 59)
 
@@ -968,7 +968,7 @@ Public Class AvansRacunBaza
                     SqlString &= " WHERE T1.ID IN " & StrIDPopuniFilter
                 Else
                     ' Only the date-range mode sorts, which gives the rows a Datum order.
-                    SqlString &= " WHERE T1.Datum > @DatumOd AND T1.Datum < @DatumDo ORDER BY T1.Datum"
+                    SqlString &= " WHERE T1.Datum >= @DatumOd AND T1.Datum <= @DatumDo ORDER BY T1.Datum"
                 End If
                 dbKomanda = New SQLiteCommand(SqlString, dbKonekcija)
                 If _id_racun = -1 AndAlso StrIDPopuniFilter.Length = 0 Then
