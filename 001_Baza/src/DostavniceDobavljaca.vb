@@ -525,10 +525,10 @@ Public Class DostavniceDobavljaca
                     & " LEFT JOIN Partneri ON DostavniceDobavljaca.Partner = Partneri.ID "
 
                 If _id_dostavnica = -1 Then
-                    ' Both bounds are strict comparisons against midnight of the earliest DatumOd
+                    ' Both bounds are inclusive comparisons against midnight of the earliest DatumOd
                     ' and 23:59:59 of the latest DatumDo loaded so far, passed as parameters. Notes
                     ' come back in date order.
-                    strSql &= " WHERE DostavniceDobavljaca.Datum > @DatumOd And DostavniceDobavljaca.Datum < @DatumDo ORDER BY DostavniceDobavljaca.Datum"
+                    strSql &= " WHERE DostavniceDobavljaca.Datum >= @DatumOd And DostavniceDobavljaca.Datum <= @DatumDo ORDER BY DostavniceDobavljaca.Datum"
                 Else
                     strSql = strSql & " WHERE DostavniceDobavljaca.ID = " & _id_dostavnica.ToString
                 End If
