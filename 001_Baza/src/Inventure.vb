@@ -373,7 +373,7 @@ Public Class Inventure
                 Dim sqlUpit As String = "SELECT ID, Broj, Datum,Komentar, Zakljucena, NabavnaVrijednost, ProdajnaVrijednost, NabavnaRazlika, ProdajnaRazlika, BrojArtikala FROM Inventure "
 
                 If _id_inventura = -1 Then
-                    sqlUpit &= " WHERE Datum > @DatumOd AND Datum < @DatumDo "
+                    sqlUpit &= " WHERE Datum >= @DatumOd AND Datum <= @DatumDo "
                 Else
                     sqlUpit &= " WHERE ID =" & _id_inventura.ToString
                 End If
