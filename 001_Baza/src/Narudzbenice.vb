@@ -468,7 +468,7 @@ Public Class Narudzbenice
                                                 LEFT OUTER JOIN
                                                 DostavniceDobavljaca ON Narudzbenica.IDDostavnicaDobavljaca = DostavniceDobavljaca.ID "
                 If _id_racun = -1 Then
-                    sqlstring = sqlstring + " WHERE Narudzbenica.Datum > @DatumOd AND Narudzbenica.Datum < @DatumDo ORDER BY Narudzbenica.Datum"
+                    sqlstring = sqlstring + " WHERE Narudzbenica.Datum >= @DatumOd AND Narudzbenica.Datum <= @DatumDo ORDER BY Narudzbenica.Datum"
                 Else
                     sqlstring = sqlstring + " WHERE Narudzbenica.ID = " + _id_racun.ToString
                 End If
