@@ -798,7 +798,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                     ' parenthesised list such as "(3,8,15)".
                     strsql &= " WHERE Dostavnice.ID IN " & StrIDPopuniFilter
                 Else
-                    strsql &= " WHERE Dostavnice.Datum > @DatumOd AND Dostavnice.Datum < @DatumDo ORDER BY Datum"
+                    strsql &= " WHERE Dostavnice.Datum >= @DatumOd AND Dostavnice.Datum <= @DatumDo ORDER BY Datum"
                 End If
 
                 ' These replacements rely on the leading space or on "FROM ", so column names such
