@@ -801,9 +801,9 @@ Public Class Ponude
 
 
             ' For a full load the bounds are parameters set to 00:00:00 on the earliest DatumOd and
-            ' 23:59:59 on the latest DatumDo loaded so far, and both comparisons are strict.
+            ' 23:59:59 on the latest DatumDo loaded so far, and both comparisons are inclusive.
             If _id_racun = -1 Then
-                strSQL = strSQL & " WHERE Ponude.Datum > @DatumOd AND Ponude.Datum < @DatumDo "
+                strSQL = strSQL & " WHERE Ponude.Datum >= @DatumOd AND Ponude.Datum <= @DatumDo "
             Else
                 ' A single-quote refresh ignores the date range.
                 strSQL = strSQL & " WHERE Ponude.ID = " & _id_racun.ToString
