@@ -595,8 +595,8 @@ Public Class RadniNalog
                                             LEFT OUTER JOIN Ponude T9 ON T4.IDPonuda = T9.ID "
                 If _id_nalog Is Nothing Then
                     ' The bounds are whole days, from 00:00:00 of the earliest DatumOd to 23:59:59
-                    ' of the latest DatumDo loaded so far, compared with strict > and <.
-                    sUpit &= " WHERE T1.Datum > @DatumOd AND T1.Datum < @DatumDo ORDER BY T1.Datum"
+                    ' of the latest DatumDo loaded so far, compared with inclusive >= and <=.
+                    sUpit &= " WHERE T1.Datum >= @DatumOd AND T1.Datum <= @DatumDo ORDER BY T1.Datum"
                     _DBCommand.Parameters.AddWithValue("@DatumOd", _min_datum)
                     _DBCommand.Parameters.AddWithValue("@DatumDo", _max_datum)
                 Else
