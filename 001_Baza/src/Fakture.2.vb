@@ -219,7 +219,7 @@ Partial Public Class Fakture
             ElseIf StrIDPopuniFilter.Length > 0 Then
                 strSQL &= " WHERE Fakture.ID IN " & StrIDPopuniFilter
             Else
-                strSQL &= " WHERE Fakture.Datum >= @DatumOd AND Fakture.Datum < @DatumDo "
+                strSQL &= " WHERE Fakture.Datum >= @DatumOd AND Fakture.Datum <= @DatumDo "
             End If
 
             strSQL &= " ORDER BY Fakture.Datum"
