@@ -189,4 +189,12 @@ Public Class PonudeTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Ponude_UcitavaPonuduUPonocPrvogDana()
+        ' The list starts on 1 January: an offer dated at midnight of that day is loaded.
+        UpisiPonudu(baza, 1, 1, New Date(Now.Year, 1, 1), partnerID, 9, 10D, 20D)
+        Dim lista As New Ponude
+        Assert.Single(lista.Tablica.Select("ID = 1"))
+    End Sub
+
 End Class
