@@ -424,7 +424,7 @@ Public Class ServisOtpremnice
                 ' notes whatever their date; the view filter in Filtriraj still hides those
                 ' outside the range.
                 If _id_nalog Is Nothing Then
-                    cmd.CommandText += " WHERE T1.Datum > @DatumOd AND T1.Datum < @DatumDo ORDER BY T1.Datum"
+                    cmd.CommandText += " WHERE T1.Datum >= @DatumOd AND T1.Datum <= @DatumDo ORDER BY T1.Datum"
                     cmd.Parameters.AddWithValue("@DatumOd", _pDatumOd)
                     cmd.Parameters.AddWithValue("@DatumDo", _pDatumDo)
                 Else
