@@ -445,15 +445,15 @@ Public Class ServisSkladiste
         If _IDGrupa IsNot Nothing AndAlso _IDGrupa.Length > 0 Then _FilterString = _FilterString & " And IDGrupa In " & IDGrupa
         ' Single quotes are doubled so the text stays one literal. These text criteria must never
         ' be Nothing, because only IDGrupa is checked for Nothing.
-        If _Naziv.Length > 0 Then _FilterString = _FilterString & " And Naziv Like '%" & _Naziv.Replace("'", "''") & "%'"
-        If _OpisKvara.Length > 0 Then _FilterString = _FilterString & " AND OpisKvar LIKE '%" & _OpisKvara.Replace("'", "''") & "%'"
-        If _Komentar.Length > 0 Then _FilterString = _FilterString & " AND Komentar LIKE '%" & _Komentar.Replace("'", "''") & "%'"
-        If _Dodatno1.Length > 0 Then _FilterString = _FilterString & " AND Dodatno1  LIKE '%" & _Dodatno1.Replace("'", "''") & "%'"
-        If _Dodatno2.Length > 0 Then _FilterString = _FilterString & " AND Dodatno2  LIKE '%" & _Dodatno2.Replace("'", "''") & "%'"
-        If _Dodatno3.Length > 0 Then _FilterString = _FilterString & " AND Dodatno3  LIKE '%" & _Dodatno3.Replace("'", "''") & "%'"
-        If _Dodatno4.Length > 0 Then _FilterString = _FilterString & " AND Dodatno4  LIKE '%" & _Dodatno4.Replace("'", "''") & "%'"
-        If _Dodatno5.Length > 0 Then _FilterString = _FilterString & " AND Dodatno5  LIKE '%" & _Dodatno5.Replace("'", "''") & "%'"
-        If _Dodatno6.Length > 0 Then _FilterString = _FilterString & " AND Dodatno6  LIKE '%" & _Dodatno6.Replace("'", "''") & "%'"
+        If _Naziv.Length > 0 Then _FilterString = _FilterString & " And Naziv Like '%" & PripremiLike(_Naziv) & "%'"
+        If _OpisKvara.Length > 0 Then _FilterString = _FilterString & " AND OpisKvar LIKE '%" & PripremiLike(_OpisKvara) & "%'"
+        If _Komentar.Length > 0 Then _FilterString = _FilterString & " AND Komentar LIKE '%" & PripremiLike(_Komentar) & "%'"
+        If _Dodatno1.Length > 0 Then _FilterString = _FilterString & " AND Dodatno1  LIKE '%" & PripremiLike(_Dodatno1) & "%'"
+        If _Dodatno2.Length > 0 Then _FilterString = _FilterString & " AND Dodatno2  LIKE '%" & PripremiLike(_Dodatno2) & "%'"
+        If _Dodatno3.Length > 0 Then _FilterString = _FilterString & " AND Dodatno3  LIKE '%" & PripremiLike(_Dodatno3) & "%'"
+        If _Dodatno4.Length > 0 Then _FilterString = _FilterString & " AND Dodatno4  LIKE '%" & PripremiLike(_Dodatno4) & "%'"
+        If _Dodatno5.Length > 0 Then _FilterString = _FilterString & " AND Dodatno5  LIKE '%" & PripremiLike(_Dodatno5) & "%'"
+        If _Dodatno6.Length > 0 Then _FilterString = _FilterString & " AND Dodatno6  LIKE '%" & PripremiLike(_Dodatno6) & "%'"
 
         Try
             ' When no row matches, SUM gives DBNull and CDec throws. The catch turns that into a
@@ -467,6 +467,20 @@ Public Class ServisSkladiste
         ' listeners to reapply it.
         RaiseEvent FilterPromijenjen()
     End Sub
+
+    Private Shared Function PripremiLike(ByVal tekst As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In tekst
+            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
+                sb.Append("[").Append(c).Append("]")
+            ElseIf c = "'"c Then
+                sb.Append("''")
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
 
     Public Sub New()
         ' By default the range runs from today to the last second of the current year.
