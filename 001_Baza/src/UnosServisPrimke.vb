@@ -605,6 +605,7 @@ Public Class UnosServisPrimke
         ' transaction. Any exception, or primkaUnesena ending False, rolls back everything.
         Using sqlcConn As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Dim sqltTrans As SQLiteTransaction = Nothing
+            Dim IDPrijeSpremanja As Integer = _UrediID
             Try
                 sqlcConn.Open()
                 sqltTrans = sqlcConn.BeginTransaction()
@@ -787,7 +788,8 @@ Public Class UnosServisPrimke
                 End If
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Greška - unos primke")
-                sqltTrans.Rollback()
+                If sqltTrans IsNot Nothing Then sqltTrans.Rollback()
+                _UrediID = IDPrijeSpremanja
                 Return False
             Finally
                 sqltTrans = Nothing
