@@ -149,4 +149,46 @@ Public Class ServisTests
         Assert.Equal(0D, CDec(baza.Izvrsi("SELECT Kolicina FROM GotoviProizvodiSkladiste WHERE Sifra = 'P2'")))
     End Sub
 
+    <Fact>
+    Public Sub ServisRadniNalog_UcitavaNalogSDatumomUPonocPrvogDana()
+        Dim idPrimke As Integer
+        Using p As New UnosServisPrimke()
+            p.IDPartner = partnerID : p.Naziv = "Laptop" : p.Kolicina = 1D : p.IDGrupa = 1 : p.IDMjera = 0
+            Assert.True(p.DodajArtikal())
+            Assert.True(p.SpremiPrimku())
+            idPrimke = p.UrediID
+        End Using
+        ' A date without time, on the first day of the list's default range.
+        Dim idNaloga As Integer
+        Dim servis As New Servis()
+        Try
+            Using n As New UnosServisRadniNalog(idPrimke)
+                n.Datum = New Date(Now.Year, 1, 1)
+                Assert.True(n.SpremiNalog())
+                idNaloga = n.IDNalog
+            End Using
+        Finally
+            bServis = Nothing
+        End Try
+        Dim lista As New ServisRadniNalog()
+        bServisRadniNalog = Nothing
+        Assert.Equal(1, lista.TablicaNalog.Select("ID = " & idNaloga.ToString).Length)
+    End Sub
+
+    <Fact>
+    Public Sub ServisSkladiste_TrazenjeSPostotkomUNazivuZbrajaKolicinu()
+        Using p As New UnosServisPrimke()
+            p.IDPartner = partnerID : p.Naziv = "Toner 50% crni" : p.Kolicina = 1D : p.IDGrupa = 1 : p.IDMjera = 0
+            Assert.True(p.DodajArtikal())
+            Assert.True(p.SpremiPrimku())
+        End Using
+        Dim servis As New Servis()
+        Try
+            Dim skladiste As New ServisSkladiste With {.Naziv = "50% crni"}
+            Assert.Equal(1D, skladiste.KolicinaUkupno)
+        Finally
+            bServis = Nothing
+        End Try
+    End Sub
+
 End Class
