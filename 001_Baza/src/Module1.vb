@@ -187,6 +187,21 @@ Module Module1
         ' An empty array gives "()".
         Return "(" & String.Join(",", m_indexi) & ")"
     End Function
+    Public Function PripremiLike(ByVal tekst As String) As String
+        ' For a DataTable LIKE literal: *, %, [ and ] go in brackets to match literally, and a single
+        ' quote is doubled.
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In tekst
+            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
+                sb.Append("[").Append(c).Append("]")
+            ElseIf c = "'"c Then
+                sb.Append("''")
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
     Public Function DajDataRowsSqlIn(ByVal redovi() As DataRow, ByVal naziv_id_kolona As String) As String
         Dim Povrat As String = "("
         Dim prviProsao As Boolean = False

@@ -398,7 +398,7 @@ Public Class PromijenaCijena
             If sFilter.Length > 0 Then sFilter = sFilter & " AND "
             ' Single quotes are doubled to fit the DataTable expression literal, so "O'Neil"
             ' becomes 'O''Neil'. Brackets and wildcards are wrapped in brackets to match literally.
-            sFilter = sFilter & "(Naziv LIKE '%" & EscapeLike(_FilterString) & "%' OR Sifra LIKE '%" & EscapeLike(_FilterString) & "%')"
+            sFilter = sFilter & "(Naziv LIKE '%" & PripremiLike(_FilterString) & "%' OR Sifra LIKE '%" & PripremiLike(_FilterString) & "%')"
         End If
 
         ' SpremiPromjene reuses this same expression, so only rows visible under the current
@@ -408,21 +408,6 @@ Public Class PromijenaCijena
         ' This is raised on every rebuild, even when the expression is unchanged.
         RaiseEvent FilterPromijenjen()
 
-    End Function
-
-    Private Function EscapeLike(s As String) As String
-        Dim sb As New System.Text.StringBuilder
-        For Each c As Char In s
-            Select Case c
-                Case "["c, "]"c, "*"c, "%"c
-                    sb.Append("[").Append(c).Append("]")
-                Case "'"c
-                    sb.Append("''")
-                Case Else
-                    sb.Append(c)
-            End Select
-        Next
-        Return sb.ToString
     End Function
 
     Public Event FilterPromijenjen()

@@ -468,20 +468,6 @@ Public Class ServisSkladiste
         RaiseEvent FilterPromijenjen()
     End Sub
 
-    Private Shared Function PripremiLike(ByVal tekst As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In tekst
-            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
-                sb.Append("[").Append(c).Append("]")
-            ElseIf c = "'"c Then
-                sb.Append("''")
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
-
     Public Sub New()
         ' By default the range runs from today to the last second of the current year.
         _DatumOd = New Date(Now.Year, Now.Month, Now.Day, 0, 0, 1)
