@@ -532,7 +532,7 @@ Public Class NovaNarudzba
                                     End With
                                     cmd.ExecuteNonQuery()
                                 Catch ex As Exception
-
+                                    Throw
                                 Finally
                                     If fs IsNot Nothing Then fs.Close()
                                 End Try
