@@ -26,10 +26,10 @@ Public Class Class1
         Dostavnica = Otpremnica
         OtpremnicaMaloPOS = 6
         DostavnicaMalo = OtpremnicaMaloPOS
-        MaloprodajniRacun = OtpremnicaMaloPOS   ' the retail delivery notes' print (Printanje.6)
+        MaloprodajniRacun = OtpremnicaMaloPOS   ' the retail delivery notes' print (Printanje.OtpremniceKupcuUlazniRacuni)
         Ponuda = 7
         Ponude = Ponuda
-        artikl = Ponuda                         ' the offers' print, with an offer's ID (Printanje.4)
+        artikl = Ponuda                         ' the offers' print, with an offer's ID (Printanje.PopuniPonude)
         UFaktura = 8
         Fatkura = UFaktura
         Racun = 9
