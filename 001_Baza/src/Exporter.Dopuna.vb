@@ -6,9 +6,9 @@ Imports MigraDoc.DocumentObjectModel.Shapes
 Imports MigraDoc.DocumentObjectModel.Tables
 Imports PdfSharp.Drawing
 
-' Exporter's pieces that its other files call and that stood nowhere: Dispose, the report header
-' (OstaloHeader), the offer's header and footer (twins of FakturaHeader and FakturaFooter, reading
-' bPredlozakPonuda) and the footer texts built from each template's Footer* settings.
+' Exporter's Dispose, the report header (OstaloHeader), the offer's header and footer (twins of
+' FakturaHeader and FakturaFooter, reading bPredlozakPonuda) and the footer texts built from each
+' template's Footer* settings.
 Partial Public Class Exporter
     Implements IDisposable
 

@@ -1,5 +1,5 @@
-' Enums that the print data, exports and offers' .xls name and that stood nowhere. Their values are
-' the ones the data and settings hold.
+' Enums that the print data, exports and offers' .xls name. Their values are the ones the data and
+' settings hold.
 
 ''' <summary>Payment filter of the partner cards (Printanje.KarticePartnera and Exporter.ExportKarticePartnera).</summary>
 Public Enum FilterPlacanjeMogucnosti

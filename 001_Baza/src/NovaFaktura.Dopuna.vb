@@ -1,8 +1,7 @@
 Imports System.Data.SQLite
 
 ''' <summary>
-''' The members of NovaFaktura that its other files call and none of them holds: the instalment
-''' sale's write, as its twin in NovaInoFaktura does it.
+''' NovaFaktura's write of an instalment sale, as its twin in NovaInoFaktura does it.
 ''' </summary>
 Partial Public Class NovaFaktura
 

@@ -1,8 +1,7 @@
 Imports System.Data.SQLite
 
 ''' <summary>
-''' The members of NovaInoFaktura that its other files call and none of them holds, written after
-''' their twins in NovaFaktura.
+''' Members of NovaInoFaktura that follow their twins in NovaFaktura.
 ''' </summary>
 Partial Public Class NovaInoFaktura
 

@@ -1,7 +1,6 @@
 ''' <summary>
-''' The fields and members of NovaInoPonuda that its other files use and none of them holds: the
-''' totals in the home currency and in the offer's currency, the partner, delay and number, written
-''' after their twins in NovaInoFaktura and NovaPonuda.
+''' The fields and members of NovaInoPonuda for the totals in the home currency and in the offer's
+''' currency, the partner, delay and number, following their twins in NovaInoFaktura and NovaPonuda.
 ''' </summary>
 Partial Public Class NovaInoPonuda
 

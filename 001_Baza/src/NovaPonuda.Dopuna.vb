@@ -1,8 +1,7 @@
 Imports System.Data.SQLite
 
 ''' <summary>
-''' The members of NovaPonuda that its other files call and none of them holds, written after
-''' their twins in NovaFaktura and NovaInoPonuda.
+''' Members of NovaPonuda that follow their twins in NovaFaktura and NovaInoPonuda.
 ''' </summary>
 Partial Public Class NovaPonuda
 

@@ -1,6 +1,6 @@
 Imports System.Data.SQLite
 
-' Printanje's pieces that its loaders call and that stood nowhere.
+' Helpers that Printanje's loaders call.
 Partial Public Class Printanje
 
     ''' <summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The constructor SinkronizacijaBaze lacks: the groups of tables its checks and imports go through,
+''' SinkronizacijaBaze's constructor: the groups of tables its checks and imports go through,
 ''' named as its relations (NapraviTabliceStrukturaBaze), checks (ProvijeraMasterDetail) and counts
 ''' (PrebrojiRedove) name them, and the relation map built from them.
 ''' </summary>
