@@ -294,7 +294,7 @@ Partial Public Class Glavna
 
     ''' <summary>Reloads the articles of a saved invoice, so their stock and average prices follow it.</summary>
     Public Function PopuniProsjecnu(_Sustav As Integer, _IDFakture As Integer) As Byte
-        Dim tablica As String = If(_Sustav = 1, "FakturaArtikliMalo", "FakturaArtikli")
+        Dim tablica As String = If(_Sustav = Enumi.iSustav.Maloprodaja, "FakturaArtikliMalo", "FakturaArtikli")
         MrezaPopuniArtikle(-1, "(SELECT IDArtikal FROM " & tablica & " WHERE artikal = 1 AND IDFaktura = " & _IDFakture.ToString & ")")
     End Function
 

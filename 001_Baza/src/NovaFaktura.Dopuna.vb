@@ -38,7 +38,7 @@ Partial Public Class NovaFaktura
                 .AddWithValue("@NaziviArtikalaTekst", _UnosProdajeRate.DodatniTekstArtikli)
                 .AddWithValue("@UvecanjePosto", _UnosProdajeRate.UvecanjePosto)
                 ' Any non-zero _Sustav is stored as document type 2.
-                If (_Sustav = 0) Then
+                If (_Sustav = Enumi.iSustav.Veleprodaja) Then
                     .AddWithValue("@VrstaDokumenta", 1)
                 Else
                     .AddWithValue("@VrstaDokumenta", 2)

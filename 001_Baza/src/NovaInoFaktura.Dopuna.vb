@@ -41,7 +41,7 @@ Partial Public Class NovaInoFaktura
                 mjenjam = True
                 veza.Open()
                 Dim sql As String = "SELECT Datum, Broj, Partner, Odgoda, BrojDodatno, Komentar, IDNacPlac, IDPonuda, DatumOtpreme, (SELECT COUNT(*) FROM Dostavnice WHERE IDFaktura = @ID), Izradio, Model, PozivBroj, IDOperater, IspisJezik, IDValuta, Jedinica, Tecaj FROM Fakture WHERE ID = @ID"
-                If _Sustav = 1 Then sql = sql.Replace("Fakture", "FaktureMalo").Replace("Dostavnice", "DostavniceMalo")
+                If _Sustav = Enumi.iSustav.Maloprodaja Then sql = sql.Replace("Fakture", "FaktureMalo").Replace("Dostavnice", "DostavniceMalo")
                 Dim naredba As New SQLiteCommand(sql, veza)
                 naredba.Parameters.AddWithValue("@ID", m_IDFakture)
                 Using dr As SQLiteDataReader = naredba.ExecuteReader(CommandBehavior.SingleRow)
@@ -75,7 +75,7 @@ Partial Public Class NovaInoFaktura
                 UcitajERacunDodatno(naredba, m_IDFakture)
 
                 sql = "SELECT ID, [FileName] FROM FakturePrivitci WHERE IDFaktura = " & m_IDFakture.ToString
-                If _Sustav = 1 Then sql = sql.Replace("FakturePrivitci", "FaktureMaloPrivitci")
+                If _Sustav = Enumi.iSustav.Maloprodaja Then sql = sql.Replace("FakturePrivitci", "FaktureMaloPrivitci")
                 naredba.CommandText = sql
                 Using dr As SQLiteDataReader = naredba.ExecuteReader()
                     While dr.Read
@@ -110,7 +110,7 @@ Partial Public Class NovaInoFaktura
                 veza.Open()
                 Dim zaEuro As Boolean
                 Dim sql As String = "SELECT Partner, Odgoda, Komentar, IspisJezik, IDValuta, Jedinica, Tecaj, IDNacPlac, Datum FROM Fakture WHERE ID = @ID"
-                If _Sustav = 1 Then sql = sql.Replace("Fakture", "FaktureMalo")
+                If _Sustav = Enumi.iSustav.Maloprodaja Then sql = sql.Replace("Fakture", "FaktureMalo")
                 Dim naredba As New SQLiteCommand(sql, veza)
                 naredba.Parameters.AddWithValue("@ID", ID_LIKE)
                 Using dr As SQLiteDataReader = naredba.ExecuteReader(CommandBehavior.SingleRow)
@@ -155,7 +155,7 @@ Partial Public Class NovaInoFaktura
                 sql = sql.Replace(", " & kolona & ",", ", round((" & kolona & "/7.5345),2) AS " & kolona & ",")
             Next
         End If
-        If _Sustav = 1 Then sql = sql.Replace("FakturaArtikli", "FakturaArtikliMalo")
+        If _Sustav = Enumi.iSustav.Maloprodaja Then sql = sql.Replace("FakturaArtikli", "FakturaArtikliMalo")
         naredba.CommandText = sql
         naredba.Parameters.Clear()
         naredba.Parameters.AddWithValue("@ID", ID)
