@@ -204,7 +204,6 @@ Partial Public Class NovaInoFaktura
                 mjenjam = True
                 veza.Open()
 
-                Dim sTemp As String = String.Empty
                 Dim sSQL As String = "SELECT IDPartner, Odgoda, PeriodOsnovni.ID, BoolArtikliTekst, DodatniTekstArtikli,(SELECT COUNT(*) FROM PeriodicniIzvrseno WHERE IDPeriodicni=Periodicni.ID) AS PutaIzvrseno, BrojIzvrsiti FROM Periodicni INNER JOIN PeriodOsnovni ON Periodicni.ID = IDPeriod WHERE Periodicni.ID = @IDPeriod"
                 Dim naredba As New SQLiteCommand(sSQL, veza)
                 Dim citac As SQLiteDataReader
