@@ -855,9 +855,9 @@ Partial Public Class Exporter
                                 End If
                             Else
                                 If Not ValutaJeManjaOd Then
-                                    dblCijena = Math.Round(CDec((CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina"))) / (CDec(RowFaktura("Tecaj")) / CDec(RowFaktura("TecajJedinica")))), bOpcijeTvrtka.PonudaCijenaDecimala)
+                                    dblCijena = Math.Round((CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina"))) / (CDec(RowFaktura("Tecaj")) / CDec(RowFaktura("TecajJedinica"))), bOpcijeTvrtka.PonudaCijenaDecimala)
                                 Else
-                                    dblCijena = Math.Round((CDec(CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina"))) * CDec(RowFaktura("Tecaj")) / CDec(RowFaktura("TecajJedinica"))), bOpcijeTvrtka.PonudaCijenaDecimala)
+                                    dblCijena = Math.Round((CDec(artikliRow(i)("RabatIznos")) * CDec(artikliRow(i)("Kolicina")) * CDec(RowFaktura("Tecaj")) / CDec(RowFaktura("TecajJedinica"))), bOpcijeTvrtka.PonudaCijenaDecimala)
                                 End If
                             End If
                             cCell.AddParagraph(FormatNumber(dblCijena, bOpcijeTvrtka.PonudaCijenaDecimala) & " " & IspisnOznakaDodatno).Format.Font = FontInoKombinirani.Clone()
