@@ -808,34 +808,34 @@ Public Class LogK
     ''' </summary>
     Private Function OdigrajPromijene() As Boolean
         Dim IDRadnji() As Integer = Nothing
-        Dim countIDRadnji As Integer = CInt(0)
+        Dim countIDRadnji As Integer = 0
 
         Dim idPovrata() As Integer = Nothing
-        Dim pKupac As Integer = CInt(0)
+        Dim pKupac As Integer = 0
         Dim idPovratDob() As Integer = Nothing
-        Dim countIDPovratDob As Integer = CInt(0)
+        Dim countIDPovratDob As Integer = 0
         Dim idDostDojete() As Integer = Nothing
-        Dim countIDDostDojete As Integer = CInt(0)
+        Dim countIDDostDojete As Integer = 0
         Dim idUfakture() As Integer = Nothing
-        Dim countUFakture As Integer = CInt(0)
+        Dim countUFakture As Integer = 0
 
         Dim idDostavnicaServer() As Integer = Nothing
-        Dim countDostavnicaServer As Integer = CInt(0)
+        Dim countDostavnicaServer As Integer = 0
         Dim idDostavnicaLocal() As Integer = Nothing
-        Dim countDostavnicaLocal As Integer = CInt(0)
+        Dim countDostavnicaLocal As Integer = 0
 
         Dim idFakturaServer() As Integer = Nothing
-        Dim countFakturaServer As Integer = CInt(0)
+        Dim countFakturaServer As Integer = 0
         Dim idFakturaLocal() As Integer = Nothing
-        Dim countFakturaLocal As Integer = CInt(0)
+        Dim countFakturaLocal As Integer = 0
 
         ' Rows above _ZadnjiID are the ones this poll brought in. provjeriPromijene advances
         ' _ZadnjiID only after this method runs, so this selection has to come first. Sorting by
         ' Datum applies the changes in the order they were made.
         Dim changeRowsArtikal As DataRow() = _TablaPregled.Select("ID > " & Me._ZadnjiID.ToString, "Datum")
 
-        Dim idRefID As Integer = CInt(-1)
-        Dim idRadnja As Integer = CInt(-1)
+        Dim idRefID As Integer = -1
+        Dim idRadnja As Integer = -1
 
         Dim RefID As String
 

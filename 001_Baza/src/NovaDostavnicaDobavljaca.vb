@@ -14,7 +14,7 @@ Public Class NovaDostavnicaDobavljaca
     ''' <summary>
     ''' -1 until a partner is set or loaded.
     ''' </summary>
-    Private m_PartnerID As Integer = CInt(-1)
+    Private m_PartnerID As Integer = -1
     ''' <summary>
     ''' 0 for a new note and 1 for a note loaded with UcitajFakturu. Saving, renumbering and
     ''' BrojPostoji branch on this value.
