@@ -758,7 +758,7 @@ Public Class RekapitulacijaFond
                             Else
                                 m_FakString = m_FakString & " (maloprodaja)"
                             End If
-                            If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                            If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
 
                             m_NRow.Item("Iznos") = m_ProdajaZaradaVrijednost
                             m_NRow.Item("Donos") = 0
@@ -798,7 +798,7 @@ Public Class RekapitulacijaFond
                             Else
                                 m_FakString = m_FakString & " (maloprodaja)"
                             End If
-                            If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                            If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                             m_NRow.Item("Iznos") = m_ProdajaZaradaVrijednost
                             m_NRow.Item("Donos") = 0
                             m_NRow.Item("Opis") = m_FakString
@@ -834,7 +834,7 @@ Public Class RekapitulacijaFond
                             Else
                                 m_FakString = m_FakString & " (maloprodaja)"
                             End If
-                            If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                            If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                             m_NRow.Item("Iznos") = m_ProdajaNabavnaVrijednost
                             m_NRow.Item("Komentar") = "Nabavna vrijednost prodane robe"
                             m_NRow.Item("Donos") = 0
@@ -867,7 +867,7 @@ Public Class RekapitulacijaFond
                                 Else
                                     m_FakString = m_FakString & " (maloprodaja)"
                                 End If
-                                If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                 m_NRow.Item("Iznos") = CDec(DeIt.Value)
                                 m_NRow.Item("Donos") = 0
                                 m_NRow.Item("Opis") = m_FakString
@@ -922,7 +922,7 @@ Public Class RekapitulacijaFond
                     Else
                         m_FakString = m_FakString & " (maloprodaja)"
                     End If
-                    If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                    If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
 
 
                     m_NRow.Item("Iznos") = m_ProdajaZaradaVrijednost
@@ -957,7 +957,7 @@ Public Class RekapitulacijaFond
                     Else
                         m_FakString = m_FakString & " (maloprodaja)"
                     End If
-                    If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                    If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                     m_NRow.Item("Iznos") = m_ProdajaNabavnaVrijednost
                     m_NRow.Item("Komentar") = "Nabavna vrijednost prodane robe"
                     m_NRow.Item("Donos") = 0
@@ -987,7 +987,7 @@ Public Class RekapitulacijaFond
                         Else
                             m_FakString = m_FakString & " (maloprodaja)"
                         End If
-                        If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                        If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                         m_NRow.Item("Iznos") = CDec(DeIt.Value)
                         m_NRow.Item("Donos") = 0
                         m_NRow.Item("Opis") = m_FakString
@@ -1175,7 +1175,7 @@ Public Class RekapitulacijaFond
                                 m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                 m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                 m_NRow.Item("Iznos") = -m_ProdajaNabavnaVrijednost
                                 m_NRow.Item("Komentar") = "Plaćanje nabavne vrijednosti robe"
                                 m_NRow.Item("Donos") = 0
@@ -1216,7 +1216,7 @@ Public Class RekapitulacijaFond
                                             m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                             m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                            If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                            If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                             m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                             m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString & " na nabavnu vrijednost robe"
                                             m_NRow.Item("Donos") = 0
@@ -1252,7 +1252,7 @@ Public Class RekapitulacijaFond
                             m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                             m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                            If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                            If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                             m_NRow.Item("Iznos") = -m_ProdajaNabavnaVrijednost
                             m_NRow.Item("Komentar") = "Plaćanje nabavne vrijednosti robe"
                             m_NRow.Item("Donos") = 0
@@ -1270,7 +1270,7 @@ Public Class RekapitulacijaFond
                             m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                             m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                            If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                            If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                             m_NRow.Item("Iznos") = -m_ProdajaNabavnaVrijednost
                             m_NRow.Item("Komentar") = "Plaćanje nabavne vrijednosti robe"
                             m_NRow.Item("Donos") = 0
@@ -1294,7 +1294,7 @@ Public Class RekapitulacijaFond
                                         m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                         m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                        If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                        If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                         m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                         m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString & " na nabavnu vrijednost robe"
                                         m_NRow.Item("Donos") = 0
@@ -1320,7 +1320,7 @@ Public Class RekapitulacijaFond
                                         m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                         m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                        If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                        If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                         m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                         m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString & " na nabavnu vrijednost robe"
                                         m_NRow.Item("Donos") = 0
@@ -1346,7 +1346,7 @@ Public Class RekapitulacijaFond
                                         m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                         m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                        If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                        If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                         m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                         m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString & " na nabavnu vrijednost robe"
                                         m_NRow.Item("Donos") = 0
@@ -1395,7 +1395,7 @@ Public Class RekapitulacijaFond
                     m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                     m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                    If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                    If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                     m_NRow.Item("Iznos") = -m_ProdajaNabavnaVrijednost
                     m_NRow.Item("Komentar") = "Plaćanje nabavne vrijednosti robe"
                     m_NRow.Item("Donos") = 0
@@ -1413,7 +1413,7 @@ Public Class RekapitulacijaFond
                     m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                     m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                    If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                    If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                     m_NRow.Item("Iznos") = -m_ProdajaNabavnaVrijednost
                     m_NRow.Item("Komentar") = "Plaćanje nabavne vrijednosti robe"
                     m_NRow.Item("Donos") = 0
@@ -1440,7 +1440,7 @@ Public Class RekapitulacijaFond
                                 m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                 m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                 m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                 m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString & " na nabavnu vrijednost robe"
                                 m_NRow.Item("Donos") = 0
@@ -1466,7 +1466,7 @@ Public Class RekapitulacijaFond
                                 m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                 m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                 m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                 m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString & " na nabavnu vrijednost robe"
                                 m_NRow.Item("Donos") = 0
@@ -1492,7 +1492,7 @@ Public Class RekapitulacijaFond
                                 m_NRow.Item("DokumentDodatno") = m_DokumentDodatno
                                 m_FakString = "Ulaz. račun br." & Format(m_NRow.Item("DokumentBroj"), "00#") & "/" & Format(m_NRow.Item("DokumentDatum"), "yyyy")
 
-                                If m_FakPartner.ToString.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner.ToString
+                                If m_FakPartner.Length > 0 Then m_FakString = m_FakString & ", " & m_FakPartner
                                 m_NRow.Item("Iznos") = -CDec(DeIt.Value)
                                 m_NRow.Item("Komentar") = "Plaćanje poreza " & kGlavna.TablaPorezi.Select("ID = " & DeIt.Key.ToString)(0).Item("Naziv").ToString
                                 m_NRow.Item("Donos") = 0
