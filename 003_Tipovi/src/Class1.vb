@@ -26,7 +26,7 @@ Public Class Class1
         Dostavnica = Otpremnica
         OtpremnicaMaloPOS = 6
         DostavnicaMalo = OtpremnicaMaloPOS
-        MaloprodajniRacun = OtpremnicaMaloPOS   ' the retail delivery notes' print (Printanje.OtpremniceKupcuUlazniRacuni)
+        MaloprodajniRacun = OtpremnicaMaloPOS   ' the retail delivery notes' print (Printanje.PopuniOtpremniceKupcu)
         Ponuda = 7
         Ponude = Ponuda
         artikl = Ponuda                         ' the offers' print, with an offer's ID (Printanje.PopuniPonude)
