@@ -36,7 +36,7 @@ Public Class DatabaseSchemaInstallerTests
         Assert.Equal(1405L, CLng(Scalar(cs, "SELECT MAX(Verzija) FROM Verzije")))
         Assert.Equal("EUR", Scalar(cs, "SELECT Sifra FROM Valute WHERE ID = 1"))
 
-        ' Fixed SQL from 001_Baza (BankaIzvodiOdabirRacuna, Graf.PodaciArtikliOsnovno, Printanje.OtpremniceKupcuUlazniRacuni) runs on the new schema.
+        ' Queries from 001_Baza (BankaIzvodiOdabirRacuna, Graf.NabavaArtikliIznos, Printanje.PopuniOtpremniceKupcu) run on the new schema.
         Dim upiti() As String = {
             "SELECT Fakture.ID, Broj, date(datum) AS Datum, date(datum,'+' || Odgoda || ' days'), Partneri.ID, Naziv, Adresa, Mjesto, Model, PozivBroj, Iznos, Fakture.Rabat, Ukupno, Porez, Sveukupno, 0, Placeno, BrojDodatno FROM Fakture LEFT OUTER JOIN Partneri ON Fakture.Partner = Partneri.ID WHERE  storno = 0  ",
             "SELECT Sifra, Naziv, (SELECT SUM(Kolicina * NabCijena) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo), (SELECT Partner FROM UFakture LEFT OUTER JOIN UFaktureArtikli WHERE sifra = Artikli.Sifra ORDER BY Datum DESC LIMIT 1) FROM Artikli WHERE (SELECT SUM(Kolicina * NabCijena) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON IDUFaktura = UFakture.ID WHERE artikal = 1 AND storno = 0 AND IDArtikal = Artikli.ID AND Sifra = Artikli.Sifra AND Datum BETWEEN @DatumOd AND @DatumDo) IS NOT NULL",
