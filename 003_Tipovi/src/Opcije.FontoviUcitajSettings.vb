@@ -301,7 +301,7 @@ Partial Public Class OpcijeOperater
                                         pi.SetValue(Me, System.Drawing.Color.FromArgb(iAlpha, iRed, iGreen, iBlue), Nothing)
                                     End If
                                 Case "System.Drawing.Font"
-                                    Dim font As Font = FontUcitajFont(ch.Value.ToString)
+                                    Dim font As Font = FontUcitajFont(ch.Value)
                                     ' A font that cannot be read comes back as Nothing, and the
                                     ' property keeps the value it already had.
                                     If Not font Is Nothing Then pi.SetValue(Me, font, Nothing)

@@ -1709,7 +1709,7 @@ Public Class OpcijeTvrtka
                             pa.SetValue(Me, Color.FromArgb(a, r, g, b), Nothing)
 
                         Case "System.Drawing.Font"
-                            Dim fnt As Font = FontUcitajFont(xmlAtt.Value.ToString)
+                            Dim fnt As Font = FontUcitajFont(xmlAtt.Value)
                             If fnt Is Nothing Then Exit Select
                             pa.SetValue(Me, fnt, Nothing)
 

@@ -21,6 +21,6 @@ Public Class myTextBoxPropertyEditor
         Return myTextBox
     End Function
     Protected Overrides Function GetEditedValue(ByVal EditControl As Control, ByVal PropertyName As String, ByVal OldValue As Object) As Object
-        Return myTextBox.Text.ToString
+        Return myTextBox.Text
     End Function
 End Class
