@@ -30,13 +30,13 @@ Friend Module IspisPodaci
     Friend Sub UpisiRacun(ByVal baza As TestBaza, ByVal id As Integer, ByVal broj As Integer, ByVal datum As Date, ByVal partner As Integer, ByVal artikal As Integer, ByVal kolicina As Decimal, ByVal cijena As Decimal, Optional ByVal malo As Boolean = False, Optional ByVal nabCijena As Decimal = 0, Optional ByVal placeno As Integer = 0)
         Dim neto As Decimal = kolicina * cijena
         Dim porez As Decimal = Math.Round(neto * 0.25D, 2)
-        Dim t As String = If(malo, "FaktureMalo", "Fakture")
-        Dim ta As String = If(malo, "FakturaArtikliMalo", "FakturaArtikli")
-        baza.Izvrsi("INSERT INTO " & t & " (ID, Broj, Datum, Partner, Iznos, Rabat, Ukupno, Porez, Sveukupno, Odgoda, storno, IDNacPlac, Skonto, Prolazna, IspisJezik, Placeno, Model, PozivBroj) " &
+        Dim tablica As String = If(malo, "FaktureMalo", "Fakture")
+        Dim tablicaArtikli As String = If(malo, "FakturaArtikliMalo", "FakturaArtikli")
+        baza.Izvrsi("INSERT INTO " & tablica & " (ID, Broj, Datum, Partner, Iznos, Rabat, Ukupno, Porez, Sveukupno, Odgoda, storno, IDNacPlac, Skonto, Prolazna, IspisJezik, Placeno, Model, PozivBroj) " &
                     "VALUES (@p0, @p1, @p2, @p3, @p4, 0, @p4, @p5, @p6, 15, 0, 0, 0, 0, 0, @p7, '00', @p8)", id, broj, datum, partner, neto, porez, neto + porez, placeno, broj.ToString & "-" & datum.Year.ToString)
-        baza.Izvrsi("INSERT INTO " & ta & " (IDFaktura, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, NabCijena, Cijena, RabatPosto, Rabat, Skonto, SkontoPosto, PorezStopa, PorezIznos, Ukupno, TBP, CijenaNabava) " &
+        baza.Izvrsi("INSERT INTO " & tablicaArtikli & " (IDFaktura, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, NabCijena, Cijena, RabatPosto, Rabat, Skonto, SkontoPosto, PorezStopa, PorezIznos, Ukupno, TBP, CijenaNabava) " &
                     "SELECT @p0, 1, ID, 1, 0, Sifra, Naziv, @p1, @p2, @p2, 0, 0, 0, 0, 25, @p3, @p4, 0, @p5 FROM Artikli WHERE ID = @p6", id, kolicina, cijena, porez, neto + porez, nabCijena, artikal)
-        baza.Izvrsi("INSERT INTO " & t & "Porezi (IDFaktura, IDPorez, Stopa, Osnovica, Iznos) VALUES (@p0, 0, 25, @p1, @p2)", id, neto, porez)
+        baza.Izvrsi("INSERT INTO " & tablica & "Porezi (IDFaktura, IDPorez, Stopa, Osnovica, Iznos) VALUES (@p0, 0, 25, @p1, @p2)", id, neto, porez)
     End Sub
 
     ''' <summary>An offer of one goods line with 25% tax, as NovaPonuda stores it.</summary>
