@@ -1,4 +1,4 @@
-' Stand-in for MigraDoc's RtfDocumentRenderer. No served package writes RTF, so this is a plain writer
+' Stand-in for MigraDoc's RtfDocumentRenderer. MigraDocCore has no RTF renderer, so this is a plain writer
 ' of its own: it walks the MigraDocCore document behind the stand-in Document and writes each
 ' section's page size, its headers, footers, paragraphs (bold, italic, underline, size, alignment,
 ' tabs, line breaks, page fields) and tables (column widths, merged cells) as RTF text. Images and
