@@ -559,6 +559,7 @@ Public Class BlagajnickoPoslovanje
         Dim sumIzlaz As Decimal
         Dim sumPS As Decimal
         Dim sheet_name As String
+        Dim idOdabrana As Integer = _IDOdabrani
 
         For i As Integer = 0 To blagajneRow.Length - 1
 
@@ -639,8 +640,9 @@ Public Class BlagajnickoPoslovanje
             cell.CellStyle = nStil
 
 
-            ' Rows come from the loaded UplateIsplate table, limited to DatumOd..DatumDo and
-            ' sorted by strPrometiSort.
+            ' Rows come from the UplateIsplate table, loaded with this sheet's register, limited
+            ' to DatumOd..DatumDo and sorted by strPrometiSort.
+            Me.IDOdabranaBlagajna = CInt(blagajneRow(i)("ID"))
             prometi = Me.TablicaUplate.Select("Datum >= " & Vratidatum(_DatumOd, False, True) & " AND Datum <= " & Vratidatum(DatumDo, True, True), strPrometiSort)
 
 
@@ -721,6 +723,8 @@ Public Class BlagajnickoPoslovanje
             rowSheet.AddMergedRegion(New NPOI.SS.Util.CellRangeAddress(0, 0, 0, 4))
 
         Next
+        ' The selected register's transactions are loaded back.
+        Me.IDOdabranaBlagajna = idOdabrana
         Try
             ' FileMode.Create overwrites an existing file.
             Dim blagajnafile As New IO.FileStream(file_name, IO.FileMode.Create)

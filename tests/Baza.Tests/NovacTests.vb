@@ -62,6 +62,27 @@ Public Class NovacTests
     End Sub
 
     <Fact>
+    Public Sub Blagajna_IzvozSvakiListSvojePromete()
+        baza.Izvrsi("INSERT INTO Blagajna (ID, Naziv, DatumOtvoren, PocetnoStanje, IDValuta) VALUES (1, 'Glavna', @p0, 0, 0), (2, 'Pomoćna', @p0, 0, 0)", New Date(Now.Year, 1, 1))
+        baza.Izvrsi("INSERT INTO BlagajnaPrometi (IDBlagajna, Broj, Datum, Iznos, Subjekt, Vrsta) VALUES (1, 1, @p0, 200, 'Kupac', 0), (2, 2, @p0, 80, 'Dobavljač', 1)", Now)
+        Dim datoteka As String = IO.Path.Combine(baza.Folder, "blagajne.xls")
+
+        Using b As New BlagajnickoPoslovanje
+            b.IDOdabranaBlagajna = 1
+            Assert.True(b.ExportExcel(datoteka, "", "Datum"))
+            ' The selected register stays loaded.
+            Assert.Equal(200D, b.UplateSUM)
+        End Using
+        Using f As New IO.FileStream(datoteka, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim knjiga As New NPOI.HSSF.UserModel.HSSFWorkbook(f)
+            ' Each sheet lists its own register's transaction only (data start at row 8).
+            Assert.Equal("Kupac", knjiga.GetSheet("Glavna").GetRow(8).GetCell(3).StringCellValue)
+            Assert.Equal("Dobavljač", knjiga.GetSheet("Pomoćna").GetRow(8).GetCell(3).StringCellValue)
+            Assert.Null(knjiga.GetSheet("Pomoćna").GetRow(9))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IzvodBanke_NudiNeplaceneRacuneOsimVecVezanih()
         Dim ids As New List(Of Integer)
         For i = 1 To 2
