@@ -201,7 +201,7 @@ Public Class Dostavnice
                 End If
                 If strUsluge.Length > 0 And strArtikli.Length > 0 Then strUpit = strUpit & " UNION "
                 If strUsluge.Length > 0 Then
-                    strUpit = strUpit & "SELECT Dostavnice.ID FROM DostavnicaArtikli LEFT JOIN Dostavnice ON DostavnicaArtikli.IDDostavnica = Dostavnice.ID WHERE artikal = 0 AND" & strUsluge
+                    strUpit = strUpit & "SELECT Dostavnice.ID FROM DostavnicaArtikli LEFT JOIN Dostavnice ON DostavnicaArtikli.IDDostavnica = Dostavnice.ID WHERE artikal = 0 AND " & strUsluge
                 End If
                 If strUsluge.Length > 0 Or strArtikli.Length > 0 Then strUpit = strUpit & " GROUP BY Dostavnice.ID"
 
