@@ -236,7 +236,7 @@ Public Class Dostavnice
         If kSettings.DostavniceDostavljac And _IDDostavljac > -1 Then Uvijet = Uvijet & " AND IDDostavljac = " & _IDDostavljac.ToString
         If kSettings.DostavniceDostavljac And _IDVozilo > -1 Then Uvijet = Uvijet & " AND IDVozilo = " & _IDVozilo.ToString
         If Lista.Length > 0 Then
-            Uvijet = Uvijet & " AND " & Lista
+            Uvijet = Uvijet & " AND (" & Lista & ")"
         Else
             Uvijet = Uvijet & " AND ID = -1"
         End If
