@@ -76,13 +76,13 @@ Partial Public Class OpcijeOperater
                 Case 17
                     formatter.Serialize(ms, _NarudzbenicaFontDodatno)
                 Case 18
-                    formatter.Serialize(ms, _NarudzbenicaFontNaslov)
+                    formatter.Serialize(ms, _NarudzbenicaFontF)
                 Case 19
                     formatter.Serialize(ms, _NarudzbenicaFontV)
                 Case 20
                     formatter.Serialize(ms, _NarudzbenicaFontM)
                 Case 21
-                    formatter.Serialize(ms, _NarudzbenicaFontF)
+                    formatter.Serialize(ms, _NarudzbenicaFontNaslov)
                 Case 22
                     formatter.Serialize(ms, _FakturaFontVNaziv)
                 Case 23
