@@ -80,6 +80,7 @@ Public Class TrenutniOperater
     Private Function PopuniOvlast() As Byte
         Dim loz As String = String.Empty
         Dim ImaOvlasti As Boolean
+        _OperaterOvlast = 1
         Using Konekcija As New SQLite.SQLiteConnection(bOpcijeLokalno.ConnectionString)
             Try
                 Konekcija.Open()

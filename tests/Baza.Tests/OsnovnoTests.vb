@@ -126,6 +126,17 @@ Public Class OperaterTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OperaterBezRetkaNemaOvlasti()
+        Using baza As New TestBaza
+            Dim prijava As New TrenutniOperater(0, baza.Opcije)
+            prijava.IDOperater = 99
+
+            Assert.False(prijava.JeAdministrator)
+            Assert.False(prijava.KlasaOperater.Fondovi)
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Print templates: the options and the column order written to XML and read back.</summary>
