@@ -155,6 +155,18 @@ Public Class FaktureTests
     End Sub
 
     <Fact>
+    Public Sub PartnerDuguje_DvijeJednakeUplateIDvijeOtpremnice()
+        ' Two units of the service at 100 and no purchase price: the margin is 200.
+        Dim id As Integer = NovaSpremljena(2D)
+        baza.Izvrsi("INSERT INTO FakturePlacanje (IDFakture, Datum, Iznos, rbr) VALUES (@p0, @p1, 100, 1), (@p0, @p1, 100, 2)", id, Now)
+        baza.Izvrsi("INSERT INTO FakturaDostavnice (IDFaktura, IDDostavnica, rbr) VALUES (@p0, 1, 1), (@p0, 2, 2)", id)
+        Dim lista As New Fakture(0)
+        lista.PopuniPartnerDuguje(partnerID)
+        Dim red As DataRow = lista.Tablica.Select("ID = " & id.ToString).Single
+        Assert.Equal({200D, 200D}, {CDec(red("PlacenoIznos")), CDec(red("RUC"))})
+    End Sub
+
+    <Fact>
     Public Sub ProdajaNaRate_NoviDatum_PomicePrvuRatu()
         Using rate As New NovaProdajaRate(New Date(2024, 1, 10), 300D, 0)
             rate.BrojRata = 3
