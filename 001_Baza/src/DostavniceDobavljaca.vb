@@ -464,6 +464,7 @@ Public Class DostavniceDobavljaca
                 Dim dbUpit1 As New SQLiteCommand(strSQL, dbKonekcija)
                 dbUpit1.ExecuteNonQuery()
                 redak("Kvacica") = intKvacica
+                Kvacica = True
             Catch ex As Exception
                 Kvacica = False
                 MsgBox(ex.Message)

@@ -48,6 +48,8 @@ Public Class NabavaTests
         Dim lista As New DostavniceDobavljaca
         Assert.True(lista.Storno(id, 0, New Integer(10) {}))
         Assert.Equal(100D, Zaliha())
+        Assert.True(lista.Kvacica(lista.Tablica.Select("ID = " & id.ToString).Single()))
+        Assert.Equal(1, CInt(baza.Izvrsi("SELECT Kvacica FROM DostavniceDobavljaca WHERE ID = @p0", id)))
     End Sub
 
     <Fact>
