@@ -1333,7 +1333,7 @@ Partial Public Class Exporter
                                     ' When CijenaRabat is hidden, the discount is the line total:
                                     ' unit discount times quantity, as in the item cell. It is
                                     ' rounded to FakturaCijenaDecimala rather than 2.
-                                    _iznosInoCijenaRaba_Deci4 = Math.Round((CDec(_RedoviArtikli(jj).Item("RabatIznos")) * CDec(_RedoviArtikli(jj).Item("Kolicina")) / CDec(_Row.Item("Tecaj"))) / CDec(_Row.Item("TecajJedinica")), bOpcijeTvrtka.FakturaCijenaDecimala)
+                                    _iznosInoCijenaRaba_Deci4 = Math.Round(CDec(_RedoviArtikli(jj).Item("RabatIznos")) * CDec(_RedoviArtikli(jj).Item("Kolicina")) / (CDec(_Row.Item("Tecaj")) / CDec(_Row.Item("TecajJedinica"))), bOpcijeTvrtka.FakturaCijenaDecimala)
                                 Else
                                     _iznosInoCijenaRaba_Deci4 = Math.Round((CDec(_RedoviArtikli(jj).Item("RabatIznos")) * CDec(_RedoviArtikli(jj).Item("Kolicina")) * CDec(_Row.Item("Tecaj"))) / CDec(_Row.Item("TecajJedinica")), bOpcijeTvrtka.FakturaCijenaDecimala)
                                 End If

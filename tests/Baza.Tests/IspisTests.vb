@@ -83,6 +83,25 @@ Public Class IspisTests
     End Sub
 
     <Fact>
+    Public Sub RacunUDolarima_NacinTri_RabatRetkaPoTecajuJedinice()
+        ' Dollars at 750 per 100 (7.50 a dollar); the line of two has a discount of 5.00 a piece.
+        baza.Izvrsi("UPDATE Fakture SET IDValuta = 2, Tecaj = 750, Jedinica = 100 WHERE ID = 1")
+        baza.Izvrsi("UPDATE FakturaArtikli SET Rabat = 5 WHERE IDFaktura = 1")
+        bOpcijeOperater.InozemniValutaZadano = True
+        bOpcijeOperater.InozemniPitajValutaNacin = 3
+        bPredlozakFaktura.RedosljedKolona.Single(Function(k) k.NazivKolone = "Rabat").Vidljiva = True
+        bPredlozakFaktura.RedosljedKolona.Single(Function(k) k.NazivKolone = "CijenaRabat").Vidljiva = False
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(True, True, {1}, Enumi.iSustav.Veleprodaja)
+        Dim pdf As String = Path.Combine(baza.Folder, "racun.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakture(pdf, 0, Enumi.iSustav.Veleprodaja, True, 0, False, Pisac(), ispis, False))
+        End Using
+        ' The line's discount of 10.00 is 1.33 dollars under it.
+        Assert.Contains(Iznos(1.33D) & " $", PdfTekst(pdf))
+    End Sub
+
+    <Fact>
     Public Sub Racun_StavkaNosiKataloskiBrojArtikla()
         Dim ispis As New Printanje
         ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
