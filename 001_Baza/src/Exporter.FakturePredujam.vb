@@ -209,7 +209,8 @@ Partial Public Class Exporter : Implements IDisposable
             ' _IspisUOsnovnojValuti = 2 prints the record in its own currency, and IDValuta -1
             ' marks the base currency. Otherwise amounts are in the base currency for the record
             ' date. With InozemniPitajValutaNacin = 3 a foreign currency is also shown beside them
-            ' through PrintValuta.
+            ' through PrintValuta; inoValutaIspisana marks that for this record only.
+            inoValutaIspisana = False
             If aRow("IDValuta").ToString.Length > 0 AndAlso _IspisUOsnovnojValuti = 2 Then
                 If CInt(aRow("IDValuta")) > -1 Then
                     jeStranaValuta = True

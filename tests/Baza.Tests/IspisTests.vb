@@ -102,6 +102,34 @@ Public Class IspisTests
     End Sub
 
     <Fact>
+    Public Sub Predujmovi_NacinTri_DolarNePrelaziNaSljedeciUOsnovnojValuti()
+        ' Two advance invoices on one offer printed together: the first in dollars at 7.50, the second in euros.
+        UpisiPonudu(baza, 1, 3, New Date(2026, 3, 9), 1, 1, 2D, 50D)
+        Dim idovi As New List(Of Integer)
+        For i = 1 To 2
+            Using a As New NovaAvansniRacun(1)
+                a.NacinPlacanja = 0
+                a.Uplata = 100D
+                Assert.True(a.SpremiRacun())
+                idovi.Add(a.IDAvansRacun)
+            End Using
+        Next
+        baza.Izvrsi("UPDATE AvansRacun SET IDValuta = 2, Tecaj = 7.5, Jedinica = 1 WHERE ID = @p0", idovi(0))
+        bOpcijeOperater.InozemniValutaZadano = True
+        bOpcijeOperater.InozemniPitajValutaNacin = 3
+        Dim ispis As New Printanje
+        ispis.AvansniRacuni(True, True, idovi.ToArray)
+        Dim pdf As String = Path.Combine(baza.Folder, "predujmovi.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakturePredujam(pdf, 0, False, True, 0, False, Pisac(), ispis, bPredlozakFaktura, False))
+        End Using
+        ' The rate line and the dollar totals belong to the first page only.
+        Dim stranice As String() = PdfTekst(pdf).Split(ChrW(12))
+        Assert.Contains("Tečaj: " & FormatNumber(7.5D, 6), stranice(0))
+        Assert.DoesNotContain("Tečaj", stranice(1))
+    End Sub
+
+    <Fact>
     Public Sub Racun_StavkaNosiKataloskiBrojArtikla()
         Dim ispis As New Printanje
         ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
