@@ -257,6 +257,7 @@ Public Class Dostavnice
                 Dim Naredba As New SQLiteCommand(str_Upit, LocalniConnection)
                 Naredba.ExecuteNonQuery()
                 redak("Kvacica") = newValue
+                Kvacica = True
             Catch ex As Exception
                 Kvacica = False
                 MsgBox(ex.Message)

@@ -656,6 +656,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                 ' Parameters(0) is @Datum, so the row gets the same date, or DBNull, that was
                 ' written to the database.
                 redak("PlacenoDatum") = command.Parameters(0).Value
+                KvacicaDatum = True
             Catch ex As Exception
                 KvacicaDatum = False
                 MsgBox(ex.Message)
@@ -688,6 +689,7 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                 command.ExecuteNonQuery()
 
                 redak("Kvacica") = kvacica_status
+                Kvacica = True
             Catch ex As Exception
                 Kvacica = False
                 MsgBox(ex.Message)

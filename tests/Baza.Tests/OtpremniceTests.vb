@@ -35,6 +35,8 @@ Public Class OtpremniceTests
         Assert.Equal(96D, CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 9")))
         Dim lista As New Otpremnice(0, 0)
         Assert.Equal(partnerID, CInt(lista.Tablica.Select("ID = " & id.ToString).Single()("Partner")))
+        Assert.True(lista.Kvacica(lista.Tablica.Select("ID = " & id.ToString).Single()))
+        Assert.Equal(1, CInt(baza.Izvrsi("SELECT Kvacica FROM Dostavnice WHERE ID = @p0", id)))
     End Sub
 
     <Fact>
