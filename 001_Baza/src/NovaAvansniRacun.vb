@@ -787,7 +787,7 @@ Public Class NovaAvansniRacun
                                                                    System.IO.FileMode.Open, IO.FileAccess.Read)
 
                                     Dim StreamLength = CInt(Stream.Length)
-                                    Dim b(CInt(StreamLength)) As Byte
+                                    Dim b(CInt(StreamLength) - 1) As Byte
 
                                     Dim i As Long = Stream.Read(b, 0, StreamLength)
                                     Stream.Close()

@@ -76,10 +76,15 @@ Public Class PonudeTests
             a.Uplata = 125D
             Assert.Equal(100D, a.UplataIznos)
             Assert.Equal(25D, a.UplataPorez)
+            Dim datoteka As String = IO.Path.Combine(baza.Folder, "uplata.txt")
+            IO.File.WriteAllBytes(datoteka, {1, 2, 3})
+            a.TablicaDatoteke.Rows.Add(Nothing, "uplata.txt", datoteka)
             Assert.True(a.SpremiRacun())
             idAvansa = a.IDAvansRacun
             Assert.Equal(125D, CDec(baza.Izvrsi("SELECT Sveukupno FROM AvansRacun WHERE ID = @p0", idAvansa)))
             Assert.Equal(25D, CDec(baza.Izvrsi("SELECT SUM(Iznos) FROM AvansRacunPorezi WHERE IDAvans = @p0", idAvansa)))
+            ' The attachment is stored as the file's bytes, no more.
+            Assert.Equal(New Byte() {1, 2, 3}, Convert.FromBase64String(baza.Izvrsi("SELECT File FROM AvansRacunPrivitci WHERE IDAvansRacun = @p0", idAvansa).ToString))
         End Using
 
         ' Reopened, it shows its stored payment, not what is left of the offer.
