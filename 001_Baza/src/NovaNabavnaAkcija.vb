@@ -208,6 +208,7 @@ Public Class NovaNabavnaAkcija
             Stupci.Add("DodatniTekst", GetType(String))
             Stupci.Add("Kolicina", GetType(Decimal))
             Stupci.Add("rbr", GetType(Integer))
+            Stupci.Add("NabCijena", GetType(Decimal))
             ' New rows get the next number when rbr is not set. The seed stays at its default of
             ' 0.
             .Columns("rbr").AutoIncrement = True
