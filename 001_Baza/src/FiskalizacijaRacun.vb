@@ -311,8 +311,8 @@ Public Class FiskalizacijaRacun
             Else
 
                 _OdgovorPorezna = o.InnerXml
-                ' CDate converts the time text using the current culture settings.
-                _DatumOdgovorPorezna = CDate(Raverus.FiskalizacijaDEV.PopratneFunkcije.XmlDokumenti.DohvatiVrijeme(o, Raverus.FiskalizacijaDEV.PopratneFunkcije.TipDokumentaEnum.RacunOdgovor))
+                ' The time text is in the tax service's form (dd.MM.yyyyTHH:mm:ss), whatever the machine's culture.
+                _DatumOdgovorPorezna = Date.ParseExact(Raverus.FiskalizacijaDEV.PopratneFunkcije.XmlDokumenti.DohvatiVrijeme(o, Raverus.FiskalizacijaDEV.PopratneFunkcije.TipDokumentaEnum.RacunOdgovor), "dd.MM.yyyy'T'HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
                 _JIR = Raverus.FiskalizacijaDEV.PopratneFunkcije.XmlDokumenti.DohvatiJir(o)
                 success = True
 

@@ -65,18 +65,14 @@ Namespace Raverus.FiskalizacijaDEV.PopratneFunkcije
         End Function
 
         ''' <summary>
-        ''' The time in the answer's header, written in the current culture's form so that the caller can
-        ''' read it back as a date; an empty string when the answer has none.
+        ''' The time in the answer's header as the answer writes it (dd.MM.yyyyTHH:mm:ss); an empty string
+        ''' when the answer has none.
         ''' </summary>
         Public Shared Function DohvatiVrijeme(odgovor As XmlDocument, tipDokumenta As TipDokumentaEnum) As String
             Dim dokument As XmlElement = PrviElement(odgovor, tipDokumenta.ToString())
             If dokument Is Nothing Then Return String.Empty
             Dim vrijeme As XmlNode = PrviElement(dokument, "Zaglavlje", "DatumVrijeme")
             If vrijeme Is Nothing Then Return String.Empty
-            Dim d As DateTime
-            If DateTime.TryParseExact(vrijeme.InnerText.Trim(), Razno.OblikDatumVrijeme, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
-                Return d.ToString(CultureInfo.CurrentCulture)
-            End If
             Return vrijeme.InnerText.Trim()
         End Function
 
