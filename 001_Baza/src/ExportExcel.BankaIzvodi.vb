@@ -200,7 +200,7 @@ Partial Public Class ExportExcel
                 exRow.SkipCell((exTable.columns.Count - 3))
                 ' A null total stops the export the same way as a null amount would without the
                 ' length check.
-                cell = exRow.AddCell(CDec(rw("UkupnoIsplata")))
+                cell = exRow.AddCell(CDec(rw("UkupnoUplata")))
                 cell.cellStyle = "Broj2Bold"
                 cell._cellMergeAcros = 1
 
@@ -210,7 +210,7 @@ Partial Public Class ExportExcel
                 cell.cellStyle = "UkupnoDole"
                 cell._cellMergeAcros = exTable.columns.Count - 3
                 exRow.SkipCell((exTable.columns.Count - 3))
-                cell = exRow.AddCell(CDec(rw("UkupnoUplata")))
+                cell = exRow.AddCell(CDec(rw("UkupnoIsplata")))
                 cell.cellStyle = "Broj2Bold"
                 cell._cellMergeAcros = 1
 
@@ -415,7 +415,7 @@ Partial Public Class ExportExcel
                 cell.cellStyle = "UkupnoDole"
                 cell._cellMergeAcros = exTable.columns.Count - 3
                 exRow.SkipCell((exTable.columns.Count - 3))
-                cell = exRow.AddCell(CDec(rw("UkupnoIsplata")))
+                cell = exRow.AddCell(CDec(rw("UkupnoUplata")))
                 cell.cellStyle = "Broj2Bold"
                 cell._cellMergeAcros = 1
 
@@ -425,7 +425,7 @@ Partial Public Class ExportExcel
                 cell.cellStyle = "UkupnoDole"
                 cell._cellMergeAcros = exTable.columns.Count - 3
                 exRow.SkipCell((exTable.columns.Count - 3))
-                cell = exRow.AddCell(CDec(rw("UkupnoUplata")))
+                cell = exRow.AddCell(CDec(rw("UkupnoIsplata")))
                 cell.cellStyle = "Broj2Bold"
                 cell._cellMergeAcros = 1
 

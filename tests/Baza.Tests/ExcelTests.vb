@@ -180,6 +180,23 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub BankovniIzvod_UExcelXml_UkupnoUplataIIsplata()
+        ' A statement of 100 paid in and 40 paid out, on one sheet and on its own.
+        baza.Izvrsi("INSERT INTO Zirac (ID, Ziro, IBAN, IDValuta, Osnovni) VALUES (1, '1234567', 'HR1210010051863000160', 1, 1)")
+        baza.Izvrsi("INSERT INTO BankaIzvodi (ID, IDZirac, RedniBroj, DatumUnosa, DatumIzvadka, BrojRacun, PocetnoStanje, ZavrsnoStanje, UkupnoUplata, UkupnoIsplata) " &
+                    "VALUES (1, 1, 1, @p0, @p0, '1234567', 0, 60, 100, 40)", New Date(2026, 3, 12))
+        Dim ispis As New Printanje
+        ispis.IzvodiBanaka({1})
+        Dim datoteke() As String = {Path.Combine(baza.Folder, "izvod.xml"), Path.Combine(baza.Folder, "izvod_listovi.xml")}
+        Assert.True(New ExportExcel().BankaIzvodiExportExcelSinglePage(datoteke(0), ispis))
+        Assert.True(New ExportExcel().BankaIzvodiExportExcelMultiPage(datoteke(1), ispis))
+        For Each datoteka As String In datoteke
+            Assert.Equal("100", Procitaj(datoteka, "//ss:Row[ss:Cell/ss:Data='UKUPNO UPLATA :']/ss:Cell[2]/ss:Data"))
+            Assert.Equal("40", Procitaj(datoteka, "//ss:Row[ss:Cell/ss:Data='UKUPNO ISPLATA :']/ss:Cell[2]/ss:Data"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AvansniRacun_UXls()
         UpisiPonudu(baza, 1, 1, New Date(2026, 3, 12), 1, 1, 2D, 50D)
         Dim ispis As New Printanje
