@@ -192,6 +192,7 @@ Partial Public Class ExportExcel
                 xrow.AddCell(iznos_ulaz).cellStyle = "Broj2Bold"
                 xrow.AddCell(String.Empty)
                 xrow.AddCell(String.Empty)
+                xrow.AddCell(String.Empty)
                 xrow.AddCell(iznos_saldo).cellStyle = "Broj2Bold"
 
                 For j As Integer = 0 To print_artikli.Length - 1
@@ -519,6 +520,7 @@ Partial Public Class ExportExcel
                 xrow.AddCell(String.Empty)
                 xrow.AddCell(String.Empty)
                 xrow.AddCell(iznos_ulaz).cellStyle = "Broj2Bold"
+                xrow.AddCell(String.Empty)
                 xrow.AddCell(String.Empty)
                 xrow.AddCell(String.Empty)
                 xrow.AddCell(iznos_saldo).cellStyle = "Broj2Bold"

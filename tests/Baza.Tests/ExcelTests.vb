@@ -180,6 +180,20 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub KarticeArtikala_UExcelXml_DonosSaldaPodSaldom()
+        ' Bought before the period, so the card carries a value over, on one sheet and on the item's own.
+        UpisiUlazniRacun(baza, 1, New Date(2026, 2, 5), 1, 4D, 70D)
+        Dim ispis As New Printanje
+        ispis.IzvjestajiKarticeArtikala({1}, od, [do], False, False)
+        Dim datoteke() As String = {Path.Combine(baza.Folder, "kartice.xml"), Path.Combine(baza.Folder, "kartice_listovi.xml")}
+        Assert.True(New ExportExcel().KarticeArtikalaExportExcelSinglePage(datoteke(0), od, [do], False, False, ispis))
+        Assert.True(New ExportExcel().KarticeArtikalaExportExcelMultiPage(datoteke(1), od, [do], False, False, ispis))
+        For Each datoteka As String In datoteke
+            Assert.Equal(Procitaj(datoteka, "//ss:Cell[ss:Data='Saldo']/@ss:Index"), Procitaj(datoteka, "//ss:Row[ss:Cell/ss:Data='Donos iz prethodnog razdoblja']/ss:Cell[last()]/@ss:Index"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub BankovniIzvod_UExcelXml_UkupnoUplataIIsplata()
         ' A statement of 100 paid in and 40 paid out, on one sheet and on its own.
         baza.Izvrsi("INSERT INTO Zirac (ID, Ziro, IBAN, IDValuta, Osnovni) VALUES (1, '1234567', 'HR1210010051863000160', 1, 1)")
