@@ -625,9 +625,11 @@ Partial Public Class ExportExcelNPOI
 
                 If kRow.Item("Ukupno").ToString.Length > 0 Then
                     rrow = sheet1.CreateRow(iRed)
-                    ' The label goes two columns from the right and the value in the last one,
-                    ' e.g. columns 3 and 4 of a five-column table.
-                    iRedniBrojIndex = iBrojKolona - 2
+                    ' With more than three columns the label spans from the first column to the
+                    ' third from the right and the value the last two, e.g. columns 0-2 and 3-4 of a
+                    ' five-column table. With fewer the label goes two columns from the right and
+                    ' the value in the last one.
+                    iRedniBrojIndex = If(iBrojKolona > 3, 0, iBrojKolona - 2)
                     rrow = sheet1.CreateRow(iRed)
 
                     cell = rrow.CreateCell(iRedniBrojIndex)
@@ -639,7 +641,7 @@ Partial Public Class ExportExcelNPOI
                         arrMerge.Add(New NPOI.SS.Util.CellRangeAddress(iRed, iRed, 0, iBrojKolona - 3))
                     End If
 
-                    iRedniBrojIndex = iBrojKolona - 1
+                    iRedniBrojIndex = If(iBrojKolona > 3, iBrojKolona - 2, iBrojKolona - 1)
                     cell = rrow.CreateCell(iRedniBrojIndex)
                     cell.SetCellType(CellType.Numeric)
                     cell.CellStyle = cellStyleZaglavljeUkupnoDec

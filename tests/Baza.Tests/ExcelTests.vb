@@ -113,6 +113,23 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub Narudzbenica_UXls_UkupnoBezKoloneIznosa()
+        ' No per-line amount column: the order's total shows, not hidden under its label's merge.
+        baza.Izvrsi("INSERT INTO Narudzbenica (ID, IDPartner, Datum, Broj, Vrijednost) VALUES (1, 1, @p0, 2, 60)", New Date(2026, 3, 5))
+        baza.Izvrsi("INSERT INTO NarudzbenicaArtikli (IDNarudzbenica, IDArtikal, Sifra, Naziv, Kolicina, NabCijena, rbr, Mjera) VALUES (1, 1, 'A-001', 'Vijak M8', 2, 30, 1, 'KOM')")
+        Dim ispis As New Printanje
+        ispis.Narudzbenice({1})
+        ispis.Tablica.Rows(0)("Ukupno") = 60D
+        Dim datoteka As String = Path.Combine(baza.Folder, "narudzba.xls")
+        Assert.True(New ExportExcelNPOI().ExcelIzvozNarudzbenica(datoteka, ispis.Tablica, ispis.TablicaArtikli))
+        Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+            Dim list = New HSSFWorkbook(f).GetSheetAt(0)
+            Dim ukupno = list.Cast(Of NPOI.SS.UserModel.IRow).SelectMany(Function(r) r.Cells).Single(Function(c) c.CellType = NPOI.SS.UserModel.CellType.Numeric AndAlso c.NumericCellValue = 60.0)
+            Assert.DoesNotContain(list.MergedRegions, Function(m) m.IsInRange(ukupno.RowIndex, ukupno.ColumnIndex) AndAlso m.FirstColumn <> ukupno.ColumnIndex)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RacunIPonuda_UExcelXml_StavkaJeIspodZaglavlja()
         ' The templates show no Dodatno column, so the item rows leave no cell for it.
         UpisiPonudu(baza, 1, 1, New Date(2026, 3, 12), 1, 1, 2D, 50D)
