@@ -66,7 +66,10 @@ Partial Public Class Fakture
                     sSQL = sSQL.Replace(" FakturaArtikli", " FakturaArtikliMalo")
                     sSQL = sSQL.Replace("FakturaDostavnice", "FakturaMaloDostavnice")
                     sSQL = sSQL.Replace("FakturePrivitci", "FaktureMaloPrivitci")
-                    sSQL = sSQL.Replace("AND ERacuni.VrstaDokumenta = 1", "AND ERacuni.VrstaDokumenta = 2")
+                    ' Retail instalments, periodic runs and e-invoices are stored with document
+                    ' type 2.
+                    sSQL = sSQL.Replace("VrstaDokumenta = 1", "VrstaDokumenta = 2")
+                    sSQL = sSQL.Replace("AND ERacuni.VrstaDokumenta =1", "AND ERacuni.VrstaDokumenta =2")
 
                 End If
 

@@ -167,6 +167,24 @@ Public Class FaktureTests
     End Sub
 
     <Fact>
+    Public Sub PartnerDuguje_MaloprodajniRacunUzimaSvojERacunIRatu()
+        Dim id As Integer
+        Using f As New NovaFaktura(0, 1, 1)
+            f.Partner = partnerID
+            DodajUslugu(f.Tablica, 1D)
+            Assert.True(f.SpremiFakturu(New Integer(10) {}))
+            id = f.IDFakture
+        End Using
+        ' A wholesale invoice's e-invoice and instalment (type 1) under the same ID, and the retail one's own (type 2).
+        baza.Izvrsi("INSERT INTO ERacuni (VrstaDokumenta, ElectronicID, StatusDokumenta, DatumObrade, FileName, IDDokument) VALUES (1, 'V', 30, @p1, 'v.xml', @p0), (2, 'M', 40, @p1, 'm.xml', @p0)", id, Now)
+        baza.Izvrsi("INSERT INTO Rate (ID, IDProdajaRate, Rata, DatumZadan, IDDokument, Iznos, VrstaDokumenta) VALUES (4, 1, 1, @p1, @p0, 10, 1), (5, 1, 1, @p1, @p0, 10, 2)", id, Now)
+        Dim lista As New Fakture(1)
+        lista.PopuniPartnerDuguje(partnerID)
+        Dim red As DataRow = lista.Tablica.Select("ID = " & id.ToString).Single
+        Assert.Equal({"M", "Dostavljen", "5"}, {red("ElectronicID").ToString, red("ERacunStatus").ToString, red("IDRate").ToString})
+    End Sub
+
+    <Fact>
     Public Sub ProdajaNaRate_NoviDatum_PomicePrvuRatu()
         Using rate As New NovaProdajaRate(New Date(2024, 1, 10), 300D, 0)
             rate.BrojRata = 3
