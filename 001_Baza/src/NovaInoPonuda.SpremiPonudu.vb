@@ -348,8 +348,8 @@ Partial Public Class NovaInoPonuda
 
                                     FileToConvert = New FileStream(SviPrivitci(j)("FilePath").ToString, FileMode.Open, FileAccess.Read)
                                     ' The file length is converted with CInt, so a file over 2 GB
-                                    ' overflows here. The exception is caught below and that file
-                                    ' is skipped.
+                                    ' overflows here. The exception is passed on below and the
+                                    ' save rolls back.
                                     rawData = New Byte(CInt(FileToConvert.Length) - 1) {}
                                     Dim br As Long = FileToConvert.Read(rawData, 0, CInt(FileToConvert.Length))
                                     FileToConvert.Close()
@@ -366,7 +366,7 @@ Partial Public Class NovaInoPonuda
                                     _Komanda.ExecuteNonQuery()
 
                                 Catch ex As Exception
-                                    'Pokušaj zaštite kod nedozvoljenih slova u imenima datoteka
+                                    Throw
                                 Finally
                                     If FileToConvert IsNot Nothing Then FileToConvert.Close()
                                 End Try
