@@ -394,9 +394,6 @@ Public Class CjeniciPoPartnerima
                                         cmd.Parameters.AddWithValue(rabatAlijas, redak("CijenaRabat"))
                                         cmd.Parameters.AddWithValue(popustAlijas, redak("CijenaPopust"))
 
-                                        'Moramo reći retku da se ažurirao.
-                                        redak("RowState") = 2
-
                                     Next
 
                                     'Ime parametra u VALUES i u AddWithValue mora biti jednako.
@@ -413,6 +410,12 @@ Public Class CjeniciPoPartnerima
 
                     Next
 
+                Next
+
+                'Moramo reći retku da se ažurirao.
+                ' Only once every chunk is committed, so the rows of a rolled-back chunk stay at 1.
+                For Each redak As DataRow In rowUpdate
+                    redak("RowState") = 2
                 Next
 
                 CanSave = False

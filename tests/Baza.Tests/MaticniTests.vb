@@ -81,6 +81,23 @@ Public Class MaticniTests
     End Sub
 
     <Fact>
+    Public Sub CjenikPartneraNakonNeuspjelogSpremanjaSpremaSveRetkeDijela()
+        baza.Izvrsi("INSERT INTO Artikli (ID, Sifra, Naziv, Mjera, Grupa, TBP, NabCijena, Kolicina, Cijena, IDSkladiste) VALUES (10, 'A10', 'Matica', 0, 0, 0, 5, 100, 8, 0)")
+        Dim cjenik As New CjeniciPoPartnerima With {.SelektiranaVrsta = 0, .IDPartner = partnerID}
+        Dim vijak As DataRow = cjenik.TablicaArtikli.Select("ID = 9").Single()
+        Dim matica As DataRow = cjenik.TablicaArtikli.Select("ID = 10").Single()
+        vijak("CijenaRabat") = 10D : vijak("RowState") = 1
+        ' A cleared discount fails the chunk's INSERT, and the chunk with the screw's price rolls back.
+        matica("CijenaRabat") = DBNull.Value : matica("RowState") = 1
+        Dim spremljeno As Boolean = True
+        Assert.Single(TestBaza.Poruke(Sub() spremljeno = cjenik.SpremiCjenike()))
+        Assert.False(spremljeno)
+        matica("CijenaRabat") = 5D
+        Assert.True(cjenik.SpremiCjenike())
+        Assert.Equal(10D, CDec(baza.Izvrsi("SELECT CijenaRabat FROM ArtikliCjenici WHERE IDArtikal = 9 AND IDPartner = @p0", partnerID)))
+    End Sub
+
+    <Fact>
     Public Sub DnevnikArtiklaBrojiDvijeJednakeStavkeOtpremnice()
         ' A supplier's delivery of 10 on 1 February, a delivery note with two equal lines of 3 on 1 March.
         baza.Izvrsi("INSERT INTO DostavniceDobavljaca (ID, Broj, Datum, Partner, storno) VALUES (1, 1, @p0, @p1, 0)", New Date(2026, 2, 1), partnerID)
