@@ -218,6 +218,7 @@ Public Class Narudzbenice
                 Dim command As New SQLiteCommand(SqlString, connection)
                 command.ExecuteNonQuery()
                 redak.Item("Kvacica") = novaKvacica
+                Kvacica = True
 
             Catch ex As Exception
                 Kvacica = False

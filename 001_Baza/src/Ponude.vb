@@ -490,6 +490,7 @@ Public Class Ponude
                 Dim sqlcom As New SQLiteCommand(sqlstr, sqlkon)
                 sqlcom.ExecuteNonQuery()
                 redak("Kvacica") = i_kvacica
+                Kvacica = True
             Catch exPon As Exception
                 Kvacica = False
                 MsgBox(exPon.Message)

@@ -14,6 +14,7 @@ Public Class NabavaTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         kPovratKupci = Nothing
+        kNarudzbenice = Nothing
         baza.Dispose()
     End Sub
 
@@ -147,6 +148,9 @@ Public Class NabavaTests
         End Using
         Assert.Equal(50D, CDec(baza.Izvrsi("SELECT Kolicina FROM NarudzbenicaArtikli WHERE IDNarudzbenica = @p0", id)))
         Assert.Equal(100D, Zaliha())
+        Dim lista As New Narudzbenice
+        Assert.True(lista.Kvacica(lista.Tablica.Select("ID = " & id.ToString).Single()))
+        Assert.Equal(1, CInt(baza.Izvrsi("SELECT Kvacica FROM Narudzbenica WHERE ID = @p0", id)))
     End Sub
 
     <Fact>

@@ -36,6 +36,8 @@ Public Class PonudeTests
         End Using
         Dim lista As New Ponude
         Assert.Equal(250D, CDec(lista.Tablica.Select("ID = " & id.ToString).Single()("Sveukupno")))
+        Assert.True(lista.Kvacica(lista.Tablica.Select("ID = " & id.ToString).Single()))
+        Assert.Equal(1, CInt(baza.Izvrsi("SELECT Kvacica FROM Ponude WHERE ID = @p0", id)))
     End Sub
 
     <Fact>
