@@ -442,6 +442,8 @@ Public Class RadniNalog
                 End While
                 _DBRezultat.Close()
 
+                sUpit = String.Empty
+
                 ' Both raw material and finished goods are reversed only when the order's stock
                 ' was deducted.
                 If ProvijeriArtikliKolicinaSkinuta(_DBKonekcija, id_nalog) = True Then

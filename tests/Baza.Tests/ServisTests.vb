@@ -138,6 +138,12 @@ Public Class ServisTests
         Dim rn As New RadniNalog()
         ' An order left "U pripremi", deleted.
         Assert.True(rn.BrisiNalog(NoviNalog(1D)))
+        ' An order left "U pripremi", cancelled.
+        Dim idPripreme As Integer = NoviNalog(1D)
+        Dim stornirano As Boolean
+        Assert.Empty(TestBaza.Poruke(Sub() stornirano = rn.StornoNalog(idPripreme)))
+        Assert.True(stornirano)
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Storno FROM RadniNalog WHERE ID = @p0", idPripreme)))
         ' A finished order cancelled (its products off stock), then edited.
         Dim id As Integer = NoviNalog(1D)
         Assert.True(rn.PromjeniStatusNalog(id, 1, -1))
