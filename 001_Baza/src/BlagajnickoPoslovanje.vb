@@ -421,7 +421,7 @@ Public Class BlagajnickoPoslovanje
                 Dim datumOd As Date = nRow("DatumOtvoren")
                 Dim prethodnoStanje As Decimal = nRow("PocetnoStanje")
 
-                Dim sqlPrometi As String = "SELECT SUM(Iznos) FROM BlagajnaPrometi WHERE Vrsta = 0 AND IDBlagajna = " & id_blagajna.ToString & " AND Datum >=@Datum AND Datum <=@DatumDo"
+                Dim sqlPrometi As String = "SELECT SUM(Iznos) FROM BlagajnaPrometi WHERE Vrsta = 0 AND IDBlagajna = " & id_blagajna.ToString & " AND Datum >=@Datum AND Datum <@DatumDo"
                 lokaldbaza.Open()
 
                 'blagajna
@@ -429,7 +429,8 @@ Public Class BlagajnickoPoslovanje
                 Dim dbCom As New SQLite.SQLiteCommand(sqlPrometi, lokaldbaza)
                 dbCom.Parameters.AddWithValue("@Datum", datumOd)
                 ' The upper bound of this first window is the start of the period (midnight of
-                ' DatumOd), so these sums cover everything from the opening date up to the period.
+                ' DatumOd), left out, so these sums cover everything from the opening date up to
+                ' the period and a transaction at that midnight counts in the period only.
                 dbCom.Parameters.AddWithValue("@DatumDo", _DatumOd)
 
                 Dim Value As Object = dbCom.ExecuteScalar()
@@ -440,7 +441,7 @@ Public Class BlagajnickoPoslovanje
                     dec_uplate = 0
                 End If
 
-                dbCom.CommandText = "SELECT SUM(Iznos) FROM BlagajnaPrometi WHERE Vrsta = 1 AND IDBlagajna = " & id_blagajna.ToString & " AND Datum >=@Datum AND Datum <=@DatumDo"
+                dbCom.CommandText = "SELECT SUM(Iznos) FROM BlagajnaPrometi WHERE Vrsta = 1 AND IDBlagajna = " & id_blagajna.ToString & " AND Datum >=@Datum AND Datum <@DatumDo"
                 Value = dbCom.ExecuteScalar()
 
                 If Not Value Is Nothing AndAlso Not Value.Equals(DBNull.Value) Then

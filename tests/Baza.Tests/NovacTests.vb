@@ -83,6 +83,24 @@ Public Class NovacTests
     End Sub
 
     <Fact>
+    Public Sub Blagajna_IzvjestajPrometUPonoćPrvogDanaBrojiSamoURazdoblju()
+        baza.Izvrsi("INSERT INTO Blagajna (ID, Naziv, DatumOtvoren, PocetnoStanje, IDValuta) VALUES (1, 'Glavna', @p0, 0, 0)", New Date(2024, 1, 1))
+        baza.Izvrsi("INSERT INTO BlagajnaPrometi (IDBlagajna, Broj, Datum, Iznos, Subjekt, Vrsta) VALUES (1, 1, @p0, 200, 'Kupac', 0)", New Date(2024, 3, 1))
+        Dim datoteka As String = IO.Path.Combine(baza.Folder, "blagajna.xls")
+
+        Using b As New BlagajnickoPoslovanje
+            b.IDOdabranaBlagajna = 1
+            b.DatumOd = New Date(2024, 3, 1) : b.DatumDo = New Date(2024, 3, 31)
+            Assert.True(b.ExportExcel(datoteka, "", "Datum"))
+        End Using
+        Using f As New IO.FileStream(datoteka, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim list = New NPOI.HSSF.UserModel.HSSFWorkbook(f).GetSheet("Glavna")
+            ' The deposit at midnight of the first day is in the period, not in the previous balance.
+            Assert.Equal({0R, 200R, 0R, 200R}, {2, 3, 4, 5}.Select(Function(r) list.GetRow(r).GetCell(3).NumericCellValue).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IzvodBanke_NudiNeplaceneRacuneOsimVecVezanih()
         Dim ids As New List(Of Integer)
         For i = 1 To 2
