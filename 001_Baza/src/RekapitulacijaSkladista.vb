@@ -157,7 +157,8 @@ Public Class RekapitulacijaSkladista
                 novaLinija("IDSkladiste") = arrArtikli(i)("IDSkladiste")
                 novaLinija("Naziv") = arrArtikli(i)("Naziv")
                 novaLinija("Sifra") = arrArtikli(i)("Sifra")
-                novaLinija("KolicinaPocetna") = arrArtikli(i)("PocetnoStanje")
+                ' A null opening stock is read as 0, as the article's journal reads it.
+                novaLinija("KolicinaPocetna") = If(IsDBNull(arrArtikli(i)("PocetnoStanje")), 0D, arrArtikli(i)("PocetnoStanje"))
                 novaLinija("KolicinaSkladiste") = arrArtikli(i)("Kolicina")
                 _TablicaArtikli.Rows.Add(novaLinija)
             Next
@@ -190,8 +191,8 @@ Public Class RekapitulacijaSkladista
 
     Function PopuniDokumenteSviArtikli() As Byte
         Using cnMain As New SQLiteConnection(bOpcijeLokalno.ConnectionString)
-            ' Any failure is swallowed. The Finally still drops the articles without a difference,
-            ' so the list shows whatever was computed up to that point.
+            ' Any failure is shown in a message. The Finally still drops the articles without a
+            ' difference, so the list shows whatever was computed up to that point.
             Try
                 cnMain.Open()
                 Dim cmdTemp As New SQLiteCommand("", cnMain)
@@ -331,6 +332,7 @@ Public Class RekapitulacijaSkladista
                 Next
                 cnMain.Close()
             Catch ex As Exception
+                MsgBox(ex.Message)
             Finally
                 'Brišem sve one artikle za koje nema razlike
                 provjeriRazlike()

@@ -38,9 +38,12 @@ Public Class SkladisteTests
             Assert.True(o.SpremiOtpremnicu(New Integer(10) {}))
         End Using
         baza.Izvrsi("UPDATE Artikli SET Kolicina = 50 WHERE ID = 9")
+        ' An article with no opening stock, listed before the screw, is read from 0.
+        baza.Izvrsi("INSERT INTO Artikli (ID, Sifra, Naziv, Mjera, Grupa, TBP, NabCijena, Kolicina, Cijena, IDSkladiste, PocetnoStanje) VALUES (10, 'A10', 'Matica', 0, 0, 0, 1, 5, 2, 0, NULL)")
         kGlavna.MrezaPopuniArtikle()
 
         Using r As New RekapitulacijaSkladista()
+            Assert.Equal(0D, CDec(r.TablicaArtikli.Select("ID = 10").Single()("KolicinaIzracun")))
             Dim red As DataRow = r.TablicaArtikli.Select("ID = 9").Single()
             Assert.Equal(96D, CDec(red("KolicinaIzracun")))
             Assert.Equal(46D, CDec(red("Razlika")))
