@@ -303,15 +303,15 @@ Public Class Dostavnice
                                         Case 2
                                             If kSettings.NumeriranjeCustomString.Length > 0 Then
                                                 Dim St As String = kSettings.NumeriranjeCustomString
-                                                St = St.Replace("<G>", Format(.Item("Datum"), "y"))
+                                                St = St.Replace("<G>", Format(.Item("Datum"), "%y"))
                                                 St = St.Replace("<GG>", Format(.Item("Datum"), "yy"))
                                                 St = St.Replace("<GGG>", Format(.Item("Datum"), "yyy"))
                                                 St = St.Replace("<GGGG>", Format(.Item("Datum"), "yyyy"))
-                                                St = St.Replace("<M>", Format(.Item("Datum"), "M"))
+                                                St = St.Replace("<M>", Format(.Item("Datum"), "%M"))
                                                 St = St.Replace("<MM>", Format(.Item("Datum"), "MM"))
                                                 St = St.Replace("<MMM>", Format(.Item("Datum"), "MMM"))
                                                 St = St.Replace("<MMMM>", Format(.Item("Datum"), "MMMM"))
-                                                St = St.Replace("<D>", Format(.Item("Datum"), "d"))
+                                                St = St.Replace("<D>", Format(.Item("Datum"), "%d"))
                                                 St = St.Replace("<DD>", Format(.Item("Datum"), "dd"))
                                                 St = St.Replace("<DDD>", Format(.Item("Datum"), "ddd"))
                                                 St = St.Replace("<DDDD>", Format(.Item("Datum"), "dddd"))
@@ -343,15 +343,15 @@ Public Class Dostavnice
                                     Case 2
                                         If kSettings.NumeriranjeCustomString.Length > 0 Then
                                             Dim St As String = kSettings.NumeriranjeCustomString
-                                            St = St.Replace("<G>", Format(.Item("DatumRacun"), "y"))
+                                            St = St.Replace("<G>", Format(.Item("DatumRacun"), "%y"))
                                             St = St.Replace("<GG>", Format(.Item("DatumRacun"), "yy"))
                                             St = St.Replace("<GGG>", Format(.Item("DatumRacun"), "yyy"))
                                             St = St.Replace("<GGGG>", Format(.Item("DatumRacun"), "yyyy"))
-                                            St = St.Replace("<M>", Format(.Item("DatumRacun"), "M"))
+                                            St = St.Replace("<M>", Format(.Item("DatumRacun"), "%M"))
                                             St = St.Replace("<MM>", Format(.Item("DatumRacun"), "MM"))
                                             St = St.Replace("<MMM>", Format(.Item("DatumRacun"), "MMM"))
                                             St = St.Replace("<MMMM>", Format(.Item("DatumRacun"), "MMMM"))
-                                            St = St.Replace("<D>", Format(.Item("DatumRacun"), "d"))
+                                            St = St.Replace("<D>", Format(.Item("DatumRacun"), "%d"))
                                             St = St.Replace("<DD>", Format(.Item("DatumRacun"), "dd"))
                                             St = St.Replace("<DDD>", Format(.Item("DatumRacun"), "ddd"))
                                             St = St.Replace("<DDDD>", Format(.Item("DatumRacun"), "dddd"))
@@ -1008,15 +1008,15 @@ Public Class Dostavnice
                                 Case 2
                                     If kSettings.NumeriranjeCustomString.Length > 0 Then
                                         Dim St As String = kSettings.NumeriranjeCustomString
-                                        St = St.Replace("<G>", Format(Dostavnice(0)("Datum"), "y"))
+                                        St = St.Replace("<G>", Format(Dostavnice(0)("Datum"), "%y"))
                                         St = St.Replace("<GG>", Format(Dostavnice(0)("Datum"), "yy"))
                                         St = St.Replace("<GGG>", Format(Dostavnice(0)("Datum"), "yyy"))
                                         St = St.Replace("<GGGG>", Format(Dostavnice(0)("Datum"), "yyyy"))
-                                        St = St.Replace("<M>", Format(Dostavnice(0)("Datum"), "M"))
+                                        St = St.Replace("<M>", Format(Dostavnice(0)("Datum"), "%M"))
                                         St = St.Replace("<MM>", Format(Dostavnice(0)("Datum"), "MM"))
                                         St = St.Replace("<MMM>", Format(Dostavnice(0)("Datum"), "MMM"))
                                         St = St.Replace("<MMMM>", Format(Dostavnice(0)("Datum"), "MMMM"))
-                                        St = St.Replace("<D>", Format(Dostavnice(0)("Datum"), "d"))
+                                        St = St.Replace("<D>", Format(Dostavnice(0)("Datum"), "%d"))
                                         St = St.Replace("<DD>", Format(Dostavnice(0)("Datum"), "dd"))
                                         St = St.Replace("<DDD>", Format(Dostavnice(0)("Datum"), "ddd"))
                                         St = St.Replace("<DDDD>", Format(Dostavnice(0)("Datum"), "dddd"))
@@ -1178,15 +1178,15 @@ Public Class Dostavnice
                         Case 2
                             If kSettings.NumeriranjeCustomString.Length > 0 Then
                                 Dim St As String = kSettings.NumeriranjeCustomString
-                                St = St.Replace("<G>", Format(Tablica.Rows(ctr).Item("Datum"), "y"))
+                                St = St.Replace("<G>", Format(Tablica.Rows(ctr).Item("Datum"), "%y"))
                                 St = St.Replace("<GG>", Format(Tablica.Rows(ctr).Item("Datum"), "yy"))
                                 St = St.Replace("<GGG>", Format(Tablica.Rows(ctr).Item("Datum"), "yyy"))
                                 St = St.Replace("<GGGG>", Format(Tablica.Rows(ctr).Item("Datum"), "yyyy"))
-                                St = St.Replace("<M>", Format(Tablica.Rows(ctr).Item("Datum"), "M"))
+                                St = St.Replace("<M>", Format(Tablica.Rows(ctr).Item("Datum"), "%M"))
                                 St = St.Replace("<MM>", Format(Tablica.Rows(ctr).Item("Datum"), "MM"))
                                 St = St.Replace("<MMM>", Format(Tablica.Rows(ctr).Item("Datum"), "MMM"))
                                 St = St.Replace("<MMMM>", Format(Tablica.Rows(ctr).Item("Datum"), "MMMM"))
-                                St = St.Replace("<D>", Format(Tablica.Rows(ctr).Item("Datum"), "d"))
+                                St = St.Replace("<D>", Format(Tablica.Rows(ctr).Item("Datum"), "%d"))
                                 St = St.Replace("<DD>", Format(Tablica.Rows(ctr).Item("Datum"), "dd"))
                                 St = St.Replace("<DDD>", Format(Tablica.Rows(ctr).Item("Datum"), "ddd"))
                                 St = St.Replace("<DDDD>", Format(Tablica.Rows(ctr).Item("Datum"), "dddd"))
