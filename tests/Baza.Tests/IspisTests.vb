@@ -251,6 +251,15 @@ Public Class IspisTests
     End Sub
 
     <Fact>
+    Public Sub KarticePartnera_FilterSIliURazdobljuSamoPartneriSRacunima()
+        ' Partner 2 has no invoice in March, so the dated cards list partner 1 alone.
+        UpisiPartnera(baza, 2, "Kupac Dva d.o.o.")
+        Dim ispis As New Printanje
+        ispis.KarticePartnera(Nothing, New Date(2026, 3, 1), New Date(2026, 3, 31), False, FilterPlacanjeMogucnosti.PlacenoObaTipa, "ID = 2 OR ID = 1")
+        Assert.Equal({1}, ispis.Tablica.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ID"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub KnjigaIRA_RacunNaPrviDanRazdobljaUIspisu()
         ' Invoice no. 7 is dated 10 March at midnight, the period's first day.
         Dim ispis As New Printanje
