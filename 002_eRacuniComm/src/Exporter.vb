@@ -267,7 +267,7 @@ VrstaDokumenta As Integer) As List(Of String)
             ' Only an invoice whose every line has category "O" counts as outside VAT. Later
             ' the party builders leave out PartyTaxScheme, and with it the HR-prefixed
             ' CompanyID, for both parties.
-            If ima_nulta_posto_porez And ima_ostale_poreze = False Then jeOslobodjenPDV = True
+            jeOslobodjenPDV = ima_nulta_posto_porez And ima_ostale_poreze = False
 
             ' Mixing "O" lines with any other category is reported as an error rather than
             ' exported. The message quotes the business rule it would otherwise break.

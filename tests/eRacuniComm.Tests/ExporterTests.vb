@@ -191,6 +191,23 @@ Public Class ExporterTests
     End Sub
 
     <Fact>
+    Public Sub IstiIzvoznik_NakonRacunaIzvanPDVaRacunSPDVomNosiPorezneBrojeve()
+        Dim exporter As New Exporter(1, mOpcije)
+        Dim artikli() As DataRow = Nothing, porezi() As DataRow = Nothing
+        Dim racun = RedoviRacuna(artikli, porezi)
+        For Each red In artikli.Concat(porezi)
+            red("CategoryID") = "O" : red("POREZ_STOPA") = 0D
+        Next
+        Assert.NotEqual(String.Empty, exporter.ExportERacunXML(racun, artikli, porezi, 1))
+
+        racun = RedoviRacuna(artikli, porezi)
+        Dim dok As New XmlDocument
+        dok.LoadXml(exporter.ExportERacunXML(racun, artikli, porezi, 1))
+        Assert.Equal("HR12345678903", Procitaj(dok, "/inv:Invoice/cac:AccountingSupplierParty/cac:Party/cac:PartyTaxScheme/cbc:CompanyID"))
+        Assert.Equal("HR98765432106", Procitaj(dok, "/inv:Invoice/cac:AccountingCustomerParty/cac:Party/cac:PartyTaxScheme/cbc:CompanyID"))
+    End Sub
+
+    <Fact>
     Public Sub BezOIBaIzdavatelja_IzvozOdbijenINistaNijeZapisano()
         kOpcijeTvrtka.OIB = String.Empty
         Dim artikli() As DataRow = Nothing, porezi() As DataRow = Nothing
