@@ -232,6 +232,8 @@ Partial Public Class Fakture
                 strSQL = strSQL.Replace(" FakturaDostavnice", " FakturaMaloDostavnice")
                 strSQL = strSQL.Replace(" FakturePrivitci", " FaktureMaloPrivitci")
                 strSQL = strSQL.Replace(" ERacuni.VrstaDokumenta = 1", " ERacuni.VrstaDokumenta = 2")
+                strSQL = strSQL.Replace(" Rate.VrstaDokumenta = 1", " Rate.VrstaDokumenta = 2")
+                strSQL = strSQL.Replace(" PeriodicniIzvrseno.VrstaDokumenta = 1", " PeriodicniIzvrseno.VrstaDokumenta = 2")
             End If
 
             Dim command As New SQLiteCommand(strSQL, lokalnaBaza)

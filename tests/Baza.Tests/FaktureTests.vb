@@ -182,6 +182,10 @@ Public Class FaktureTests
         lista.PopuniPartnerDuguje(partnerID)
         Dim red As DataRow = lista.Tablica.Select("ID = " & id.ToString).Single
         Assert.Equal({"M", "Dostavljen", "5"}, {red("ElectronicID").ToString, red("ERacunStatus").ToString, red("IDRate").ToString})
+        ' The retail list itself takes the same three.
+        Dim maloprodaja As New Fakture(1)
+        red = maloprodaja.Popuni(id)
+        Assert.Equal({"M", "Dostavljen", "5"}, {red("ElectronicID").ToString, red("ERacunStatus").ToString, red("IDRate").ToString})
     End Sub
 
     <Fact>
