@@ -86,7 +86,7 @@ Partial Public Class Printanje
 
 
                     If _SviZapisi = False Then
-                        strSQL = strSQL & " WHERE " & Me._StrPartneriDugujeFilter
+                        strSQL = strSQL & " WHERE (" & Me._StrPartneriDugujeFilter & ")"
                         bWhere = True
                     End If
                     If bWhere Then

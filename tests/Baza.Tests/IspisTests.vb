@@ -257,6 +257,9 @@ Public Class IspisTests
         Dim ispis As New Printanje
         ispis.KarticePartnera(Nothing, New Date(2026, 3, 1), New Date(2026, 3, 31), False, FilterPlacanjeMogucnosti.PlacenoObaTipa, "ID = 2 OR ID = 1")
         Assert.Equal({1}, ispis.Tablica.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ID"))).ToArray())
+        ' The debt book takes the same filter in front of its invoice test.
+        ispis.KnjigaDugovanja(False, "ID = 2 OR ID = 1", True, False, New Date(2026, 3, 1), New Date(2026, 3, 31), False)
+        Assert.Equal({1}, ispis.Tablica.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ID"))).ToArray())
     End Sub
 
     <Fact>
