@@ -780,7 +780,7 @@ Partial Public Class ExportExcelNPOI
                     If MergeOvdje > 0 Then
                         Cell.CellStyle = cs_lijevo
                         For k As Integer = MergeOvdje - 1 To MergeOvdje + 1
-                            Cell = irow.CreateCell(k)
+                            Cell = If(irow.GetCell(k), irow.CreateCell(k))
                             Cell.SetCellType(CellType.String)
                             Cell.CellStyle = cs
                         Next

@@ -237,12 +237,23 @@ Public Class ExcelTests
             Assert.True(a.SpremiRacun())
             ispis.AvansniRacuni(False, True, {a.IDAvansRacun}, True)
         End Using
-        Dim datoteka As String = Path.Combine(baza.Folder, "predujam.xls")
-        Assert.True(New ExportExcelNPOI().ExcelIzvozRacunPredujam(datoteka, ispis.Tablica, ispis.TablicaArtikli, ispis.TablicaArtikli1, True, True, False, bPredlozakFaktura))
-        Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
-            Dim list = New HSSFWorkbook(f).GetSheetAt(0)
-            Assert.Contains(list.Cast(Of NPOI.SS.UserModel.IRow).SelectMany(Function(r) r.Cells), Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Kupac Jedan d.o.o.")
-        End Using
+        ' Only the three basic item columns, with the tax summary and a text after the items.
+        For Each k As Kolona In bPredlozakFaktura.RedosljedKolona
+            If k.NazivKolone = "RedniBroj" OrElse k.NazivKolone = "Sifra" Then k.Vidljiva = False
+        Next
+        bPredlozakFaktura.FakturaPredujamTekstPoslijeArtikala = "Hvala na uplati"
+        Try
+            Dim datoteka As String = Path.Combine(baza.Folder, "predujam.xls")
+            Assert.True(New ExportExcelNPOI().ExcelIzvozRacunPredujam(datoteka, ispis.Tablica, ispis.TablicaArtikli, ispis.TablicaArtikli1, True, True, False, bPredlozakFaktura))
+            Using f As New FileStream(datoteka, FileMode.Open, FileAccess.Read)
+                Dim list = New HSSFWorkbook(f).GetSheetAt(0)
+                Dim celije = list.Cast(Of NPOI.SS.UserModel.IRow).SelectMany(Function(r) r.Cells).ToList
+                Assert.Contains(celije, Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Kupac Jedan d.o.o.")
+                Assert.Contains(celije, Function(c) c.CellType = NPOI.SS.UserModel.CellType.String AndAlso c.StringCellValue = "Hvala na uplati")
+            End Using
+        Finally
+            Pokretanje.UcitajPredloske()
+        End Try
     End Sub
 
     <Fact>
