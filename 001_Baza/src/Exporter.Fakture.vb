@@ -183,9 +183,9 @@ Partial Public Class Exporter
             If bPredlozakFaktura.FakturaMargine = True Then
                 _visina_dokumenta = h.Millimeter - (Document.DefaultPageSetup.RightMargin.Millimeter + Document.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                'hard printer margine
-                'visina - top in bottom
-                _visina_dokumenta = h.Millimeter - Unit.FromInch(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2.0F / 100).Millimeter
+                ' The template's left and right margins, which each section gets below, are
+                ' subtracted.
+                _visina_dokumenta = h.Millimeter - (Unit.FromCentimeter(bPredlozakFaktura.FakturaMargineLijevo).Millimeter + Unit.FromCentimeter(bPredlozakFaktura.FakturaMargineDesno).Millimeter)
             End If
         Else
             If bPredlozakFaktura.FakturaMargine = True Then

@@ -83,6 +83,32 @@ Public Class IspisTests
     End Sub
 
     <Fact>
+    Public Sub Racun_UPdfPolozeno_TablicaUnutarMarginaPredloska()
+        ' Landscape with the template's own margins of 3 cm a side: nothing may run past 3 cm from the right edge.
+        bPredlozakFaktura.DocumentOrientation = Tipovi.Class1.PredlozakOrientation.Landscape
+        bPredlozakFaktura.FakturaMargine = False
+        bPredlozakFaktura.FakturaMargineLijevo = 3D
+        bPredlozakFaktura.FakturaMargineDesno = 3D
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
+        Dim pdf As String = Path.Combine(baza.Folder, "racun.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakture(pdf, 0, Enumi.iSustav.Veleprodaja, True, 0, False, Pisac(), ispis, False))
+        End Using
+        Dim psi As New ProcessStartInfo("pdftotext", "-bbox """ & pdf & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim html As String
+        Using p As Process = Process.Start(psi)
+            html = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+        End Using
+        Dim sirina As Double = Double.Parse(Text.RegularExpressions.Regex.Match(html, "<page width=""([0-9.]+)""").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
+        Dim desno As Double = Text.RegularExpressions.Regex.Matches(html, "xMax=""([0-9.]+)""").Cast(Of Text.RegularExpressions.Match).Max(Function(m) Double.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture))
+        Assert.True(sirina > 800, "landscape A4")
+        Assert.True(desno <= sirina - 3 / 2.54 * 72 + 1, "text ends at " & desno & " pt of " & sirina)
+        Assert.Contains(Iznos(125D), PdfTekst(pdf))
+    End Sub
+
+    <Fact>
     Public Sub RacunUDolarima_NacinTri_RabatRetkaPoTecajuJedinice()
         ' Dollars at 750 per 100 (7.50 a dollar); the line of two has a discount of 5.00 a piece.
         baza.Izvrsi("UPDATE Fakture SET IDValuta = 2, Tecaj = 750, Jedinica = 100 WHERE ID = 1")
