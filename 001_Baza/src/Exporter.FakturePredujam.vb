@@ -157,7 +157,9 @@ Partial Public Class Exporter : Implements IDisposable
             If bPredlozakAvans.FakturaMargine Then
                 sirina = Height.Millimeter - (Doc.DefaultPageSetup.RightMargin.Millimeter + Doc.DefaultPageSetup.LeftMargin.Millimeter)
             Else
-                sirina = Height.Millimeter - MigraDoc.DocumentObjectModel.Unit.FromInch(CSng(_PostavkePrintera.DefaultPageSettings.HardMarginY * 2 / 100)).Millimeter
+                ' The template's left and right margins, which each section gets below, are
+                ' subtracted.
+                sirina = Height.Millimeter - (Unit.FromCentimeter(bPredlozakAvans.FakturaMargineLijevo).Millimeter + Unit.FromCentimeter(bPredlozakAvans.FakturaMargineDesno).Millimeter)
             End If
         Else
             If bPredlozakAvans.FakturaMargine Then

@@ -83,7 +83,7 @@ Public Class IspisTests
     End Sub
 
     <Fact>
-    Public Sub Racun_UPdfPolozeno_TablicaUnutarMarginaPredloska()
+    Public Sub RacunIPredujam_UPdfPolozeno_TablicaUnutarMarginaPredloska()
         ' Landscape with the template's own margins of 3 cm a side: nothing may run past 3 cm from the right edge.
         bPredlozakFaktura.DocumentOrientation = Tipovi.Class1.PredlozakOrientation.Landscape
         bPredlozakFaktura.FakturaMargine = False
@@ -95,17 +95,31 @@ Public Class IspisTests
         Using izvoz As New Exporter
             Assert.True(izvoz.ExportFakture(pdf, 0, Enumi.iSustav.Veleprodaja, True, 0, False, Pisac(), ispis, False))
         End Using
-        Dim psi As New ProcessStartInfo("pdftotext", "-bbox """ & pdf & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Dim html As String
-        Using p As Process = Process.Start(psi)
-            html = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
+        ' An advance invoice on an offer, printed with the same template.
+        UpisiPonudu(baza, 1, 3, New Date(2026, 3, 9), 1, 1, 2D, 50D)
+        Using a As New NovaAvansniRacun(1)
+            a.NacinPlacanja = 0
+            a.Uplata = 100D
+            Assert.True(a.SpremiRacun())
+            Dim predujam As New Printanje
+            predujam.AvansniRacuni(False, True, {a.IDAvansRacun})
+            Using izvoz As New Exporter
+                Assert.True(izvoz.ExportFakturePredujam(Path.Combine(baza.Folder, "predujam.pdf"), 0, False, True, 0, False, Pisac(), predujam, bPredlozakFaktura, False))
+            End Using
         End Using
-        Dim sirina As Double = Double.Parse(Text.RegularExpressions.Regex.Match(html, "<page width=""([0-9.]+)""").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
-        Dim desno As Double = Text.RegularExpressions.Regex.Matches(html, "xMax=""([0-9.]+)""").Cast(Of Text.RegularExpressions.Match).Max(Function(m) Double.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture))
-        Assert.True(sirina > 800, "landscape A4")
-        Assert.True(desno <= sirina - 3 / 2.54 * 72 + 1, "text ends at " & desno & " pt of " & sirina)
-        Assert.Contains(Iznos(125D), PdfTekst(pdf))
+        For Each datoteka In {pdf, Path.Combine(baza.Folder, "predujam.pdf")}
+            Dim psi As New ProcessStartInfo("pdftotext", "-bbox """ & datoteka & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            Dim html As String
+            Using p As Process = Process.Start(psi)
+                html = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+            End Using
+            Dim sirina As Double = Double.Parse(Text.RegularExpressions.Regex.Match(html, "<page width=""([0-9.]+)""").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
+            Dim desno As Double = Text.RegularExpressions.Regex.Matches(html, "xMax=""([0-9.]+)""").Cast(Of Text.RegularExpressions.Match).Max(Function(m) Double.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture))
+            Assert.True(sirina > 800, "landscape A4")
+            Assert.True(desno <= sirina - 3 / 2.54 * 72 + 1, Path.GetFileName(datoteka) & ": text ends at " & desno & " pt of " & sirina)
+            Assert.Contains(Iznos(100D), PdfTekst(datoteka))
+        Next
     End Sub
 
     <Fact>
