@@ -90,8 +90,8 @@ Partial Public Class Exporter
                 Select Case x
                     Case 1
                         pdfRedak = tabla.AddRow
-                        ' With more than 5 columns the amount cell spans the last two columns.
-                        If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                        ' With more than _kolikoPoKolona columns the amount cell spans the last two columns.
+                        If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
                         ' With 5 or more slots the first row shows the amount before rebate; with
                         ' fewer it is already the total.
                         If KolkoRedova >= 5 Then
@@ -113,7 +113,7 @@ Partial Public Class Exporter
                                 bPredlozakPonuda.ArtikliKolonaVidljiva("PopustPosto") = False Then Exit Select
 
                             pdfRedak = tabla.AddRow
-                            If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                            If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
 
                             ' Rebate columns take precedence over discount columns when both are
                             ' visible.
@@ -138,7 +138,7 @@ Partial Public Class Exporter
                         ' rebate, otherwise Iznos. With 4 or 5 slots, slot 3 is the total row.
                         If KolkoRedova > 5 Then
                             pdfRedak = tabla.AddRow
-                            If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                            If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
 
                             If Not rabatDodan Then
                                 If bPredlozakPonuda.ArtikliKolonaVidljiva("Popust") OrElse
@@ -159,7 +159,7 @@ Partial Public Class Exporter
                         Else
                             If KolkoRedova > 3 Then
                                 pdfRedak = tabla.AddRow
-                                If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                                If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
 
                                 paragraf = pdfRedak.Cells(_broj_kolona).AddParagraph(FormatNumber(redak!Ukupno,
                                                     bOpcijeTvrtka.PonudaCijenaDecimala) & " " & strValuta)
@@ -171,7 +171,7 @@ Partial Public Class Exporter
                     Case 4
                         If KolkoRedova > 5 Then
                             pdfRedak = tabla.AddRow
-                            If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                            If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
                             paragraf = pdfRedak.Cells(_broj_kolona).AddParagraph(FormatNumber(redak!Ukupno,
                                                 bOpcijeTvrtka.PonudaCijenaDecimala) & " " & strValuta)
                         Else
@@ -188,7 +188,7 @@ Partial Public Class Exporter
                 Select Case x
                     Case 1
                         pdfRedak = tabla.AddRow
-                        If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                        If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
                         If KolkoRedova >= 5 Then
                             paragraf = pdfRedak.Cells(_broj_kolona).AddParagraph(FormatNumber(redak!IznosPlusRabat, 2) & " " & strValuta)
                         Else
@@ -203,7 +203,7 @@ Partial Public Class Exporter
                                 bPredlozakPonuda.ArtikliKolonaVidljiva("PopustPosto") Then
 
                                 pdfRedak = tabla.AddRow
-                                If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                                If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
 
                                 If bPredlozakPonuda.ArtikliKolonaVidljiva("CijenaRabat") OrElse
                                             bPredlozakPonuda.ArtikliKolonaVidljiva("Rabat") OrElse
@@ -222,7 +222,7 @@ Partial Public Class Exporter
                     Case 3
                         If KolkoRedova > 5 Then
                             pdfRedak = tabla.AddRow
-                            If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                            If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
 
                             If Not rabatDodan Then
                                 If bPredlozakPonuda.ArtikliKolonaVidljiva("Popust") OrElse
@@ -239,13 +239,13 @@ Partial Public Class Exporter
 
                         ElseIf KolkoRedova > 3 Then
                             pdfRedak = tabla.AddRow
-                            If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                            If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
                             paragraf = pdfRedak.Cells(_broj_kolona).AddParagraph(FormatNumber(redak!Ukupno, 2) & " " & strValuta)
                         End If
                     Case 4
                         If KolkoRedova > 5 Then
                             pdfRedak = tabla.AddRow
-                            If tabla.Columns.Count > 5 Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
+                            If tabla.Columns.Count > _kolikoPoKolona Then pdfRedak.Cells(tabla.Columns.Count - 2).MergeRight = 1
                             paragraf = pdfRedak.Cells(_broj_kolona).AddParagraph(FormatNumber(redak!Ukupno, 2) & " " & strValuta)
                         Else
                             brojacUpisanihTagova = brojacUpisanihTagova + 1

@@ -210,6 +210,28 @@ Public Class IspisTests
     End Sub
 
     <Fact>
+    Public Sub PonudaMaloprodajnaUDolarima_NacinTri_SestStupaca_UkupnoUOsnovnojValuti()
+        ' Dollars at 750 per 100 (7.50 a dollar), printed retail with both currencies in a table of six columns.
+        UpisiPonudu(baza, 1, 3, New Date(2026, 3, 9), 1, 1, 2D, 50D)
+        baza.Izvrsi("UPDATE Ponude SET IDValuta = 2, Tecaj = 750, Jedinica = 100 WHERE ID = 1")
+        bOpcijeOperater.InozemniValutaZadano = True
+        bOpcijeOperater.InozemniPitajValutaNacin = 3
+        bPredlozakPonuda.PonudeIspisMaloprodaja = True
+        Dim stupci As String() = {"RedniBroj", "Sifra", "Naziv", "Kolicina", "Cijena", "Iznos"}
+        For Each k In bPredlozakPonuda.RedosljedKolona
+            k.Vidljiva = stupci.Contains(k.NazivKolone)
+        Next
+        Dim ispis As New Printanje
+        ispis.Ponude(True, True, {1})
+        Dim pdf As String = Path.Combine(baza.Folder, "ponuda.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportPonude(pdf, 0, True, 0, False, Pisac(), ispis, False))
+        End Using
+        ' The total of 125.00 in euros stands beside its 16.67 dollars.
+        Assert.Matches(Iznos(16.67D) & " \$ +" & Iznos(125D), PdfTekst(pdf))
+    End Sub
+
+    <Fact>
     Public Sub Otpremnica_UPdf_StupacIznosNosiSvojNaslov()
         baza.Izvrsi("INSERT INTO Dostavnice (ID, Broj, Datum, Partner, Iznos, Rabat, Ukupno, Porez, Sveukupno, storno) VALUES (1, 4, @p0, 1, 100, 0, 100, 25, 125, 0)", New Date(2026, 3, 6))
         baza.Izvrsi("INSERT INTO DostavnicaArtikli (IDDostavnica, artikal, IDArtikal, rbr, Mjera, Sifra, Naziv, Kolicina, NabCijena, Cijena, RabatPosto, Rabat, PorezStopa, PorezIznos, Ukupno, TBP) " &
