@@ -396,11 +396,12 @@ Partial Public Class Exporter
                         End If
                     End If
                 Case 3
-                    If KolkoRedova >= 5 Then
-                        ' DodajPopust keeps the discount label from appearing twice. And evaluates
-                        ' both sides, but the result matches AndAlso here.
-                        If Not DodajPopust And (bPredlozakPonuda.ArtikliKolonaVidljiva("Popust") OrElse
-                            bPredlozakPonuda.ArtikliKolonaVidljiva("PopustPosto")) Then
+                    If KolkoRedova > 3 Then
+                        ' Slot 3 is the discount row only with more than 5 slots; with 4 or 5 it is
+                        ' the total. DodajPopust keeps the discount label from appearing twice. And
+                        ' evaluates both sides, but the result matches AndAlso here.
+                        If KolkoRedova > 5 AndAlso (Not DodajPopust And (bPredlozakPonuda.ArtikliKolonaVidljiva("Popust") OrElse
+                            bPredlozakPonuda.ArtikliKolonaVidljiva("PopustPosto"))) Then
                             paragraf = pdfRedak.Cells(0).AddParagraph(bTrenutniJezik.PopustUkupno)
                             DodajPopust = True
                         ElseIf KolkoRedova > 3 Then
