@@ -67,9 +67,9 @@ Friend Module IspisPodaci
         Pokretanje.UcitajPredloske()
     End Sub
 
-    ''' <summary>The text of a PDF file, as poppler's pdftotext reads it.</summary>
-    Friend Function PdfTekst(ByVal datoteka As String) As String
-        Dim psi As New ProcessStartInfo("pdftotext", "-layout """ & datoteka & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
+    ''' <summary>The text of a PDF file, as poppler's pdftotext reads it (laid out, or with each word's box for -bbox).</summary>
+    Friend Function PdfTekst(ByVal datoteka As String, Optional ByVal nacin As String = "-layout") As String
+        Dim psi As New ProcessStartInfo("pdftotext", nacin & " """ & datoteka & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
         Using p As Process = Process.Start(psi)
             Dim tekst As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()

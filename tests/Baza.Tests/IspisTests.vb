@@ -108,12 +108,7 @@ Public Class IspisTests
             End Using
         End Using
         For Each datoteka In {pdf, Path.Combine(baza.Folder, "predujam.pdf")}
-            Dim psi As New ProcessStartInfo("pdftotext", "-bbox """ & datoteka & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-            Dim html As String
-            Using p As Process = Process.Start(psi)
-                html = p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-            End Using
+            Dim html As String = PdfTekst(datoteka, "-bbox")
             Dim sirina As Double = Double.Parse(Text.RegularExpressions.Regex.Match(html, "<page width=""([0-9.]+)""").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
             Dim desno As Double = Text.RegularExpressions.Regex.Matches(html, "xMax=""([0-9.]+)""").Cast(Of Text.RegularExpressions.Match).Max(Function(m) Double.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture))
             Assert.True(sirina > 800, "landscape A4")
