@@ -703,7 +703,7 @@ Public Class NovaNabavnaAkcija
                 End If
                 ' The supplier filter applies only when partners are loaded. With no partners
                 ' every item passes this step. Each partner adds one OR branch that is true when
-                ' the item appears on at least one incoming invoice from that partner ID.
+                ' the item appears on at least one incoming invoice from that partner's IDPartner.
                 If DobavljacJeDobavljac = True And m_TablicaPartneri.Rows.Count > 0 Then
                     If bJeLiWhere Then
                         StrSQL = StrSQL & " AND ("
@@ -714,7 +714,7 @@ Public Class NovaNabavnaAkcija
                     For Partneri = 0 To m_TablicaPartneri.Rows.Count - 1
                         If Partneri > 0 Then StrSQL = StrSQL & " OR "
                         StrSQL = StrSQL & "(SELECT COUNT(IDArtikal) FROM UFaktureArtikli LEFT OUTER JOIN UFakture ON UFaktureArtikli.IDUfaktura = UFakture.ID " _
-                                        & "WHERE IDArtikal = Artikli.ID AND Partner = " & m_TablicaPartneri.Rows(Partneri).Item("ID").ToString _
+                                        & "WHERE IDArtikal = Artikli.ID AND Partner = " & m_TablicaPartneri.Rows(Partneri).Item("IDPartner").ToString _
                                         & ") > 0"
                     Next
 
