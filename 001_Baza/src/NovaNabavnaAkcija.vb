@@ -944,7 +944,9 @@ Public Class NovaNabavnaAkcija
                         Do While myReader.Read
                             redak = m_TablicaOdgovor.NewRow
                             For i As Integer = 0 To .FieldCount - 1
-                                redak.Item(i) = myReader.Item(i)
+                                ' Copied by name: the SELECT has no IDPartner, so by position
+                                ' every field after ID would land one column early.
+                                redak.Item(.GetName(i)) = myReader.Item(i)
                             Next
                             m_TablicaOdgovor.Rows.Add(redak)
                         Loop
