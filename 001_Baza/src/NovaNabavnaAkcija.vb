@@ -209,6 +209,21 @@ Public Class NovaNabavnaAkcija
             Stupci.Add("Kolicina", GetType(Decimal))
             Stupci.Add("rbr", GetType(Integer))
             Stupci.Add("NabCijena", GetType(Decimal))
+            ' The price and tax columns that SpremiPonudu saves and UcitajRobuIzUlaznih fills. They
+            ' come after the six that the load copies by position.
+            Stupci.Add("Mjera", GetType(Integer))
+            Stupci.Add("TBP", GetType(Integer))
+            Stupci.Add("PorezStopa", GetType(Decimal))
+            Stupci.Add("CijenaNabava", GetType(Decimal))
+            Stupci.Add("RabatPosto", GetType(Decimal))
+            Stupci.Add("Rabat", GetType(Decimal))
+            Stupci.Add("Cijena", GetType(Decimal))
+            Stupci.Add("RabatIznos", GetType(Decimal))
+            Stupci.Add("NabavaIznos", GetType(Decimal))
+            Stupci.Add("Iznos", GetType(Decimal))
+            Stupci.Add("PorezIznos", GetType(Decimal))
+            Stupci.Add("Ukupno", GetType(Decimal))
+            Stupci.Add("artikal", GetType(Integer))
             ' New rows get the next number when rbr is not set. The seed stays at its default of
             ' 0.
             .Columns("rbr").AutoIncrement = True
