@@ -20,7 +20,7 @@ Public Class Exporter
         kOpcijeLokalno = _opcijeLokalno
         mVrstaDokument = _vrstaDokumenta
         ' Discount accumulator filled by CreateInvoiceLines and read by CreateAllowanceCharge.
-        ' Its rows live as long as this Exporter, and readers filter them by IDDokument.
+        ' CreateInvoiceLines empties it for each export, and readers filter its rows by IDDokument.
         ' Column order matters because rows are added positionally.
         mTablicaInvoicePopusti = New DataTable("Popusti")
         Dim dcPopusti As DataColumnCollection = mTablicaInvoicePopusti.Columns
@@ -983,6 +983,8 @@ VrstaDokumenta As Integer) As List(Of String)
 
     Private Function CreateInvoiceLines() As List(Of InvoiceLine)
         Dim InvoiceLines As New List(Of InvoiceLine)()
+        ' A repeated export of the same invoice sums its discounts afresh.
+        mTablicaInvoicePopusti.Clear()
 
         Dim globalCurrency As String = mRedakRacun("VALUTA").ToString
 

@@ -208,6 +208,17 @@ Public Class ExporterTests
     End Sub
 
     <Fact>
+    Public Sub IstiIzvoznik_DrugiIzvozIstogRacunaNosiIstiPopust()
+        Dim artikli() As DataRow = Nothing, porezi() As DataRow = Nothing
+        Dim racun = RedoviRacuna(artikli, porezi)
+        artikli(0)("AllowanceChargeAmount") = "10"
+        Dim exporter As New Exporter(1, mOpcije)
+        Dim prvi As String = exporter.ExportERacunXML(racun, artikli, porezi, 1)
+        Assert.Contains("<cbc:Amount currencyID=""EUR"">10</cbc:Amount>", prvi)
+        Assert.Equal(prvi, exporter.ExportERacunXML(racun, artikli, porezi, 1))
+    End Sub
+
+    <Fact>
     Public Sub BezOIBaIzdavatelja_IzvozOdbijenINistaNijeZapisano()
         kOpcijeTvrtka.OIB = String.Empty
         Dim artikli() As DataRow = Nothing, porezi() As DataRow = Nothing
