@@ -102,9 +102,12 @@ Public Class Exporter
                 Return False
             End If
 
+            ' A failed extension lookup gives no invoice, with ErrorMessage already set.
             ' ExportToFile returns True or throws. An exception from building or writing the
             ' file ends in the catch below.
-            ExportToFile(CreateHRUBLInvoice(mRedakRacun), filePath)
+            Dim racun As EURacun = CreateHRUBLInvoice(mRedakRacun)
+            If racun Is Nothing Then Return False
+            ExportToFile(racun, filePath)
 
             Return True
         Catch ex As Exception
@@ -128,7 +131,8 @@ Public Class Exporter
                 Return String.Empty
             End If
 
-            strXML = ExportToXml(CreateHRUBLInvoice(mRedakRacun))
+            Dim racun As EURacun = CreateHRUBLInvoice(mRedakRacun)
+            If racun IsNot Nothing Then strXML = ExportToXml(racun)
 
         Catch ex As Exception
             ErrorMessage = $"Greška pri serijalizaciji računa : {ex.Message}"
@@ -292,8 +296,9 @@ VrstaDokumenta As Integer) As List(Of String)
         invoice = New EURacun()
 
         Dim HRObracunPDVPoNaplati As String = Nothing
-        ' ByRef out value. It is consumed at the end by CopyTaxTotalToHrExtension.
-        CreateInvoiceReference(HRObracunPDVPoNaplati)
+        ' ByRef out value. It is consumed at the end by CopyTaxTotalToHrExtension. A failed
+        ' lookup has set ErrorMessage and gives no invoice.
+        If Not CreateInvoiceReference(HRObracunPDVPoNaplati) Then Return Nothing
 
         ' Obavezna polja
         With invoice

@@ -219,6 +219,18 @@ Public Class ExporterTests
     End Sub
 
     <Fact>
+    Public Sub BezBazePodataka_IzvozOdbijenSGreskomDohvata()
+        Dim artikli() As DataRow = Nothing, porezi() As DataRow = Nothing
+        Dim racun = RedoviRacuna(artikli, porezi)
+        Dim datoteka = Path.Combine(mFolder, "bez-baze.xml")
+
+        Dim exporter As New Exporter(1, New Tipovi.OpcijeLokalno(Path.Combine(mFolder, "nema", Tipovi.OpcijeLokalno.DatotekaPostavki)))
+        Assert.False(exporter.ExportERacun(racun, artikli, porezi, datoteka, String.Empty, 1))
+        Assert.Contains("dodatnih podataka", exporter.ErrorMessage)
+        Assert.False(File.Exists(datoteka))
+    End Sub
+
+    <Fact>
     Public Sub BezOIBaIzdavatelja_IzvozOdbijenINistaNijeZapisano()
         kOpcijeTvrtka.OIB = String.Empty
         Dim artikli() As DataRow = Nothing, porezi() As DataRow = Nothing
