@@ -216,11 +216,13 @@ Partial Public Class Exporter
         Dim _ValutaJeManjaOdOsnovne As Boolean
 
         Dim _JeIspisanaValuta As Boolean
+        Dim _IspisUOsnovnomJezikuZadano As Boolean = _IspisUOsnovnomJeziku
 
         ' Each row of kPrintanje.Tablica is one invoice and becomes its own section in the single
         ' output file.
         For _QRbroj = 0 To kPrintanje.Tablica.Rows.Count - 1
             _Row = kPrintanje.Tablica.Rows(_QRbroj)
+            _IspisUOsnovnomJeziku = _IspisUOsnovnomJezikuZadano
             Dim daLiSeRadiVjezbovni As Boolean = True
 
 
@@ -250,9 +252,8 @@ Partial Public Class Exporter
             Else
                 'u kalkulaciji nije odabran jezik ispisa (null ili prazno)
                 bTrenutniJezik.UcitajOsnovni()
-                ' The parameter is ByVal but is changed inside the loop. From this row on, every
-                ' later row in this call is also printed in the base language, whatever its
-                ' IspisJezik.
+                ' The parameter is ByVal but is changed inside the loop, for this row only: each
+                ' row starts again from the caller's value.
                 _IspisUOsnovnomJeziku = True
             End If
 

@@ -177,16 +177,17 @@ Partial Public Class Exporter : Implements IDisposable
         Dim visinaStavke As Double = 0
         Dim itt As Integer
 
+        Dim _IspisUOsnovnomJezikuZadano As Boolean = _IspisUOsnovnomJeziku
         ' With no records no section is added before rendering.
         For i As Integer = 0 To kPrintanje.Tablica.Rows.Count - 1
             aRow = kPrintanje.Tablica.Rows(i)
+            _IspisUOsnovnomJeziku = _IspisUOsnovnomJezikuZadano
             Dim IDValuta As Integer
             ' IDValuta starts as the base currency for the record date and is replaced only when a
             ' foreign currency is chosen below. It picks the currency for the amount in words.
             IDValuta = kGlavna.DajParametarOsnovneValute("Id", aRow("Datum"))
-            ' A null IspisJezik loads the base language and sets _IspisUOsnovnomJeziku to True.
-            ' That value is not reset, so every later record in this call also prints in the base
-            ' language.
+            ' A null IspisJezik loads the base language and sets _IspisUOsnovnomJeziku to True
+            ' for this record only: each record starts again from the caller's value.
             If Not aRow("IspisJezik").Equals(DBNull.Value) Then
                 If _IspisUOsnovnomJeziku = False Then
                     If CInt(aRow("IspisJezik")) > -1 Then

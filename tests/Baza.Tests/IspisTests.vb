@@ -165,6 +165,29 @@ Public Class IspisTests
     End Sub
 
     <Fact>
+    Public Sub Racuni_BezJezikaPaEngleski_DrugiUSvomJeziku()
+        Using cn As New SQLite.SQLiteConnection(baza.Opcije.ConnectionStringJezici)
+            cn.Open()
+            Using cmd As New SQLite.SQLiteCommand("INSERT INTO Jezici (ID, Naziv, Osnovni) VALUES (1, 'Hrvatski', 1), (2, 'English', 0); " &
+                                                  "INSERT INTO JeziciTekst (IDJezik, Naziv, Tekst) VALUES (2, 'BrojRacuna', 'INVOICE no. ')", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        ' Invoice 1 has no print language; invoice 2 is to be printed in English.
+        UpisiRacun(baza, 2, 8, New Date(2026, 3, 11), 1, 1, 1D, 50D)
+        baza.Izvrsi("UPDATE Fakture SET IspisJezik = 2 WHERE ID = 2")
+        Dim ispis As New Printanje
+        ispis.IzlazniRacuni(False, True, {1, 2}, Enumi.iSustav.Veleprodaja)
+        Dim pdf As String = Path.Combine(baza.Folder, "racuni.pdf")
+        Using izvoz As New Exporter
+            Assert.True(izvoz.ExportFakture(pdf, 0, Enumi.iSustav.Veleprodaja, False, 0, False, Pisac(), ispis, False))
+        End Using
+        Dim stranice As String() = PdfTekst(pdf).Split(ChrW(12))
+        Assert.Contains("UN br. 7", stranice(0))
+        Assert.Contains("INVOICE no. 8", stranice(1))
+    End Sub
+
+    <Fact>
     Public Sub Racun_StavkaNosiKataloskiBrojArtikla()
         Dim ispis As New Printanje
         ispis.IzlazniRacuni(False, True, {1}, Enumi.iSustav.Veleprodaja)
