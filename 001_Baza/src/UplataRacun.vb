@@ -19,6 +19,7 @@ Public Class UplataRacun
     Private _IznosUplate As Decimal
     Private _IznosRacun As Decimal
     Private _IznosUplataUkupno As Decimal
+    Private _IznosRanijihUplata As Decimal
     Private _TabliceUplate As Data.DataTable
     Private _IDZiro As Integer
     Private _TablaZiro As Data.DataTable
@@ -176,14 +177,15 @@ Public Class UplataRacun
 
     End Function
     ''' <summary>
-    ''' Compute returns DBNull on an empty table, and converting DBNull to Decimal throws. The Catch
-    ''' turns that case, or any failure, into a total of 0.
+    ''' The total is the earlier payments read by PopuniPodatkeIzvodi (0 otherwise) plus the rows
+    ''' held here. Compute returns DBNull on an empty table, and adding DBNull throws. The Catch
+    ''' turns that case, or any failure, into the earlier payments alone.
     ''' </summary>
     Private Sub Tablica_RowChanged(sender As Object, e As DataRowChangeEventArgs)
         Try
-            IznosUplataUkupno = _TabliceUplate.Compute("SUM(Iznos)", "Iznos IS NOT NULL")
+            IznosUplataUkupno = _IznosRanijihUplata + _TabliceUplate.Compute("SUM(Iznos)", "Iznos IS NOT NULL")
         Catch ex As Exception
-            IznosUplataUkupno = 0
+            IznosUplataUkupno = _IznosRanijihUplata
         End Try
         Razlika = 0
     End Sub
@@ -212,6 +214,7 @@ Public Class UplataRacun
                 If dr.Read Then
                     _IznosRacun = dr.Item(0)
                     _IznosUplataUkupno = dr.Item(1)
+                    _IznosRanijihUplata = _IznosUplataUkupno
                     ' New rows continue the stored numbering. Example: if the highest stored rbr
                     ' is 3, the next added row gets rbr 4.
                     _TabliceUplate.Columns.Item("rbr").AutoIncrementSeed = CInt(dr.Item(2)) + 1
@@ -229,9 +232,9 @@ Public Class UplataRacun
             Finally
                 veza.Close()
                 veza.Dispose()
-                ' Order matters here. Razlika still uses the paid total read from the database, so
-                ' the suggested amount is the outstanding balance. The call below then replaces
-                ' the total with the sum of the rows held in _TabliceUplate.
+                ' Razlika uses the paid total read from the database, so the suggested amount is
+                ' the outstanding balance. The call below keeps those earlier payments and adds
+                ' the rows held in _TabliceUplate.
                 _IznosUplate = Razlika
                 Tablica_RowChanged(Nothing, Nothing)
             End Try

@@ -92,6 +92,16 @@ Public Class UplateTests
     End Sub
 
     <Fact>
+    Public Sub UplataOstatka_SamoDodavanje_ZatvaraRacun()
+        Uplati(100D)
+        ' The add-only form reads the earlier 100 from the database; the rest of 150 closes the invoice.
+        Using u As New UplataRacun(idRacuna, 0, 150D, Today, -1, True, "1")
+            u.DodajUplatu(0, 0)
+        End Using
+        Assert.Equal(1L, CLng(baza.Izvrsi("SELECT Placeno FROM Fakture WHERE ID = @p0", idRacuna)))
+    End Sub
+
+    <Fact>
     Public Sub Fond_ZbrajaUplateIIsplateRacunaISlobodneUnose()
         Uplati(20D)
         Isplata(UlazniRacun(), 10D, -1).Dispose()
