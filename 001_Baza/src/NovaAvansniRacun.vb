@@ -801,7 +801,7 @@ Public Class NovaAvansniRacun
 
                                     Komanda.ExecuteNonQuery()
                                 Catch ex As Exception
-
+                                    Throw
                                 Finally
                                     If Stream IsNot Nothing Then Stream.Close()
                                 End Try

@@ -1411,8 +1411,7 @@ Public Class NovaDostavnica
                         Dim fileData As Byte()
                         For i As Integer = 0 To mRowsDatoteke.Length - 1 Step 1
                             ' A path that no longer exists is skipped. A file that fails to read
-                            ' or insert is also skipped, and the other attachments are still
-                            ' saved.
+                            ' or insert is passed on, and the note rolls back.
                             If File.Exists(mRowsDatoteke(i)("FilePath").ToString) = True Then
                                 DefaultPutanja = String.Empty
                                 Try
@@ -1428,7 +1427,7 @@ Public Class NovaDostavnica
                                     cmd2.ExecuteNonQuery()
 
                                 Catch ex As Exception
-
+                                    Throw
                                 Finally
                                     If mfs IsNot Nothing Then mfs.Close()
                                 End Try

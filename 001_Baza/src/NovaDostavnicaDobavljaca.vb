@@ -915,7 +915,7 @@ Public Class NovaDostavnicaDobavljaca
                         For intiii = 0 To oznaceniRedci.Length - 1
 
                             ' A file that no longer exists is skipped, and a read or insert error
-                            ' skips only that file. The save continues either way.
+                            ' is passed on, so the save rolls back.
                             If File.Exists(oznaceniRedci(intiii).Item("FilePath").ToString) Then
 
                                 Dim strfile As String = String.Empty
@@ -935,7 +935,7 @@ Public Class NovaDostavnicaDobavljaca
 
                                     MyCommand.ExecuteNonQuery()
                                 Catch exFile As Exception
-
+                                    Throw
                                 Finally
                                     If str IsNot Nothing Then str.Close()
                                 End Try

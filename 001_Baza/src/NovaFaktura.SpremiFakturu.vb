@@ -633,13 +633,13 @@ Partial Public Class NovaFaktura
                                 sdf = String.Empty
                                 Stream = Nothing
                                 ' A missing file is skipped. A failed read or insert of one
-                                ' attachment is ignored, and the invoice is still committed.
+                                ' attachment is passed on, and the invoice rolls back.
                                 Try
 
                                     Stream = New System.IO.FileStream(nizDRporez(i).Item("FilePath").ToString, IO.FileMode.Open, IO.FileAccess.Read)
                                     ' A 0-byte file gives ReDim b(-1), an empty array, and is
                                     ' stored as an empty Base64 string. A file longer than Int32
-                                    ' fails at CInt and is skipped by the Catch.
+                                    ' fails at CInt and the save rolls back.
                                     ReDim b(CInt(Stream.Length) - 1)
                                     Dim cBytes As Long = Stream.Read(b, 0, CInt(Stream.Length))
                                     Stream.Close()
@@ -650,7 +650,7 @@ Partial Public Class NovaFaktura
                                     End With
                                     cmd.ExecuteNonQuery()
                                 Catch ex As Exception
-
+                                    Throw
                                 Finally
                                     If Stream IsNot Nothing Then
                                         Stream.Close()

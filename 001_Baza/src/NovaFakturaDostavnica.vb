@@ -1085,8 +1085,7 @@ Public Class NovaFakturaDostavnica
                             Dim BinaryData() As Byte
                             For i As Integer = 0 To dr.Length - 1
                                 ' A missing file is skipped without notice. Read errors, and files
-                                ' too large for CInt, also skip that file while the transaction
-                                ' goes on.
+                                ' too large for CInt, are passed on and the invoice rolls back.
                                 If IO.File.Exists(dr(i).Item("FilePath").ToString) Then
                                     sFajl = String.Empty
                                     Try
@@ -1109,7 +1108,7 @@ Public Class NovaFakturaDostavnica
                                         .ExecuteNonQuery()
 
                                     Catch ex As Exception
-                                        Continue For
+                                        Throw
                                     Finally
                                         If fs IsNot Nothing Then fs.Close()
                                     End Try

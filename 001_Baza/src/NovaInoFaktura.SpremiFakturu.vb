@@ -648,8 +648,8 @@ Partial Public Class NovaInoFaktura
 
 
                     ' Rows without an ID are new. Each file is read from FilePath and stored as a
-                    ' Base64 string. A missing file, or any failure reading or inserting it, skips
-                    ' only that attachment, and the invoice still commits.
+                    ' Base64 string. A missing file skips only that attachment. Any failure reading
+                    ' or inserting it rolls the invoice back.
                     vPorezi = _TablicaDatoteke.Select("ID IS NULL")
                     If vPorezi.Length > 0 Then
 
@@ -672,7 +672,7 @@ Partial Public Class NovaInoFaktura
                                 Try
                                     fs = New FileStream(vPorezi(i)("FilePath").ToString, FileMode.Open, FileAccess.Read)
                                     ' CInt(fs.Length) throws for files of 2 GiB or more. The inner
-                                    ' Catch turns that into a skipped attachment.
+                                    ' Catch passes that on and the save rolls back.
                                     Dim byteData() As Byte = New Byte(CInt(fs.Length) - 1) {}
                                     Dim numBytesRead As Long = fs.Read(byteData, 0, CInt(fs.Length))
                                     fs.Close()
@@ -686,7 +686,7 @@ Partial Public Class NovaInoFaktura
                                     cmd.ExecuteNonQuery()
 
                                 Catch ex As Exception
-
+                                    Throw
                                 Finally
                                     If fs IsNot Nothing Then fs.Close()
                                 End Try

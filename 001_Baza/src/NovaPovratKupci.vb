@@ -978,7 +978,6 @@ Public Class NovaPovratKupci
                         Dim Stream As FileStream = Nothing
                         Dim memory() As Byte
                         For unutarnjibrojac = 0 To Obrada.Length - 1
-                            'NE REGISTRIRAM GRESKU UPISA POVRATNICE KOJA JE PRIVITAK NECEGA
                             If System.IO.File.Exists(Obrada(unutarnjibrojac).Item("FilePath").ToString) Then
                                 FileUPorukom = String.Empty
                                 Try
@@ -993,7 +992,7 @@ Public Class NovaPovratKupci
                                     .Parameters.Item("@File").Value = FileUPorukom
                                     .ExecuteNonQuery()
                                 Catch ex As Exception
-                                    't te fileove ne registriram
+                                    Throw
                                 Finally
                                     If Stream IsNot Nothing Then Stream.Close()
                                 End Try

@@ -97,6 +97,22 @@ Public Class PonudeTests
     End Sub
 
     <Fact>
+    Public Sub AvansniRacun_ZakljucanPrivitak_NistaNeSprema()
+        Dim idPonude As Integer = SpremljenaPonuda()
+        Dim datoteka As String = IO.Path.Combine(baza.Folder, "uplata.txt")
+        IO.File.WriteAllBytes(datoteka, {1, 2, 3})
+        Using a As New NovaAvansniRacun(idPonude), zakljucano As New IO.FileStream(datoteka, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            a.NacinPlacanja = 0
+            a.Uplata = 125D
+            a.TablicaDatoteke.Rows.Add(Nothing, "uplata.txt", datoteka)
+            Dim spremljen As Boolean = True
+            Assert.Single(TestBaza.Poruke(Sub() spremljen = a.SpremiRacun()))
+            Assert.False(spremljen)
+        End Using
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM AvansRacun")))
+    End Sub
+
+    <Fact>
     Public Sub AvansniRacuni_OznakaSlanjaIPrenumeriranje()
         Dim idPonude As Integer = SpremljenaPonuda()
         For id = 1 To 2
