@@ -1010,11 +1010,11 @@ Public Class NovaPovratKupci
                 End If
                 SpremiPovrat = True
             Catch ex As Exception
-                ' Everything written in this call is undone, and the ID is set to -1 to mark the
-                ' failed save.
+                ' Everything written in this call is undone. A new return's ID is set back to -1;
+                ' an edited return keeps its ID, so the next save updates it again.
                 If transakcija IsNot Nothing Then transakcija.Rollback()
                 SpremiPovrat = False
-                m_IDPovratnice = -1
+                If Uredi <> 1 Then m_IDPovratnice = -1
                 GreskaExec = ex.Message
             Finally
                 PokusajKonekcija.Close()

@@ -73,6 +73,37 @@ Public Class NabavaTests
         Assert.Equal(98D, Zaliha())
     End Sub
 
+    <Fact>
+    Public Sub PovratKupca_UredjivanjeNakonNeuspjelogSpremanja_SpremaIstiPovrat()
+        Dim idRacuna As Integer
+        Using f As New NovaFaktura(0, 1, 0)
+            f.Partner = partnerID
+            DodajArtikal(f.Tablica, 5D)
+            Assert.True(f.SpremiFakturu(New Integer(10) {}))
+            idRacuna = f.IDFakture
+        End Using
+        Dim id As Integer
+        Using p As New NovaPovratKupci(partnerID, idRacuna, 0)
+            p.Tablica.Rows(0)("c") = 1 : p.Tablica.Rows(0)("Kolicina") = 3D
+            Assert.True(p.SpremiPovrat(New Integer(10) {}))
+            id = p.IDPovratnice
+        End Using
+        ' The edit fails once on an attachment locked by another program, then is saved again once it is free.
+        Dim datoteka As String = IO.Path.Combine(baza.Folder, "povrat.txt")
+        IO.File.WriteAllBytes(datoteka, {1, 2, 3})
+        Using p As New NovaPovratKupci(id)
+            p.Tablica.Rows(0)("Kolicina") = 1D
+            p.TablicaDatoteke.Rows.Add(Nothing, "povrat.txt", datoteka)
+            Using zakljucano As New IO.FileStream(datoteka, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+                Assert.Single(TestBaza.Poruke(Sub() p.SpremiPovrat(New Integer(10) {})))
+            End Using
+            Assert.True(p.SpremiPovrat(New Integer(10) {}))
+        End Using
+        Assert.Equal(1D, CDec(baza.Izvrsi("SELECT SUM(Kolicina) FROM PovratKupciArtikli WHERE IDPovrat = @p0", id)))
+        Assert.Equal(0L, CLng(baza.Izvrsi("SELECT COUNT(*) FROM PovratKupciArtikli WHERE IDPovrat <> @p0", id)))
+        Assert.Equal(96D, Zaliha())
+    End Sub
+
     ''' <summary>Stock of articles 1 and 2.</summary>
     Private Function Zalihe() As Decimal()
         Return {CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 1")), CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 2"))}
