@@ -89,9 +89,10 @@ Public Class NovaPovratKupci
         Set(value As Decimal)
             _PorezPosto = value
             If _racunam = False Then
+                _racunam = True
                 'porez
                 If _PorezPosto > 0 Then
-                    OdobrenjePorez = Math.Round((OdobrenjeSveukupno / 100) * _PorezPosto, 2)
+                    OdobrenjePorez = Math.Round((_OdobrenjeUkupno / 100) * _PorezPosto, 2)
                 Else
                     OdobrenjePorez = 0
                 End If

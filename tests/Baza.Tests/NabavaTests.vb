@@ -104,6 +104,18 @@ Public Class NabavaTests
         Assert.Equal(96D, Zaliha())
     End Sub
 
+    <Fact>
+    Public Sub PovratKupca_NovaStopaPorezaOdobrenja_ZadrzavaIznos()
+        Using p As New NovaPovratKupci()
+            p.IznosRacun = 1000D
+            p.PorezPosto = 25D
+            p.OdobrenjePosto = 10D
+            ' A credit of 10 % is 100; at 13 % instead of 25 % its tax is 13, not a share of the old total.
+            p.PorezPosto = 13D
+            Assert.Equal({10D, 100D, 13D, 113D}, {p.OdobrenjePosto, p.OdobrenjeUkupno, p.OdobrenjePorez, p.OdobrenjeSveukupno})
+        End Using
+    End Sub
+
     ''' <summary>Stock of articles 1 and 2.</summary>
     Private Function Zalihe() As Decimal()
         Return {CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 1")), CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 2"))}
