@@ -338,7 +338,7 @@ Partial Public Class NovaInoPonuda
 
         mjenjam = False
         If _JeProdajaRate Then
-            UcitajRatu()
+            If Not UcitajRatu() Then Throw New Exception("Greška kod učitavanja rate !!!")
             PostelajArtikleZaProdajuNaRate()
         End If
 
