@@ -278,7 +278,7 @@ Partial Public Class NovaFaktura
         ' UcitajRatu runs before the price scaling. The scaling reads _RataIznos,
         ' _IznosDokumentaZaRatu and _UkupnoBrojRata. Both run only for an instalment sale.
         If _JeProdajaRate Then
-            UcitajRatu()
+            If Not UcitajRatu() Then Throw New Exception("Greška kod učitavanja rate !!!")
             PostelajArtikleZaProdajuNaRate()
         End If
 

@@ -435,7 +435,7 @@ Partial Public Class NovaInoFaktura : Implements IDisposable, INotifyPropertyCha
         ' This runs before scaling, which reads _RataIznos, _UkupnoBrojRata and
         ' _IznosDokumentaZaRatu.
         If _JeProdajaRate Then
-            UcitajRatu()
+            If Not UcitajRatu() Then Throw New Exception("Greška kod učitavanja rate !!!")
             PostelajArtikleZaProdajuNaRate()
         End If
         ' The due date is the invoice date plus the payment delay in days taken from the company

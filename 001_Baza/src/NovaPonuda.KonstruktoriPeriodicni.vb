@@ -251,7 +251,7 @@ Partial Public Class NovaPonuda
         mjenjam = False
 
         If _JeProdajaRate Then
-            UcitajRatu()
+            If Not UcitajRatu() Then Throw New Exception("Greška kod učitavanja rate !!!")
             PostelajArtikleZaProdajuNaRate()
         End If
         ' The due date is the offer date plus m_Odgoda days, so a delay of 15 days puts it 15 days

@@ -220,4 +220,17 @@ Public Class PonudeTests
         Assert.Single(lista.Tablica.Select("ID = 1"))
     End Sub
 
+    <Fact>
+    Public Sub Ponuda_RataSaStavkomBezArtikla_SeNeStvara()
+        ' Instalment 2 of a sale of two lines of 125; the second line's article is no longer in Artikli.
+        baza.Izvrsi("INSERT INTO ProdajaRate (ID, Datum, BrojRata, OpcijaRate, SDUM, SBD, SBDV, SDUMK, SDUMD) VALUES (1, @p0, 2, 0, 0, 0, 0, 0, 0)", Today)
+        baza.Izvrsi("INSERT INTO Rate (IDProdajaRate, Rata, DatumZadan, Iznos, VrstaDokumenta) VALUES (1, 2, @p0, 125, 0)", Today)
+        baza.Izvrsi("INSERT INTO RateOsnovni (ID, IDProdajaRate, IDPartner, Iznos, Rabat, Ukupno, Porez, Sveukupno, Odgoda) VALUES (1, 1, @p0, 200, 0, 200, 50, 250, 15)", partnerID)
+        baza.Izvrsi("INSERT INTO RateOsnovniArtikli (IDRateOsnovni, IDArtikal, artikal, CijenaNabava, NabCijena, Kolicina, Rabat, RabatPosto, Cijena, TBP, PorezPosto, PorezIznos, Ukupno, rbr) " &
+                    "VALUES (1, 9, 1, 10, 20, 5, 0, 0, 20, 0, 25, 25, 125, 1), (1, 8, 1, 10, 20, 5, 0, 0, 20, 0, 25, 25, 125, 2)")
+        ' The failed load stops the quote instead of putting the whole instalment on the first line.
+        Dim poruke As List(Of String) = TestBaza.Poruke(Sub() Assert.ThrowsAny(Of Exception)(Function() New NovaPonuda(True, 1, 2)))
+        Assert.StartsWith("Greška kod učitavanja rate", poruke.Single)
+    End Sub
+
 End Class
