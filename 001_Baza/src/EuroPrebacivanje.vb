@@ -420,7 +420,7 @@ Public Class EuroPrebacivanje
                 End If
 
             Catch ex As Exception
-
+                Throw
             End Try
         End Using
     End Sub
@@ -656,8 +656,9 @@ Public Class EuroPrebacivanje
 
                 RaiseEvent ProgresInfo("Upisujem u bazu..")
 
-                ' True only when every step finished. After an error the function returns False.
-                ' "Gotovo" is reported in both cases.
+                ' True only when every step finished. After an error in these steps the function
+                ' returns False; "Gotovo" is reported in both cases. An error reading the IDs in
+                ' PopuniPodatke is thrown before any change.
                 Return True
 
             Catch ex As Exception
