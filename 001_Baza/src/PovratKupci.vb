@@ -380,7 +380,7 @@ Public Class PovratKupci
 			Try
 				_Popunjavam = True
 				' With an ID, only that row is refreshed in place or added, and the table is not
-				' cleared. Without one, the whole table is rebuilt for the current range.
+				' cleared. Without one, the whole table is rebuilt for the widest range loaded so far.
 				If _id_povrat = -1 Then
 					m_Tablica.Rows.Clear()
 				End If
