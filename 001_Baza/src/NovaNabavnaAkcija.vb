@@ -1048,7 +1048,7 @@ Public Class NovaNabavnaAkcija
                         myRow.Item("RabatIznos") = Math.Round((CDec(myRow.Item("Rabat")) * CDec(myRow.Item("Kolicina"))), 2)
                         myRow.Item("NabavaIznos") = Math.Round((CDec(myRow.Item("NabCijena")) * CDec(myRow.Item("Kolicina"))), 2)
                         myRow.Item("Iznos") = Math.Round((CDec(myRow.Item("Cijena")) * CDec(myRow.Item("Kolicina"))), 2)
-                        myRow.Item("artikal") = myDataReader.Item(9)
+                        myRow.Item("artikal") = myDataReader.Item(12)
                         m_Tablica.Rows.Add(myRow)
 
                     End While
