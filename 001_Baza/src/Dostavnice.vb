@@ -277,7 +277,7 @@ Public Class Dostavnice
                 m_Tablica.Rows.Clear()
                 LocalniConnection.Open()
 
-                Dim strUpit As String = "SELECT ID, Broj, Datum, Partner, Iznos + Rabat, Rabat, Skonto, Ukupno, Porez, Sveukupno, storno, Broj, BrojDodatno, Komentar, IDFaktura, (SELECT Broj FROM Fakture WHERE ID = IDFaktura) AS BrojRacun, (SELECT Datum FROM Fakture WHERE ID = IDFaktura) AS DatumRacun, (SELECT BrojDodatno FROM Fakture WHERE ID = IDFaktura) AS DodatnoRacun, Kvacica, IDDostavljac, IDVozilo, Izradio, (SELECT COUNT(*) FROM DostavnicaPrivitci WHERE IDDostavnica = Dostavnice.ID) AS ImaPrivitke,(SELECT SUM(((Cijena * Kolicina) - Skonto )- (ifnull(CijenaNabava,0) * Kolicina) ) FROM DostavnicaArtikli WHERE IDDostavnica = Dostavnice.ID) AS RUC FROM Dostavnice WHERE Datum > @DatumOd AND Datum < @DatumDo ORDER BY Datum"
+                Dim strUpit As String = "SELECT ID, Broj, Datum, Partner, Iznos + Rabat, Rabat, Skonto, Ukupno, Porez, Sveukupno, storno, Broj, BrojDodatno, Komentar, IDFaktura, (SELECT Broj FROM Fakture WHERE ID = IDFaktura) AS BrojRacun, (SELECT Datum FROM Fakture WHERE ID = IDFaktura) AS DatumRacun, (SELECT BrojDodatno FROM Fakture WHERE ID = IDFaktura) AS DodatnoRacun, Kvacica, IDDostavljac, IDVozilo, Izradio, (SELECT COUNT(*) FROM DostavnicaPrivitci WHERE IDDostavnica = Dostavnice.ID) AS ImaPrivitke,(SELECT SUM(((Cijena * Kolicina) - Skonto )- (ifnull(CijenaNabava,0) * Kolicina) ) FROM DostavnicaArtikli WHERE IDDostavnica = Dostavnice.ID) AS RUC FROM Dostavnice WHERE Datum >= @DatumOd AND Datum <= @DatumDo ORDER BY Datum"
                 If _Sustav = 1 Then
                     strUpit = strUpit.Replace("Fakture", "FaktureMalo")
                     strUpit = strUpit.Replace("Dostavnice", "DostavniceMalo")
