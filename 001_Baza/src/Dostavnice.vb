@@ -322,7 +322,7 @@ Public Class Dostavnice
                                                     ponavljaj = String.Empty : For Brojac1 = 0 To i - 1 : ponavljaj = ponavljaj & "0" : Next : ponavljaj = ponavljaj & "#"
                                                     St = St.Replace(StFormat, Format(.Item("Broj"), ponavljaj))
                                                 Next
-                                                If Not IsDBNull(.Item("BrojDodatno")) Then St = St.Replace("<DODATNO>", .Item("BrojDodatno").ToString)
+                                                If Not IsDBNull(.Item("BrojDodatno")) Then St = St.Replace("<DODATNO>", .Item("BrojDodatno").ToString) Else St = St.Replace("<DODATNO>", String.Empty)
                                                 NoviRed.Item(ctr) = St
                                             Else
                                                 NoviRed.Item(ctr) = Format(.Item("Broj"), "00#") & "/" & Format(.Item("Datum"), "yyyy")

@@ -115,10 +115,11 @@ Partial Public Class ExportExcel
                                 BrojDokumenta = BrojDokumenta.Replace(Pattern, Format(kRowOtprema("Broj"), Vals))
                             Next
 
-                            ' When BrojDodatno is null, the "<DODATNO>" token stays in the number
-                            ' as written.
+                            ' When BrojDodatno is null, the "<DODATNO>" token is removed.
                             If Not kRowOtprema("BrojDodatno").Equals(DBNull.Value) Then
                                 BrojDokumenta = BrojDokumenta.Replace("<DODATNO>", kRowOtprema("BrojDodatno").ToString)
+                            Else
+                                BrojDokumenta = BrojDokumenta.Replace("<DODATNO>", String.Empty)
                             End If
                         Else
                             ' An empty custom template falls back to the same form as case 0.

@@ -900,6 +900,8 @@ Public Class Otpremnice : Implements IDisposable, INotifyPropertyChanged
                                             Next
                                             If IsDBNull(CitacReda("BrojDodatno")) = False Then
                                                 StrBroj = StrBroj.Replace("<DODATNO>", CitacReda("BrojDodatno").ToString)
+                                            Else
+                                                StrBroj = StrBroj.Replace("<DODATNO>", String.Empty)
                                             End If
 
 

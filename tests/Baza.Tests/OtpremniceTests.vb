@@ -33,8 +33,12 @@ Public Class OtpremniceTests
 
         Assert.Equal(100D, CDec(baza.Izvrsi("SELECT Sveukupno FROM Dostavnice WHERE ID = @p0", id)))
         Assert.Equal(96D, CDec(baza.Izvrsi("SELECT Kolicina FROM Artikli WHERE ID = 9")))
-        Dim lista As New Otpremnice(0, 0)
+        ' A note with no additional number shows none for <DODATNO>.
+        bOpcijeTvrtka.NumeriranjeCustomString = "<B>/<DODATNO>"
+        baza.Izvrsi("UPDATE Dostavnice SET BrojDodatno = NULL WHERE ID = @p0", id)
+        Dim lista As New Otpremnice(2, 0)
         Assert.Equal(partnerID, CInt(lista.Tablica.Select("ID = " & id.ToString).Single()("Partner")))
+        Assert.Equal("1/", lista.Tablica.Select("ID = " & id.ToString).Single()("Broj").ToString)
         Assert.True(lista.Kvacica(lista.Tablica.Select("ID = " & id.ToString).Single()))
         Assert.Equal(1, CInt(baza.Izvrsi("SELECT Kvacica FROM Dostavnice WHERE ID = @p0", id)))
     End Sub
