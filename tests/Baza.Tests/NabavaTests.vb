@@ -55,7 +55,7 @@ Public Class NabavaTests
 
     <Fact>
     Public Sub PovratKupca_PoRacunu_VracaRobuNaZalihu()
-        Dim idRacuna As Integer
+        Dim idRacuna, id As Integer
         Using f As New NovaFaktura(0, 1, 0)
             f.Partner = partnerID
             DodajArtikal(f.Tablica, 5D)
@@ -69,25 +69,10 @@ Public Class NabavaTests
             red("c") = 1
             red("Kolicina") = 3D
             Assert.True(p.SpremiPovrat(New Integer(10) {}))
-        End Using
-        Assert.Equal(98D, Zaliha())
-    End Sub
-
-    <Fact>
-    Public Sub PovratKupca_UredjivanjeNakonNeuspjelogSpremanja_SpremaIstiPovrat()
-        Dim idRacuna As Integer
-        Using f As New NovaFaktura(0, 1, 0)
-            f.Partner = partnerID
-            DodajArtikal(f.Tablica, 5D)
-            Assert.True(f.SpremiFakturu(New Integer(10) {}))
-            idRacuna = f.IDFakture
-        End Using
-        Dim id As Integer
-        Using p As New NovaPovratKupci(partnerID, idRacuna, 0)
-            p.Tablica.Rows(0)("c") = 1 : p.Tablica.Rows(0)("Kolicina") = 3D
-            Assert.True(p.SpremiPovrat(New Integer(10) {}))
             id = p.IDPovratnice
         End Using
+        Assert.Equal(98D, Zaliha())
+
         ' The edit fails once on an attachment locked by another program, then is saved again once it is free.
         Dim datoteka As String = IO.Path.Combine(baza.Folder, "povrat.txt")
         IO.File.WriteAllBytes(datoteka, {1, 2, 3})
