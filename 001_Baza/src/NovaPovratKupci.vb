@@ -312,11 +312,11 @@ Public Class NovaPovratKupci
                         Row("IDArtikalTemelj") = PokusajReader("ID")
 
                         m_Tablica.Rows.Add(Row)
-                        ' The credit's tax ID is taken from the first invoice line that has one.
-                        ' Delivery-note lines never set it.
+                        ' The credit's tax ID, and through it its rate, is taken from the first invoice
+                        ' line that has one. Delivery-note lines never set it.
                         If _Temelj < 2 And _OdobrenjeIDPorez = -1 Then
                             If PokusajReader("TBP").ToString.Length > 0 Then
-                                _OdobrenjeIDPorez = CInt(PokusajReader("TBP"))
+                                OdobrenjeIDPorez = CInt(PokusajReader("TBP"))
                             End If
                         End If
                     End While
@@ -1087,6 +1087,7 @@ Public Class NovaPovratKupci
                         _OdobrenjePorez = CDec(.GetDecimal(.GetOrdinal("Porez")))
                         _OdobrenjeSveukupno = .GetDecimal(.GetOrdinal("Sveukupno"))
                         _OdobrenjeIDPorez = .GetInt32(.GetOrdinal("IDPorez"))
+                        _PorezPosto = kGlavna.DajPorezStopa(_OdobrenjeIDPorez)
                         _IznosRacun = .GetDecimal(.GetOrdinal("RacunUkupno"))
                     End With
                 End If

@@ -68,6 +68,9 @@ Public Class NabavaTests
             Dim red As DataRow = p.Tablica.Rows.Cast(Of DataRow).Single()
             red("c") = 1
             red("Kolicina") = 3D
+            ' The credit is taxed at the invoice's rate (25 %), not at the form's earlier rate.
+            p.OdobrenjePosto = 10D
+            Assert.Equal(Math.Round(p.OdobrenjeUkupno / 4D, 2), p.OdobrenjePorez)
             Assert.True(p.SpremiPovrat(New Integer(10) {}))
             id = p.IDPovratnice
         End Using
@@ -78,6 +81,8 @@ Public Class NabavaTests
         IO.File.WriteAllBytes(datoteka, {1, 2, 3})
         Using p As New NovaPovratKupci(id)
             p.Tablica.Rows(0)("Kolicina") = 1D
+            p.OdobrenjePosto = 20D
+            Assert.Equal(Math.Round(p.OdobrenjeUkupno / 4D, 2), p.OdobrenjePorez)
             p.TablicaDatoteke.Rows.Add(Nothing, "povrat.txt", datoteka)
             Using zakljucano As New IO.FileStream(datoteka, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
                 Assert.Single(TestBaza.Poruke(Sub() p.SpremiPovrat(New Integer(10) {})))
@@ -142,6 +147,8 @@ Public Class NabavaTests
         Assert.Equal({7D, 17D}, Zalihe())
         Using p As New NovaPovratKupci(id)
             p.Tablica.Rows(0)("Kolicina") = 1D
+            p.OdobrenjePosto = 20D
+            Assert.Equal(Math.Round(p.OdobrenjeUkupno / 4D, 2), p.OdobrenjePorez)
             Assert.True(p.SpremiPovrat(New Integer(10) {}))
         End Using
         Assert.Equal({6D, 17D}, Zalihe())
