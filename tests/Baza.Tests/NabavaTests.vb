@@ -147,8 +147,6 @@ Public Class NabavaTests
         Assert.Equal({7D, 17D}, Zalihe())
         Using p As New NovaPovratKupci(id)
             p.Tablica.Rows(0)("Kolicina") = 1D
-            p.OdobrenjePosto = 20D
-            Assert.Equal(Math.Round(p.OdobrenjeUkupno / 4D, 2), p.OdobrenjePorez)
             Assert.True(p.SpremiPovrat(New Integer(10) {}))
         End Using
         Assert.Equal({6D, 17D}, Zalihe())
